@@ -54,7 +54,6 @@ Public Module ModulMain
     ''' <summary>Ribbon: je Zeile Registerkarte, Gruppe, Beschriftung, Symbol und Aufgabe.</summary>
     Private Function createRibbon() As ClassRibbon
         Dim rib As New ClassRibbon("", "D")
-        AddHandler New ClassRibbonApplicationMenuItem(rib, "Einstellungen", "gear_delete.ico").ClickX, Sub() openForm(New FormularEinstellungen(actApplikationUI), actFenster, True)
         AddHandler New ClassRibbonApplicationMenuItem(rib, "Beenden", "abbrechen.ico", "", True).ClickX, Sub() actFenster.Close()
 
         Dim start As New ClassRibbonTab(rib, "Start", "S")
