@@ -12,7 +12,7 @@ Public Class ClassAuswahllisteDef
     Public actIDObjekt As String = ""
     Public actObjektFeld As String = ""
     Public actWertGebundenAn As String = ""
-    Public actAuswahlTyp As ModulObjTypConst.eigenschaftTyp = ModulObjTypConst.eigenschaftTyp.Text
+    Public actAuswahlTyp As ModulObjTypConst.eigenschaftTyp = ModulObjTypConst.eigenschaftTyp.Standard
     Public actUnterobjektdefinition As ClassObjektDefinition = Nothing
     Public actPlatzhalterDef As ClassObjektDefinition = Nothing
 
@@ -25,7 +25,7 @@ Public Class ClassAuswahllisteDef
     Public Property actSelektion() As String
         Get
             Dim selektion As String
-            If Me.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.objektAuswahl And Me.actUnterobjektdefinition IsNot Nothing Then
+            If Me.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Eigenschaft And Me.actUnterobjektdefinition IsNot Nothing Then
 
                 selektion = ModulSql.appendBedingung(Me.actSelektionX, _
                                                      ModulDatenordnerBenutzerEx.getObjektFilterBasis(Me.actUnterobjektdefinition.actHauptGruppe, "IDObject", True))
@@ -145,7 +145,7 @@ Public Module ModulAuswahllisteDef
         Dim objekt As String = ""
         Dim feld As String = ""
         Dim wertGebundenAn As String = ""
-        Dim listeTyp As ModulObjTypConst.eigenschaftTyp = ModulObjTypConst.eigenschaftTyp.Text
+        Dim listeTyp As ModulObjTypConst.eigenschaftTyp = ModulObjTypConst.eigenschaftTyp.Standard
         Dim unterobjektdefinition As ClassObjektDefinition = Nothing
         Dim platzhalterDef As ClassObjektDefinition = Nothing
         Dim neueListeDef As ClassAuswahllisteDef = Nothing

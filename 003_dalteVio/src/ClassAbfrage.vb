@@ -85,7 +85,7 @@ Public Class ClassAbfrage
         End Try
     End Sub
 
-    Sub New(IDObjekt As String, gruppeFeld As String, sortierung As String, info As String, typ As abfrageTyp, Optional grundSelektion As String = "", Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.auchGelöschteAnzeigen, Optional userSortierung As String = "")
+    Sub New(IDObjekt As String, gruppeFeld As String, sortierung As String, info As String, typ As abfrageTyp, Optional grundSelektion As String = "", Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.alle, Optional userSortierung As String = "")
         Try
             actTyp = typ
             actGruppe = gruppeFeld

@@ -29,7 +29,7 @@ Public MustInherit Class ClassApplikation
     Private actMakros As New Collection
 
     '+++++++++++++ ds müssen von bg implementiert werden, da von lb gebraucht
-    Public MustOverride Function loadRecordSel(ByVal IDObjekt As String, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional ByVal checkExist As Boolean = False) As ClassDbRecord
+    Public MustOverride Function loadRecordSel(ByVal IDObjekt As String, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal checkExist As Boolean = False) As ClassDbRecord
     Public MustOverride Function getRecordIDObjekt(ByVal IDObjekt As String, ByVal IDInstanz As String) As String
     Public MustOverride Function lockRecord(ByVal IDObjekt As String, ByVal IDInstanz As String, ByVal lockID As String, ByRef lockInfo As String) As typEditStatus
     Public MustOverride Function unlockRecord(ByVal IDObjekt As String, ByVal IDInstanz As String) As Boolean
@@ -38,15 +38,15 @@ Public MustInherit Class ClassApplikation
     Public MustOverride Function copyRecord(ByVal IDObjekt As String, ByVal IDInstanz As String, ByVal inclRelationen As Boolean) As String
     Public MustOverride Function saveRecord(ByVal record As ClassDbRecord, ByVal IDObjekt As String, Optional ByVal updateChangeBenutzer As Boolean = True, Optional ByVal updateLernfähigeListen As Boolean = False) As Boolean
     Public MustOverride Function syncRecord(ByVal record As ClassDbRecord, ByVal IDObjekt As String, ByVal löschungÜbertragen As Boolean, ByVal änderungsDatumBeibehalten As Boolean, ByVal newIDAbgleich As String, ByVal returnChangedRecord As Boolean, ByVal abDatum As Date?, ByVal recordVollständig As Boolean) As ClassDbRecord
-    Public MustOverride Function loadRecords(ByVal IDObjekt As String, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As ClassDbRecordList
-    Public MustOverride Function loadRecordsKurzinfo(ByVal IDObjekt As String, ByVal gruppenFeld As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As ClassDbRecordList
-    Public MustOverride Function loadRecordsVolltextSuche(ByVal IDObjekt As String, ByVal suchWerte As Collection, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional ByVal fortschritt As ClassFortschritt = Nothing) As ClassDbRecordList
-    Public MustOverride Function loadKurzinfos(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclListenSpalten As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As ClassDbRecordList
+    Public MustOverride Function loadRecords(ByVal IDObjekt As String, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
+    Public MustOverride Function loadRecordsKurzinfo(ByVal IDObjekt As String, ByVal gruppenFeld As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
+    Public MustOverride Function loadRecordsVolltextSuche(ByVal IDObjekt As String, ByVal suchWerte As Collection, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal fortschritt As ClassFortschritt = Nothing) As ClassDbRecordList
+    Public MustOverride Function loadKurzinfos(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclListenSpalten As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
     Public MustOverride Function deleteRecords(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal nichtInPapierkorb As Boolean = False, Optional ByVal maxDatensätze As Integer = 0) As Boolean
     Public MustOverride Function getAuswanderer(ByVal IDObjekt As String, ByVal abDatum As Object) As ClassDbRecordList
-    Public MustOverride Function getCount(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional ByVal countFeld As String = "") As Integer
-    Public MustOverride Function getSumme(ByVal IDObjekt As String, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Double
-    Public MustOverride Function datenVorhanden(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Boolean
+    Public MustOverride Function getCount(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal countFeld As String = "") As Integer
+    Public MustOverride Function getSumme(ByVal IDObjekt As String, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Double
+    Public MustOverride Function datenVorhanden(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Boolean
     Public MustOverride Function benutzerLogin(ByVal benutzerName As String, ByVal kennwort As String) As Boolean
     Public MustOverride Function getUserInfo() As ClassDbRecord
     Public MustOverride Function benutzerVorhanden() As Boolean
@@ -219,7 +219,7 @@ Public MustInherit Class ClassApplikation
         Try
             ' An empty string means no separate archive folder is configured.
             ' serverToLocalPfad then maps archive files like any other data folder file.
-            getAbweichendenArchivHauptordnerx = nzStr(getGlobalDbOption("Archiv", "ArchivOrdner", dbFeldTyp.Text, ""))
+            getAbweichendenArchivHauptordnerx = nzStr(getGlobalDbOption("Archiv", "ArchivOrdner", dbFeldTyp.typText, ""))
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -543,7 +543,7 @@ Public MustInherit Class ClassApplikation
                 ' The per-user subfolder from the user option is passed through
                 ' checkPfadOrdnername before it is appended. An empty result keeps the main
                 ' folder.
-                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Vorlagen", "EinzelBriefe", dbFeldTyp.Text, "")))
+                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Vorlagen", "EinzelBriefe", dbFeldTyp.typText, "")))
                 If ord <> "" Then
                     getVorlagenPfad &= "\" & ord
                 End If
@@ -565,7 +565,7 @@ Public MustInherit Class ClassApplikation
 
             getSerienbriefPfad = getZugriffHauptordner() & "\Serienbriefe"
             If inclBenutzerUnterordner Then
-                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Vorlagen", "Serienbriefe", dbFeldTyp.Text, "")))
+                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Vorlagen", "Serienbriefe", dbFeldTyp.typText, "")))
                 If ord <> "" Then
                     getSerienbriefPfad &= "\" & ord
                 End If
@@ -584,7 +584,7 @@ Public MustInherit Class ClassApplikation
         Try
             getAbfragenPfad = getZugriffHauptordner() & "\Abfragen"
             If inclBenutzerUnterordner Then
-                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Abfragen", "Unterordner", dbFeldTyp.Text, "")))
+                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Abfragen", "Unterordner", dbFeldTyp.typText, "")))
                 If ord <> "" Then
                     getAbfragenPfad &= "\" & ord
                 End If
@@ -603,7 +603,7 @@ Public MustInherit Class ClassApplikation
         Try
             getNotizenPfad = getZugriffHauptordner() & "\Notiz-Texte"
             If inclBenutzerUnterordner Then
-                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Notizen", "Unterordner", dbFeldTyp.Text, "")))
+                Dim ord As String = checkPfadOrdnername(nzStr(getGlobalUserOption("Notizen", "Unterordner", dbFeldTyp.typText, "")))
                 If ord <> "" Then
                     getNotizenPfad &= "\" & ord
                 End If
@@ -664,7 +664,7 @@ Public MustInherit Class ClassApplikation
                 ' A new document gets a fresh GUID as its zip password when compression is
                 ' active. An empty password means the file is stored as a plain copy. Both
                 ' later steps, and getArchivDokument, branch on whether the password is empty.
-                If getGlobalDbOption("System", "CompressionActiv", dbFeldTyp.Logik, True) Then
+                If getGlobalDbOption("System", "CompressionActiv", dbFeldTyp.typJaNein, True) Then
                     password = newGUID()
                 Else
                     password = ""
@@ -840,7 +840,7 @@ Public MustInherit Class ClassApplikation
     Public Function getStandardEntwurfStatus() As Boolean
         getStandardEntwurfStatus = False
         Try
-            getStandardEntwurfStatus = getGlobalDbOption("System", "DocumentState", dbFeldTyp.Logik, False)
+            getStandardEntwurfStatus = getGlobalDbOption("System", "DocumentState", dbFeldTyp.typJaNein, False)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -904,7 +904,7 @@ Public MustInherit Class ClassApplikation
 
             ' The non-short-circuit And evaluates every operand, so bedingung must not be
             ' Nothing. System fields are hidden only when hideSystemFelder is set.
-            feldAnzeigen = Not eigenschaft.actTyp = eigenschaftTyp.relation_1_1 _
+            feldAnzeigen = Not eigenschaft.actTyp = eigenschaftTyp.Relation _
                     And bedingung.actAnzeigen _
                     And eigenschaft.actGebundenAn <> gruppenfeld _
                     And (Not hideSystemFelder Or Not eigenschaft.actIsStandardSystemFeld)
@@ -923,7 +923,7 @@ Public MustInherit Class ClassApplikation
         Try
             ' Only 1:n relations with a subselection qualify. The user also needs read rights
             ' on both the property and the sub-object definition.
-            If eigenschaft.actTyp <> eigenschaftTyp.relation_1_n Then Exit Function
+            If eigenschaft.actTyp <> eigenschaftTyp.Relation Then Exit Function
             If bedingung.actUnterselektion Is Nothing Then Exit Function
 
             If Not getEigenschaftRecht(def, eigenschaft).getRechtÖffnen Then Exit Function
@@ -990,7 +990,7 @@ Public MustInherit Class ClassApplikation
         Try
             ' immerNeuLaden = True rereads the counter from the database on every call instead
             ' of using a cached value. If the counter has never been set, the result is 1.
-            getRechnungsnummer = nzInt(getGlobalDbOption("system", "counterbill", dbFeldTyp.Number, 1, True))
+            getRechnungsnummer = nzInt(getGlobalDbOption("system", "counterbill", dbFeldTyp.typGanzeZahl, 1, True))
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -1000,7 +1000,7 @@ Public MustInherit Class ClassApplikation
         Try
             ' The caller passes the number it has just used, and the next free number is
             ' stored. Passing 41 stores 42.
-            setGlobalDbOption("system", "counterbill", dbFeldTyp.Number, alteRechnungsnummer + 1)
+            setGlobalDbOption("system", "counterbill", dbFeldTyp.typGanzeZahl, alteRechnungsnummer + 1)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -1079,7 +1079,7 @@ Public MustInherit Class ClassApplikation
     ''' <summary>
     ''' Count-Abfrage auf ein Object    
     ''' </summary>
-    Public Function getCount(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional ByVal countFeld As String = "") As Integer
+    Public Function getCount(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal countFeld As String = "") As Integer
         getCount = 0
         Try
             getCount = getCount(def.actIDObjekt, selektion, delAuswahl, countFeld)
@@ -1108,7 +1108,7 @@ Public MustInherit Class ClassApplikation
     ''' <summary>
     ''' Summierung eines feldes eines Objektes    
     ''' </summary>
-    Public Function getSumme(ByVal def As ClassObjektDefinition, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Double
+    Public Function getSumme(ByVal def As ClassObjektDefinition, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Double
         getSumme = 0
         Try
             getSumme = getSumme(def.actIDObjekt, selektion, gebundenAn, delAuswahl)
@@ -1133,7 +1133,7 @@ Public MustInherit Class ClassApplikation
         End Try
     End Function
 
-    Public Function datenVorhanden(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Boolean
+    Public Function datenVorhanden(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Boolean
         datenVorhanden = False
         Try
             datenVorhanden = datenVorhanden(def.actIDObjekt, selektion, delAuswahl)
@@ -1169,7 +1169,7 @@ Public MustInherit Class ClassApplikation
     ''' ObjektRecordSet laden auf Basis einer Gruppe bzw. individuellen Feldern
     ''' Bei NurLesen sind Felder unbeachtlich
     ''' </summary>
-    Public Function loadRecords(def As ClassObjektDefinition, felder As String, selektion As String, Optional sortierung As String = "", Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = True, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional suchWerte As Collection = Nothing, Optional fortschrittVolltextsuche As ClassFortschritt = Nothing) As ClassObjektRecordset
+    Public Function loadRecords(def As ClassObjektDefinition, felder As String, selektion As String, Optional sortierung As String = "", Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = True, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional suchWerte As Collection = Nothing, Optional fortschrittVolltextsuche As ClassFortschritt = Nothing) As ClassObjektRecordset
         loadRecords = Nothing
         Try
             ' An empty field list is rejected with a message and returns Nothing.
@@ -1209,7 +1209,7 @@ Public MustInherit Class ClassApplikation
     ''' <summary>
     ''' Objekekte als Kurzinfo laden
     ''' </summary>
-    Public Function loadKurzinfos(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As ClassDbRecordList
+    Public Function loadKurzinfos(ByVal def As ClassObjektDefinition, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
         loadKurzinfos = Nothing
         Try
             loadKurzinfos = loadKurzinfos(def.actIDObjekt, selektion, maxRecords, False, delAuswahl)
@@ -1223,7 +1223,7 @@ Public MustInherit Class ClassApplikation
     ''' Laden eines Datensatzes 
     ''' </summary>
     ''' <param name="IDInstanz">Wenn ungleich Nothing, IDinstanz </param>
-    Public Function loadRecord(ByRef record As ClassObjektRecord, def As ClassObjektDefinition, felder As String, IDInstanz As String, Optional klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Boolean
+    Public Function loadRecord(ByRef record As ClassObjektRecord, def As ClassObjektDefinition, felder As String, IDInstanz As String, Optional klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Boolean
         Dim sel As String
         loadRecord = False
         Try
@@ -1247,7 +1247,7 @@ Public MustInherit Class ClassApplikation
     ''' </summary>
     ''' <param name="checkExist">Bleibt record nothing, ist aber liEndOfLoad bei success</param>
     ''' <param name="IDInstanz">Rückgabe bei Error nothing</param>
-    Public Function loadRecordSel(ByRef record As ClassObjektRecord, ByVal def As ClassObjektDefinition, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded, Optional checkExist As Boolean = False, Optional ByRef IDInstanz As String = "") As Boolean
+    Public Function loadRecordSel(ByRef record As ClassObjektRecord, ByVal def As ClassObjektDefinition, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional checkExist As Boolean = False, Optional ByRef IDInstanz As String = "") As Boolean
         Dim recDelegate As ClassDbRecord
         Dim idObjekt As String
         loadRecordSel = False
@@ -1305,7 +1305,7 @@ Public MustInherit Class ClassApplikation
     ''' <summary>
     ''' DLookup Funktion für Server-Objekte
     ''' </summary>
-    Public Function dlookupSel(ByVal def As ClassObjektDefinition, ByVal gebundenAn As String, ByVal selektion As String, ByRef ergValue As Object, Optional ByRef ergText As Object = Nothing, Optional ByVal sortierung As String = "", Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As Boolean
+    Public Function dlookupSel(ByVal def As ClassObjektDefinition, ByVal gebundenAn As String, ByVal selektion As String, ByRef ergValue As Object, Optional ByRef ergText As Object = Nothing, Optional ByVal sortierung As String = "", Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Boolean
         Dim rec As ClassObjektRecord = Nothing
         dlookupSel = False
         Try
@@ -1457,7 +1457,7 @@ Public MustInherit Class ClassApplikation
     ''' <summary>
     ''' Erstellen neuer Abfrage mit Eigenschafts-Definition
     ''' </summary>
-    Public Function newAbfrage(ByVal def As ClassObjektDefinition, ByVal typ As ClassAbfrage.abfrageTyp, ByVal auswahl As ClassAbfrage.abfrageAuswahl, Optional ByVal userEigenschaften As Collection = Nothing, Optional ByVal grundSelektion As String = "", Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurUndeleteded) As ClassAbfrage
+    Public Function newAbfrage(ByVal def As ClassObjektDefinition, ByVal typ As ClassAbfrage.abfrageTyp, ByVal auswahl As ClassAbfrage.abfrageAuswahl, Optional ByVal userEigenschaften As Collection = Nothing, Optional ByVal grundSelektion As String = "", Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassAbfrage
         Dim eigenschaften As Collection = Nothing, hE As Collection
         newAbfrage = Nothing
         Try
@@ -1510,7 +1510,7 @@ Public MustInherit Class ClassApplikation
                         ' 1:1 relations are never shown as columns. Alle takes every other
                         ' default property, while NurKurzinfo takes only those flagged for the
                         ' short info.
-                        If eigenschaft.actTyp <> eigenschaftTyp.relation_1_1 AndAlso _
+                        If eigenschaft.actTyp <> eigenschaftTyp.Relation AndAlso _
                             (auswahl = ClassAbfrage.abfrageAuswahl.Alle Or eigenschaft.actFlagKurzinfo) Then
                             bedingung = New ClassBedingung(eigenschaft.actGebundenAn)
                             bedingung.actAnzeigen = True

@@ -76,7 +76,7 @@ Public Class ClassApplikationClient
       Dim anm As New ClassAnmeldung
       ' startUpdate and updateInfo are reset first. openVerbindung and loadLizenzEx may then
       ' overwrite them, so callers see the last value either step set.
-      startUpdate = ModulObjTypConst.startUpdateTyp.isok
+      startUpdate = ModulObjTypConst.startUpdateTyp.keinUpdate
       updateInfo = ""
       actSpezialOption = spezialOption
       If openVerbindung(startUpdate, updateInfo, apIDZusatz) Then
@@ -156,8 +156,8 @@ Public Class ClassApplikationClient
       Select Case actDatenordnerPfad.actTyp
         ' A Server path takes host, port, Windows account and module password from the path. A
         ' ServerUrl path uses the fixed values below.
-        Case ModulDatenordnerPfad.typDatenordnerpfad.Server, ModulDatenordnerPfad.typDatenordnerpfad.ServerUrl
-          If actDatenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.Server Then
+        Case ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote, ModulDatenordnerPfad.typDatenordnerpfad.demoRemote
+          If actDatenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote Then
             computer = actDatenordnerPfad.actServerAddress
             port = actDatenordnerPfad.actServerPort
             clientDomain = actDatenordnerPfad.actWindowsDomäne
@@ -179,7 +179,7 @@ Public Class ClassApplikationClient
             Exit Try
           End If
         ' A Remote path is refused here with a message and returns False.
-        Case ModulDatenordnerPfad.typDatenordnerpfad.Remote
+        Case ModulDatenordnerPfad.typDatenordnerpfad.datenpfadLokal
           aBMsgBox("Erwarte Remote-Datenordner")
           Exit Try
       End Select
@@ -261,7 +261,7 @@ Public Class ClassApplikationClient
   ''' Returns error_ when the server returns no record, or when the connection cannot be restored.
   ''' </summary>
   Public Overrides Function lockRecord(ByVal IDObjekt As String, ByVal IDInstanz As String, ByVal lockID As String, ByRef lockInfo As String) As ModulObjTypConst.typEditStatus
-    Dim result As ModulObjTypConst.typEditStatus = ModulObjTypConst.typEditStatus.error_
+    Dim result As ModulObjTypConst.typEditStatus = ModulObjTypConst.typEditStatus.verboten
     lockInfo = ""
     Dim dbb As ClassDbRecord
     Do
@@ -424,7 +424,7 @@ Public Class ClassApplikationClient
   ''' <summary>
   ''' felder, sel and sortierung go to the server as given. By default deleted records are excluded.
   ''' </summary>
-  Public Overrides Function loadRecordSel(ByVal IDObjekt As String, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte, Optional ByVal checkExist As Boolean = False) As ClassDbRecord
+  Public Overrides Function loadRecordSel(ByVal IDObjekt As String, ByVal felder As String, ByVal sel As String, Optional ByVal sortierung As String = "", Optional ByVal klartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal checkExist As Boolean = False) As ClassDbRecord
     Dim result As ClassDbRecord = Nothing
     Do
       Try
@@ -503,7 +503,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function loadKurzinfos(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclListenSpalten As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte) As ClassDbRecordList
+  Public Overrides Function loadKurzinfos(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclListenSpalten As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
     Dim result As ClassDbRecordList = Nothing
     Do
       Try
@@ -592,7 +592,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function getCount(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte, Optional ByVal countFeld As String = "") As Integer
+  Public Overrides Function getCount(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal countFeld As String = "") As Integer
     Dim result As Integer = 0
     Do
       Try
@@ -611,7 +611,7 @@ Public Class ClassApplikationClient
   ''' Arguments go to the server in the order gebundenAn, selektion. That is the reverse of this
   ''' method's parameter order.
   ''' </summary>
-  Public Overrides Function getSumme(ByVal IDObjekt As String, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte) As Double
+  Public Overrides Function getSumme(ByVal IDObjekt As String, ByVal selektion As String, ByVal gebundenAn As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Double
     Dim result As Double = 0
     Do
       Try
@@ -626,7 +626,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function datenVorhanden(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte) As Boolean
+  Public Overrides Function datenVorhanden(ByVal IDObjekt As String, ByVal selektion As String, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As Boolean
     Dim result As Boolean = False
     Do
       Try
@@ -1140,7 +1140,7 @@ Public Class ClassApplikationClient
   ''' <summary>
   ''' Delegated to the session with no reOpen loop here. Exceptions are shown and give Nothing.
   ''' </summary>
-  Public Overrides Function loadRecordsKurzinfo(ByVal IDObjekt As String, ByVal gruppenFeld As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.OhneGelöschte) As ClassDbRecordList
+  Public Overrides Function loadRecordsKurzinfo(ByVal IDObjekt As String, ByVal gruppenFeld As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
     Dim result As ClassDbRecordList = Nothing
     Try
       result = actSitzung.loadRecordsKurzinfo(IDObjekt, gruppenFeld, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)

@@ -33,7 +33,7 @@ Public Class ClassApplikationServer
     End Function
     Overrides Function loadRecordsKurzinfo(IDObjekt As String, gruppenFeld As String, selektion As String, sortierung As String,
                                            Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = False,
-                                  Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte) As ClassDbRecordList
+                                  Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
         Return loadRecordsKurzinfoEx(actDatenordnerBenutzerServer(), IDObjekt, gruppenFeld, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)
     End Function
     Overrides Function datenSicherung(backupPfad As String, fortschritt As ClassFortschritt) As Boolean
@@ -57,7 +57,7 @@ Public Class ClassApplikationServer
     Overrides Function datensatzSperrungenAufheben(fortschritt As ClassFortschritt) As Boolean
         Return serverDatensatzSperrungenAufheben(getDatenordnerZugriffServer().actDbInterface, fortschritt)
     End Function
-    Overrides Function datenVorhanden(IDObjekt As String, selektion As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte) As Boolean
+    Overrides Function datenVorhanden(IDObjekt As String, selektion As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As Boolean
         Return datenVorhandenEx(actDatenordnerBenutzerServer(), IDObjekt, selektion, delAuswahl)
     End Function
     Overrides Function deleteFileServer(datei As String, Optional inclMeldung As Boolean = True, Optional inclSchreibschutz As Boolean = False) As Boolean
@@ -95,7 +95,7 @@ Public Class ClassApplikationServer
     Overrides Function existOrdnerServer(ordner As String) As Boolean
         Return existOrdner(ordner)
     End Function
-    Overrides Function getCount(IDObjekt As String, selektion As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte, Optional countFeld As String = "") As Integer
+    Overrides Function getCount(IDObjekt As String, selektion As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive, Optional countFeld As String = "") As Integer
         Return actDatenordnerBenutzerServer().getCountEx(IDObjekt, selektion, delAuswahl, countFeld)
     End Function
     Overrides Function getDateiListServer(suchPfad As String, Optional ausschlussDateiEndungen As String = "") As Collection
@@ -119,7 +119,7 @@ Public Class ClassApplikationServer
     Overrides Function getSubdirListServerX(verzeichnis As String, Optional ausschlussDateiEndungen As String = "") As Collection
         Return getSubdirListX(verzeichnis, ausschlussDateiEndungen)
     End Function
-    Overrides Function getSumme(IDObjekt As String, selektion As String, gebundenAn As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte) As Double
+    Overrides Function getSumme(IDObjekt As String, selektion As String, gebundenAn As String, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As Double
         ' getSummeEx expects gebundenAn before selektion, the reverse of this method's order.
         ' Swapping them would filter on the field name.
         Return getSummeEx(actDatenordnerBenutzerServer(), IDObjekt, gebundenAn, selektion, delAuswahl)
@@ -130,10 +130,10 @@ Public Class ClassApplikationServer
     Overrides Function insertDokument(initDokuZeile As ClassDbRecord, endung As String, kennwort As String) As String
         Return insertDokumentEx(actDatenordnerBenutzerServer(), initDokuZeile, endung, kennwort)
     End Function
-    Overrides Function loadKurzinfos(IDObjekt As String, selektion As String, Optional maxRecords As Integer = 0, Optional inclListenSpalten As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte) As ClassDbRecordList
+    Overrides Function loadKurzinfos(IDObjekt As String, selektion As String, Optional maxRecords As Integer = 0, Optional inclListenSpalten As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
         Return loadKurzinfosEx(actDatenordnerBenutzerServer(), IDObjekt, selektion, maxRecords, inclListenSpalten, delAuswahl)
     End Function
-    Overrides Function loadRecordsVolltextSuche(IDObjekt As String, suchWerte As Collection, felder As String, selektion As String, sortierung As String, Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte, Optional fortschritt As ClassFortschritt = Nothing) As ClassDbRecordList
+    Overrides Function loadRecordsVolltextSuche(IDObjekt As String, suchWerte As Collection, felder As String, selektion As String, sortierung As String, Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive, Optional fortschritt As ClassFortschritt = Nothing) As ClassDbRecordList
         ' getSummeEx is not the only helper with its own order: here suchWerte comes before
         ' IDObjekt, unlike this method's parameters.
         Return loadRecordsVolltextSucheEx(actDatenordnerBenutzerServer(), suchWerte, IDObjekt, felder, selektion, sortierung, maxRecords, inclKlartext, delAuswahl, fortschritt)
@@ -208,7 +208,7 @@ Public Class ClassApplikationServer
         Return setIDMasterbestandEx(actDatenordnerBenutzerServer(), IDMasterBestand)
     End Function
 
-    Overrides Function loadRecordSel(IDObjekt As String, felder As String, sel As String, Optional sortierung As String = "", Optional klartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte, Optional checkExist As Boolean = False) As ClassDbRecord
+    Overrides Function loadRecordSel(IDObjekt As String, felder As String, sel As String, Optional sortierung As String = "", Optional klartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive, Optional checkExist As Boolean = False) As ClassDbRecord
         Return actDatenordnerBenutzerServer().loadRecordSel(IDObjekt, felder, sel, sortierung, klartext, delAuswahl, checkExist)
     End Function
     Overrides Function getRecordIDObjekt(IDObjekt As String, IDInstanz As String) As String
@@ -227,7 +227,7 @@ Public Class ClassApplikationServer
         Return getRecordOhneRechtePrüfungEx(actDatenordnerBenutzerServer(), IDObjekt, IDInstanz)
     End Function
     Overrides Function loadRecords(IDObjekt As String, felder As String, selektion As String, sortierung As String, Optional maxRecords As Integer = 0, _
-                                                      Optional inclKlartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nichtGelöschte) As ClassDbRecordList
+                                                      Optional inclKlartext As Boolean = False, Optional delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
         Return actDatenordnerBenutzerServer().loadRecords(IDObjekt, felder, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)
     End Function
     ''' <summary>

@@ -89,14 +89,14 @@ Public Class ClassBedingung
     ''' </summary>
     Public Sub bedingungToText(ByRef iniPara As ClassParameter, ByVal abschnitt As String, ByVal flagErsetzung As Boolean)
         Try
-            iniPara.setPara(abschnitt, "property", dbFeldTyp.dbString, _
+            iniPara.setPara(abschnitt, "property", dbFeldTyp.typText, _
                             actGebundenAn)
             If actAnzeigen = True Then
-                iniPara.setPara(abschnitt, "indication", dbFeldTyp.dbBoolean, _
+                iniPara.setPara(abschnitt, "indication", dbFeldTyp.typJaNein, _
                                  actAnzeigen)
             End If
             If actArt <> selektionsArt.keineSelektion Then
-                iniPara.setPara(abschnitt, "type", dbFeldTyp.dbLongInt, _
+                iniPara.setPara(abschnitt, "type", dbFeldTyp.typGanzeZahl, _
                                  actArt)
                 If actVon IsNot Nothing Then
                     Dim tdb As dbFeldTyp
@@ -106,16 +106,16 @@ Public Class ClassBedingung
                         vColl = actVon
                         If vColl.Count > 0 Then
                             tdb = getObjektTyp(vColl(1).GetType)
-                            iniPara.setPara(abschnitt, "datatype", dbFeldTyp.dbLongInt, tdb)
-                            iniPara.setPara(abschnitt, "value1", dbFeldTyp.dbListeTab, collectionToListe(vColl, vbTab, tdb))
+                            iniPara.setPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, tdb)
+                            iniPara.setPara(abschnitt, "value1", dbFeldTyp.typText, collectionToListe(vColl, vbTab, tdb))
                         End If
                     Else
                         ' Formulas are stored as plain text without a datatype.
                         If actArt = selektionsArt.formel Then
-                            iniPara.setPara(abschnitt, "value1", dbFeldTyp.dbString, actVon)
+                            iniPara.setPara(abschnitt, "value1", dbFeldTyp.typText, actVon)
                         Else
                             tdb = getObjektTyp(actVon.GetType)
-                            iniPara.setPara(abschnitt, "datatype", dbFeldTyp.dbLongInt, tdb)
+                            iniPara.setPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, tdb)
                             iniPara.setPara(abschnitt, "value1", tdb, actVon)
                         End If
                     End If
@@ -125,12 +125,12 @@ Public Class ClassBedingung
                     tdb = getObjektTyp(actBis.GetType)
                     ' value1, value2 and replace share the one "datatype" key; the last one
                     ' written is used for all three on load.
-                    iniPara.setPara(abschnitt, "datatype", dbFeldTyp.dbLongInt, tdb)
+                    iniPara.setPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, tdb)
                     iniPara.setPara(abschnitt, "value2", tdb, actBis)
                 End If
             End If
             If actAlternativeBezeichnung <> "" Then
-                iniPara.setPara(abschnitt, "alternativeName", dbFeldTyp.dbString, _
+                iniPara.setPara(abschnitt, "alternativeName", dbFeldTyp.typText, _
                                  actAlternativeBezeichnung)
             End If
             ' Replacement values are written only when flagErsetzung is set, and read back only
@@ -139,18 +139,18 @@ Public Class ClassBedingung
                 If actErsetzenWert IsNot Nothing Then
                     Dim tdb As dbFeldTyp
                     tdb = getObjektTyp(actErsetzenWert.GetType)
-                    iniPara.setPara(abschnitt, "datatype", dbFeldTyp.dbLongInt, tdb)
+                    iniPara.setPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, tdb)
                     iniPara.setPara(abschnitt, "replace", tdb, actErsetzenWert)
                 End If
                 If actErsetzenFormel <> "" Then
-                    iniPara.setPara(abschnitt, "replaceFormel", dbFeldTyp.dbString, _
+                    iniPara.setPara(abschnitt, "replaceFormel", dbFeldTyp.typText, _
                                       actErsetzenFormel)
                 End If
             End If
             ' Always written so the loader knows whether to build a subselection.
-            iniPara.setPara(abschnitt, "UnterSelektionVorhanden", dbFeldTyp.dbBoolean, (actUnterselektion IsNot Nothing))
+            iniPara.setPara(abschnitt, "UnterSelektionVorhanden", dbFeldTyp.typJaNein, (actUnterselektion IsNot Nothing))
             If actUnterselektion IsNot Nothing Then
-                iniPara.setPara(abschnitt, "beziehungstyp", dbFeldTyp.dbLongInt, actUnterSelektionBeziehung)
+                iniPara.setPara(abschnitt, "beziehungstyp", dbFeldTyp.typGanzeZahl, actUnterSelektionBeziehung)
                 ' The subselection writes its zusatzBedingung into this same section and its
                 ' conditions into subsections, e.g. "root/kunde" then "root/kunde/name".
                 actUnterselektion.bedingungenToText(iniPara, abschnitt, flagErsetzung)
@@ -166,11 +166,11 @@ Public Class ClassBedingung
     Public Function textToBedingung(ByVal eigenschaft As ClassObjektEigenschaft, ByVal iniPara As ClassParameter, ByVal abschnitt As String, ByVal flagErsetzung As Boolean) As Boolean
         Dim retValue As Boolean = False
         Try
-            actAnzeigen = iniPara.getPara(abschnitt, "indication", dbFeldTyp.dbBoolean, _
+            actAnzeigen = iniPara.getPara(abschnitt, "indication", dbFeldTyp.typJaNein, _
                                           False)
-            actArt = CType(iniPara.getPara(abschnitt, "type", dbFeldTyp.dbLongInt, _
+            actArt = CType(iniPara.getPara(abschnitt, "type", dbFeldTyp.typGanzeZahl, _
                                            selektionsArt.keineSelektion), selektionsArt)
-            Dim datatype As dbFeldTyp = CType(iniPara.getPara(abschnitt, "datatype", dbFeldTyp.dbLongInt, CType(0, dbFeldTyp)), dbFeldTyp)
+            Dim datatype As dbFeldTyp = CType(iniPara.getPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, CType(0, dbFeldTyp)), dbFeldTyp)
             ' 0 means no datatype was stored, as for formulas, empty lists or no selection; the
             ' property's user data type is used instead.
             If datatype = 0 Then datatype = eigenschaft.actDatentypUser
@@ -180,26 +180,26 @@ Public Class ClassBedingung
                 actBis = Nothing
             Else
                 If vonIstCollection(actArt) = True Then
-                    Dim s As String = nzStr(iniPara.getPara(abschnitt, "value1", dbFeldTyp.dbListeTab, ""))
+                    Dim s As String = nzStr(iniPara.getPara(abschnitt, "value1", dbFeldTyp.typText, ""))
                     actVon = listeToCollection(s, vbTab, False, datatype, True)
                 Else
                     If actArt = selektionsArt.formel Then
-                        actVon = iniPara.getPara(abschnitt, "value1", dbFeldTyp.dbString, "")
+                        actVon = iniPara.getPara(abschnitt, "value1", dbFeldTyp.typText, "")
                     Else
                         actVon = iniPara.getPara(abschnitt, "value1", datatype, Nothing)
                     End If
                 End If
                 actBis = iniPara.getPara(abschnitt, "value2", datatype, Nothing)
             End If
-            actAlternativeBezeichnung = nzStr(iniPara.getPara(abschnitt, "alternativeName", dbFeldTyp.dbString, ""))
+            actAlternativeBezeichnung = nzStr(iniPara.getPara(abschnitt, "alternativeName", dbFeldTyp.typText, ""))
 
             ' Without the flag, actErsetzenWert and actErsetzenFormel keep their current values.
             If flagErsetzung = True Then
                 actErsetzenWert = iniPara.getPara(abschnitt, "replace", datatype, Nothing)
-                actErsetzenFormel = nzStr(iniPara.getPara(abschnitt, "replaceFormel", dbFeldTyp.dbString, ""))
+                actErsetzenFormel = nzStr(iniPara.getPara(abschnitt, "replaceFormel", dbFeldTyp.typText, ""))
             End If
-            If iniPara.getPara(abschnitt, "UnterSelektionVorhanden", dbFeldTyp.dbBoolean, False) Then
-                actUnterSelektionBeziehung = iniPara.getPara(abschnitt, "beziehungstyp", dbFeldTyp.dbLongInt, selektionBeziehung.keineSelektion)
+            If iniPara.getPara(abschnitt, "UnterSelektionVorhanden", dbFeldTyp.typJaNein, False) Then
+                actUnterSelektionBeziehung = iniPara.getPara(abschnitt, "beziehungstyp", dbFeldTyp.typGanzeZahl, selektionBeziehung.keineSelektion)
                 Dim unterdef As ClassObjektDefinition = eigenschaft.getUnterObjektDefinition(Nothing)
                 If unterdef Is Nothing Then
                     Exit Try

@@ -194,7 +194,7 @@ Public Class ClassBedingungen
     End Function
     Public Sub bedingungenToText(ByRef iniPara As ClassParameter, ByVal abschnitt As String, ByVal flagErsetzung As Boolean)
         Try
-            iniPara.setPara(abschnitt, "zusatzBedingung", dbFeldTyp.dbString, actZusatzBedingung)
+            iniPara.setPara(abschnitt, "zusatzBedingung", dbFeldTyp.typText, actZusatzBedingung)
             Dim subAbschnitt As String
             For Each bed As ClassBedingung In actBedingungen
                 ' E.g. abschnitt "filter" and property "name" give section "filter/name".
@@ -214,7 +214,7 @@ Public Class ClassBedingungen
             ' section are restored, form properties before relation properties, which sets their
             ' order.
             actBedingungen = New Collection
-            actZusatzBedingung = nzStr(iniPara.getPara(abschnitt, "zusatzBedingung", dbFeldTyp.dbString, ""))
+            actZusatzBedingung = nzStr(iniPara.getPara(abschnitt, "zusatzBedingung", dbFeldTyp.typText, ""))
             abschnitte = iniPara.getAbschnitte(abschnitt & "/")
             ef = def.getFormularEigenschaften
             If loadBed(ef, abschnitt, abschnitte, iniPara, flagErsetzung) = False Then

@@ -87,7 +87,7 @@ Public Class ClassClientSitzung
                     ' instead of asking again.
                     actIDSitzung = ""
                     If aBMsgBoxX("Die Verbindung wurde unterbrochen! Verbindung wird neu aufgebaut.", MessageBoxButton.OKCancel, MessageBoxResult.Cancel, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.Cancel Then Exit Function
-                Loop Until actVerbindung.open(startUpdateTyp.ohne, "", True) _
+                Loop Until actVerbindung.open(startUpdateTyp.keinUpdate, "", True) _
                         AndAlso Me.login _
                         AndAlso Me.loginBenutzer(getProgrammInstallID("", ""), actBenutzerName, actKennwort, actKundennummer, actSeriennummer, actLizenzReadOnly, actSpezialOption)
                 reOpen = True
@@ -233,7 +233,7 @@ Public Class ClassClientSitzung
         getAbleitungen = listeToCollection(liste, _
                                            ";", _
                                            False, _
-                                           dbFeldTyp.textTyp, _
+                                           dbFeldTyp.typText, _
                                            True)
     End Function
 
@@ -243,7 +243,7 @@ Public Class ClassClientSitzung
                                         ByVal sortierung As String, _
                                         Optional ByVal maxRecords As Integer = 0, _
                                         Optional ByVal inclKlartext As Boolean = False, _
-                                        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.ohneGeloeschte) As ClassDbRecordList
+                                        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
         loadRecordsKurzinfo = Nothing
         Do
             Try

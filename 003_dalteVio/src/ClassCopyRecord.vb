@@ -52,7 +52,7 @@ Public Class ClassCopyRecord
 
                     For Each objektFeld As ClassObjektEigenschaft In objektFelder
                         If objektFeld.actTyp <> ModulObjTypConst.eigenschaftTyp.relation And objektFeld.actGebundenAn <> "system_ID" And objektFeld.actIsStandardSystemFeld = False Then
-                            If objektFeld.actTyp = ModulObjTypConst.eigenschaftTyp.feldReferenz Then
+                            If objektFeld.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
                                 Dim bezugID As String = ModulDatentypenSystem.nzStr(DbZeile.getValue(objektFeld.actGebundenAn))
                                 If bezugID <> "" Then
                                     Dim protocolID As String = objektFeld.getUnterObjektDefinition(Nothing).actTableName & "/" & bezugID
@@ -103,7 +103,7 @@ Public Class ClassCopyRecord
             End If
 
             With applikation.actDatenordnerZugriffServer
-                selektion = ModulSql.appendBedingung(selektion, applikation.getObjektSelektionx(def, ModulObjTypConst.deleteAuswahl.showNew))
+                selektion = ModulSql.appendBedingung(selektion, applikation.getObjektSelektionx(def, ModulObjTypConst.deleteAuswahl.nurAktive))
                 recordList = .actDbInterface.loadRecords(def.actTableName, selektion)
 
                 If recordList Is Nothing Then Exit Function
@@ -196,7 +196,7 @@ Public Class ClassCopyRecord
 
                     ' A reference whose target was already copied is pointed at the copy;
                     ' otherwise the original ID is kept until updateObjectFields runs.
-                    If objektFeld.actTyp = ModulObjTypConst.eigenschaftTyp.feldReferenz Then
+                    If objektFeld.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
                         'Platzhalter kopieren
                         Dim bezugID As String = ModulDatentypenSystem.nzStr(orgZeile.getValue(objektFeld.actGebundenAn))
                         If bezugID <> "" Then

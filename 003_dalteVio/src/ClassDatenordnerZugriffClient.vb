@@ -125,7 +125,7 @@ Public Class ClassDatenordnerZugriffClient
             ' system_ID='a''b'.
             selString = "system_ID='" & IDInstanz.Replace("'", "''") & "'"
             ' At most one record is requested.
-            recs = loadRecordsKurzinfo(def.actIDObjekt, "", selString, "", 1, True, ModulObjTypConst.deleteAuswahl.dNur0)
+            recs = loadRecordsKurzinfo(def.actIDObjekt, "", selString, "", 1, True, ModulObjTypConst.deleteAuswahl.alle)
             ' Nothing means the server call failed. An empty list means no matching record. The
             ' two cases produce different texts.
             If recs Is Nothing Then
@@ -158,7 +158,7 @@ Public Class ClassDatenordnerZugriffClient
 
     Public Overloads Function loadRecordsKurzinfo(IDObjekt As String, gruppenFeld As String, selektion As String, sortierung As String, _
                                        Optional maxRecords As Integer = 0, Optional inclKlartext As Boolean = False, _
-                                       Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.dNur0) As ClassDbRecordList
+                                       Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.alle) As ClassDbRecordList
         Dim erg As ClassDbRecordList = Nothing
         Try
             erg = actClientSitzung.loadRecordsKurzinfo(IDObjekt, gruppenFeld, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)

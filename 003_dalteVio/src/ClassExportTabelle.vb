@@ -137,10 +137,10 @@ Public Class ClassExportTabelle
                     ' *** Excel-Datei
                     feld = actExcel.ActiveSheet.Cells(actZeile, actSpalte)
                     Select Case datentyp
-                        Case ModulDatentypen.dbFeldTyp.Text, ModulDatentypen.dbFeldTyp.Rtf
+                        Case ModulDatentypen.dbFeldTyp.typText, ModulDatentypen.dbFeldTyp.typMemo
                             ' *** keine automatische Format-Konvertierung
                             feld.NumberFormat = "@"
-                        Case ModulDatentypen.dbFeldTyp.currency
+                        Case ModulDatentypen.dbFeldTyp.typWährung
                             feld.NumberFormat = "#,##0.00 $;-#,##0.00 $"
                     End Select
                     feld.Value = daten
@@ -341,14 +341,14 @@ Public Module ModulExport
                 ' "(Alter)" header, matching the extra data cell written per record below.
                 For Each spalte In spalten.actSpalten
                     feldName = spalte.actBezeichnung
-                    ok = export.exportZelle(feldName, ModulDatentypen.dbFeldTyp.Text, Windows.HorizontalAlignment.Center, True)
+                    ok = export.exportZelle(feldName, ModulDatentypen.dbFeldTyp.typText, Windows.HorizontalAlignment.Center, True)
                     If Not ok Then Exit Function
                     If Not spalte.actEigenschaft Is Nothing Then
                         Select Case spalte.actEigenschaft.actDatentypUser
-                            Case ModulDatentypen.dbFeldTyp.date, ModulDatentypen.dbFeldTyp.DateTime
+                            Case ModulDatentypen.dbFeldTyp.typDatum, ModulDatentypen.dbFeldTyp.typDatumUhrzeit
                                 If spalte.actEigenschaft.actAlterAnzeigen Then
                                     ' *** Überschrift für Alter
-                                    ok = export.exportZelle(feldName & " (Alter)", ModulDatentypen.dbFeldTyp.Text, Windows.HorizontalAlignment.Center, True)
+                                    ok = export.exportZelle(feldName & " (Alter)", ModulDatentypen.dbFeldTyp.typText, Windows.HorizontalAlignment.Center, True)
                                     If Not ok Then Exit Function
                                 End If
                         End Select
@@ -391,21 +391,21 @@ Public Module ModulExport
                     If spalte.actFormel <> "" OrElse spalte.actKurzinfoSpalte Then
                         ' totalisierung / Formel
                         feldInhalt = spalte.getText(record)
-                        typ2 = ModulDatentypen.dbFeldTyp.Text
+                        typ2 = ModulDatentypen.dbFeldTyp.typText
                         ausrichtung = Windows.HorizontalAlignment.Left
                     Else
                         ' Columns without a formula or short info are expected to have a property.
                         eigenschaft = spalte.actEigenschaft
                         ' Relations and distributor fields export their display text instead of
                         ' the stored value.
-                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.relation Or eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.verteiler Then
+                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.relation Or eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
                             feldInhalt = spalte.getText(record)
-                            typ2 = ModulDatentypen.dbFeldTyp.Text
+                            typ2 = ModulDatentypen.dbFeldTyp.typText
                         Else
                             feldInhalt = spalte.getValue(record)
                             typ2 = eigenschaft.actDatentypUser
                             Select Case typ2
-                                Case ModulDatentypen.dbFeldTyp.Rtf
+                                Case ModulDatentypen.dbFeldTyp.typMemo
                                     ' RTF is reduced to plain text; text output turns line breaks
                                     ' into spaces so a record stays on one line, HTML uses <br>,
                                     ' Excel keeps them.
@@ -417,12 +417,12 @@ Public Module ModulExport
                                             feldInhalt = textErsetzen(feldInhalt, vbCrLf, "<br>", CompareMethod.Text)
                                     End Select
 
-                                Case ModulDatentypen.dbFeldTyp.currency
+                                Case ModulDatentypen.dbFeldTyp.typWährung
                                     ' Currency values are rounded before output, with null treated
                                     ' as 0.
                                     feldInhalt = betragRunden(nzDbl(feldInhalt))
 
-                                Case ModulDatentypen.dbFeldTyp.YesNo
+                                Case ModulDatentypen.dbFeldTyp.typJaNein
                                     ' Yes/No becomes its display text, but typ2 stays YesNo for
                                     ' formatting.
                                     feldInhalt = dataToString(feldInhalt, typ2, True, False)
@@ -436,14 +436,14 @@ Public Module ModulExport
 
                     If Not spalte.actEigenschaft Is Nothing Then
                         Select Case spalte.actEigenschaft.actDatentypUser
-                            Case ModulDatentypen.dbFeldTyp.date, ModulDatentypen.dbFeldTyp.DateTime
+                            Case ModulDatentypen.dbFeldTyp.typDatum, ModulDatentypen.dbFeldTyp.typDatumUhrzeit
                                 If spalte.actEigenschaft.actAlterAnzeigen Then
                                     ' The age cell is written even for an empty date, so the
                                     ' column count still matches the header.
                                     If Not isNullObj(feldInhalt) Then
                                         feldInhalt = alterBestimmen(feldInhalt)
                                     End If
-                                    ok = export.exportZelle(feldInhalt, ModulDatentypen.dbFeldTyp.number, Windows.HorizontalAlignment.Right, False)
+                                    ok = export.exportZelle(feldInhalt, ModulDatentypen.dbFeldTyp.typDezimalzahl, Windows.HorizontalAlignment.Right, False)
                                     If Not ok Then Exit Function
                                 End If
                         End Select
@@ -488,9 +488,9 @@ Public Module ModulExport
                 ' *** Feldausrichtung bestimmen
                 Select Case eigenschaft.actDatentypUser
                     ' Numbers and amounts are right-aligned, Yes/No centred.
-                    Case ModulDatentypen.dbFeldTyp.number, ModulDatentypen.dbFeldTyp.integer, ModulDatentypen.dbFeldTyp.currency
+                    Case ModulDatentypen.dbFeldTyp.typDezimalzahl, ModulDatentypen.dbFeldTyp.typGanzeZahl, ModulDatentypen.dbFeldTyp.typWährung
                         getAusrichtungEigenschaft = System.Windows.HorizontalAlignment.Right
-                    Case ModulDatentypen.dbFeldTyp.YesNo
+                    Case ModulDatentypen.dbFeldTyp.typJaNein
                         getAusrichtungEigenschaft = System.Windows.HorizontalAlignment.Center
                 End Select
             End If

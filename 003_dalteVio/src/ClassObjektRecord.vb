@@ -126,7 +126,7 @@ Public Class ClassObjektRecord
 
             For Each element In felderColl
 
-                If element.actTyp <> eigenschaftTyp.relationObjekt Then
+                If element.actTyp <> eigenschaftTyp.Relation Then
 
                     Select Case element.actGebundenAn
                         Case "system_ID" '02.01.2018
@@ -267,7 +267,7 @@ Public Class ClassObjektRecord
                     Dim felddef As ClassObjektEigenschaft = felderColl(i)
 
                     'Unnötige überspringen
-                    If felddef.actTyp = eigenschaftTyp.relationObjekt Then Continue For
+                    If felddef.actTyp = eigenschaftTyp.Relation Then Continue For
 
                     ' Fields already present are not requested, so values set locally are not
                     ' overwritten by database values.
@@ -287,7 +287,7 @@ Public Class ClassObjektRecord
                     Dim loadRecord As ClassDbRecord
 
                     ' mitGelöschten lets soft-deleted records load their remaining fields too.
-                    loadRecord = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, changeFields, selektion, "", True, ModulObjTypConst.deleteAuswahl.mitGelöschten, False)
+                    loadRecord = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, changeFields, selektion, "", True, ModulObjTypConst.deleteAuswahl.alle, False)
                     ' When nothing is found, the record stays marked as not fully loaded and later
                     ' reads retry.
                     If loadRecord Is Nothing Then Return
@@ -551,7 +551,7 @@ Public Class ClassObjektRecord
 
                 ' Soft-deleted parents are excluded. Nothing is cached then, so every call queries
                 ' again.
-                actVater = newObjektRecord(actApplikation, unterDef, vaterIDInstanz, ModulObjTypConst.deleteAuswahl.ohneGelöschten, "*", True, False)
+                actVater = newObjektRecord(actApplikation, unterDef, vaterIDInstanz, ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, False)
 
             End If
 
@@ -576,7 +576,7 @@ Public Class ClassObjektRecord
         Dim erg As Boolean = False
 
         Try
-            erg = Not isNull(getValue("system_delete_at"), dbFeldTyp.datum)
+            erg = Not isNull(getValue("system_delete_at"), dbFeldTyp.typDatum)
 
         Catch ex As Exception
             showError(ex)
@@ -700,15 +700,15 @@ Public Class ClassObjektRecord
             Else
                 Select Case actEditStatus
 
-                    Case ModulObjTypConst.typEditStatus.statusAktiv
+                    Case ModulObjTypConst.typEditStatus.edit
                         erg = "193"
                         Return erg
 
-                    Case ModulObjTypConst.typEditStatus.statusInit
+                    Case ModulObjTypConst.typEditStatus.locked
                         erg = "196"
                         Return erg
 
-                    Case ModulObjTypConst.typEditStatus.statusVerboten
+                    Case ModulObjTypConst.typEditStatus.verboten
                         erg = "194"
                         Return erg
 
@@ -745,9 +745,9 @@ Public Class ClassObjektRecord
 
             Select Case actEditStatus
 
-                Case ModulObjTypConst.typEditStatus.statusAktiv
+                Case ModulObjTypConst.typEditStatus.edit
                     erg = True
-                Case ModulObjTypConst.typEditStatus.statusVerboten
+                Case ModulObjTypConst.typEditStatus.verboten
                 Case Else
                     Dim flagAktiv As Boolean = True
 
@@ -756,7 +756,7 @@ Public Class ClassObjektRecord
                     Else
                         'falls möglich, aktivieren
                         If actApplikation.getRechtÄndern(actDefinition) = False Then
-                            actEditStatus = ModulObjTypConst.typEditStatus.statusVerboten
+                            actEditStatus = ModulObjTypConst.typEditStatus.verboten
                             flagAktiv = False
 
                         Else
@@ -766,7 +766,7 @@ Public Class ClassObjektRecord
                             ' leaves editing off.
                             actEditStatus = actApplikation.lockRecord(actDefinition, actIDInstanz, lockUser, actLockInfo)
 
-                            If actEditStatus = ModulObjTypConst.typEditStatus.statusAktiv Then
+                            If actEditStatus = ModulObjTypConst.typEditStatus.edit Then
                                 ' Reloading only after the lock is granted makes editing start
                                 ' from the stored state the lock applies to.
                                 If inclReload Then reload()
@@ -779,7 +779,7 @@ Public Class ClassObjektRecord
                     End If
 
                     If flagAktiv Then
-                        actEditStatus = ModulObjTypConst.typEditStatus.statusAktiv
+                        actEditStatus = ModulObjTypConst.typEditStatus.edit
                         erg = True
                     End If
 
@@ -805,13 +805,13 @@ Public Class ClassObjektRecord
 
         Try
 
-            If actIgnoreEndEdit OrElse actEditStatus <> ModulObjTypConst.typEditStatus.statusAktiv Then Exit Sub
+            If actIgnoreEndEdit OrElse actEditStatus <> ModulObjTypConst.typEditStatus.edit Then Exit Sub
 
             If isNew() = False Then
                 If actApplikation.unlockRecord(actDefinition, actIDInstanz) = False Then Exit Sub
             End If
 
-            actEditStatus = ModulObjTypConst.typEditStatus.statusNichtAktiv
+            actEditStatus = ModulObjTypConst.typEditStatus.offen
 
             RaiseEvent recordNewEditStatus()
 
@@ -968,7 +968,7 @@ Public Class ClassObjektRecord
 
             For Each eigenschaft In felderColl
 
-                If eigenschaft.actTyp <> eigenschaftTyp.relationObjekt And eigenschaft.actGebundenAn <> "system_ID" Then
+                If eigenschaft.actTyp <> eigenschaftTyp.Relation And eigenschaft.actGebundenAn <> "system_ID" Then
 
                     'prüfen, ob in den Bedingungen ein Standardwert festgelegt ist
                     If Not (abfrage Is Nothing) Then
@@ -1005,7 +1005,7 @@ Public Class ClassObjektRecord
                                                       Nothing, eigenschaft.actDatentypUser, dbdTyp, wert, eigenschaft.actBezeichnung, "{", "}")
 
                         'wert auf richtigen Datentyp mappen
-                        flagOk = flagOk AndAlso dbdTyp <> dbFeldTyp.unbekannt AndAlso konvertData(wert, eigenschaft.actDatentypUser, wert)
+                        flagOk = flagOk AndAlso dbdTyp <> dbFeldTyp.typUnbekannt AndAlso konvertData(wert, eigenschaft.actDatentypUser, wert)
 
                         If flagOk AndAlso isNull(wert, eigenschaft.actDatentypUser) = False Then
                             setValue(eigenschaft, wert)
@@ -1150,7 +1150,7 @@ Public Class ClassObjektRecord
                 End If
 
                 ' mitGelöschten lets soft-deleted records be reloaded as well.
-                record = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, "*", selektion, "", True, ModulObjTypConst.deleteAuswahl.mitGelöschten, True)
+                record = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, "*", selektion, "", True, ModulObjTypConst.deleteAuswahl.alle, True)
 
                 If record Is Nothing Then Exit Function
 
@@ -1214,7 +1214,7 @@ Public Class ClassObjektRecord
     ''' <summary>
     ''' Always passes anlegenFallsNichtVorhanden as True.
     ''' </summary>
-    Public Function getObjektZeile(objFeld As String, Optional inclMeldung As Boolean = True, Optional inclReload As Boolean = False, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.ohneGelöschten) As ClassObjektRecord
+    Public Function getObjektZeile(objFeld As String, Optional inclMeldung As Boolean = True, Optional inclReload As Boolean = False, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassObjektRecord
 
         Dim erg As ClassObjektRecord = Nothing
 
@@ -1235,7 +1235,7 @@ Public Class ClassObjektRecord
 
     ''' <summary>Abfrage eigenen Datensatz oder (falls noch nicht geladen) id-vorgabe der Eigenschaft</summary>
     ''' <remarks>eingebaut am 02.05.2018</remarks>
-    Public Function getObjektZeile(eigenschaft As ClassObjektEigenschaft, Optional anlegenFallsNichtVorhanden As Boolean = True, Optional inclMeldung As Boolean = True, Optional inclReload As Boolean = False, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.ohneGelöschten) As ClassObjektRecord
+    Public Function getObjektZeile(eigenschaft As ClassObjektEigenschaft, Optional anlegenFallsNichtVorhanden As Boolean = True, Optional inclMeldung As Boolean = True, Optional inclReload As Boolean = False, Optional delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassObjektRecord
 
         Dim erg As ClassObjektRecord = Nothing
         Dim definVater As ClassObjektDefinition
@@ -1247,7 +1247,7 @@ Public Class ClassObjektRecord
         Try
 
             ' Only relationVater properties are handled; anything else gives Nothing.
-            If eigenschaft.actTyp <> eigenschaftTyp.relationVater Then Exit Function
+            If eigenschaft.actTyp <> eigenschaftTyp.Objekt Then Exit Function
 
 
             'def ermitteln
@@ -1277,7 +1277,7 @@ Public Class ClassObjektRecord
                 ElseIf anlegenFallsNichtVorhanden Then
 
                     ' A deleted record may point to deleted rows, so those are then included.
-                    If getDeleted() Then delAuswahl = ModulObjTypConst.deleteAuswahl.mitGelöschten
+                    If getDeleted() Then delAuswahl = ModulObjTypConst.deleteAuswahl.alle
 
                     erg = newObjektRecord(actApplikation, definVater.actHauptGruppe, objIDVater, delAuswahl, "*", True, inclMeldung)
                     If erg Is Nothing Then Exit Function
@@ -1448,7 +1448,7 @@ Public Class ClassObjektRecord
 
         Try
 
-            If eigenschaft.actTyp <> eigenschaftTyp.relationObjekt Then Exit Function
+            If eigenschaft.actTyp <> eigenschaftTyp.Relation Then Exit Function
             If isNew() Then Exit Function
 
             'check Rechte (redundant zu loadREcords)
@@ -1489,7 +1489,7 @@ Public Class ClassObjektRecord
 
             selektion = appendBedingung(selektion, zusatzSelektion, "AND")
 
-            Dim dat = actApplikation.loadRecords(def, felder, selektion, sortierung, 0, True, ModulObjTypConst.deleteAuswahl.ohneGelöschten, Nothing, Nothing)
+            Dim dat = actApplikation.loadRecords(def, felder, selektion, sortierung, 0, True, ModulObjTypConst.deleteAuswahl.nurAktive, Nothing, Nothing)
             If dat Is Nothing Then Exit Function
 
             erg = dat
@@ -1553,7 +1553,7 @@ Public Class ClassObjektRecord
 
             For Each eigenschaft In felderColl
 
-                If eigenschaft.actTyp <> eigenschaftTyp.relationObjekt Then
+                If eigenschaft.actTyp <> eigenschaftTyp.Relation Then
 
                     formel = getFormel(eigenschaft, standartWertFormeln)
 
@@ -1822,7 +1822,7 @@ Public Class ClassObjektRecord
             If flagOk = False Then Exit Function
 
             'wert updaten
-            If dbdTyp <> dbFeldTyp.unbekannt AndAlso konvertData(wertInhalt, feld.actEigenschaft.actDatentypUser, wertInhalt) Then
+            If dbdTyp <> dbFeldTyp.typUnbekannt AndAlso konvertData(wertInhalt, feld.actEigenschaft.actDatentypUser, wertInhalt) Then
 
                 setValue(feld.actEigenschaft, wertInhalt)
 
@@ -1930,7 +1930,7 @@ Public Class ClassObjektRecord
                     Dim liste As ClassDbRecordList
                     ' ohneGelöschten makes this query return Nothing for soft-deleted records; an
                     ' empty stored list also gives Nothing.
-                    liste = actApplikation.loadRecords(actDefinition.actIDObjekt, "system_changes", "system_ID='" & actIDInstanz & "'", "", 1, False, ModulObjTypConst.deleteAuswahl.ohneGelöschten)
+                    liste = actApplikation.loadRecords(actDefinition.actIDObjekt, "system_changes", "system_ID='" & actIDInstanz & "'", "", 1, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                     If liste Is Nothing OrElse liste.Count = 0 Then Exit Function
 
                     changeList = nzStr(liste(0).getValue("system_changes", True))

@@ -28,7 +28,7 @@ Public Class ClassObjektRecordStreamerDb
     Private actCount As Integer = 0
     Private actRecord As elteTra.ClassDbRecord
 
-    Public Sub New(ByVal applikation As ClassApplikation, ByVal def As elteTra.ClassObjektDefinition, ByVal sel As String, ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.dNurAktive)
+    Public Sub New(ByVal applikation As ClassApplikation, ByVal def As elteTra.ClassObjektDefinition, ByVal sel As String, ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.nurAktive)
         Try
             Me.actApplikation = applikation
             Me.actDef = def
@@ -61,10 +61,10 @@ Public Class ClassObjektRecordStreamerDb
     End Function
 
     Public Function nextRecord(ByRef datensatz As elteTra.ClassDbRecord) As elteTra.ClassRecordStreamer.ergNext
-        Dim functionReturnValue As elteTra.ClassRecordStreamer.ergNext = elteTra.ClassRecordStreamer.ergNext.ERG_ERROR
+        Dim functionReturnValue As elteTra.ClassRecordStreamer.ergNext = elteTra.ClassRecordStreamer.ergNext.ergError
         Try
-            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE Then
-                functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE
+            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ergEof Then
+                functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergEof
                 Exit Try
             End If
 
@@ -88,7 +88,7 @@ Public Class ClassObjektRecordStreamerDb
                 End If
 
                 If actPaket.Count = 0 Then
-                    functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE
+                    functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergEof
                     Exit Try
                 End If
 
@@ -98,7 +98,7 @@ Public Class ClassObjektRecordStreamerDb
             actPaketIndex += 1
             actGesamtIndex += 1
             datensatz = actRecord
-            functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_OK
+            functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergDatensatz
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         Finally
@@ -113,7 +113,7 @@ Public Class ClassObjektRecordStreamerDb
         Dim functionReturnValue As elteTra.ClassDbRecord = Nothing
         Try
             ' After the end, this returns Nothing rather than the last record.
-            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE Then
+            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ergEof Then
                 Exit Try
             End If
             functionReturnValue = actRecord

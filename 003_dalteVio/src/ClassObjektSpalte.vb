@@ -79,7 +79,7 @@ Public Class ClassObjektSpalte
                 ' A missing property or sub-object row returns Nothing, so the cell shows
                 ' empty text or Nothing.
                 If vaterEigenschaft Is Nothing Then Exit Try
-                zeile = zeile.getObjektZeile(vaterEigenschaft, True, True, False, ModulObjTypConst.deleteAuswahl.nachfragen)
+                zeile = zeile.getObjektZeile(vaterEigenschaft, True, True, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                 If zeile Is Nothing Then Exit Try
             Next
         Catch ex As Exception

@@ -282,7 +282,7 @@ Public Class ClassPlatzhalterErsetzen
 
                     ' The raw value is used only for a plain, non-RTF field when display text was
                     ' not requested; everything else uses the display text.
-                    If flagKlartext OrElse zelle.actEigenschaft Is Nothing OrElse zelle.actEigenschaft.actTyp <> eigenschaftTyp.Feld OrElse zelle.actEigenschaft.actIsRtfMemo Then
+                    If flagKlartext OrElse zelle.actEigenschaft Is Nothing OrElse zelle.actEigenschaft.actTyp <> eigenschaftTyp.Standard OrElse zelle.actEigenschaft.actIsRtfMemo Then
                         data = zelle.getText
                     Else
                         data = zelle.getValue
@@ -298,7 +298,7 @@ Public Class ClassPlatzhalterErsetzen
 
             End If
 
-            If infoFlag AndAlso zelle IsNot Nothing AndAlso zelle.actDatentyp = dbFeldTyp.dbText Then
+            If infoFlag AndAlso zelle IsNot Nothing AndAlso zelle.actDatentyp = dbFeldTyp.typText Then
                 data = getZeichen(nzStr(data))
             End If
 
@@ -450,7 +450,7 @@ Public Class ClassPlatzhalterErsetzen
                         ' Numeric targets wrap the formula in cdbl, e.g. "=1+2" is evaluated as
                         ' "cdbl(1+2)". A Nothing result becomes the initial value of the target
                         ' type.
-                        Case dbFeldTyp.dbBigInt, dbFeldTyp.dbDouble
+                        Case dbFeldTyp.typLong, dbFeldTyp.typDezimalzahl
                             formel = "cdbl(" & formel & ")"
 
                     End Select
@@ -519,13 +519,13 @@ Public Class ClassPlatzhalterErsetzen
 
                     datentyp = zelle.actDatentyp
 
-                    If hashFlag And datentyp = dbFeldTyp.dbText Then
+                    If hashFlag And datentyp = dbFeldTyp.typText Then
                         erg = getZeichen(nzStr(erg))
                     End If
 
                 Case Else
 
-                    datentyp = dbFeldTyp.dbText
+                    datentyp = dbFeldTyp.typText
                     erg = formel
 
             End Select
@@ -597,7 +597,7 @@ Public Class ClassPlatzhalterErsetzen
 
                 If queryFlag Then
                     sqlWert = zelle.getText
-                    feldTyp = dbFeldTyp.dbText
+                    feldTyp = dbFeldTyp.typText
                 Else
                     sqlWert = zelle.getValue
                     feldTyp = zelle.actDatentyp
@@ -680,7 +680,7 @@ Public Class ClassPlatzhalterErsetzen
 
                     ' Reading the invoice number marks it as used, so endDoku stores it.
                     If subPlatzhalter = "Rechnungsnummer" Then
-                        erg = New ClassPlatzhalterZelle(actRechnungsnummer, dbFeldTyp.dbLong)
+                        erg = New ClassPlatzhalterZelle(actRechnungsnummer, dbFeldTyp.typLong)
                         actRechnungsNrIsUsed = True
                         Exit Try
                     Else
@@ -694,20 +694,20 @@ Public Class ClassPlatzhalterErsetzen
                     Select Case subPlatzhalter
 
                         Case "VEMA-Key"
-                            platzhalterWert = nzStr(actApplikation.getGlobalUserOption("userAppOpts", "VEMA-Key", dbFeldTyp.dbText, "", False))
-                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.dbText)
+                            platzhalterWert = nzStr(actApplikation.getGlobalUserOption("userAppOpts", "VEMA-Key", dbFeldTyp.typText, "", False))
+                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.typText)
                             Exit Try
 
                         Case "crestfinanz-Benutzer"
-                            platzhalterWert = nzStr(actApplikation.getGlobalUserOption("userAppOpts", "crestfinanzUser", dbFeldTyp.dbText, "", False))
-                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.dbText)
+                            platzhalterWert = nzStr(actApplikation.getGlobalUserOption("userAppOpts", "crestfinanzUser", dbFeldTyp.typText, "", False))
+                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.typText)
                             Exit Try
 
                         Case "crestfinanz-Passwort"
                             ' The stored option is decoded with konvertString and then hashed;
                             ' only the hash is placed in the output.
-                            platzhalterWert = sha1HashBerechnen(konvertString(nzStr(actApplikation.getGlobalUserOption("userAppOpts", "crestfinanzPassword", dbFeldTyp.dbText, "", False))))
-                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.dbText)
+                            platzhalterWert = sha1HashBerechnen(konvertString(nzStr(actApplikation.getGlobalUserOption("userAppOpts", "crestfinanzPassword", dbFeldTyp.typText, "", False))))
+                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.typText)
                             Exit Try
 
                         Case Else
@@ -782,7 +782,7 @@ Public Class ClassPlatzhalterErsetzen
 
                     End If
 
-                    erg = New ClassPlatzhalterZelle(nzStr(platzhalterWert), dbFeldTyp.dbText)
+                    erg = New ClassPlatzhalterZelle(nzStr(platzhalterWert), dbFeldTyp.typText)
 
                 Else
 
@@ -845,7 +845,7 @@ Public Class ClassPlatzhalterErsetzen
 
                     End If
 
-                    zelle = New ClassPlatzhalterZelle(relationsdaten, dbFeldTyp.dbText)
+                    zelle = New ClassPlatzhalterZelle(relationsdaten, dbFeldTyp.typText)
 
                 Else
 
@@ -905,7 +905,7 @@ Public Class ClassPlatzhalterErsetzen
                             End If
                         Next
 
-                        erg = New ClassPlatzhalterZelle(nzStr(platzhalterWert), dbFeldTyp.dbText)
+                        erg = New ClassPlatzhalterZelle(nzStr(platzhalterWert), dbFeldTyp.typText)
 
                         Exit Try
 
@@ -976,7 +976,7 @@ Public Class ClassPlatzhalterErsetzen
                     ' An unresolved name inside a sub-object yields empty text instead of Nothing,
                     ' so callers do not report it as an unknown placeholder.
                     If zelle Is Nothing Then
-                        erg = New ClassPlatzhalterZelle("", dbFeldTyp.dbText)
+                        erg = New ClassPlatzhalterZelle("", dbFeldTyp.typText)
                     Else
                         erg = zelle
                     End If
@@ -994,9 +994,9 @@ Public Class ClassPlatzhalterErsetzen
                         If auswahlliste IsNot Nothing Then
 
                             If auswahlliste.actCodeFeld <> "" Then
-                                selektion = getFeldSelektion(auswahlliste.actCodeFeld, dbFeldTyp.dbText, platzhalterRecord.getValue(eigenschaft), False, Nothing, "", "", True)
+                                selektion = getFeldSelektion(auswahlliste.actCodeFeld, dbFeldTyp.typText, platzhalterRecord.getValue(eigenschaft), False, Nothing, "", "", True)
                             Else
-                                selektion = getFeldSelektion(auswahlliste.actInfoFeld, dbFeldTyp.dbText, platzhalterRecord.getValue(eigenschaft), False, Nothing, "", "", True)
+                                selektion = getFeldSelektion(auswahlliste.actInfoFeld, dbFeldTyp.typText, platzhalterRecord.getValue(eigenschaft), False, Nothing, "", "", True)
                             End If
 
                             platzhalterSelektion = eigenschaft.actSelektion
@@ -1022,7 +1022,7 @@ Public Class ClassPlatzhalterErsetzen
 
                             If Not CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).dLookupSel(auswahlliste.actTabelle, subPlatzhalter, selektion, platzhalterWert, "", listenFeld) Then Exit Try
 
-                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.dbText)
+                            erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.typText)
 
                             Exit Try
 

@@ -101,7 +101,7 @@ Public Class ClassPlatzhalterZelle
                 ' A cell without a row has no linked object row and returns Nothing.
                 Exit Function
             End If
-            functionReturnValue = Me.actZeile.getObjektZeile(Me.actEigenschaft, True, inclMeldung, False, elteTra.ModulObjTypConst.deleteAuswahl.dNurAktive)
+            functionReturnValue = Me.actZeile.getObjektZeile(Me.actEigenschaft, True, inclMeldung, False, elteTra.ModulObjTypConst.deleteAuswahl.nurAktive)
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         End Try
@@ -116,7 +116,7 @@ Public Class ClassPlatzhalterZelle
             If actEigenschaft Is Nothing Then
                 Exit Function
             End If
-            functionReturnValue = (actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.EigenschaftBild)
+            functionReturnValue = (actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Bild)
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         End Try

@@ -86,7 +86,7 @@ End Class
 
 Public Module ModulObjektRecordset
     Public Function newObjektRecord(ByVal applikation As ClassApplikation, ByVal def As ClassObjektDefinition, ByVal IDInstanz As String, _
-        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktuelle, _
+        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive, _
         Optional ByVal felder As String = "*", _
         Optional ByVal klartext As Boolean = True, _
         Optional ByVal inclMeldung As Boolean = True) As ClassObjektRecord
@@ -186,7 +186,7 @@ exitFunction:
                 instanzListe &= "'" & Replace(teilInstanz, "'", "''") & "'"
             Next
             Dim selektion As String = "system_ID IN (" & instanzListe & ")"
-            Dim sel As New ClassSelektion(selektion, Nothing, deleteAuswahl.nurAktuelle)
+            Dim sel As New ClassSelektion(selektion, Nothing, deleteAuswahl.nurAktive)
             result = applikation.loadRecords(def, felder, sel, "", 0, inclKlartext, Nothing)
         Catch ex As Exception
             showError(ex, 0, "")
@@ -224,7 +224,7 @@ exitFunction:
                     If zeile Is Nothing Then
                         eZeile = Nothing
                     Else
-                        eZeile = zeile.getObjektZeile(eigenschaft, True, True, False, deleteAuswahl.nurAktuelle)
+                        eZeile = zeile.getObjektZeile(eigenschaft, True, True, False, deleteAuswahl.nurAktive)
                     End If
                     ' The recursion appends to the same text, so sub-object cells follow their
                     ' parent's cells on one tab-separated line.
@@ -278,7 +278,7 @@ exitFunction:
             ' Every father field whose target type the related record derives from is set. Only
             ' the last such field name is passed on to the formula recalculation.
             For Each suchEigenschaft In suchFelder
-                If suchEigenschaft.actTyp = eigenschaftTyp.vater Then
+                If suchEigenschaft.actTyp = eigenschaftTyp.Objekt Then
                     If bezugDefinition.istAbleitung(suchEigenschaft.getUnterObjektDefinition(Nothing)) Then
                         record.setValue(suchEigenschaft, bezugRecord.actIDInstanz, True)
                         geändertesFeld = suchEigenschaft.actGebundenAn
@@ -330,7 +330,7 @@ exitFunction:
             If selektion.Contains("{AdressSelektion}") Then
                 Dim adressOption As Boolean
                 If def.actIDHauptGruppe = "-5" Then
-                    adressOption = nzBool(applikation.getGlobalDbOption("System", "Vor_FolgevertragProKunde", dbFeldTyp.Boolean, True, False))
+                    adressOption = nzBool(applikation.getGlobalDbOption("System", "Vor_FolgevertragProKunde", dbFeldTyp.typJaNein, True, False))
                 Else
                     adressOption = True
                 End If
@@ -343,7 +343,7 @@ exitFunction:
                     ' string.
                     If selDef.actAdressFeld <> "" And record.actDefinition.actAdressFeld <> "" Then
                         adressSelektion = textErsetzen(selektion, "{AdressSelektion}",
-                             getFeldSelektion(selDef.actAdressFeld, dbFeldTyp.Text, record.getAdresse, False, Nothing, "", "", True), CompareMethod.Text)
+                             getFeldSelektion(selDef.actAdressFeld, dbFeldTyp.typText, record.getAdresse, False, Nothing, "", "", True), CompareMethod.Text)
                     End If
                 End If
                 selektion = textErsetzen(selektion, "{AdressSelektion}", adressSelektion, CompareMethod.Text)
@@ -414,7 +414,7 @@ exitFunction:
                     If defKind IsNot Nothing Then
                         If eigenschaft.actRelationNachFeld = defKind.actVaterFeld And _defVater.actIDRootObjekt = defKind.actIDRootObjekt Then
                             Dim adressSelektion As String = eigenschaft.getRelationSelektion(zeile.actIDInstanz)
-                            Dim anz As Integer = zeile.actApplikation.getCount(defKind, adressSelektion, deleteAuswahl.nurAktuelle, "")
+                            Dim anz As Integer = zeile.actApplikation.getCount(defKind, adressSelektion, deleteAuswahl.nurAktive, "")
                             If anz > 0 Then
                                 result = True
                                 GoTo exitFunction
@@ -455,7 +455,7 @@ Public Class ClassObjektRecordStreamer
     Private actSelRecords As ClassObjektRecordset
 
     Public Sub New(ByVal applikation As ClassApplikation, ByVal def As ClassObjektDefinition, ByVal sel As String,
-                   ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktuelle,
+                   ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive,
                    Optional ByVal inklKlartext As Boolean = False)
         Try
             Me.actApplikation = applikation
@@ -474,7 +474,7 @@ Public Class ClassObjektRecordStreamer
     End Sub
 
     Public Sub New(ByVal applikation As ClassApplikation, ByVal def As ClassObjektDefinition, ByVal selRecords As ClassObjektRecordset,
-                   ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktuelle)
+                   ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive)
         Try
             Me.actApplikation = applikation
             Me.actDef = def
@@ -504,13 +504,13 @@ Public Class ClassObjektRecordStreamer
     ''' stay system_ID, or the "greater than" step would skip or repeat rows.
     ''' </summary>
     Public Function nextRecord(ByRef datensatz As ClassObjektRecord) As ClassRecordStreamer.ergNext
-        Dim result As ClassRecordStreamer.ergNext = ClassRecordStreamer.ergNext.FehlKein
+        Dim result As ClassRecordStreamer.ergNext = ClassRecordStreamer.ergNext.ergError
 
         Try
             ' The end is decided by the count taken when the streamer was built. Rows added or
             ' removed later are not reflected, and an empty batch also ends the stream.
             If Me.actGesamtIndex > Me.actCount Then
-                result = ClassRecordStreamer.ergNext.Fertig
+                result = ClassRecordStreamer.ergNext.ergEof
                 GoTo exitFunction
             End If
 
@@ -536,7 +536,7 @@ Public Class ClassObjektRecordStreamer
                     Next
 
                     If selectionListe.Count > 0 Then
-                        nSel = appendBedingung(nSel, "system_ID IN (" & collectionToListeSQL(selectionListe, ",", dbFeldTyp.Text) & ")", "AND")
+                        nSel = appendBedingung(nSel, "system_ID IN (" & collectionToListeSQL(selectionListe, ",", dbFeldTyp.typText) & ")", "AND")
                     End If
                 End If
                 Me.actPaket = Me.actApplikation.loadRecords(Me.actDef, Me.actFelder, nSel, "system_ID", Me.actPaketGroesse,
@@ -545,7 +545,7 @@ Public Class ClassObjektRecordStreamer
                 ' after an exception.
                 If Me.actPaket Is Nothing Then GoTo exitFunction
                 If Me.actPaket.Count = 0 Then
-                    result = ClassRecordStreamer.ergNext.Fertig
+                    result = ClassRecordStreamer.ergNext.ergEof
                     GoTo exitFunction
                 End If
                 Me.actPaketIndex = 1
@@ -557,7 +557,7 @@ Public Class ClassObjektRecordStreamer
             ' This is also set in list mode, where only the position index drives the next batch.
             Me.actLastID = datensatz.actIDInstanz
 
-            result = ClassRecordStreamer.ergNext.NaechsterOK
+            result = ClassRecordStreamer.ergNext.ergDatensatz
         Catch ex As Exception
             showError(ex, 0, "")
         End Try

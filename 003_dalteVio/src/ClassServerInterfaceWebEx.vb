@@ -86,7 +86,7 @@ Public Class ClassServerInterfaceWebEx
             result = 2
 
 OK:
-            If Not db.update("DemoUsers", "ID", kontaktRecord, dbFeldTyp.dbString, False) Then Exit Try
+            If Not db.update("DemoUsers", "ID", kontaktRecord, dbFeldTyp.typText, False) Then Exit Try
 
             Return result
 
@@ -223,37 +223,37 @@ OK:
 
         Try
             Dim anrede As String = "Anrede: " & vbTab &
-                              dataToString(kontaktRecord.getValue("Anrede", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                              dataToString(kontaktRecord.getValue("Anrede", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim vorname As String = "Vorname: " & vbTab &
-                               dataToString(kontaktRecord.getValue("Vorname", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                               dataToString(kontaktRecord.getValue("Vorname", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim name As String = "Name: " & vbTab &
-                            dataToString(kontaktRecord.getValue("Name", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                            dataToString(kontaktRecord.getValue("Name", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim ansprechpartner As String = "Ansprechpartner: " & vbTab &
-                                       dataToString(kontaktRecord.getValue("Ansprechpartner", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                                       dataToString(kontaktRecord.getValue("Ansprechpartner", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim strasse As String = "Straße: " & vbTab &
-                               dataToString(kontaktRecord.getValue("Straße", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                               dataToString(kontaktRecord.getValue("Straße", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim plz As String = "PLZ: " & vbTab &
-                           dataToString(kontaktRecord.getValue("PLZ", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                           dataToString(kontaktRecord.getValue("PLZ", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim ort As String = "Ort: " & vbTab &
-                           dataToString(kontaktRecord.getValue("Ort", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                           dataToString(kontaktRecord.getValue("Ort", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim telefon As String = "Telefon: " & vbTab &
-                               dataToString(kontaktRecord.getValue("Telefon", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                               dataToString(kontaktRecord.getValue("Telefon", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim eMail As String = "E-Mail: " & vbTab &
-                              dataToString(kontaktRecord.getValue("EMail", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                              dataToString(kontaktRecord.getValue("EMail", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim downloadInfo As String = "download am: " & vbTab &
-                           dataToString(kontaktRecord.getValue("downloadAm", False), dbFeldTyp.dbDate, True, False) & vbCrLf
+                           dataToString(kontaktRecord.getValue("downloadAm", False), dbFeldTyp.typDatum, True, False) & vbCrLf
             Dim aufmerksamDurch As String = "aufmerksam durch: " & vbTab &
-                               dataToString(kontaktRecord.getValue("AufmerksamDurch", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                               dataToString(kontaktRecord.getValue("AufmerksamDurch", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim mvp As String = "MVP: " & vbTab &
-                           dataToString(kontaktRecord.getValue("MVP", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                           dataToString(kontaktRecord.getValue("MVP", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim nachricht As String = "Nachricht: " & vbTab &
-                                dataToString(kontaktRecord.getValue("Nachricht", False), dbFeldTyp.dbString, True, False) & vbCrLf
+                                dataToString(kontaktRecord.getValue("Nachricht", False), dbFeldTyp.typText, True, False) & vbCrLf
             Dim newsLetters As String = "Newsletter: " & vbTab &
-                                   dataToString(kontaktRecord.getValue("Newsletter", False), dbFeldTyp.dbBoolean, True, False) & vbCrLf
+                                   dataToString(kontaktRecord.getValue("Newsletter", False), dbFeldTyp.typJaNein, True, False) & vbCrLf
             Dim istOnlineDemo As String = "Online-Demo: " & vbTab &
-                                      dataToString(kontaktRecord.getValue("onlineDemo", False), dbFeldTyp.dbBoolean, True, False) & vbCrLf
+                                      dataToString(kontaktRecord.getValue("onlineDemo", False), dbFeldTyp.typJaNein, True, False) & vbCrLf
             Dim is_freischaltCode As String = "Freischalt-Code: " & vbTab &
-                                          dataToString(kontaktRecord.getValue("freischaltCode", False), dbFeldTyp.dbBoolean, True, False)
+                                          dataToString(kontaktRecord.getValue("freischaltCode", False), dbFeldTyp.typJaNein, True, False)
 
             kontaktInfo = anrede & vorname & name & ansprechpartner & strasse & plz & ort & telefon & eMail & downloadInfo &
                           aufmerksamDurch & mvp & nachricht & newsLetters & istOnlineDemo & is_freischaltCode
@@ -314,7 +314,7 @@ OK:
 
             rProdukt.setValue("ProduktArt", produktArt, True)
 
-            If Not db.update("Produkte", "ID", rProdukt, dbFeldTyp.dbString, False) Then Return False
+            If Not db.update("Produkte", "ID", rProdukt, dbFeldTyp.typText, False) Then Return False
             idProdukt = nzStr(rProdukt.getValue("ID", True))
 
             If Not db.loadRecordSel(rUpdateRechner, "UpdateRechner",
@@ -327,7 +327,7 @@ OK:
                 rUpdateRechner.setValue("IDProdukt", idProdukt, True)
                 rUpdateRechner.setValue("ProgrammRechner", programmRechner, True)
 
-                If Not db.update("UpdateRechner", "ID", rUpdateRechner, dbFeldTyp.dbString, False) Then Return False
+                If Not db.update("UpdateRechner", "ID", rUpdateRechner, dbFeldTyp.typText, False) Then Return False
             End If
 
             idUpdateRechner = nzStr(rUpdateRechner.getValue("ID", True))
@@ -340,7 +340,7 @@ OK:
             updateRecord.setValue("IPAdresse", getIPAddress, True)
             updateRecord.setValue("Zeitpunkt", Now, True)
 
-            If Not db.update("Updates", "ID", updateRecord, dbFeldTyp.dbString, False) Then Return False
+            If Not db.update("Updates", "ID", updateRecord, dbFeldTyp.typText, False) Then Return False
 
             Return True
         Catch ex As Exception
@@ -473,7 +473,7 @@ OK:
             If sitzung Is Nothing Then Exit Try
 
             Dim doAnfrage As ClassDatenordnerBenutzerServer = sitzung.actDatenordnerBenutzer
-            Dim copyObjects As Collection = listeToCollection(copyObjectsData, ";", False, dbFeldTyp.dbString, True)
+            Dim copyObjects As Collection = listeToCollection(copyObjectsData, ";", False, dbFeldTyp.typText, True)
             Return initNewDatabaseEx(doAnfrage, newDatenbankZusatz, unterOrdner, saveAnmeldung, resetBackup, zielOrdnerLöschen, sitzung.newFortschritt, inklMasken, copyObjects)
 
         Catch ex As Exception
@@ -619,7 +619,7 @@ OK:
             sitzung = beginProc("deleteRecordsx", IDSitzung, "", "", True)
             If sitzung Is Nothing Then Exit Try
 
-            Return sitzung.actDatenordnerBenutzer.deleteRecordsEx2(IDObjekt, selektion, nichtInPapierkorb, False, maxDatensätze, typCheckRecht.mitCheck)
+            Return sitzung.actDatenordnerBenutzer.deleteRecordsEx2(IDObjekt, selektion, nichtInPapierkorb, False, maxDatensätze, typCheckRecht.checkAndFilter)
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -638,7 +638,7 @@ OK:
             If sitzung Is Nothing Then Exit Try
 
             Dim doAnfrage As ClassDatenordnerBenutzerServer = sitzung.actDatenordnerBenutzer
-            Dim suchListe As Collection = listeToCollection(suchWerte, ";", False, dbFeldTyp.dbString, True)
+            Dim suchListe As Collection = listeToCollection(suchWerte, ";", False, dbFeldTyp.typText, True)
             Return loadRecordsVolltextSucheEx(doAnfrage, suchListe, IDObjekt, felder, selektion, sortierung,
                                               maxRecords, inclKlartext, delAuswahl, sitzung.newFortschritt)
 
@@ -1223,7 +1223,7 @@ OK:
             sitzung = beginProc("getSubdirListX", IDSitzung, verzeichnis, dummy, False)
             If sitzung Is Nothing Then Exit Try
 
-            Return collectionToListe(getSubdirListX(verzeichnis, ausschlussDateiEndungen, False), "|", dbFeldTyp.dbString)
+            Return collectionToListe(getSubdirListX(verzeichnis, ausschlussDateiEndungen, False), "|", dbFeldTyp.typText)
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -1243,7 +1243,7 @@ OK:
             If sitzung Is Nothing Then Exit Try
 
             suchPfad = verzeichnis & "\" & getName(suchPfad, "\")
-            Return collectionToListe(ModulVerzeichnis.getDateiList(suchPfad, ausschlussDateiEndungen, False, False, FileIO.SearchOption.SearchTopLevelOnly, False), "|", dbFeldTyp.dbString)
+            Return collectionToListe(ModulVerzeichnis.getDateiList(suchPfad, ausschlussDateiEndungen, False, False, FileIO.SearchOption.SearchTopLevelOnly, False), "|", dbFeldTyp.typText)
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -1431,7 +1431,7 @@ OK:
             anmeldung = loadAnmeldung(datenordner, getPcName(), "aBOptions.ini", True)
             If anmeldung Is Nothing Then Exit Try
 
-            sitzung = New ClassSitzung(actServiceGlobal, arbeitsplatzID, True, getIPAddress, ClassSitzung.typSitzung.web, "", False)
+            sitzung = New ClassSitzung(actServiceGlobal, arbeitsplatzID, True, getIPAddress, ClassSitzung.typSitzung.remoteZugriff, "", False)
             If Not sitzung.open(datenordner, anmeldung, wartungErforderlich) Then Exit Try
 
             loginEx = sitzung.actID

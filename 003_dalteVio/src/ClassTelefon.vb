@@ -59,7 +59,7 @@ ByVal wählAdresse As String) As Boolean
 
             ' Eigene Vorwahl auslesen
             Me.actEigeneVorwahl = _
-                telefonNummerBereinigen(nzStr(actOptionsAllgemein.getOption("TAPI", "AreaCode", dbFeldTyp.enuTextL, "")), True, True)
+                telefonNummerBereinigen(nzStr(actOptionsAllgemein.getOption("TAPI", "AreaCode", dbFeldTyp.typText, "")), True, True)
 
             initTapi = True
 
@@ -91,7 +91,7 @@ ByVal wählAdresse As String) As Boolean
 
             ' Eigene Vorwahl auslesen
             Me.actEigeneVorwahl = _
-                telefonNummerBereinigen(nzStr(actOptionsAllgemein.getOption("TAPI", "AreaCode", dbFeldTyp.enuTextL, "")), True, True)
+                telefonNummerBereinigen(nzStr(actOptionsAllgemein.getOption("TAPI", "AreaCode", dbFeldTyp.typText, "")), True, True)
 
             initTapi = True
 

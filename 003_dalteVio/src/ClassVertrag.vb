@@ -215,7 +215,7 @@ Public Class ClassVertrag
                     problem = "Ungültige Hauptfälligkeit"
                 End If
             End If
-            If actZWDefault = typZahlungsweise.keine Then problem = "Keine Zahlungsweise angegeben"
+            If actZWDefault = typZahlungsweise.wieVertragBP Then problem = "Keine Zahlungsweise angegeben"
             If actVertragBeginn.HasValue = False Then problem = "Kein Vertragsbeginn angegeben"
             If actSpartenNr = "" Then problem = "Keine Sparte angegeben"
             If actHauptspartenNr = "" Then problem = "Keine Hauptsparte angegeben"

@@ -120,7 +120,7 @@ Public Class ClassVolltextsuche
                             actSelektion,
                             feldListe,
                             "system_ID",
-                            ModulDatentypen.dbFeldTyp.Primärschlüssel, 500,
+                            ModulDatentypen.dbFeldTyp.typText, 500,
                             0, "", "", "", "")
 
 
@@ -132,12 +132,12 @@ Public Class ClassVolltextsuche
                 Select Case recordstreamer.nextRecord(record)
                     ' SequenceError and EOF both end the loop normally, and the hits collected so
                     ' far are kept.
-                    Case ClassRecordStreamer.ergNext.SequenceError
+                    Case ClassRecordStreamer.ergNext.ergError
                         ' programmed error, not necessary to handle that, but to exit loop
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.OK
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         ' remark: there was a select Distinct ........
                         ' in the inital implementation of this routine.
                         ' DISTINCT causes that a lot of records are ignored and is therefore not helpful.

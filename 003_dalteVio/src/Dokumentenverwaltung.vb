@@ -81,7 +81,7 @@ Public Class ClassDokumentenVerwaltung
             If IDDokument = "" Then Exit Function
             Dim dokuDef As ClassObjektDefinition = actApplikation.getObjektDefinition("-8", True)
             If dokuDef Is Nothing Then Exit Function
-            Dim dokuZeile As ClassObjektRecord = newObjektRecord(actApplikation, dokuDef, IDDokument, ModulObjTypConst.deleteAuswahl.selBeideStr, "*", True, inclMeldung)
+            Dim dokuZeile As ClassObjektRecord = newObjektRecord(actApplikation, dokuDef, IDDokument, ModulObjTypConst.deleteAuswahl.alle, "*", True, inclMeldung)
             If dokuZeile Is Nothing Then Exit Function
             neuesDokuVerweis.actDokumentenVerwaltung = Me
             neuesDokuVerweis.actDokuZeile = dokuZeile

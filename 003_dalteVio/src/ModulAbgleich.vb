@@ -85,7 +85,7 @@ Public Module ModulAbgleich
                 ' against the partner's definition. Objects the partner lacks, or marks as
                 ' no-replication (unless inklNoReplication), are skipped.
                 selektion = getAbgleichObjektFilter(applikationLokal, inklNoReplication)
-                records = applikationLokal.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.ohneGelöschte)
+                records = applikationLokal.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
                 If records Is Nothing Then Exit Try
                 fortschritt.setCount(records.Count)
                 exportIndex = 1
@@ -228,7 +228,7 @@ Public Module ModulAbgleich
                 selektion = "system_ID='" & IDInstanz.Replace("'", "''") & "'"
                 ' Deletion skips the rights check. Its result is not evaluated, so the loop
                 ' carries on with the next record either way.
-                applikationLokal.actDatenordnerBenutzerServer.deleteRecordsEx2(IDObjekt, selektion, True, False, 0, typCheckRecht.keinePrüfung)
+                applikationLokal.actDatenordnerBenutzerServer.deleteRecordsEx2(IDObjekt, selektion, True, False, 0, typCheckRecht.noCheckAndNoFilter)
             Next
 
             ergebnis = True
@@ -300,7 +300,7 @@ Public Module ModulAbgleich
 
             ' MaxHistorie (default 4) limits the change list written back when a missing change
             ' log is rebuilt.
-            Dim maxHistorie As Integer = nzInt(vonApplikation.getGlobalDbOption("System", "MaxHistorie", dbFeldTyp.Zahl, 4, False))
+            Dim maxHistorie As Integer = nzInt(vonApplikation.getGlobalDbOption("System", "MaxHistorie", dbFeldTyp.typGanzeZahl, 4, False))
             ' Non-system objects the source user may not open are skipped as success, unless the
             ' object has no user filter or belongs to application "4".
             If aktDef.actIsSystemObjekt = False AndAlso (vonApplikation.getRechtÖffnen(aktDef) = False And aktDef.actNoUserFilter = False And aktDef.actIDApplikation <> "4") Then
@@ -327,15 +327,15 @@ Public Module ModulAbgleich
             selektion = appendBedingung(selektion, zusatzSelektion, "AND")
             ' Deleted records are included (alleDatensätze), so their system_delete_at reaches the
             ' target. Rows are fetched 500 at a time.
-            reStreamer = New ClassObjektRecordStreamerDb(vonApplikation, aktDef, selektion, feldliste, 500, deleteAuswahl.alleDatensätze)
+            reStreamer = New ClassObjektRecordStreamerDb(vonApplikation, aktDef, selektion, feldliste, 500, deleteAuswahl.alle)
             total = reStreamer.count(False)
             fortschritt.setCount(total)
 
             Do While True
                 Select Case reStreamer.nextRecord(aktRecord)
-                    Case ClassRecordStreamer.ergNext.ergEnde
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.ergAbbruch
+                    Case ClassRecordStreamer.ergNext.ergError
                         ' ergAbbruch from the streamer ends the object, and with it the whole
                         ' sync, with False.
                         Exit Try
@@ -357,7 +357,7 @@ Public Module ModulAbgleich
                                 If changes = "" Then
                                     feldliste = "*,system_changes"
                                     selektion = "system_ID='" & IDInstanz.Replace("'", "''") & "'"
-                                    aktRecord = vonApplikation.loadRecordSel(aktDef.actIDObjekt, feldliste, selektion, "", False, deleteAuswahl.alleDatensätze, False)
+                                    aktRecord = vonApplikation.loadRecordSel(aktDef.actIDObjekt, feldliste, selektion, "", False, deleteAuswahl.alle, False)
                                     ' From here on aktRecord holds the full reloaded row, which
                                     ' the following lines read from.
                                     If aktRecord Is Nothing Then Exit Try
@@ -455,7 +455,7 @@ Public Module ModulAbgleich
             '--- alle Daten löschen, die durch den Import ersetzt werden sollen
             fortschritt.update(0, "Objekte laden ...", 0)
             selektion = getAbgleichObjektFilter(applikationServer, True)
-            records = applikationServer.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.ohneGelöschte)
+            records = applikationServer.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
             '--- Aktion bei Fehler: Abbruch
             If records Is Nothing Then Exit Try
             fortschritt.setCount(records.Count)
@@ -512,7 +512,7 @@ Public Module ModulAbgleich
 
         Try
             '--- Datensätze löschen
-            ergebnis = applikationLokal.actDatenordnerBenutzerServer.deleteRecordsEx2(IDObjekt, sel, True, False, 0, typCheckRecht.keinePrüfung)
+            ergebnis = applikationLokal.actDatenordnerBenutzerServer.deleteRecordsEx2(IDObjekt, sel, True, False, 0, typCheckRecht.noCheckAndNoFilter)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -617,8 +617,8 @@ Public Module ModulAbgleich
 
             ' The archive options are read only from the local side's global options.
             With actApplikation.actDatenordnerBenutzer.actGlobalDbOptions
-                bDB = CBool(.getOption(sectionName, "CopyArchives", dbFeldTyp.ByteWert, True, False))
-                bEP = CBool(.getOption(sectionName, "CopyOnlyNewDocuments", dbFeldTyp.ByteWert, True, False))
+                bDB = CBool(.getOption(sectionName, "CopyArchives", dbFeldTyp.typJaNein, True, False))
+                bEP = CBool(.getOption(sectionName, "CopyOnlyNewDocuments", dbFeldTyp.typJaNein, True, False))
             End With
 
             '--- Archiv kopieren
@@ -675,8 +675,8 @@ Public Module ModulAbgleich
         Try
             ' The last argument to getGlobalDbOption differs from the one used for the archive
             ' options in dateienAbgleich.
-            vorherigeApp = CBool(actApplikation.getGlobalDbOption(sectionName, optionsFeld, dbFeldTyp.ByteWert, standardWert, True))
-            abgleichApp = CBool(abgleichApplikation.getGlobalDbOption(sectionName, optionsFeld, dbFeldTyp.ByteWert, standardWert, True))
+            vorherigeApp = CBool(actApplikation.getGlobalDbOption(sectionName, optionsFeld, dbFeldTyp.typJaNein, standardWert, True))
+            abgleichApp = CBool(abgleichApplikation.getGlobalDbOption(sectionName, optionsFeld, dbFeldTyp.typJaNein, standardWert, True))
 
             Select Case hauptrichtung
                 Case abgleichRichtung.Import
@@ -1013,13 +1013,13 @@ Public Module ModulAbgleich
             If copyAboDef Is Nothing Then Exit Try
             feldliste = "Dateninfo,StatusDatum"
             selektion = getAbgleichSelektion(abDatum, lastIDAbgleich, "", "system_last_change_at")
-            Dim copyRST As New ClassObjektRecordStreamerDb(actApplikation, copyAboDef, selektion, feldliste, 500, deleteAuswahl.ohneGelöschte)
+            Dim copyRST As New ClassObjektRecordStreamerDb(actApplikation, copyAboDef, selektion, feldliste, 500, deleteAuswahl.nurAktive)
             fortschritt.setCount(copyRST.count(False))
             Do While True
                 Select Case copyRST.nextRecord(aboRecord)
-                    Case ClassRecordStreamer.ergNext.ergEnde
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.ergAbbruch
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Try
                     Case Else
                         dateiname = nzStr(aboRecord.getValue("Dateninfo", True))

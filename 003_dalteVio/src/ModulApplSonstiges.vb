@@ -35,7 +35,7 @@ Public Module ModulApplSonstiges
     Public Function openApplikation(datenordnerPfad As elteTra.ClassDatenOrdnerPfad, _
                                Optional lizenzPfad As String = "", _
                                Optional imHintergrund As Boolean = True, _
-                               Optional ByRef startUpdate As elteTra.ModulObjTypConst.startUpdateTyp = elteTra.ModulObjTypConst.startUpdateTyp.none, _
+                               Optional ByRef startUpdate As elteTra.ModulObjTypConst.startUpdateTyp = elteTra.ModulObjTypConst.startUpdateTyp.keinUpdate, _
                                Optional ByRef updateInfo As String = "", _
                                Optional spezialOption As String = "", _
                                Optional keineAPLizenzNotwendig As Boolean = False, _
@@ -55,7 +55,7 @@ Public Module ModulApplSonstiges
 
                     actApplikationClientX = Nothing
                     actDatenOrdnerPfadX = datenordnerPfad
-                    actStartUpdate = elteTra.ModulObjTypConst.startUpdateTyp.none
+                    actStartUpdate = elteTra.ModulObjTypConst.startUpdateTyp.keinUpdate
                     actUpdateInfo = ""
                     actSpezialOption = spezialOption
                     actIDApplikation = IDApplikation
@@ -134,7 +134,7 @@ Public Module ModulApplSonstiges
 
             ' Demo folders are first checked on the demo server. That connection serves only this
             ' check and is closed in Finally.
-            If actDatenOrdnerPfadX.actTyp = elteTra.ModulDatenordnerPfad.typDatenordnerpfad.Demo Then
+            If actDatenOrdnerPfadX.actTyp = elteTra.ModulDatenordnerPfad.typDatenordnerpfad.demoRemote Then
                 Dim serverCallbacks As New ClassServerInterfaceWebCallbacks
                 serverInterface = openRemoteClientTcp("login.demo-server.example", 50002, "demo", "<demo-password>", "", serverCallbacks, cf, actStartUpdate, actUpdateInfo)
                 If serverInterface Is Nothing Then Exit Try
@@ -148,7 +148,7 @@ Public Module ModulApplSonstiges
                         actUpdateInfo = "Für diese E-Mail Adresse ist kein Daten-Ordner vorhanden! Eventuell wurde dieser gelöscht, weil Sie sich längere Zeit nicht angemeldet hatten."
                     End If
 
-                    actStartUpdate = elteTra.ModulObjTypConst.startUpdateTyp.lokal
+                    actStartUpdate = elteTra.ModulObjTypConst.startUpdateTyp.updateErforderlich
                     Exit Try
                 End If
 
@@ -281,7 +281,7 @@ Public Module ModulApplSonstiges
                 Exit Try
             End If
 
-            zielApplikation.setGlobalDbOption("Backup", "Active", elteTra.ModulDatentypen.dbFeldTyp.boolean, True)
+            zielApplikation.setGlobalDbOption("Backup", "Active", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, True)
 
             ' Quotes are doubled for the SQL literal; for example, O'Neil becomes O''Neil.
             Dim idDataMasterbestandSql As String = Replace(idDataMasterbestand, "'", "''")

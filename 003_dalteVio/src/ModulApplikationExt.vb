@@ -113,7 +113,7 @@ Public Module ModulApplikationExt
             ' info, date, type, status, size and owner come from the copy, while address and
             ' relation fields are still filled from bezugRecord.
             If masterZeile Is Nothing Then
-                dokuZeile = newObjektRecord(applikation, dokuDef, "", ModulObjTypConst.deleteAuswahl.defaultVerhalten, "*", True, True)
+                dokuZeile = newObjektRecord(applikation, dokuDef, "", ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
                 If dokuZeile Is Nothing Then Exit Function
             Else
                 dokuZeile = masterZeile.kopie("")
@@ -198,7 +198,7 @@ Public Module ModulApplikationExt
             For Each eig In bezugEigenschaften
                 wert = Nothing
 
-                If eig.actTyp = ModulObjTypConst.eigenschaftTyp.relationFeld AndAlso Not ausschlussFelder.Contains(eig.actGebundenAn) Then
+                If eig.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt AndAlso Not ausschlussFelder.Contains(eig.actGebundenAn) Then
                     ' Only empty fields are filled, so values already taken over from a master
                     ' copy or set on creation are kept.
                     If isNull(dokuRecord.getValue(eig), eig.actDatentypUser) Then
@@ -295,7 +295,7 @@ Public Module ModulApplikationExt
             If ausnahmeObjekte <> "" Then
                 selektion = selektion & " AND not system_ID IN (" & ausnahmeObjekte & ")"
             End If
-            rs = applikation.loadRecords(applDef, "system_ID", selektion, "name", 0, True, ModulObjTypConst.deleteAuswahl.defaultVerhalten, Nothing, Nothing)
+            rs = applikation.loadRecords(applDef, "system_ID", selektion, "name", 0, True, ModulObjTypConst.deleteAuswahl.nurAktive, Nothing, Nothing)
             If rs Is Nothing Then Exit Function
 
             fortschritt.setCount(rs.Count)
@@ -313,7 +313,7 @@ Public Module ModulApplikationExt
                 ' the application to be a ClassApplikationServer. A remote one is cleared only
                 ' where data exists.
                 If Not applikation.actDatenordnerPfad.isRemote Then
-                    If Not CType(applikation, ClassApplikationServer).actDatenordnerBenutzerServer.deleteRecordsEx2(actObjektDef.actIDObjekt, "", True, False, 0, ModulObjTypConst.typCheckRecht.anzeigen) Then
+                    If Not CType(applikation, ClassApplikationServer).actDatenordnerBenutzerServer.deleteRecordsEx2(actObjektDef.actIDObjekt, "", True, False, 0, ModulObjTypConst.typCheckRecht.checkAndFilter) Then
                         Exit Function
                     End If
                 Else
@@ -353,7 +353,7 @@ Public Module ModulApplikationExt
             If ohneSystemfelder And eigenschaft.actIsStandardSystemFeld Then Exit Function
 
             ' Alias fields pass even in data-only mode without a value check.
-            If Not nurDaten Or eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.aliasFeld Then
+            If Not nurDaten Or eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Relation Then
                 isFormularFeld = True
             Else
                 If Not ModulDatentypen.isNull(zeile.getValue(eigenschaft), eigenschaft.actDatentypUser) Then
@@ -415,7 +415,7 @@ Public Module ModulApplikationExt
             ' An unusable backup folder ends the function before any prompt.
             If checkBackupPfad(backupPfad) = False Then Exit Function
 
-            datenPfad = ModulDatentypenSystem.nzStr(applikation.getLokalOption(regAbschnitt, "BackupPathExtern", dbFeldTyp.eintragsFeld, ""))
+            datenPfad = ModulDatentypenSystem.nzStr(applikation.getLokalOption(regAbschnitt, "BackupPathExtern", dbFeldTyp.typText, ""))
 
             ' In automatic mode a missing stored path returns False instead of asking for a
             ' folder.
@@ -440,7 +440,7 @@ Public Module ModulApplikationExt
 
             ' The folder is stored before the confirmation, so it is remembered even if the copy
             ' is declined.
-            applikation.setLokalOption("Backup", "BackupPathExtern", dbFeldTyp.eintragsFeld, datenPfad)
+            applikation.setLokalOption("Backup", "BackupPathExtern", dbFeldTyp.typText, datenPfad)
 
             ' Declining the copy still returns True.
             If aBMsgBoxX("Der Inhalt des Backup-Ordners '{Info1}' wird nun in den Ordner '{Info2}' kopiert. Dies kann einige Minuten dauern. Fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", backupPfad, datenPfad) = MessageBoxResult.Yes Then
@@ -466,7 +466,7 @@ Public Module ModulApplikationExt
 
         Try
             standardPfad = ModulDatenordnerAllgemein.getDefaultBackupPfad(applikation.actDatenordnerPfad.actPfad)
-            getBackupPfad = ModulDatentypenSystem.nzStr(applikation.getLokalOption(regAbschnitt, "BackupPath", dbFeldTyp.eintragsFeld, standardPfad))
+            getBackupPfad = ModulDatentypenSystem.nzStr(applikation.getLokalOption(regAbschnitt, "BackupPath", dbFeldTyp.typText, standardPfad))
 
         Catch ex As Exception
             showError(ex)
@@ -477,13 +477,13 @@ Public Module ModulApplikationExt
         setAnmeldeDatenSchnittstelle = False
 
         Try
-            If applikation.setGlobalUserOption(regAbschnittUserPassword, "user", dbFeldTyp.eintragsFeld, benutzer) = False Then Exit Function
+            If applikation.setGlobalUserOption(regAbschnittUserPassword, "user", dbFeldTyp.typText, benutzer) = False Then Exit Function
             ' The password is stored through konvertString and read back through konvertString, so
             ' both sides must use the same conversion.
-            If applikation.setGlobalUserOption(regAbschnittUserPassword, "password", dbFeldTyp.eintragsFeld, konvertString(passwort)) = False Then Exit Function
+            If applikation.setGlobalUserOption(regAbschnittUserPassword, "password", dbFeldTyp.typText, konvertString(passwort)) = False Then Exit Function
             ' The extra field is written only when a field name is given; its value may be empty.
             If feldZusatzdaten <> "" Then
-                If applikation.setGlobalUserOption(regAbschnittUserPassword, feldZusatzdaten, dbFeldTyp.eintragsFeld, zusatzdaten) = False Then Exit Function
+                If applikation.setGlobalUserOption(regAbschnittUserPassword, feldZusatzdaten, dbFeldTyp.typText, zusatzdaten) = False Then Exit Function
             End If
 
             setAnmeldeDatenSchnittstelle = True
@@ -500,11 +500,11 @@ Public Module ModulApplikationExt
     Public Sub getAnmeldedatenSchnittstelle(ByVal applikation As ClassApplikation, ByVal regAbschnittUserPassword As String, ByRef benutzer As String, ByRef passwort As String, Optional feldZusatzdaten As String = "", Optional ByRef zusatzdaten As String = "")
 
         Try
-            benutzer = ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, "user", dbFeldTyp.eintragsFeld, ""))
-            passwort = konvertString(ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, "password", dbFeldTyp.eintragsFeld, "")))
+            benutzer = ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, "user", dbFeldTyp.typText, ""))
+            passwort = konvertString(ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, "password", dbFeldTyp.typText, "")))
 
             If feldZusatzdaten <> "" Then
-                zusatzdaten = ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, feldZusatzdaten, dbFeldTyp.eintragsFeld, ""))
+                zusatzdaten = ModulDatentypenSystem.nzStr(applikation.getGlobalUserOption(regAbschnittUserPassword, feldZusatzdaten, dbFeldTyp.typText, ""))
             End If
 
         Catch ex As Exception
@@ -558,7 +558,7 @@ Public Module ModulApplikationExt
 
             actAnmeldung = New ClassAnmeldung
             actAnmeldung.actServer = demoSQLServer
-            actAnmeldung.actAuthentifizierung = typAuthentifizierung.integriert
+            actAnmeldung.actAuthentifizierung = typAuthentifizierung.windows
             actAnmeldung.actBenutzer = "sa"
             actAnmeldung.actKennwort = demoSQLKennwort
             actAnmeldung.actDatenbank = "valranorDb_" & actDatenbank
@@ -566,7 +566,7 @@ Public Module ModulApplikationExt
             actAnmeldung.actBackupPfadServer = backupOrdner
             If actAnmeldung.saveAnmeldung(datenordner, "aBOptions.ini") = False Then Exit Function
 
-            actSqlServer = New ClassMSSqlServer(getTimeoutSec, actAnmeldung.actServer, actAnmeldung.actBenutzer, actAnmeldung.actKennwort, typAuthentifizierung.integriert)
+            actSqlServer = New ClassMSSqlServer(getTimeoutSec, actAnmeldung.actServer, actAnmeldung.actBenutzer, actAnmeldung.actKennwort, typAuthentifizierung.windows)
             If actSqlServer.open = False Then Exit Function
 
             ' Attaches only when not already connected, so running again on the same folder does
@@ -583,7 +583,7 @@ Public Module ModulApplikationExt
             actDoppelDef = New ClassApplDef
             If actDoppelDef.load(IDApplikation, actProgrammDatenbank.actPrgDbInterface) = False Then Exit Function
 
-            actDoppelDb = New ClassMSSQLDatenbank(getTimeoutSec, actAnmeldung.actServer, actAnmeldung.actDatenbank, actAnmeldung.actBenutzer, actAnmeldung.actKennwort, typAuthentifizierung.integriert)
+            actDoppelDb = New ClassMSSQLDatenbank(getTimeoutSec, actAnmeldung.actServer, actAnmeldung.actDatenbank, actAnmeldung.actBenutzer, actAnmeldung.actKennwort, typAuthentifizierung.windows)
             If actDoppelDb.open() = False Then Exit Function
 
 
@@ -602,7 +602,7 @@ Public Module ModulApplikationExt
 
             ' Stored in the new folder's local settings so getBackupPfad later finds this folder
             ' instead of the default.
-            getLokaleEinstellungen(actDoppelDb.actDatenordner.actPfad).setOption("Backup", "BackupPath", dbFeldTyp.eintragsFeld, backupOrdner, False, True)
+            getLokaleEinstellungen(actDoppelDb.actDatenordner.actPfad).setOption("Backup", "BackupPath", dbFeldTyp.typText, backupOrdner, False, True)
 
 
             createNewDemoDatenordner = True

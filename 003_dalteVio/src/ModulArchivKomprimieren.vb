@@ -51,7 +51,7 @@ Public Module ModulArchivKomprimieren
             recordstreamer = New ClassRecordStreamer(dbInterface, "Data_Dokumente",
                                      "NOT " & dbFieldNameArc_DocInfo & " LIKE '%.zip'",
                                      "system_ID,entwurf,info,password,dateninfo,typ", "system_ID",
-                                     dbFeldTyp.Primärschlüssel, 500, 0, "", "", "", "")
+                                     dbFeldTyp.typText, 500, 0, "", "", "", "")
 
             ' ProgressBar aktualisieren: insgesamt
             Dim count As Integer = recordstreamer.count()
@@ -61,12 +61,12 @@ Public Module ModulArchivKomprimieren
             Do
 
                 Select Case recordstreamer.nextRecord(record)
-                    Case ClassRecordStreamer.ergNext.SequenceError
+                    Case ClassRecordStreamer.ergNext.ergError
                         ' programmed error, not necessary to handle that, but to exit loop
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.OK
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         ' OK: recordData is valid
                 End Select
 
@@ -114,7 +114,7 @@ Public Module ModulArchivKomprimieren
                             ' fails, the run ends with the original still in place next to the new
                             ' zip. The statistics gathered so far are still computed, and True is
                             ' returned.
-                            If Not dbInterface.update(dbTableName_Dokument, "system_ID", record, dbFeldTyp.Primärschlüssel) Then
+                            If Not dbInterface.update(dbTableName_Dokument, "system_ID", record, dbFeldTyp.typText) Then
                                 ' über res: Programm soll stoppen!
                                 ' in Fortschritt ist auch Meldung des DB-Interface, d.h. kein showError() hier!
                                 Exit Do

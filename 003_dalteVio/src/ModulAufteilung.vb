@@ -52,7 +52,7 @@ Public Module ModulAufteilung
             ' Quotes are doubled so the ID stays inside the literal. art is inserted as its
             ' numeric enum value.
             Dim selektion As String = "IDVertrag='" & Replace(IDVertrag, "'", "''") & "' AND art=" & art
-            Return applikation.datenVorhanden(objDef, selektion, deleteAuswahl.aktuelle)
+            Return applikation.datenVorhanden(objDef, selektion, deleteAuswahl.nurAktive)
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -212,7 +212,7 @@ Public Module ModulAufteilung
             If IDFormel = "" Then Exit Function
 
             Dim objDef As ClassObjektDefinition = ModulProvision.getDefVermittlerFormel(applikation, istBeteiligung)
-            If applikation.loadRecordSel(objRec, objDef, "*", "system_ID='" & Replace(IDFormel, "'", "''") & "'", "", False, deleteAuswahl.aktuelle, False, "") = False Then Exit Function
+            If applikation.loadRecordSel(objRec, objDef, "*", "system_ID='" & Replace(IDFormel, "'", "''") & "'", "", False, deleteAuswahl.nurAktive, False, "") = False Then Exit Function
 
             ' The load succeeded but found no row, meaning the formula was deleted.
             If objRec Is Nothing Then

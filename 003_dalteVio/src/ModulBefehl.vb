@@ -35,7 +35,7 @@ Public Module ModulBefehl
     Private Function findBefehl(IDBefehl As typBefehl) As ClassBefehl
         findBefehl = Nothing
         Try
-            If IDBefehl = typBefehl.None Then Exit Function
+            If IDBefehl = typBefehl.befehlKeiner Then Exit Function
             Dim key As String = CStr(IDBefehl)
             If Not actBefehle.Contains(key) Then Exit Try
             findBefehl = actBefehle(key)
@@ -48,7 +48,7 @@ Public Module ModulBefehl
         Dim befehl As New ClassBefehl
         loadBefehl = Nothing
         Try
-            If IDBefehl = typBefehl.None Then Exit Function
+            If IDBefehl = typBefehl.befehlKeiner Then Exit Function
             Dim fields As String = "info, image_index, modification_right_needed"
             Dim criteria As String = "ID='" & nzStr(IDBefehl) & "'"
             Dim befehlListe As ClassDbRecordList

@@ -50,13 +50,13 @@ Public Module ModulBuchungen
                     ' Hints may have no contract. They then match by the accounting VU and the
                     ' contract number; given a contract ID, either form matches.
                     selAllgemein = "IDVertrag is null AND " &
-                                    getFeldSelektion("IDVU", dbFeldTyp.dbText, IDVUAbrechnung) & " AND " &
-                                    getFeldSelektion("Vertragsnummer", dbFeldTyp.dbText, Vertragsnummer)
+                                    getFeldSelektion("IDVU", dbFeldTyp.typText, IDVUAbrechnung) & " AND " &
+                                    getFeldSelektion("Vertragsnummer", dbFeldTyp.typText, Vertragsnummer)
 
                     If IDVertrag = "" Then
                         buchungSelektion = buchungSelektion & " AND " & selAllgemein
                     Else
-                        buchungSelektion = buchungSelektion & " AND (" & getFeldSelektion("IDVertrag", dbFeldTyp.dbText, IDVertrag) & " OR " & selAllgemein & ")"
+                        buchungSelektion = buchungSelektion & " AND (" & getFeldSelektion("IDVertrag", dbFeldTyp.typText, IDVertrag) & " OR " & selAllgemein & ")"
                     End If
 
                 Case Else
@@ -68,7 +68,7 @@ Public Module ModulBuchungen
                         aBMsgBox("Erwarte Vertrags-Zuordnung")
                     Else
                         buchungSelektion = buchungSelektion & " AND " &
-                                           getFeldSelektion("IDVertrag", dbFeldTyp.dbText, IDVertrag) &
+                                           getFeldSelektion("IDVertrag", dbFeldTyp.typText, IDVertrag) &
                                            " AND VonZeitraum=" & sqlDateKonst(von)
                     End If
 

@@ -81,14 +81,14 @@ Public Module ModulClient
         Try
             ' Both outputs are reset first, so a failed call never hands back values from an
             ' earlier call.
-            startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.none
+            startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.keinUpdate
             updateInfo = ""
 
             Dim serverInterfaceVersion As Date = ModulDateTimeEx.checkDate(serverInterface.getServiceInfo.getValue("version"), Nothing, Nothing, Nothing, "").Value
 
             If serverInterfaceVersion > #5/27/2015# Then
                 updateInfo = "Der Remote-Zugriff auf den Server funktioniert nicht, da lokal nicht die aktuelle Programm-Version installiert ist."
-                startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.lokal
+                startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.updateErforderlich
             ElseIf serverInterfaceVersion < #5/27/2015# Then
                 If inklMeldung Then elteTra.ModulMeldung.aBMsgBox("Der Remote-Zugriff auf den Server funktioniert nicht, da auf dem Server nicht die aktuelle Programm-Version installiert ist. Starten Sie das Online-Update auf dem Server.")
             Else
@@ -99,7 +99,7 @@ Public Module ModulClient
             ' The server does not know the requested operation, so this is treated as a version
             ' difference and a local update is suggested.
             updateInfo = "Der Remote-Zugriff auf den Server funktioniert evtl. aufgrund von Versions-Unterschieden nicht."
-            startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.lokal
+            startUpdate = elteTra.ModulObjTypConst.startUpdateTyp.updateErforderlich
         Catch ex As Exception
             If inklMeldung Then elteTra.ModulMeldung.showError(ex)
         End Try

@@ -102,9 +102,9 @@ Public Module ModulCopy
                 ' Fehler aborts with False and Ende finishes normally. Any other result means
                 ' recordVon holds the next record.
                 Select Case recordStreamer.nextRecord(recordVon)
-                    Case ClassRecordStreamer.ergNext.Fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         GoTo ExitSub
-                    Case ClassRecordStreamer.ergNext.Ende
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
                     Case Else
                         anz = anz + 1
@@ -208,7 +208,7 @@ ExitSub:
                 ' Marks the row as a manual import and stores the source key as its destination
                 ' ID.
                 If autoAbgleichDeaktivieren Then
-                    recordNach.setValue("system_ImportStatus", nzInt(typImportStatus.manuell), False)
+                    recordNach.setValue("system_ImportStatus", nzInt(typImportStatus.keineAktion), False)
                     recordNach.setValue("system_ImportDestID", recordVon.getValue(keyFeld), False)
                 End If
                 If Not dbInterfaceNach.update(tabelle, keyFeld, recordNach, keyTyp, False) Then GoTo ExitSub
@@ -314,8 +314,8 @@ ExitSub:
                 ' Marked the same way copyRecord marks rows when autoAbgleichDeaktivieren is set,
                 ' with the user's own ID as destination ID.
                 recordBenutzerNach.setValue("system_ImportDestID", benutzer.actID)
-                recordBenutzerNach.setValue("system_ImportStatus", typImportStatus.manuell)
-                If Not dbInterfaceNach.update("users_groups", "system_ID", recordBenutzerNach, dbFeldTyp.typ_ID) Then
+                recordBenutzerNach.setValue("system_ImportStatus", typImportStatus.keineAktion)
+                If Not dbInterfaceNach.update("users_groups", "system_ID", recordBenutzerNach, dbFeldTyp.typText) Then
                     GoTo ExitFunction
                 End If
             End If
@@ -331,7 +331,7 @@ ExitSub:
                                dbInterfaceNach,
                                "Preferences",
                                "ID",
-                               dbFeldTyp.typ_ID,
+                               dbFeldTyp.typText,
                                False,
                                True, "",
                                Nothing,
@@ -342,7 +342,7 @@ ExitSub:
             ' reset value.
             If resetBackup Then
                 Dim neueOptions As New ClassDbOptions(nachZugriff, "")
-                neueOptions.setOption("Backup", "Active", dbFeldTyp.typ_Bool, False)
+                neueOptions.setOption("Backup", "Active", dbFeldTyp.typJaNein, False)
             End If
 
             ' Definitions are resolved in the target folder.
@@ -363,13 +363,13 @@ ExitSub:
                     ' The filter comes from the source user's rights (non-deleted rows that user
                     ' may read). The same filter also decides which target rows are deleted before
                     ' copying.
-                    sel = vonDatenordnerBenutzer.getObjektSelektionx(objektDefinition, deleteAuswahl.nurNichtGelöschte, typRechtAktion.typAktionAll, typCheckRecht.typCheckLesen, False)
+                    sel = vonDatenordnerBenutzer.getObjektSelektionx(objektDefinition, deleteAuswahl.nurAktive, typRechtAktion.öffnen, typCheckRecht.checkAndFilter, False)
                     If Not copyTabelle(objektDefinition.actBezeichnung,
                                        dbInterfaceVon,
                                        dbInterfaceNach,
                                        objektDefinition.actTableName,
                                        "system_ID",
-                                       dbFeldTyp.typ_ID,
+                                       dbFeldTyp.typText,
                                        True, False, sel, fortschritt, True) Then
                         GoTo ExitFunction
                     End If
@@ -467,7 +467,7 @@ ExitFunction:
                 End If
                 ' Always overwrites, since matching target rows were just deleted and any
                 ' left-over row must be replaced.
-                If Not copyRecord(recordObjekt, "system_ID", dbFeldTyp.typ_ID, IDObjekt, felderListe, "Objects", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
+                If Not copyRecord(recordObjekt, "system_ID", dbFeldTyp.typText, IDObjekt, felderListe, "Objects", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
                     aBMsgBox("Die Objekt-Definition für '{Info1}' konnte nicht kopiert werden.")
                     GoTo ExitFunction
                 End If
@@ -561,7 +561,7 @@ ExitSub:
             For Each recordEigenschaft In recordsEigenschaft
                 Dim gebundenAn As String = nzStr(recordEigenschaft.getValue("bound_on"))
 
-                If Not copyRecord(recordEigenschaft, "system_ID", dbFeldTyp.typ_ID, recordEigenschaft.getValue("system_ID"), felderListe, "Properties", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
+                If Not copyRecord(recordEigenschaft, "system_ID", dbFeldTyp.typText, recordEigenschaft.getValue("system_ID"), felderListe, "Properties", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
                     aBMsgBox("Die Eigenschafts-Definition für '{Info1}' vom Objekt '{Info2}' konnte nicht kopiert werden.")
                     GoTo ExitFunction
                 End If
@@ -622,7 +622,7 @@ ExitFunction:
                         GoTo ExitFunction
                     End If
                 End If
-                If Not copyRecord(recordListe, "system_ID", dbFeldTyp.typ_ID, IDList, felderListe, "Lists", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
+                If Not copyRecord(recordListe, "system_ID", dbFeldTyp.typText, IDList, felderListe, "Lists", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
                     aBMsgBox("Die Liste '{Info1}' konnte nicht kopiert werden.")
                     GoTo ExitFunction
                 End If
@@ -666,7 +666,7 @@ ExitFunction:
             For Each recordListeWert In recordsListeWerte
                 Dim listenEintrag As String = nzStr(recordListeWert.getValue("name"))
 
-                If Not copyRecord(recordListeWert, "system_ID", dbFeldTyp.typ_ID, recordListeWert.getValue("system_ID"), felderListe, "List_Values", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
+                If Not copyRecord(recordListeWert, "system_ID", dbFeldTyp.typText, recordListeWert.getValue("system_ID"), felderListe, "List_Values", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
                     aBMsgBox("Der Listeneintrag '{Info1}' der Liste '{Info2}' konnte nicht kopiert werden.")
                     GoTo ExitFunction
                 End If

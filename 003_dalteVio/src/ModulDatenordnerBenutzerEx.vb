@@ -23,9 +23,9 @@ Public Module ModulDatenordnerBenutzerEx
 
       If Not checkBackupPfad(backupPfad) Then Exit Function
 
-      lastBackupAt = datenordnerBenutzer.getGlobalDbOption(sektion, "LastBackupAt", dbFeldTyp.datum_zeit, Nothing, False)
-      onlyChanges = datenordnerBenutzer.getGlobalDbOption(sektion, "OnlyChanges", dbFeldTyp.wahrheitswert, True, False)
-      onlyNewDocuments = datenordnerBenutzer.getGlobalDbOption(sektion, "OnlyNewDocuments", dbFeldTyp.wahrheitswert, True, False)
+      lastBackupAt = datenordnerBenutzer.getGlobalDbOption(sektion, "LastBackupAt", dbFeldTyp.typDatumUhrzeit, Nothing, False)
+      onlyChanges = datenordnerBenutzer.getGlobalDbOption(sektion, "OnlyChanges", dbFeldTyp.typJaNein, True, False)
+      onlyNewDocuments = datenordnerBenutzer.getGlobalDbOption(sektion, "OnlyNewDocuments", dbFeldTyp.typJaNein, True, False)
 
       If Not serverDatenSicherung(datenordnerBenutzer.actDatenordnerZugriff.actSqlAnmeldung, _
                                   datenordnerBenutzer.actDbInterface, _
@@ -39,7 +39,7 @@ Public Module ModulDatenordnerBenutzerEx
 
       If Not verzeichnisCopy(InstallPfad(False) & "\*.*", backupPfad & "\Programm-Ordner", onlyChanges, True, True, fortschritt, "", False, True, Nothing, "") Then Exit Function
 
-      datenordnerBenutzer.setGlobalDbOption(sektion, "LastBackupAt", dbFeldTyp.datum_zeit, Now)
+      datenordnerBenutzer.setGlobalDbOption(sektion, "LastBackupAt", dbFeldTyp.typDatumUhrzeit, Now)
 
       datenSicherungEx = True
     Catch ex As Exception
@@ -90,7 +90,7 @@ Public Module ModulDatenordnerBenutzerEx
       If def Is Nothing Then Exit Function
 
       Dim cop As New ClassCopyRecord(datenordnerBenutzer)
-      If Not datenordnerBenutzer.actDbInterface.loadRecord(copyRecord, def.actTableName, IDInstanz, getFeldListe(def, Nothing, False), "system_ID", dbFeldTyp.text, False) Then Exit Function
+      If Not datenordnerBenutzer.actDbInterface.loadRecord(copyRecord, def.actTableName, IDInstanz, getFeldListe(def, Nothing, False), "system_ID", dbFeldTyp.typText, False) Then Exit Function
       recordNew = cop.copyDatensatz(datenordnerBenutzer, def, copyRecord, inclRelationen, "Kopie")
       If recordNew Is Nothing Then Exit Function
       cop.updateObjectFields()
@@ -108,7 +108,7 @@ Public Module ModulDatenordnerBenutzerEx
   Public Function datenVorhandenEx(ByVal datenordnerBenutzer As ClassDatenordnerBenutzerServer, _
                                     ByVal IDObjekt As String, _
                                     ByVal selektion As String, _
-                                    Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.standard) As Boolean
+                                    Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As Boolean
     Dim def As ClassObjektDefinition
 
     datenVorhandenEx = False
@@ -165,7 +165,7 @@ Public Module ModulDatenordnerBenutzerEx
 
       '1. Bestehenden Record in DB in RecordNACH suchen (mit gleicher ID)
       felder = "system_idObject, system_ID, system_changes"
-      If Not datenordnerBenutzer.actDbInterface.loadRecord(recordNach, def.actTableName, IDVon, felder, "system_ID", dbFeldTyp.text, True) Then Exit Function
+      If Not datenordnerBenutzer.actDbInterface.loadRecord(recordNach, def.actTableName, IDVon, felder, "system_ID", dbFeldTyp.typText, True) Then Exit Function
 
       '2. Wenn keinen gefunden
       If recordNach Is Nothing Then
@@ -202,7 +202,7 @@ Public Module ModulDatenordnerBenutzerEx
         If protokollGeändert(protokollNach) Then
           '---> Record in DB anpassen auf 'protokollNach' (Protokolle wieder zusammensetzen)
           '---> Record dabei entsprechend aller individuellen Protokollzeiten korrigieren
-          maxHistorie = nzInt(datenordnerBenutzer.getGlobalDbOption("System", "MaxHistorie", dbFeldTyp.ganze_zahl, 4, False))
+          maxHistorie = nzInt(datenordnerBenutzer.getGlobalDbOption("System", "MaxHistorie", dbFeldTyp.typGanzeZahl, 4, False))
 
           If Not updateDatensatz(def, recordNach, protokollNach, maxHistorie, vonRecord) Then Exit Function
 
@@ -252,7 +252,7 @@ Public Module ModulDatenordnerBenutzerEx
       def = datenordnerBenutzer.getObjektDefinition(IDObjekt, True)
       If def Is Nothing Then Exit Function
 
-      prefix = nzStr(datenordnerBenutzer.getGlobalDbOption("System", "prefixAutoValues", dbFeldTyp.text, "", False))
+      prefix = nzStr(datenordnerBenutzer.getGlobalDbOption("System", "prefixAutoValues", dbFeldTyp.typText, "", False))
 
       neueNr = getNextFreeAutoValue(datenordnerBenutzer.actDbInterface, IDAutoValue, def.actTableName, gebundenAn, datentypDb, prefix)
 
@@ -309,7 +309,7 @@ Public Module ModulDatenordnerBenutzerEx
       '.--- ClassDbRecord mit Rechten bilden
       defRecht = rechte.getDefRecht(True)
       If defRecht Is Nothing Then
-        recht = New ClassRecht(typRecht.unbestimmt, typRecht.unbestimmt, typRecht.unbestimmt, typRecht.unbestimmt)
+        recht = New ClassRecht(typRecht.unbekannt, typRecht.unbekannt, typRecht.unbekannt, typRecht.unbekannt)
         defRecht = New ClassRechtInclSel("", recht, "")
       End If
 
@@ -336,7 +336,7 @@ Public Module ModulDatenordnerBenutzerEx
                                       ByVal IDObjekt As String, _
                                       ByVal gebundenAn As String, _
                                       ByVal selektion As String, _
-                                      Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.standard) As Double
+                                      Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As Double
     Dim def As ClassObjektDefinition
     Dim summenFeld As String
     Dim eig As ClassObjektEigenschaft = Nothing
@@ -362,7 +362,7 @@ Public Module ModulDatenordnerBenutzerEx
       End If
 
       feld = quoteStart & gebundenAn & quoteEnde
-      If eig IsNot Nothing AndAlso eig.actDatentypDb = dbFeldTyp.text Then
+      If eig IsNot Nothing AndAlso eig.actDatentypDb = dbFeldTyp.typText Then
         summenFeld = sqlDezimalFormat(feld, True)
       Else
         summenFeld = feld
@@ -495,7 +495,7 @@ Public Module ModulDatenordnerBenutzerEx
 
       'neue Datenbank aufmachen
       If fortschritt IsNot Nothing Then fortschritt.update(5, "Datenbank öffnen ...", 0)
-      db = New ClassMSSQLDatenbank(getTimeoutSec(), anmeldung.actServer, newDatenbank, anmeldung.actBenutzer, anmeldung.actKennwort, typAuthentifizierung.integratedSecurity)
+      db = New ClassMSSQLDatenbank(getTimeoutSec(), anmeldung.actServer, newDatenbank, anmeldung.actBenutzer, anmeldung.actKennwort, typAuthentifizierung.windows)
       If Not db.open() Then Exit Function
       If fortschritt IsNot Nothing Then fortschritt.update(6, "Assembly anpassen ...", 0)
       If Not sqlAssemblyAnpassen(db, zielVerzeichnis, zielServerVerzeichnis, "aBSqlServer", assemblyFile & ".dll") Then Exit Function
@@ -581,7 +581,7 @@ Public Module ModulDatenordnerBenutzerEx
                                   ByVal selektion As String, _
                                   Optional ByVal maxRecords As Integer = 0, _
                                   Optional ByVal inclListenSpalten As Boolean = False, _
-                                  Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.standard) As ClassDbRecordList
+                                  Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
     Dim records As New ClassDbRecordList()
     Dim rs As ClassDbRecordList
     Dim def As ClassObjektDefinition
@@ -659,7 +659,7 @@ Public Module ModulDatenordnerBenutzerEx
       End If
 
       sortierung = getFullSortierungServer(def, sortierung)
-      rs = datenordnerBenutzer.openRecordset(def, selektion, sortierung, feldListe, maxRecords, False, delAuswahl, typCheckRecht.egalWelches)
+      rs = datenordnerBenutzer.openRecordset(def, selektion, sortierung, feldListe, maxRecords, False, delAuswahl, typCheckRecht.checkAndFilter)
       If rs Is Nothing Then Exit Function
 
       'Fügt sofern gewünscht die Spaltenbezeichnungen ein
@@ -740,7 +740,7 @@ Public Module ModulDatenordnerBenutzerEx
                                               ByVal sortierung As String, _
                                               Optional ByVal maxRecords As Integer = 0, _
                                               Optional ByVal inclKlartext As Boolean = False, _
-                                              Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.standard, _
+                                              Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive, _
                                               Optional ByVal fortschritt As ClassFortschritt = Nothing) _
                                               As ClassDbRecordList
     Dim def As ClassObjektDefinition
@@ -767,7 +767,7 @@ Public Module ModulDatenordnerBenutzerEx
         selektion = "1=0"
       Else
         'In 'selektion' Selektion einbauen, die DS-Liste auf die ID-Liste einschränkt
-        IDListe = collectionToListeSQL(volltextSuche.actIDs, ",", dbFeldTyp.text)
+        IDListe = collectionToListeSQL(volltextSuche.actIDs, ",", dbFeldTyp.typText)
         selektion = appendBedingung(selektion, "system_ID IN (" & IDListe & ")", "AND")
       End If
 
@@ -805,7 +805,7 @@ Public Module ModulDatenordnerBenutzerEx
       If def Is Nothing OrElse def.actNoUserFilter Then Exit Function
 
       feldliste = "system_ID, system_idObject, system_changes"
-      selektion = datenordnerBenutzer.getObjektSelektionx(def, deleteAuswahl.nurAktuelle, typRechtAktion.oeffnen, typCheckRecht.egalWelches, True)
+      selektion = datenordnerBenutzer.getObjektSelektionx(def, deleteAuswahl.nurAktive, typRechtAktion.öffnen, typCheckRecht.checkAndFilter, True)
       If abDatum IsNot Nothing Then
         Dim sqlAbDatum As String
         sqlAbDatum = "not system_last_change_at is null" _
@@ -857,7 +857,7 @@ Public Module ModulDatenordnerBenutzerEx
     führendeNullErsetzen = True
 
     Try
-      lastInit = datenordnerBenutzer.getGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.datum_zeit, Nothing, False)
+      lastInit = datenordnerBenutzer.getGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.typDatumUhrzeit, Nothing, False)
       If kürzeZahlen Then
         feld = "dbo.aBFunctionTelNrBereinigen(Vertragsnummer,0,0)"
       Else
@@ -867,13 +867,13 @@ Public Module ModulDatenordnerBenutzerEx
         feld = "REPLACE(LTRIM(REPLACE(" & feld & ", '0', ' ')),' ','0')"
       End If
 
-      If lastInit IsNot Nothing Then selektion = "system_last_change_at>" & objToSqlConst(lastInit, dbFeldTyp.datum_zeit, True, "'")
+      If lastInit IsNot Nothing Then selektion = "system_last_change_at>" & objToSqlConst(lastInit, dbFeldTyp.typDatumUhrzeit, True, "'")
       sql = "UPDATE Data_Verträge SET system_last_change_at=system_last_change_at, syncField=" & feld
       If selektion <> "" Then sql = sql & " WHERE " & selektion
       lastInit = Now
       If Not executeSqlDirekt(datenordnerBenutzer, sql) Then Exit Function
 
-      datenordnerBenutzer.setGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.datum_zeit, lastInit)
+      datenordnerBenutzer.setGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.typDatumUhrzeit, lastInit)
 
       initAbgleichFelderEx = True
 
@@ -886,7 +886,7 @@ Public Module ModulDatenordnerBenutzerEx
 
   Private Sub resetLastSyncFieldZeitpunkt(ByVal datenordnerBenutzer As ClassDatenordnerBenutzer)
     Try
-      datenordnerBenutzer.setGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.datum_zeit, Nothing)
+      datenordnerBenutzer.setGlobalDbOption("System", "LastInitSyncFields", dbFeldTyp.typDatumUhrzeit, Nothing)
 
     Catch ex As Exception
       showError(ex, 0, "")
@@ -1106,7 +1106,7 @@ Public Module ModulDatenordnerBenutzerEx
     Try
       If IDAutoValue = "" Then Exit Function
       'AutoValue-Wert einlesen
-      If Not dbInterface.loadRecord(recAutoValue, "auto_values", IDAutoValue, "system_ID,mask,next_number", "system_ID", dbFeldTyp.text, True) Then Exit Function
+      If Not dbInterface.loadRecord(recAutoValue, "auto_values", IDAutoValue, "system_ID,mask,next_number", "system_ID", dbFeldTyp.typText, True) Then Exit Function
       Dim noRecord As Boolean = recAutoValue Is Nothing
       If noRecord Then
         'Fall AutoValue-Wert nicht vorhanden
@@ -1138,7 +1138,7 @@ Public Module ModulDatenordnerBenutzerEx
         getNextFreeAutoValue = vorsatz & getNextFreeAutoValue
 
         'Checken, ob Nummer schon verwendet
-        sql = getFeldSelektion(feld, datentypDb, getNextFreeAutoValue, False, dbFeldTyp.unbekannt, "", "", True)
+        sql = getFeldSelektion(feld, datentypDb, getNextFreeAutoValue, False, dbFeldTyp.typUnbekannt, "", "", True)
         If Not dbInterface.loadRecordSel(recPrüfen, tabelle, sql, "system_ID", False, "") Then
           'Nummer nicht verwendet
           Exit Do
@@ -1154,7 +1154,7 @@ Public Module ModulDatenordnerBenutzerEx
       recAutoValue.setValue("next_number", nextNumber + 1, True)
 
 Ende:
-      dbInterface.update("auto_values", "system_ID", recAutoValue, dbFeldTyp.text, False)
+      dbInterface.update("auto_values", "system_ID", recAutoValue, dbFeldTyp.typText, False)
 
 
     Catch ex As Exception
@@ -1186,7 +1186,7 @@ Ende:
 
       'Option: User-Filterung
       parameter = New ClassParameter("", "")
-      parameter.setPara("Module", "ModulFilter", dbFeldTyp.ganze_zahl, optionUserFilter.ohneGruFilter)
+      parameter.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.noFilter)
 
       newUser.setValue("system_idObject", "43957381", True)
       newUser.setValue("name", benutzerName, True)
@@ -1194,7 +1194,7 @@ Ende:
       newUser.setValue("idparent_user_group", "admins", True)
       newUser.setValue("optionFilter", 1, True)
       newUser.setValue("options", parameter.getParaString, True)
-      If Not dbInterface.update("Users_Groups", "system_ID", newUser, dbFeldTyp.text, False) Then Exit Function
+      If Not dbInterface.update("Users_Groups", "system_ID", newUser, dbFeldTyp.typText, False) Then Exit Function
       doBenutzerEinfügen = IDBenutzer
 
     Catch ex As Exception
@@ -1213,14 +1213,14 @@ Ende:
 
     Try
       'Berechtigung für Administratoren anpassen
-      recht = New ClassRecht(typRecht.unbestimmt, typRecht.[Default], typRecht.[Default], typRecht.[Default])
+      recht = New ClassRecht(typRecht.unbekannt, typRecht.erben, typRecht.erben, typRecht.erben)
       datensatzRecht = New ClassDatensatzRecht("root", recht)
       dataRechtText = datensatzRecht.toText()
 
-      If Not gruppeAnlegen(dbInterface, "standard", "Standard", optionUserFilter.gruBaumFilter, dataRechtText, "", überschreiben) Then Exit Function
-      If Not gruppeAnlegen(dbInterface, "kundenportal", "Kundenportal", optionUserFilter.gruBaumFilter, dataRechtText, "", überschreiben) Then Exit Function
-      If Not gruppeAnlegen(dbInterface, "admins", "Administratoren", optionUserFilter.gruBaumFilter, dataRechtText, "standard", überschreiben) Then Exit Function
-      If Not gruppeAnlegen(dbInterface, "users", "Benutzer", optionUserFilter.gruBaumFilter, dataRechtText, "standard", überschreiben) Then Exit Function
+      If Not gruppeAnlegen(dbInterface, "standard", "Standard", optionUserFilter.groupFilter, dataRechtText, "", überschreiben) Then Exit Function
+      If Not gruppeAnlegen(dbInterface, "kundenportal", "Kundenportal", optionUserFilter.groupFilter, dataRechtText, "", überschreiben) Then Exit Function
+      If Not gruppeAnlegen(dbInterface, "admins", "Administratoren", optionUserFilter.groupFilter, dataRechtText, "standard", überschreiben) Then Exit Function
+      If Not gruppeAnlegen(dbInterface, "users", "Benutzer", optionUserFilter.groupFilter, dataRechtText, "standard", überschreiben) Then Exit Function
       insertStandardGruppen = True
 
     Catch ex As Exception
@@ -1239,7 +1239,7 @@ Ende:
 
     Try
       'Existieren schon Gruppen?
-      If Not dbInterface.loadRecord(userGroup, "Users_Groups", id, "*", "system_ID", dbFeldTyp.text, True) Then Exit Function
+      If Not dbInterface.loadRecord(userGroup, "Users_Groups", id, "*", "system_ID", dbFeldTyp.typText, True) Then Exit Function
       If userGroup Is Nothing Then
         userGroup = createNewDbRecord("system_ID", id)
         userGroup.setValue("system_idObject", "43957380", True)
@@ -1254,7 +1254,7 @@ Ende:
       userGroup.setValue("optionFilter", optionFilter, True)
       userGroup.setValue("systemRights", systemRights, True)
       userGroup.setValue("idparent_user_group", parentGroup, True)
-      gruppeAnlegen = dbInterface.update("Users_Groups", "system_ID", userGroup, dbFeldTyp.text, False)
+      gruppeAnlegen = dbInterface.update("Users_Groups", "system_ID", userGroup, dbFeldTyp.typText, False)
 
     Catch ex As Exception
       showError(ex, 0, "")
@@ -1265,7 +1265,7 @@ Ende:
 
   Public Function loadRecordsKurzinfoEx(ByVal datenordnerBenutzer As ClassDatenordnerBenutzerServer, ByVal IDObjekt As String, ByVal gruppenFeld As String, _
                              ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, _
-                             Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.standard) _
+                             Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) _
                              As ClassDbRecordList
     Dim def As ClassObjektDefinition
     Dim feldListe As String
@@ -1281,7 +1281,7 @@ Ende:
       feldListe = getKurzinfoFeldListe(def, gruppenFeld, True)
 
       'Recordliste holen
-      loadRecordsKurzinfoEx = datenordnerBenutzer.openRecordset(def, selektion, sortierung, feldListe, maxRecords, inclKlartext, delAuswahl, typCheckRecht.read)
+      loadRecordsKurzinfoEx = datenordnerBenutzer.openRecordset(def, selektion, sortierung, feldListe, maxRecords, inclKlartext, delAuswahl, typCheckRecht.checkAndFilter)
 
 
     Catch ex As Exception
@@ -1375,7 +1375,7 @@ Ende:
       'openRecordSet aufrufen mit selektion "ID='IDInstanz'"
       'Einen Datensatz rausnehmen und als ClassDbRecord in Result eintragen
       feldliste = getFeldListe(def, datenordnerBenutzer, False)
-      records = datenordnerBenutzer.openRecordset(def, "system_ID='" & Replace(IDInstanz, "'", "''") & "'", "", feldliste, 0, False, deleteAuswahl.standard, typCheckRecht.read)
+      records = datenordnerBenutzer.openRecordset(def, "system_ID='" & Replace(IDInstanz, "'", "''") & "'", "", feldliste, 0, False, deleteAuswahl.nurAktive, typCheckRecht.noCheckAndNoFilter)
       If records Is Nothing OrElse records.Count = 0 Then Exit Function
       getRecordOhneRechtePrüfungEx = records.getRecord(1)
 
@@ -1453,10 +1453,10 @@ Ende:
     Try
       Select Case typ
         Case typSpezialDb.demoDb
-          db = New ClassOleDbDatenbank(getTimeoutSec(), "D:\aB-Dorbenex Interessenten\aBDemoUsers.mdb", "", "", kennwortAnpassen("{database-password}"), "", oleTyp.olePROVIDER, False, False, "")
+          db = New ClassOleDbDatenbank(getTimeoutSec(), "D:\aB-Dorbenex Interessenten\aBDemoUsers.mdb", "", "", kennwortAnpassen("{database-password}"), "", oleTyp.oleAccess, False, False, "")
 
         Case typSpezialDb.updateLogDb
-          db = New ClassMSSQLDatenbank(getTimeoutSec(), "sqlhost.example\LOGS", sqlLoggingDbName, "sa", kennwortAnpassen("{database-password}"), typAuthentifizierung.integratedSecurity)
+          db = New ClassMSSQLDatenbank(getTimeoutSec(), "sqlhost.example\LOGS", sqlLoggingDbName, "sa", kennwortAnpassen("{database-password}"), typAuthentifizierung.windows)
       End Select
       If db Is Nothing Then Exit Function
 
@@ -1485,7 +1485,7 @@ Ende:
       If db Is Nothing Then Exit Function
 
       'DemoUsers in einer speziellen Datenbank prüfen, Datensatz öffnen
-      If Not db.loadRecord(kontaktRecord, "DemoUsers", demoMailadresse, "*", "ID", dbFeldTyp.text, True) Then Exit Function
+      If Not db.loadRecord(kontaktRecord, "DemoUsers", demoMailadresse, "*", "ID", dbFeldTyp.typText, True) Then Exit Function
       If kontaktRecord Is Nothing Then
         'Falls kein Eintrag vorhanden: neuen Eintrag vorbereiten
         kontaktRecord = New ClassDbRecord(True)
@@ -1506,7 +1506,7 @@ Ende:
           'Update lastLogin
           If setLogin Then
             kontaktRecord.setValue("lastLogin", Now, True)
-            db.update("DemoUsers", "ID", kontaktRecord, dbFeldTyp.text, False)
+            db.update("DemoUsers", "ID", kontaktRecord, dbFeldTyp.typText, False)
           End If
         End If
 
@@ -1556,11 +1556,11 @@ Ende:
     getAuswahllisteDef = Nothing
 
     Try
-      If eigenschaft.actTyp = eigenschaftTyp.unterobjekt Then
-        getAuswahllisteDef = New ClassAuswahllisteDef(eigenschaft.actIDUnterobjekt, eigenschaft.actObjektFeld, eigenschaft.actSelektion, eigenschaft.actDefHauptgruppe, "", eigenschaftTyp.unterobjekt, Nothing)
-      ElseIf eigenschaft.actTyp = eigenschaftTyp.filterEigenschaft Then
+      If eigenschaft.actTyp = eigenschaftTyp.Objekt Then
+        getAuswahllisteDef = New ClassAuswahllisteDef(eigenschaft.actIDUnterobjekt, eigenschaft.actObjektFeld, eigenschaft.actSelektion, eigenschaft.actDefHauptgruppe, "", eigenschaftTyp.Objekt, Nothing)
+      ElseIf eigenschaft.actTyp = eigenschaftTyp.Eigenschaft Then
         filterListe = getFilterEigenschaftenListe(applikation, eigenschaft, "")
-        getAuswahllisteDef = New ClassAuswahllisteDef("104", "", filterListe, eigenschaft.actDefHauptgruppe, "bound_on", eigenschaftTyp.filterEigenschaft, eigenschaft.getUnterObjektDefinition(Nothing))
+        getAuswahllisteDef = New ClassAuswahllisteDef("104", "", filterListe, eigenschaft.actDefHauptgruppe, "bound_on", eigenschaftTyp.Eigenschaft, eigenschaft.getUnterObjektDefinition(Nothing))
       ElseIf eigenschaft.actAuswahlSystemTabelle <> "" Then
         systemListe = New ClassAuswahllisteSystem(eigenschaft.actMasken, eigenschaft.actAuswahlSystemTabelle, eigenschaft.actDatentypUser, eigenschaft.actAuswahlSystemInfoFeld, eigenschaft.actAuswahlSystemCodeFeld, eigenschaft.actAuswahlSystemDistinctSelection, eigenschaft.actAuswahlSystemSortierung, eigenschaft.actSelektion)
         getAuswahllisteDef = New ClassAuswahllisteDef(systemListe)

@@ -58,12 +58,12 @@ Public Module ModulErsetzung
             Do
                 rc = recordstreamer.nextRecord(record)
                 Select Case rc
-                    Case ClassRecordStreamer.ergNext.eof
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
 
                     ' A read error stops the run with False; records already saved stay saved and
                     ' countÄnderungen keeps their number.
-                    Case ClassRecordStreamer.ergNext.fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
 
                     Case Else

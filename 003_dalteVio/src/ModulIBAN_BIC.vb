@@ -191,7 +191,7 @@ Public Module ModulIBAN_BIC
             ' whose ID is that head office. Without a head office the input code is returned.
             If programmDb.dLookupSel("Bank_Codes_Switzerland_WPF", "IDHauptstelle", "bank_code='" & sqlText(blz) & "'", varIDHauptstelle, Nothing, "") Then
                 If nzStr(varIDHauptstelle) = "" Then Exit Function
-                If programmDb.dLookup("Bank_Codes_Switzerland_WPF", "bank_code", nzStr(varIDHauptstelle), varIDHauptstelle, Nothing, "ID", ModulDatentypen.dbFeldTyp.dbLong) Then
+                If programmDb.dLookup("Bank_Codes_Switzerland_WPF", "bank_code", nzStr(varIDHauptstelle), varIDHauptstelle, Nothing, "ID", ModulDatentypen.dbFeldTyp.typLong) Then
                     getBLZHauptstelleSchweiz = nzStr(varIDHauptstelle)
                 End If
             End If
@@ -854,7 +854,7 @@ Public Module ModulIBAN_BIC
                 Case "0005" 'BIC-Code muss angegeben sein.
                     ' The check-digit method is looked up by BIC, so these rules need a BIC. An
                     ' unhandled method returns "".
-                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.dbText) Then Exit Function
+                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.typText) Then Exit Function
                     Dim berechnungsverfahren As String = nzStr(varBerechnungsverfahren)
                     verfahren &= "_" & berechnungsverfahren
 
@@ -867,7 +867,7 @@ Public Module ModulIBAN_BIC
                             getRichtigeKontonummerDE = methode76(blz, kto)
                     End Select
                 Case "0008"
-                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.dbText) Then Exit Function
+                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.typText) Then Exit Function
                     Dim berechnungsverfahren As String = nzStr(varBerechnungsverfahren)
                     verfahren &= "_" & berechnungsverfahren
 
@@ -875,7 +875,7 @@ Public Module ModulIBAN_BIC
                         getRichtigeKontonummerDE = methode60(blz, kto)
                     End If
                 Case "0020"
-                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.dbText) Then Exit Function
+                    If Not programmDb.dLookup(tabelle, "prüfziffer_methode", bic, varBerechnungsverfahren, Nothing, "bic", ModulDatentypen.dbFeldTyp.typText) Then Exit Function
                     Dim berechnungsverfahren As String = nzStr(varBerechnungsverfahren)
                     verfahren &= "_" & berechnungsverfahren
                     ' Reset because the variable now holds the unpadded result for 7-digit

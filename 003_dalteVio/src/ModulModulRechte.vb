@@ -34,21 +34,21 @@ Public Module ModulModulRechte
             fields = "system_ID,IDparent_user_group,options"
 
             'Module-Filter ermitteln
-            If Not dbInterface.loadRecord(record, "Users_Groups", IDBenutzerGruppe, fields, "system_ID", dbFeldTyp.string, False) Then Exit Function
+            If Not dbInterface.loadRecord(record, "Users_Groups", IDBenutzerGruppe, fields, "system_ID", dbFeldTyp.typText, False) Then Exit Function
 
             'Parameter-Object zur Auswertung holen
             para = New ClassParameter(nzStr(record.getValue("options", True)), "")
 
             'Liste und Filter ausgeben
-            modulListe = listeToCollection(nzStr(para.getPara("Module", "ModulListe", dbFeldTyp.string, "")), ",", False, dbFeldTyp.string, True)
-            modulFilter = CType(para.getPara("Module", "ModulFilter", dbFeldTyp.integer, optionUserFilter.notAppointedAdmin), optionUserFilter)
+            modulListe = listeToCollection(nzStr(para.getPara("Module", "ModulListe", dbFeldTyp.typText, "")), ",", False, dbFeldTyp.typText, True)
+            modulFilter = CType(para.getPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.noFilter), optionUserFilter)
 
             'Filter auswerten
             Select Case modulFilter
-                Case optionUserFilter.appointedAdmin
+                Case optionUserFilter.groupFilter
                     'für den Admin sind alle Module sichtbar bzw. zugänglich
                     modulListe = Nothing
-                    modulFilter = optionUserFilter.noAdmin
+                    modulFilter = optionUserFilter.filter
                     parentGroup = nzStr(record.getValue("IDparent_user_group", True))
                     If parentGroup = "" Then Exit Function
                     If getModulRechte(dbInterface, parentGroup, modulFilter, modulListe) = False Then Exit Function
@@ -76,7 +76,7 @@ Public Module ModulModulRechte
                                     ByVal benutzer As ClassBenutzer,
                                     ByVal IDModul As Integer) As Boolean
         Dim modulListe As Collection = Nothing
-        Dim modulFilter As optionUserFilter = optionUserFilter.notAppointedAdmin
+        Dim modulFilter As optionUserFilter = optionUserFilter.noFilter
         Dim rec As ClassDbRecord = Nothing
         doGetModulRecht = False
 
@@ -90,10 +90,10 @@ Public Module ModulModulRechte
             'Filter auswerten
             Select Case modulFilter
 
-                Case optionUserFilter.notAppointedAdmin
+                Case optionUserFilter.noFilter
                     doGetModulRecht = True
 
-                Case optionUserFilter.appointedAdmin, optionUserFilter.noAdmin
+                Case optionUserFilter.groupFilter, optionUserFilter.filter
                     doGetModulRecht = Not modulListe.Contains(CStr(IDModul))
 
             End Select

@@ -14,7 +14,7 @@ Public Module ModulProtokoll
         Dim erg As Integer = 4
         Try
             ' Die max. Anzahl Protokoll-Ebenen, die zu einem Datensatz ermittelt werden
-            erg = nzInt(applikation.getGlobalDbOption("system", "MaxHistorie", ModulDatentypen.dbFeldTyp.Ganzzahl, 4, False))
+            erg = nzInt(applikation.getGlobalDbOption("system", "MaxHistorie", ModulDatentypen.dbFeldTyp.typGanzeZahl, 4, False))
 
         Catch ex As Exception
             ModulMeldung.showError(ex)
@@ -105,9 +105,9 @@ Public Module ModulProtokoll
 
                 If feldProtokoll Is Nothing Then
                     ' es gab vorher keinen Wert, also Änderung wenn aktuell gesetzt!
-                    If objEigenschaft.actDatentypDb = ModulDatentypen.dbFeldTyp.Bool Then
+                    If objEigenschaft.actDatentypDb = ModulDatentypen.dbFeldTyp.typJaNein Then
                         ' bei boolschen Zahlen, leere werden als false verstanden
-                        ModulDatentypen.konvertData(value, ModulDatentypen.dbFeldTyp.Bool, value)
+                        ModulDatentypen.konvertData(value, ModulDatentypen.dbFeldTyp.typJaNein, value)
                         ' Booleans with no history count as changed only when True, so empty or
                         ' False creates no first entry.
                         hatChange = CBool(value)

@@ -449,7 +449,7 @@ Public Module ModulProvision
             max = 0
             ident = 0
             ' formelSelektion only narrows the candidates; the ranking below picks among them.
-            rs = applikation.loadRecords(def, "*", formelSelektion, "", 0, True, deleteAuswahl.ohneGelöschte, Nothing, Nothing)
+            rs = applikation.loadRecords(def, "*", formelSelektion, "", 0, True, deleteAuswahl.nurAktive, Nothing, Nothing)
             If rs Is Nothing Then Exit Function
             If rs.Count = 0 Then
                 findFormel = typFormelSuche.KeineFormelnHinterlegt
@@ -610,7 +610,7 @@ Public Module ModulProvision
             ' place when no mapping row exists or its IDMitarbeiterProv is empty.
             If maAgenturSelbstFallsLeer Then getWieMAAgentur = IDMAAgentur Else getWieMAAgentur = ""
             defProv = applikation.getObjektDefinition(ModulProvision.IDObjektMitarbeiterZuordnungen, True)
-            If applikation.dlookupSel(defProv, "IDMitarbeiterProv", "IDMitarbeiter='" & Replace(IDMAAgentur, "'", "''") & "'", IDMitarbeiterProv, error2, "", deleteAuswahl.ohneGelöschte) Then
+            If applikation.dlookupSel(defProv, "IDMitarbeiterProv", "IDMitarbeiter='" & Replace(IDMAAgentur, "'", "''") & "'", IDMitarbeiterProv, error2, "", deleteAuswahl.nurAktive) Then
                 If ModulDatentypenSystem.nzStr(IDMitarbeiterProv) = "" Then Exit Function
                 getWieMAAgentur = ModulDatentypenSystem.nzStr(IDMitarbeiterProv)
             End If

@@ -9,24 +9,24 @@ Public Module ModulSelektion
             Dim gruppe As String
             para = New ClassParameter("", "")
             gruppe = "General"
-            para.setPara(gruppe, "kennung", dbFeldTyp.String, ClassAbfrage.abfrageKennung)
-            para.setPara(gruppe, "version", dbFeldTyp.Zahl, bedingungenVersion)
-            para.setPara(gruppe, "typ", dbFeldTyp.Zahl, abfrage.actTyp)      '### damit alte Versionen die Abfrage nicht öffnen können
-            para.setPara(gruppe, "sortierung", dbFeldTyp.String, abfrage.actSortierung)
-            para.setPara(gruppe, "userSortierung", dbFeldTyp.String, abfrage.actUserSortierung)
-            para.setPara(gruppe, "gruppe", dbFeldTyp.String, abfrage.actGruppe)
-            para.setPara(gruppe, "IDObjekt", dbFeldTyp.String, abfrage.actIDObjekt)
-            para.setPara(gruppe, "kennwort", dbFeldTyp.String, abfrage.actKennwort)
-            para.setPara(gruppe, "StatistikFeld", dbFeldTyp.String, abfrage.actStatistikFeld)
-            para.setPara(gruppe, "SummenFeld", dbFeldTyp.String, abfrage.actSummenFeld)
-            para.setPara(gruppe, "StatistikSortierung", dbFeldTyp.Zahl, abfrage.actStatistikSortierung)
-            para.setPara(gruppe, "StatistikSortierungAbsteigend", dbFeldTyp.Boolean, abfrage.actStatistikSortierungAbsteigend)
-            para.setPara(gruppe, "keinAutoStart", dbFeldTyp.Boolean, abfrage.actKeinAutoStart)
-            para.setPara(gruppe, "autoUpdate", dbFeldTyp.Boolean, abfrage.actAutoUpdate)
-            para.setPara(gruppe, "leereListenEinblenden", dbFeldTyp.Boolean, abfrage.actLeereListenEinblenden)
-            para.setPara(gruppe, "benutzerListe", dbFeldTyp.String, collectionToListe(abfrage.actBenutzerListe, ";", dbFeldTyp.String))
-            para.setPara(gruppe, "Bemerkungen", dbFeldTyp.Memo, abfrage.actBemerkungen)
-            para.setPara(gruppe, "DeleteAuswahl", dbFeldTyp.Zahl, abfrage.actSelektion.actDelAuswahl)
+            para.setPara(gruppe, "kennung", dbFeldTyp.typText, ClassAbfrage.abfrageKennung)
+            para.setPara(gruppe, "version", dbFeldTyp.typGanzeZahl, bedingungenVersion)
+            para.setPara(gruppe, "typ", dbFeldTyp.typGanzeZahl, abfrage.actTyp)      '### damit alte Versionen die Abfrage nicht öffnen können
+            para.setPara(gruppe, "sortierung", dbFeldTyp.typText, abfrage.actSortierung)
+            para.setPara(gruppe, "userSortierung", dbFeldTyp.typText, abfrage.actUserSortierung)
+            para.setPara(gruppe, "gruppe", dbFeldTyp.typText, abfrage.actGruppe)
+            para.setPara(gruppe, "IDObjekt", dbFeldTyp.typText, abfrage.actIDObjekt)
+            para.setPara(gruppe, "kennwort", dbFeldTyp.typText, abfrage.actKennwort)
+            para.setPara(gruppe, "StatistikFeld", dbFeldTyp.typText, abfrage.actStatistikFeld)
+            para.setPara(gruppe, "SummenFeld", dbFeldTyp.typText, abfrage.actSummenFeld)
+            para.setPara(gruppe, "StatistikSortierung", dbFeldTyp.typGanzeZahl, abfrage.actStatistikSortierung)
+            para.setPara(gruppe, "StatistikSortierungAbsteigend", dbFeldTyp.typJaNein, abfrage.actStatistikSortierungAbsteigend)
+            para.setPara(gruppe, "keinAutoStart", dbFeldTyp.typJaNein, abfrage.actKeinAutoStart)
+            para.setPara(gruppe, "autoUpdate", dbFeldTyp.typJaNein, abfrage.actAutoUpdate)
+            para.setPara(gruppe, "leereListenEinblenden", dbFeldTyp.typJaNein, abfrage.actLeereListenEinblenden)
+            para.setPara(gruppe, "benutzerListe", dbFeldTyp.typText, collectionToListe(abfrage.actBenutzerListe, ";", dbFeldTyp.typText))
+            para.setPara(gruppe, "Bemerkungen", dbFeldTyp.typMemo, abfrage.actBemerkungen)
+            para.setPara(gruppe, "DeleteAuswahl", dbFeldTyp.typGanzeZahl, abfrage.actSelektion.actDelAuswahl)
             abfrage.actSelektion.actBedingungen.bedingungenToText(para, gruppe, abfrage.actTyp = ClassAbfrage.abfrageTyp.Ersetzung)
             erg = True
         Catch ex As Exception
@@ -46,15 +46,15 @@ Public Module ModulSelektion
 
             Dim para As New ClassParameter(paraStr, "")
             gruppe = "General"
-            If nzStr(para.getPara(gruppe, "kennung", dbFeldTyp.String, "")) <> ClassAbfrage.abfrageKennung Then
+            If nzStr(para.getPara(gruppe, "kennung", dbFeldTyp.typText, "")) <> ClassAbfrage.abfrageKennung Then
                 aBMsgBox("Bei '{Info1}' handelt es sich um keine Abfrage", datei, "", "", False, System.Windows.MessageBoxImage.None, False)
                 Exit Function
             End If
-            If nzInt(para.getPara(gruppe, "version", dbFeldTyp.Zahl, 14)) > 15 Then
+            If nzInt(para.getPara(gruppe, "version", dbFeldTyp.typGanzeZahl, 14)) > 15 Then
                 If versionMeldung Then aBMsgBox("Die Abfrage '{Info1}' wurde mit einer neueren Version erstellt und kann daher nicht geöffnet werden.", datei, "", "", False, System.Windows.MessageBoxImage.None, False)
                 Exit Function
             End If
-            kennwort = nzStr(para.getPara(gruppe, "kennwort", dbFeldTyp.String, ""))
+            kennwort = nzStr(para.getPara(gruppe, "kennwort", dbFeldTyp.typText, ""))
             If kennwort <> "" Then
                 eingabeKennwort = InputBox("Kennwort", datei)
                 If eingabeKennwort = "" Then Exit Function
@@ -63,25 +63,25 @@ Public Module ModulSelektion
                     Exit Function
                 End If
             End If
-            objektID = nzStr(para.getPara(gruppe, "IDObjekt", dbFeldTyp.String, ""))
-            typ = para.getPara(gruppe, "typ", dbFeldTyp.Zahl, ClassAbfrage.abfrageTyp.Selektion)
-            abfrage = New ClassAbfrage(objektID, "", "", "", typ, "", ModulObjTypConst.deleteAuswahl.auchGelöschteAnzeigen, "")
+            objektID = nzStr(para.getPara(gruppe, "IDObjekt", dbFeldTyp.typText, ""))
+            typ = para.getPara(gruppe, "typ", dbFeldTyp.typGanzeZahl, ClassAbfrage.abfrageTyp.Selektion)
+            abfrage = New ClassAbfrage(objektID, "", "", "", typ, "", ModulObjTypConst.deleteAuswahl.alle, "")
             abfrage.actDatei = datei
-            abfrage.actSortierung = nzStr(para.getPara(gruppe, "sortierung", dbFeldTyp.String, ""))
-            abfrage.actUserSortierung = nzStr(para.getPara(gruppe, "userSortierung", dbFeldTyp.String, ""))
-            abfrage.actGruppe = nzStr(para.getPara(gruppe, "gruppe", dbFeldTyp.String, ""))
+            abfrage.actSortierung = nzStr(para.getPara(gruppe, "sortierung", dbFeldTyp.typText, ""))
+            abfrage.actUserSortierung = nzStr(para.getPara(gruppe, "userSortierung", dbFeldTyp.typText, ""))
+            abfrage.actGruppe = nzStr(para.getPara(gruppe, "gruppe", dbFeldTyp.typText, ""))
             abfrage.actKennwort = kennwort
-            abfrage.actStatistikFeld = nzStr(para.getPara(gruppe, "StatistikFeld", dbFeldTyp.String, ""))
-            abfrage.actSummenFeld = nzStr(para.getPara(gruppe, "SummenFeld", dbFeldTyp.String, ""))
-            abfrage.actStatistikSortierung = para.getPara(gruppe, "StatistikSortierung", dbFeldTyp.Zahl, ClassAbfrage.typStatistikSortierung.Statistikfeld)
-            abfrage.actStatistikSortierungAbsteigend = para.getPara(gruppe, "StatistikSortierungAbsteigend", dbFeldTyp.Boolean, False)
-            abfrage.actKeinAutoStart = para.getPara(gruppe, "keinAutoStart", dbFeldTyp.Boolean, False)
-            abfrage.actAutoUpdate = para.getPara(gruppe, "autoUpdate", dbFeldTyp.Boolean, False)
-            abfrage.actLeereListenEinblenden = para.getPara(gruppe, "leereListenEinblenden", dbFeldTyp.Boolean, False)
-            abfrage.actBemerkungen = nzStr(para.getPara(gruppe, "Bemerkungen", dbFeldTyp.Memo, ""))
-            abfrage.actBenutzerListe = listeToCollection(nzStr(para.getPara(gruppe, "benutzerListe", dbFeldTyp.String, "")), ";", False, dbFeldTyp.String, True)
+            abfrage.actStatistikFeld = nzStr(para.getPara(gruppe, "StatistikFeld", dbFeldTyp.typText, ""))
+            abfrage.actSummenFeld = nzStr(para.getPara(gruppe, "SummenFeld", dbFeldTyp.typText, ""))
+            abfrage.actStatistikSortierung = para.getPara(gruppe, "StatistikSortierung", dbFeldTyp.typGanzeZahl, ClassAbfrage.typStatistikSortierung.Statistikfeld)
+            abfrage.actStatistikSortierungAbsteigend = para.getPara(gruppe, "StatistikSortierungAbsteigend", dbFeldTyp.typJaNein, False)
+            abfrage.actKeinAutoStart = para.getPara(gruppe, "keinAutoStart", dbFeldTyp.typJaNein, False)
+            abfrage.actAutoUpdate = para.getPara(gruppe, "autoUpdate", dbFeldTyp.typJaNein, False)
+            abfrage.actLeereListenEinblenden = para.getPara(gruppe, "leereListenEinblenden", dbFeldTyp.typJaNein, False)
+            abfrage.actBemerkungen = nzStr(para.getPara(gruppe, "Bemerkungen", dbFeldTyp.typMemo, ""))
+            abfrage.actBenutzerListe = listeToCollection(nzStr(para.getPara(gruppe, "benutzerListe", dbFeldTyp.typText, "")), ";", False, dbFeldTyp.typText, True)
             abfrage.actSelektion.actGrundSelektion = "" 'zurzeit nicht verwendet
-            abfrage.actSelektion.actDelAuswahl = para.getPara(gruppe, "DeleteAuswahl", dbFeldTyp.Zahl, ModulObjTypConst.deleteAuswahl.auchGelöschteAnzeigen)
+            abfrage.actSelektion.actDelAuswahl = para.getPara(gruppe, "DeleteAuswahl", dbFeldTyp.typGanzeZahl, ModulObjTypConst.deleteAuswahl.alle)
             Dim objektDef As ClassObjektDefinition = datenordnerZugriff.actMasken.getObjektDefinition(objektID, True, "")
             If objektDef Is Nothing Then Exit Function
             If abfrage.actSelektion.actBedingungen.textToBedingungen(objektDef, para, gruppe, abfrage.actTyp = ClassAbfrage.abfrageTyp.Ersetzung) = False Then Exit Function

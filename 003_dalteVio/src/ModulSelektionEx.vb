@@ -23,7 +23,7 @@ Public Module ModulSelektionEx
     End Function
 
     Public Function loadRecordsKurzinfo(ByVal applikation As ClassApplikation, ByVal def As elteTra.ClassObjektDefinition, ByVal gruppenFeld As String, ByVal selektion As String, Optional ByVal sortierung As String = "" _
-    , Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = True, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.keineGelöschtenDatensätze) As ClassObjektRecordset
+    , Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = True, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.nurAktive) As ClassObjektRecordset
         Dim recordList As elteTra.ClassDbRecordList
         Dim recordset As ClassObjektRecordset = Nothing
 
@@ -188,7 +188,7 @@ Public Module ModulSelektionEx
         Try
             If art = 0 Then Return selektion
             ' 1. Fall formel ausdruck ersetzen:
-            If eigenschaft.actDatentypUser <> elteTra.ModulDatentypen.dbFeldTyp.boolean Then
+            If eigenschaft.actDatentypUser <> elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                 Select Case art
                     Case ClassBedingung.selektionsArt.leer
                         selektion = feld & " is null"
@@ -208,7 +208,7 @@ Public Module ModulSelektionEx
                 If Not selektion = "" Then Return selektion
             End If
             ' 2. Fall Leer-character abprüfen
-            If eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.boolean Then
+            If eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                 If nichtTextAlsTextSpeichern(eigenschaft) Then ' wenn 0 oder 1 als text gespeichert wird:
                     selektion = "(" & feld & " IN ('', '0', 'nein', 'false') OR " & feld & " is null)"
                     ' auswertung:
@@ -239,9 +239,9 @@ Public Module ModulSelektionEx
                         Case ClassBedingung.selektionsArt.ja
                             selektion = "not " & selektion
                         Case ClassBedingung.selektionsArt.gleich
-                            selektion = feld & "=" & elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.boolean, isSql, quot)
+                            selektion = feld & "=" & elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.typJaNein, isSql, quot)
                         Case ClassBedingung.selektionsArt.ungleich
-                            selektion = feld & "<>" & elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.boolean, isSql, quot)
+                            selektion = feld & "<>" & elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.typJaNein, isSql, quot)
                     End Select
                 End If
                 Return selektion
@@ -250,7 +250,7 @@ Public Module ModulSelektionEx
                     feld = elteTra.ModulSql.typeKonvertCommand(feld, eigenschaft.actDatentypUser, eigenschaft.actDatentypDb, isSql)
                     vergleichstyp = eigenschaft.actDatentypUser
                 Else
-                    If eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.longDatum And eigenschaft.actDatentypDb = elteTra.ModulDatentypen.dbFeldTyp.longText Then
+                    If eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typDatum And eigenschaft.actDatentypDb = elteTra.ModulDatentypen.dbFeldTyp.typText Then
                         vergleichstyp = eigenschaft.actDatentypUser
                     Else
                         vergleichstyp = eigenschaft.actDatentypDb
@@ -264,7 +264,7 @@ Public Module ModulSelektionEx
                     vergleichsConst = ""
                 ElseIf art = ClassBedingung.selektionsArt.formel Then
                     selektionsListe = Nothing
-                    vergleichsWert = elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.string, isSql, quot)
+                    vergleichsWert = elteTra.ModulSql.objToSqlConst(von, elteTra.ModulDatentypen.dbFeldTyp.typText, isSql, quot)
                     vergleichsConst = elteTra.ModulDatentypenSystem.nzStr(von)
                 Else
                     selektionsListe = Nothing
@@ -297,13 +297,13 @@ Public Module ModulSelektionEx
                         vergleichsConstBis = elteTra.ModulSql.objToSqlConst(bis, vergleichstyp, isSql, quot)
                         selektion = feld & " between " & vergleichsWert & " and " & vergleichsConstBis
                     Case ClassBedingung.selektionsArt.prefix
-                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.string, True, "'")
+                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.typText, True, "'")
                     Case ClassBedingung.selektionsArt.suffix
-                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst, elteTra.ModulDatentypen.dbFeldTyp.string, True, "'")
+                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst, elteTra.ModulDatentypen.dbFeldTyp.typText, True, "'")
                     Case ClassBedingung.selektionsArt.teilausdruck
-                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.string, True, "'")
+                        selektion = feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.typText, True, "'")
                     Case ClassBedingung.selektionsArt.keinTeilausdruck
-                        selektion = "not " & feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.string, True, "'") & " OR " & feld & " is null"
+                        selektion = "not " & feld & " like " & elteTra.ModulSql.objToSqlConst(pzProzent & vergleichsConst & pzProzent, elteTra.ModulDatentypen.dbFeldTyp.typText, True, "'") & " OR " & feld & " is null"
                     Case ClassBedingung.selektionsArt.inListe
                         selDaten = listeToSqlIn(selektionsListe, vergleichstyp, isSql, quot)
                         If selDaten = "" Then
@@ -408,7 +408,7 @@ Public Module ModulSelektionEx
         Dim man As Boolean = False
 
         Try
-            man = eigenschaft.actDatentypDb = elteTra.ModulDatentypen.dbFeldTyp.string And Not eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.string
+            man = eigenschaft.actDatentypDb = elteTra.ModulDatentypen.dbFeldTyp.typText And Not eigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typText
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         End Try

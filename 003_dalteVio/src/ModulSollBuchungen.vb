@@ -75,10 +75,10 @@ Public Module ModulSollBuchungen
 
                 Select Case streamVertrag.nextRecord(zeileVertrag)
 
-                    Case ClassRecordStreamer.ergNext.error
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
 
-                    Case ClassRecordStreamer.ergNext.eof
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit While
 
                     Case Else
@@ -220,7 +220,7 @@ deleteBP:
 
             ' Reversal entries are deleted before being regenerated below, so a rerun does not
             ' duplicate them.
-            selZusatz = "ReferenzStatus=" & ModulProvision.typReferenzStatus.Storno
+            selZusatz = "ReferenzStatus=" & ModulProvision.typReferenzStatus.stornobuchung
             If deleteAgenturSollBuchungen(provisionsabrechnung.actApplikation, vertrag, selZusatz) = False Then
                 Exit Function
             End If
@@ -236,7 +236,7 @@ deleteBP:
                     Dim buchung As ClassObjektRecord
 
                     definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
-                    selZusatzB = "IDVertrag='" & vertrag.actID & "' AND bisZeitraum>" & ModulSql.sqlDateKonst(vertragsAblauf) & " AND (ReferenzStatus IS NULL OR NOT ReferenzStatus IN (" & ModulProvision.typReferenzStatus.Storno & "," & ModulProvision.typReferenzStatus.SR & "))"
+                    selZusatzB = "IDVertrag='" & vertrag.actID & "' AND bisZeitraum>" & ModulSql.sqlDateKonst(vertragsAblauf) & " AND (ReferenzStatus IS NULL OR NOT ReferenzStatus IN (" & ModulProvision.typReferenzStatus.stornobuchung & "," & ModulProvision.typReferenzStatus.stornoreserve & "))"
                     buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "*", selZusatzB)
                     If buchungen Is Nothing Then Exit Function
 
@@ -328,7 +328,7 @@ insertBuchungenEnd:
                             ' The base AP entry whose period covers the increase date and that was
                             ' booked with a lower or missing Beitragsstand becomes the reference
                             ' of the increase entry. If none is found, the reference stays empty.
-                            selZusatz = "IDVertrag='" & vertrag.actID & "' AND art=" & ModulProvision.typProvisionsArt.AP & " AND IDReferenzBuchung is null AND vonZeitraum<=" & ModulSql.sqlDateKonst(vertrag.actErhöhungsdatum.Value) & " AND bisZeitraum>" & ModulSql.sqlDateKonst(vertrag.actErhöhungsdatum.Value) & " AND (Beitragsstand IS NULL OR Beitragsstand<" & ModulSql.objToSqlConst(vertrag.getBeitragsStand(), ModulDatentypen.dbFeldTyp.currency) & ")"
+                            selZusatz = "IDVertrag='" & vertrag.actID & "' AND art=" & ModulProvision.typProvisionsArt.AP & " AND IDReferenzBuchung is null AND vonZeitraum<=" & ModulSql.sqlDateKonst(vertrag.actErhöhungsdatum.Value) & " AND bisZeitraum>" & ModulSql.sqlDateKonst(vertrag.actErhöhungsdatum.Value) & " AND (Beitragsstand IS NULL OR Beitragsstand<" & ModulSql.objToSqlConst(vertrag.getBeitragsStand(), ModulDatentypen.dbFeldTyp.typWährung) & ")"
                             If provisionsabrechnung.actApplikation.loadRecordSel(erhBuchung, definBuchung, "system_ID", selZusatz) = False Then Exit Function
                             If Not erhBuchung Is Nothing Then
                                 IDReferenzBuchung = erhBuchung.actIDInstanz
@@ -401,7 +401,7 @@ insertBuchungenEnd:
 
             ' When provAblauf is Nothing, the date comparison yields no value. In that case only
             ' the payment-mode test can end the function here.
-            If (vertrag.actZWDefault <= ModulProvision.typZahlungsweise.Nachschüssig And Not vertrag.actZWDefault = ModulProvision.typZahlungsweise.Einmalbetrag) Or von >= provAblauf Then
+            If (vertrag.actZWDefault <= ModulProvision.typZahlungsweise.wieVertragBP And Not vertrag.actZWDefault = ModulProvision.typZahlungsweise.Einmalbetrag) Or von >= provAblauf Then
                 insertBP = ModulProvision.typAgenturProvErg.typOk : Exit Function
             End If
 
@@ -474,7 +474,7 @@ insertBuchungenEnd:
                     ' Increase entries are added against every unreferenced BP entry that ends
                     ' after erhBis and was booked with a lower or missing Beitragsstand. Each one
                     ' references that base entry.
-                    selZusatz = "IDVertrag='" & vertrag.actID & "' AND art=" & ModulProvision.typProvisionsArt.BP & " AND IDReferenzBuchung is null AND bisZeitraum>" & ModulSql.sqlDateKonst(erhBis.Value) & " AND (Beitragsstand IS NULL OR Beitragsstand<" & ModulSql.objToSqlConst(vertrag.getBeitragsStand(), ModulDatentypen.dbFeldTyp.currency) & ")"
+                    selZusatz = "IDVertrag='" & vertrag.actID & "' AND art=" & ModulProvision.typProvisionsArt.BP & " AND IDReferenzBuchung is null AND bisZeitraum>" & ModulSql.sqlDateKonst(erhBis.Value) & " AND (Beitragsstand IS NULL OR Beitragsstand<" & ModulSql.objToSqlConst(vertrag.getBeitragsStand(), ModulDatentypen.dbFeldTyp.typWährung) & ")"
                     buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "bisZeitraum", selZusatz, "VonZeitraum", 0, True)
                     If buchungen Is Nothing Then Exit Function
                     For Each buchung In buchungen
@@ -857,7 +857,7 @@ insertBuchungenEnd:
                         hauptBerechnungSR = New ClassBerechnung(hauptBerechnung)
                         hauptBerechnungSR.calcProzente(agenturFormel.actStornoreserve, "Stornoreserve")
                         hauptBerechnungSR.runden()
-                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), , buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.SR, , aufteilung, vorgang, "1022844939")
+                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), , buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornoreserve, , aufteilung, vorgang, "1022844939")
                         If BPBuchung Is Nothing Then Exit Function
                     End If
                 Case Else
@@ -965,7 +965,7 @@ insertBuchungenEnd:
                 If provisionsArt = ModulProvision.typProvisionsArt.AP Then
                     'ggfs. vorhandene SR-Buchung zur Reso mit einzurechnen
                     definSR = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
-                    selZusatz = "IDReferenzbuchung='" & agenturBuchung.actIDInstanz & "' AND referenzStatus=" & ModulProvision.typReferenzStatus.SR
+                    selZusatz = "IDReferenzbuchung='" & agenturBuchung.actIDInstanz & "' AND referenzStatus=" & ModulProvision.typReferenzStatus.stornoreserve
                     If provisionsabrechnung.actApplikation.loadRecordSel(vorBuchung, definSR, "*", selZusatz) = False Then Exit Function
                     If Not vorBuchung Is Nothing Then
                         provisionsBerechnung.add(getAgenturBetrag(vorBuchung), "SR-Betrag addieren")
@@ -991,7 +991,7 @@ insertBuchungenEnd:
                 provisionsBerechnung.mulDiv(stornoTage, buchungsTage, "Storno-Anteil")
                 provisionsBerechnung.runden()
 
-                stornoBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, von, bisBuchung, provisionsArt, provisionsBerechnung.getBetrag(), Nothing, "", provisionsBerechnung.getInfo(), True, "", agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.Storno, , stornoAufteilung, vorgang)
+                stornoBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, von, bisBuchung, provisionsArt, provisionsBerechnung.getBetrag(), Nothing, "", provisionsBerechnung.getInfo(), True, "", agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornobuchung, , stornoAufteilung, vorgang)
                 If stornoBuchung Is Nothing Then Exit Function
 
                 ' Open intermediary entries of account '1016554700' that reference this entry are
@@ -1244,7 +1244,7 @@ insertBuchungenEnd:
         Try
             ' For a payment mode at or below Nachschüssig there is no period end, and Nothing is
             ' returned. Callers turn this into a "Bis-Zeitraum" problem.
-            If zw <= ModulProvision.typZahlungsweise.Nachschüssig Then Exit Function
+            If zw <= ModulProvision.typZahlungsweise.wieVertragBP Then Exit Function
 
             zwMonate = ModulProvision.getZWMonate(zw)
             fälligMonat = ModulProvision.getFälligMonat(hauptfälligkeit)

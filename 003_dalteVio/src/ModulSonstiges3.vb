@@ -13,31 +13,31 @@ Imports elteTra
 Public Module ModulSonstiges3
 
     Function getObjektTyp(typ As System.Type) As dbFeldTyp
-        Dim feldTyp As dbFeldTyp = DBFeldTyp.none
+        Dim feldTyp As dbFeldTyp = DBFeldTyp.typUnbekannt
 
         Try
 
             Select Case typ.ToString
 
                 Case "System.Boolean"
-                    feldTyp = dbFeldTyp.boolean
+                    feldTyp = dbFeldTyp.typJaNein
 
                 Case "System.Char", "System.String"
-                    feldTyp = dbFeldTyp.string
+                    feldTyp = dbFeldTyp.typText
 
                 Case "System.DateTime", "System.TimeSpan"
-                    feldTyp = dbFeldTyp.datetime
+                    feldTyp = dbFeldTyp.typDatumUhrzeit
 
                 Case "System.Byte", "System.Int16", "System.Int32",
                  "System.Int64", "System.SByte", "System.UInt16",
                  "System.UInt32", "System.UInt64"
-                    feldTyp = dbFeldTyp.integer
+                    feldTyp = dbFeldTyp.typGanzeZahl
 
                 Case "System.Decimal", "System.Double", "System.Single"
-                    feldTyp = dbFeldTyp.double
+                    feldTyp = dbFeldTyp.typDezimalzahl
 
                 Case Else
-                    feldTyp = dbFeldTyp.string
+                    feldTyp = dbFeldTyp.typText
 
             End Select
 

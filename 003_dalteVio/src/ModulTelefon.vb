@@ -92,7 +92,7 @@ Public Module ModulTelefon
         Try
 
             'erst in den optionen schauen, zuletzt wo gemacht
-            kundenVorwahl = nzStr(ModulSystem.actOptionsAllgemein.getOption("TAPI", "CountryCode", dbFeldTyp.text, ""))
+            kundenVorwahl = nzStr(ModulSystem.actOptionsAllgemein.getOption("TAPI", "CountryCode", dbFeldTyp.typText, ""))
 
             If kundenVorwahl = "" Then
                 kundenVorwahl = landesVorwahlBestimmenSystem()

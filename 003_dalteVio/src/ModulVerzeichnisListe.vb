@@ -33,7 +33,7 @@ Public Module ModulVerzeichnisListe
     Public Sub doLoadVerzeichnisliste(ByVal liste As Collection, ByVal abschnitt As String, ByVal flagRemote As Boolean)
 
         Try
-            Dim anzahl As Integer = nzInt(actOptionsAllgemein.getOption(abschnitt, "Count", dbFeldTyp.int, 0))
+            Dim anzahl As Integer = nzInt(actOptionsAllgemein.getOption(abschnitt, "Count", dbFeldTyp.typGanzeZahl, 0))
 
             Dim optionen As New ClassApplOptions(actOptionsAllgemein)
 
@@ -73,7 +73,7 @@ Public Module ModulVerzeichnisListe
 
             Next
 
-            actOptionsAllgemein.setOption(abschnitt, "Count", dbFeldTyp.int, liste.Count)
+            actOptionsAllgemein.setOption(abschnitt, "Count", dbFeldTyp.typGanzeZahl, liste.Count)
 
 
         Catch ex As Exception
@@ -138,9 +138,9 @@ Public Module ModulVerzeichnisListe
     Public Sub setLastDatenordner(datenordner As ClassDatenOrdnerPfad)
 
         Try
-            actOptionsAllgemein.setOption("System", "LastDataPath", dbFeldTyp.varchar, datenordner.actPfad)
+            actOptionsAllgemein.setOption("System", "LastDataPath", dbFeldTyp.typText, datenordner.actPfad)
 
-            actOptionsAllgemein.setOption("System", "LastDataPathTyp", dbFeldTyp.int, datenordner.actTyp)
+            actOptionsAllgemein.setOption("System", "LastDataPathTyp", dbFeldTyp.typGanzeZahl, datenordner.actTyp)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -161,11 +161,11 @@ Public Module ModulVerzeichnisListe
                 If verzeichnisListe Is Nothing Then Exit Function
             End If
 
-            Dim pfad As String = nzStr(actOptionsAllgemein.getOption("System", "LastDataPath", dbFeldTyp.varchar, ""))
-            Dim typ As typDatenordnerpfad = CInt(actOptionsAllgemein.getOption("System", "LastDataPathTyp", dbFeldTyp.int, typDatenordnerpfad.lokal))
+            Dim pfad As String = nzStr(actOptionsAllgemein.getOption("System", "LastDataPath", dbFeldTyp.typText, ""))
+            Dim typ As typDatenordnerpfad = CInt(actOptionsAllgemein.getOption("System", "LastDataPathTyp", dbFeldTyp.typGanzeZahl, typDatenordnerpfad.datenpfadLokal))
 
             Dim liste As Collection
-            If typ = typDatenordnerpfad.remote_WCF Or typ = typDatenordnerpfad.demo Then
+            If typ = typDatenordnerpfad.vollversionRemote Or typ = typDatenordnerpfad.demoRemote Then
                 liste = verzeichnisListe.actListeRemote
             Else
                 liste = verzeichnisListe.actListeDirekt
@@ -215,9 +215,9 @@ Public Module ModulVerzeichnisListe
             Dim typ As typDatenordnerpfad
             If sTyp = "" Then
                 If serverAdress <> "" Then
-                    typ = typDatenordnerpfad.remote_WCF
+                    typ = typDatenordnerpfad.vollversionRemote
                 Else
-                    typ = typDatenordnerpfad.direkt
+                    typ = typDatenordnerpfad.datenpfadLokal
                 End If
             Else
                 typ = CInt(sTyp)
@@ -226,11 +226,11 @@ Public Module ModulVerzeichnisListe
             Dim datenordnerInfo = getOption(getCmdLine(), "datenordnerInfo")
 
             Select Case typ
-                Case typDatenordnerpfad.lokal, typDatenordnerpfad.direkt
+                Case typDatenordnerpfad.datenpfadLokal, typDatenordnerpfad.datenpfadLokal
 
                     Return New ClassDatenOrdnerPfad(pfad)
 
-                Case typDatenordnerpfad.remote_WCF
+                Case typDatenordnerpfad.vollversionRemote
 
                     Dim serverPort = CIntX(getOption(getCmdLine(), "serverPort"))
                     Dim httpPort = getOption(getCmdLine(), "serverPortHttp") = "1"
@@ -243,7 +243,7 @@ Public Module ModulVerzeichnisListe
                     Return New ClassDatenOrdnerPfad(pfad, serverAdress, serverPort, httpPort, modulpasswort, serverBenutzer, serverPasswort, serverDomain, datenordnerInfo)
 
 
-                Case typDatenordnerpfad.demo
+                Case typDatenordnerpfad.demoRemote
 
                     Dim demoMail = getOption(getCmdLine(), "DemoMail")
                     'demo ordner

@@ -95,8 +95,8 @@ Public Module ModulWindow
                 ' Zoom 0 applies the configured zoom factor.
                 setZoom(CType(frm.Content, FrameworkElement), 0)
                 Dim x, y As Integer
-                x = CInt(actOptionsAllgemein.getOption(key, "x", dbFeldTyp.feldNumerisch))
-                y = CInt(actOptionsAllgemein.getOption(key, "y", dbFeldTyp.feldNumerisch))
+                x = CInt(actOptionsAllgemein.getOption(key, "x", dbFeldTyp.typGanzeZahl))
+                y = CInt(actOptionsAllgemein.getOption(key, "y", dbFeldTyp.typGanzeZahl))
                 ' Both values 0 means no position was saved, so the window is centered instead.
                 If x = 0 And y = 0 Then
                     If frm.Parent Is Nothing Then
@@ -113,8 +113,8 @@ Public Module ModulWindow
 
                 If setSize Then
                     Dim dx, dy As Double
-                    dx = nzDbl(actOptionsAllgemein.getOption(key, "dx", dbFeldTyp.feldLogik, dxDefault))
-                    dy = nzDbl(actOptionsAllgemein.getOption(key, "dy", dbFeldTyp.feldLogik))
+                    dx = nzDbl(actOptionsAllgemein.getOption(key, "dx", dbFeldTyp.typDezimalzahl, dxDefault))
+                    dy = nzDbl(actOptionsAllgemein.getOption(key, "dy", dbFeldTyp.typDezimalzahl))
                     ' Maximizing waits for SourceInitialized, that is until the window handle
                     ' exists. A window saved as minimized comes back in normal state.
                     If dx = -1 Then
@@ -151,12 +151,12 @@ Public Module ModulWindow
 
                     ' For a minimized window the previously stored position is kept rather than
                     ' overwritten.
-                    If dx <> -2 Then actOptionsAllgemein.setOption(key, "x", dbFeldTyp.feldNumerisch, x)
-                    If dy <> -2 Then actOptionsAllgemein.setOption(key, "y", dbFeldTyp.feldNumerisch, y)
+                    If dx <> -2 Then actOptionsAllgemein.setOption(key, "x", dbFeldTyp.typGanzeZahl, x)
+                    If dy <> -2 Then actOptionsAllgemein.setOption(key, "y", dbFeldTyp.typGanzeZahl, y)
 
                     If setSize Then
-                        actOptionsAllgemein.setOption(key, "dx", dbFeldTyp.feldLogik, dx)
-                        actOptionsAllgemein.setOption(key, "dy", dbFeldTyp.feldLogik, dy)
+                        actOptionsAllgemein.setOption(key, "dx", dbFeldTyp.typDezimalzahl, dx)
+                        actOptionsAllgemein.setOption(key, "dy", dbFeldTyp.typDezimalzahl, dy)
                     End If
                 End If
             End If
@@ -194,7 +194,7 @@ Public Module ModulWindow
     Public Function getZoomFaktor() As Double
         Dim ret As Double = 100
         Try
-            ret = nzInt(actOptionsAllgemein.getOption("System", "ZoomFactorFx", dbFeldTyp.feldNumerisch, 100))
+            ret = nzInt(actOptionsAllgemein.getOption("System", "ZoomFactorFx", dbFeldTyp.typGanzeZahl, 100))
         Catch ex As Exception
             showError(ex)
         End Try

@@ -212,7 +212,7 @@ Public Module ModulZertifikat
         Try
             'openssl.exe muss im Path und die openssl.cfg muss unter C:\OpenSSL-Win64 oder C:\OpenSSL-Win32 hinterlegt sein.
             'kann unter OpenSSL-Win32/63 heruntergeladen werden.
-            openSslPfad = nzStr(actOptionsAllgemein.getOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.String, ""))
+            openSslPfad = nzStr(actOptionsAllgemein.getOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.typText, ""))
 
             If existDatei(openSslPfad) = False Then
                 openSslPfad = openSslPfadErraten()
@@ -234,7 +234,7 @@ Public Module ModulZertifikat
             End If
 
             'Pfad merken
-            actOptionsAllgemein.setOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.String, openSslPfad)
+            actOptionsAllgemein.setOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.typText, openSslPfad)
 
             'Shell execute
             'für shell execute muss die OenSSLCfg gesetzt werden...(die openssl.config ist bei der Win64 Version leer, um den path hinzuzufügen!)...

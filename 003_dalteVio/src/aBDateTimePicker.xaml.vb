@@ -18,7 +18,7 @@ Public Class aBDateTimePicker
 
 
 
-    Private actSelectedDate As DateTime? = Nothing, actAnzeigeFormat As String = ModulDatentypen.getAnzeigeFormat(ModulDatentypen.dbFeldTyp.dtpDatumZeit),
+    Private actSelectedDate As DateTime? = Nothing, actAnzeigeFormat As String = ModulDatentypen.getAnzeigeFormat(ModulDatentypen.dbFeldTyp.typDatumUhrzeit),
                                                         actGültigkeitsMeldung As String = "Das angegebene Datum liegt außerhalb des erlaubten Bereichs!"
 
     Private actSetFocusOnLayoutUpdated As Boolean = False

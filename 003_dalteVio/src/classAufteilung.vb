@@ -41,27 +41,27 @@ Public Class ClassProvisionsabrechnung
 
             ' Each option falls back to its default when unset. An exception stops loading, and
             ' the remaining fields keep their declared defaults.
-            Me.actSRDirektbuchen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "book_sr_immediately", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
-            Me.actSRNieAuszahlen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "discount_sr", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
-            Me.actSRBuchenOhneHaftungszeit = CBool(Me.actApplikation.getGlobalDbOption(module_id, "srBuchenOhneHaftungszeit", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
-            Me.actIgnoreVermittlerOhneDef = CBool(Me.actApplikation.getGlobalDbOption(module_id, "ignoreEmployeeWithoutDef", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
-            Me.actAlleVermittlerAnzeigen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "alleVermittlerAnzeigen", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
-            Me.actImmerAgenturHinweis = CBool(Me.actApplikation.getGlobalDbOption(module_id, "immerAgenturHinweis", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
+            Me.actSRDirektbuchen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "book_sr_immediately", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
+            Me.actSRNieAuszahlen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "discount_sr", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
+            Me.actSRBuchenOhneHaftungszeit = CBool(Me.actApplikation.getGlobalDbOption(module_id, "srBuchenOhneHaftungszeit", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
+            Me.actIgnoreVermittlerOhneDef = CBool(Me.actApplikation.getGlobalDbOption(module_id, "ignoreEmployeeWithoutDef", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
+            Me.actAlleVermittlerAnzeigen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "alleVermittlerAnzeigen", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
+            Me.actImmerAgenturHinweis = CBool(Me.actApplikation.getGlobalDbOption(module_id, "immerAgenturHinweis", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
 
-            Me.actArchivVerträgeBerechnen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "archivVerträgeBerechnen", ModulDatentypen.dbFeldTyp.dbBoolean, False, False))
+            Me.actArchivVerträgeBerechnen = CBool(Me.actApplikation.getGlobalDbOption(module_id, "archivVerträgeBerechnen", ModulDatentypen.dbFeldTyp.typJaNein, False, False))
             ' The default for auto-refresh is off when the data folder is remote.
-            Me.actFilterForderungslisteAutomatischAktualisieren = CBool(Me.actApplikation.getGlobalDbOption(module_id, "filterForderungenAutoAktualisieren", ModulDatentypen.dbFeldTyp.dbBoolean, Not Me.actApplikation.actDatenordnerPfad.isRemote, False))
-            Me.actAufteilungVonFeld = ModulDatentypenSystem.nzStr(Me.actApplikation.getGlobalDbOption(module_id, "aufteilungVonFeld", ModulDatentypen.dbFeldTyp.dbString, "", False))
-            Me.actBuchungsdatenSpeichern = CBool(Me.actApplikation.getGlobalDbOption(module_id, "buchungsdatenSpeichern", ModulDatentypen.dbFeldTyp.dbBoolean, True, False))
+            Me.actFilterForderungslisteAutomatischAktualisieren = CBool(Me.actApplikation.getGlobalDbOption(module_id, "filterForderungenAutoAktualisieren", ModulDatentypen.dbFeldTyp.typJaNein, Not Me.actApplikation.actDatenordnerPfad.isRemote, False))
+            Me.actAufteilungVonFeld = ModulDatentypenSystem.nzStr(Me.actApplikation.getGlobalDbOption(module_id, "aufteilungVonFeld", ModulDatentypen.dbFeldTyp.typText, "", False))
+            Me.actBuchungsdatenSpeichern = CBool(Me.actApplikation.getGlobalDbOption(module_id, "buchungsdatenSpeichern", ModulDatentypen.dbFeldTyp.typJaNein, True, False))
 
-            Me.actAbweichungsTyp = CType(Me.actApplikation.getGlobalDbOption(module_id, "typImportAbweichung", ModulDatentypen.dbFeldTyp.dbGanzzahl, 0, False), ModulProvision.abweichungsTyp)
-            Me.actAbweichung = ModulDatentypenSystem.nzDbl(Me.actApplikation.getGlobalDbOption(module_id, "importAbweichung", ModulDatentypen.dbFeldTyp.dbZahl, 0, False))
+            Me.actAbweichungsTyp = CType(Me.actApplikation.getGlobalDbOption(module_id, "typImportAbweichung", ModulDatentypen.dbFeldTyp.typGanzeZahl, 0, False), ModulProvision.abweichungsTyp)
+            Me.actAbweichung = ModulDatentypenSystem.nzDbl(Me.actApplikation.getGlobalDbOption(module_id, "importAbweichung", ModulDatentypen.dbFeldTyp.typDezimalzahl, 0, False))
 
             ' The default period runs from the first of the current month to the first of the next
             ' month, whatever day it is today.
             frischerBeginn = New Date(Today.Year, Today.Month, 1)
-            Me.actVonDatum = CDate(Me.actApplikation.getGlobalUserOption(module_id, "open_from_maturity", ModulDatentypen.dbFeldTyp.dbDate, frischerBeginn, False))
-            Me.actBisDatum = CDate(Me.actApplikation.getGlobalUserOption(module_id, "open_to_maturity", ModulDatentypen.dbFeldTyp.dbDate, frischerBeginn.AddMonths(1), False))
+            Me.actVonDatum = CDate(Me.actApplikation.getGlobalUserOption(module_id, "open_from_maturity", ModulDatentypen.dbFeldTyp.typDatum, frischerBeginn, False))
+            Me.actBisDatum = CDate(Me.actApplikation.getGlobalUserOption(module_id, "open_to_maturity", ModulDatentypen.dbFeldTyp.typDatum, frischerBeginn.AddMonths(1), False))
 
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
@@ -78,24 +78,24 @@ Public Class ClassProvisionsabrechnung
         saveProvEinstellungen = False
         module_id = "Provision"
         Try
-            Me.actApplikation.setGlobalDbOption(module_id, "book_sr_immediately", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actSRDirektbuchen)
-            Me.actApplikation.setGlobalDbOption(module_id, "discount_sr", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actSRNieAuszahlen)
-            Me.actApplikation.setGlobalDbOption(module_id, "srBuchenOhneHaftungszeit", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actSRBuchenOhneHaftungszeit)
-            Me.actApplikation.setGlobalDbOption(module_id, "ignoreEmployeeWithoutDef", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actIgnoreVermittlerOhneDef)
-            Me.actApplikation.setGlobalDbOption(module_id, "alleVermittlerAnzeigen", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actAlleVermittlerAnzeigen)
-            Me.actApplikation.setGlobalDbOption(module_id, "immerAgenturHinweis", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actImmerAgenturHinweis)
+            Me.actApplikation.setGlobalDbOption(module_id, "book_sr_immediately", ModulDatentypen.dbFeldTyp.typJaNein, Me.actSRDirektbuchen)
+            Me.actApplikation.setGlobalDbOption(module_id, "discount_sr", ModulDatentypen.dbFeldTyp.typJaNein, Me.actSRNieAuszahlen)
+            Me.actApplikation.setGlobalDbOption(module_id, "srBuchenOhneHaftungszeit", ModulDatentypen.dbFeldTyp.typJaNein, Me.actSRBuchenOhneHaftungszeit)
+            Me.actApplikation.setGlobalDbOption(module_id, "ignoreEmployeeWithoutDef", ModulDatentypen.dbFeldTyp.typJaNein, Me.actIgnoreVermittlerOhneDef)
+            Me.actApplikation.setGlobalDbOption(module_id, "alleVermittlerAnzeigen", ModulDatentypen.dbFeldTyp.typJaNein, Me.actAlleVermittlerAnzeigen)
+            Me.actApplikation.setGlobalDbOption(module_id, "immerAgenturHinweis", ModulDatentypen.dbFeldTyp.typJaNein, Me.actImmerAgenturHinweis)
 
-            Me.actApplikation.setGlobalDbOption(module_id, "archivVerträgeBerechnen", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actArchivVerträgeBerechnen)
-            Me.actApplikation.setGlobalDbOption(module_id, "filterForderungenAutoAktualisieren", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actFilterForderungslisteAutomatischAktualisieren)
-            Me.actApplikation.setGlobalDbOption(module_id, "aufteilungVonFeld", ModulDatentypen.dbFeldTyp.dbString, Me.actAufteilungVonFeld)
-            Me.actApplikation.setGlobalDbOption(module_id, "buchungsdatenSpeichern", ModulDatentypen.dbFeldTyp.dbBoolean, Me.actBuchungsdatenSpeichern)
+            Me.actApplikation.setGlobalDbOption(module_id, "archivVerträgeBerechnen", ModulDatentypen.dbFeldTyp.typJaNein, Me.actArchivVerträgeBerechnen)
+            Me.actApplikation.setGlobalDbOption(module_id, "filterForderungenAutoAktualisieren", ModulDatentypen.dbFeldTyp.typJaNein, Me.actFilterForderungslisteAutomatischAktualisieren)
+            Me.actApplikation.setGlobalDbOption(module_id, "aufteilungVonFeld", ModulDatentypen.dbFeldTyp.typText, Me.actAufteilungVonFeld)
+            Me.actApplikation.setGlobalDbOption(module_id, "buchungsdatenSpeichern", ModulDatentypen.dbFeldTyp.typJaNein, Me.actBuchungsdatenSpeichern)
 
             ' The enum is stored as an integer, matching the dbGanzzahl read in the constructor.
-            Me.actApplikation.setGlobalDbOption(module_id, "typImportAbweichung", ModulDatentypen.dbFeldTyp.dbGanzzahl, CInt(Me.actAbweichungsTyp))
-            Me.actApplikation.setGlobalDbOption(module_id, "importAbweichung", ModulDatentypen.dbFeldTyp.dbZahl, Me.actAbweichung)
+            Me.actApplikation.setGlobalDbOption(module_id, "typImportAbweichung", ModulDatentypen.dbFeldTyp.typGanzeZahl, CInt(Me.actAbweichungsTyp))
+            Me.actApplikation.setGlobalDbOption(module_id, "importAbweichung", ModulDatentypen.dbFeldTyp.typDezimalzahl, Me.actAbweichung)
 
-            Me.actApplikation.setGlobalUserOption(module_id, "open_from_maturity", ModulDatentypen.dbFeldTyp.dbDate, Me.actVonDatum)
-            Me.actApplikation.setGlobalUserOption(module_id, "open_to_maturity", ModulDatentypen.dbFeldTyp.dbDate, Me.actBisDatum)
+            Me.actApplikation.setGlobalUserOption(module_id, "open_from_maturity", ModulDatentypen.dbFeldTyp.typDatum, Me.actVonDatum)
+            Me.actApplikation.setGlobalUserOption(module_id, "open_to_maturity", ModulDatentypen.dbFeldTyp.typDatum, Me.actBisDatum)
             saveProvEinstellungen = True
 
         Catch ex As Exception
@@ -207,7 +207,7 @@ Public Class ClassVermittlerStruktur
             ' only on that new row.
             If Me.actZeile Is Nothing Then
                 definition = Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation.getObjektDefinition("6acd2cec-5cd5-4b28-8176-63b9009896bc", True)
-                Me.actZeile = ModulObjektRecordset.newObjektRecord(Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation, definition, "", ModulObjTypConst.deleteAuswahl.dbSaveLoescheNeu, "*", True, True)
+                Me.actZeile = ModulObjektRecordset.newObjektRecord(Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation, definition, "", ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
                 If Me.actZeile Is Nothing Then Exit Function
                 Call Me.actZeile.setValue("system_IDUserGroupOwner", Me.actVermittlerAufteilung.actVertrag.actIDOwner, True)
             End If
@@ -510,7 +510,7 @@ ende:
                 newFormel = ModulString.textErsetzen(newFormel, "[Agenturprovision]", provisionsBasis, CompareMethod.Text)
                 ' The current due date is inserted as a quoted SQL date constant. The main broker
                 ' passes actVonZeitraum here.
-                newFormel = ModulString.textErsetzen(newFormel, "[AktuelleFälligkeit]", ModulSql.objToSqlConst(aktuelleFälligkeit, ModulDatentypen.dbFeldTyp.dbDate, False, "'"), CompareMethod.Text)
+                newFormel = ModulString.textErsetzen(newFormel, "[AktuelleFälligkeit]", ModulSql.objToSqlConst(aktuelleFälligkeit, ModulDatentypen.dbFeldTyp.typDatum, False, "'"), CompareMethod.Text)
 
                 If Not ModulProvision.provPlatzhalterErsetzen(vertrag, newFormel, problem) Then
                     If problem = "" Then
@@ -624,7 +624,7 @@ ende:
 
             ' Stored rows are selected by contract, commission type and period.
             selektion = ModulAufteilung.getAufteilungSelektion(Me.actVertrag.actID, Me.actArt, Me.actVonZeitraum)
-            liste = Me.actVertrag.actRecord.actApplikation.loadRecords(definitionAufteilung, "*", selektion, "", 0, False, ModulObjTypConst.deleteAuswahl.dbSaveLoescheNeu, Nothing, Nothing)
+            liste = Me.actVertrag.actRecord.actApplikation.loadRecords(definitionAufteilung, "*", selektion, "", 0, False, ModulObjTypConst.deleteAuswahl.nurAktive, Nothing, Nothing)
             If liste Is Nothing Then
                 Exit Function
             End If

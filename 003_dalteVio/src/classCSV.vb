@@ -70,7 +70,7 @@ Public Class ClassCSVReader
             Dim spaltenÜberschriften() As String = csvTextDatei.ReadFields()
             For Each wert In spaltenÜberschriften
 
-                addSpalte(Trim(wert), dbFeldTyp.dbText)
+                addSpalte(Trim(wert), dbFeldTyp.typText)
 
             Next
 

@@ -171,7 +171,7 @@ Public Class ClassFormel
                     berechnung = New ClassBerechnung(bezugWert, "Feste Provision", infoBezugWert)
                 Case typFormel.formel
                     Dim formel As String = textErsetzen(actFormel, "[AktuelleFälligkeit]", _
-                                                        objToSqlConst(aktuelleFälligkeit, dbFeldTyp._date), _
+                                                        objToSqlConst(aktuelleFälligkeit, dbFeldTyp.typDatum), _
                                                         CompareMethod.Text)
                     ' Runs after the date is inserted and before placeholders are replaced, so
                     ' these words are rejected even inside placeholder names.
