@@ -107,7 +107,7 @@ Public Class ClassAuswahllisteDef
                         selektion = ""
                     Else
                         Dim ersetzer As New ClassPlatzhalterErsetzen(bezugZeileDaten.actApplikation, Nothing)
-                        If ersetzer.platzhalterErsetzenFormel(selektion, bezugZeileDaten) = False Then
+                        If ersetzer.platzhalterErsetzenFormel(selektion, bezugZeileDaten, Nothing) = False Then
                             ' A failed substitution returns Nothing, so the caller gets no list at
                             ' all rather than an unfiltered one.
                             Exit Function

@@ -1085,7 +1085,7 @@ Public Class ClassApplikationClient
       fob.actNachLokal = InstallPfad & "\" & dateiName
       Dim copyInfo As RemoteCopyFile = actServerInterface.startDownloadAusProgrammOrdner(fob)
       If copyInfo Is Nothing Then Exit Try
-      If saveRemoteFileInfo(copyInfo) = False Then Exit Try
+      If saveRemoteFileInfo(copyInfo, Nothing) = False Then Exit Try
       ' The file counts as copied only after saveRemoteFileInfo has succeeded.
       Return True
     Catch ex As Exception
@@ -1167,6 +1167,58 @@ Public Class ClassApplikationClient
     Loop
   End Sub
 
+  Public Overrides Function loadRecords(ByVal IDObjekt As String, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassDbRecordList
+    Dim result As ClassDbRecordList = Nothing
+    Do
+      Try
+        result = actServerInterface.loadRecords(actIDSitzung, IDObjekt, felder, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)
+        Exit Do
+      Catch ex As Exception
+        If Not reOpen(ex.Message) Then
+          Exit Do
+        End If
+      End Try
+    Loop
+    Return result
+  End Function
+  ''' <summary>
+  ''' The search terms go to the server as one ";"-separated list.
+  ''' </summary>
+  Public Overrides Function loadRecordsVolltextSuche(ByVal IDObjekt As String, ByVal suchWerte As Collection, ByVal felder As String, ByVal selektion As String, ByVal sortierung As String, Optional ByVal maxRecords As Integer = 0, Optional ByVal inclKlartext As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive, Optional ByVal fortschritt As ClassFortschritt = Nothing) As ClassDbRecordList
+    Dim result As ClassDbRecordList = Nothing
+    setFortschritt(fortschritt)
+    Try
+      Do
+        Try
+          result = actServerInterface.loadRecordsVolltextSuche(actIDSitzung, collectionToListe(suchWerte, ";"), IDObjekt, felder, selektion, sortierung, maxRecords, inclKlartext, delAuswahl)
+          Exit Do
+        Catch ex As Exception
+          If Not reOpen(ex.Message) Then
+            Exit Do
+          End If
+        End Try
+      Loop
+    Finally
+      setFortschritt(Nothing)
+    End Try
+    Return result
+  End Function
+  ''' <summary>
+  ''' Clears the local mask cache and the server's.
+  ''' </summary>
+  Public Overrides Sub resetDesigner()
+    actDatenordnerZugriff().actMasken.reset()
+    Do
+      Try
+        actServerInterface.resetDesigner(actIDSitzung)
+        Exit Do
+      Catch ex As Exception
+        If Not reOpen(ex.Message) Then
+          Exit Do
+        End If
+      End Try
+    Loop
+  End Sub
 #End Region
 
 End Class

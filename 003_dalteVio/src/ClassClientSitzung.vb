@@ -157,6 +157,46 @@ Public Class ClassClientSitzung
         Loop
     End Function
 
+    Public Function getDbOption(ByVal key As String, ByVal typ As ModulDatentypen.dbFeldTyp, ByVal standard As Object) As Object
+        getDbOption = standard
+        Do
+            Try
+                getDbOption = actServerInterface.getDbOption(actIDSitzung, key, CInt(typ), standard)
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
+    Public Function setDbOption(ByVal key As String, ByVal typ As ModulDatentypen.dbFeldTyp, ByVal daten As Object) As Boolean
+        setDbOption = False
+        Do
+            Try
+                setDbOption = actServerInterface.setDbOption(actIDSitzung, key, CInt(typ), daten)
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' The server sends the field rights as records; col gets them as ClassEigenschaftRecht keyed
+    ''' by field. False when the server returns no list.
+    ''' </summary>
+    Public Function getEigenschaftenRechte(ByVal IDBenutzerGruppe As String, ByVal IDObjekt As String, ByRef col As Collection) As Boolean
+        getEigenschaftenRechte = False
+        Do
+            Try
+                Dim liste As ClassDbRecordList = actServerInterface.getEigenschaftenRechte(actIDSitzung, IDBenutzerGruppe, IDObjekt)
+                If liste Is Nothing Then Exit Do
+                col = eigenschaftRechteRecordsToListe(liste)
+                getEigenschaftenRechte = True
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
     Public Function delDbOption(ByVal key As String) As Boolean
         delDbOption = False
         Do

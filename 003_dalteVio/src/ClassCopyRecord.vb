@@ -104,7 +104,7 @@ Public Class ClassCopyRecord
 
             With applikation.actDatenordnerZugriffServer
                 selektion = ModulSql.appendBedingung(selektion, applikation.getObjektSelektionx(def, ModulObjTypConst.deleteAuswahl.nurAktive))
-                recordList = .actDbInterface.loadRecords(def.actTableName, selektion)
+                recordList = .actDbInterface.loadRecords(def.actTableName, selektion, "*")
 
                 If recordList Is Nothing Then Exit Function
 

@@ -121,7 +121,7 @@ Public Class ClassExportTabelle
                     wert = textErsetzen(wert, Chr(34), Chr(34) & Chr(34), CompareMethod.Text)       ' *** Chr(34) und Chr$(34) sind gleich
                     If actMitHochkomma Then
                         ' With quotes the cell becomes "ab""c".
-                        wert = Chr(34) & wert & Chr$(34)
+                        wert = Chr(34) & wert & Chr(34)
                     End If
                     ' The separator goes before every cell but the first, so a row reads a;b;c
                     ' with no trailing separator.

@@ -166,8 +166,8 @@ Public Class ClassVolltextsuche
                         ' record's system_idObject. Later progress texts and later calls use the
                         ' definition of the last record read. A record whose definition cannot be
                         ' resolved is not searched.
-                        defName = getIDTeil(objektID, 2)
-                        actDef = ord.getObjektDefinitionX(defName, True)
+                        defName = objektID
+                        actDef = ord.getObjektDefinition(defName, True)
 
                         If Not ReferenceEquals(actDef, Nothing) Then
                             Dim eigenschaftenDef As Collection = actDef.actEigenschaften.getDefaultEigenschaften()

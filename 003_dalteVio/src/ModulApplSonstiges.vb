@@ -104,7 +104,7 @@ Public Module ModulApplSonstiges
 
                 funcAnswer = New ClassApplikationServer(New elteTra.ClassDatenordnerBenutzerServer(datenordnerServer,
                                                                                           lizenz.actReadOnly,
-                                                                                          spezialOption), lizenz)
+                                                                                          spezialOption, False, Nothing), lizenz)
             End If
 
             ' When keineAPLizenzNotwendig is True, the login check is skipped.

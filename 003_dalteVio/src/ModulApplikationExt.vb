@@ -7,6 +7,9 @@ Public Module ModulApplikationExt
 
     Public Const demoSQLServer = "demo-sql.example\ONLINEDEMO"
     Public Const demoSQLKennwort = "{demo-sql-password}"
+    ' documents table and its file-name column
+    Public Const dbTableName_Dokument As String = "Data_Dokumente"
+    Public Const dbFieldNameArc_DocInfo As String = "dateninfo"
 
 
     ''' <summary>
@@ -317,7 +320,7 @@ Public Module ModulApplikationExt
                         Exit Function
                     End If
                 Else
-                    If applikation.datenVorhanden(actObjektDef) Then
+                    If applikation.datenVorhanden(actObjektDef, "") Then
                         If Not applikation.getRechtLöschen(actObjektDef) Then
                             ' Answering Yes still attempts the deletion; if it fails the function
                             ' returns False.
@@ -537,8 +540,8 @@ Public Module ModulApplikationExt
 
             If verzeichnisCopy("D:\brimeVex\Daten_Master\*.*", datenordner, False, False, True, Nothing, dateien, False, False, Nothing, "") = False Then Exit Function
 
-            If sqlDateienKopieren(datenordner & "\" & "aBDatabaseInit.mdf", datenordner & "\" & "aBDatabase.mdf") = False Then Exit Function
-            If sqlDateienKopieren(datenordner & "\" & "aBDatabaseInit.ldf", datenordner & "\" & "aBDatabase.ldf") = False Then Exit Function
+            If sqlDateienKopieren(datenordner & "\" & "aBDatabaseInit.mdf", datenordner & "\" & "aBDatabase.mdf", False) = False Then Exit Function
+            If sqlDateienKopieren(datenordner & "\" & "aBDatabaseInit.ldf", datenordner & "\" & "aBDatabase.ldf", False) = False Then Exit Function
 
 
             ' Option Compare Text makes this search case-insensitive. The text after "Daten_"
@@ -596,13 +599,13 @@ Public Module ModulApplikationExt
             Dim tempOrdner As String
             Dim demoOrdner As String = ""
             tempOrdner = getTempOrdnerSystem()
-            demoDatenLaden(Nothing, "https://downloads.example/setup-dateien_fx", tempOrdner, actDoppelDb.actDatenordner.datenordnerID, Nothing, demoOrdner)
+            demoDatenLaden(Nothing, "https://downloads.example/setup-dateien_fx", tempOrdner, IDApplikation, Nothing, demoOrdner)
 
-            If exportImportDaten(actDoppelDb, demoOrdner, False, "Demo-Daten importieren", actDoppelDef.actApplListe) = False Then Exit Function
+            If exportImportDaten(actDoppelDb, demoOrdner, False, "Demo-Daten importieren", actDoppelDef.actApplListe, Nothing) = False Then Exit Function
 
             ' Stored in the new folder's local settings so getBackupPfad later finds this folder
             ' instead of the default.
-            getLokaleEinstellungen(actDoppelDb.actDatenordner.actPfad).setOption("Backup", "BackupPath", dbFeldTyp.typText, backupOrdner, False, True)
+            getLokaleEinstellungen(datenordner).setOption("Backup", "BackupPath", dbFeldTyp.typText, backupOrdner)
 
 
             createNewDemoDatenordner = True

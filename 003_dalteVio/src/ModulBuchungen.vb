@@ -1183,7 +1183,7 @@ Public Module ModulBuchungen
             agenturBuchungen = applikation.loadRecords(
                                         "c6603b4d-ee91-48fd-9c04-700c8a2b4151",
                                         "system_ID",
-                                        selAgenturBuchung)
+                                        selAgenturBuchung, "")
 
             '2) IDs der Agentur-Buchungen sammeln
             For Each agenturBuchung In agenturBuchungen

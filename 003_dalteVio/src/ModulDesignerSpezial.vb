@@ -54,7 +54,7 @@ Public Module ModulDesignerSpezial
             ' substrings, so any listed field name that contains gebundenAn counts as a hit.
             Dim field As String = "PATINDEX('%" + Replace(gebundenAn, "'", "''") + "%', not_userdefineable_fields)"
             ' If the lookup fails, result stays False, meaning "not user-definable".
-            If db.dLookupSel("Objects", field, where, wert) = False Then Exit Try
+            If db.dLookupSel("Objects", field, where, wert, Nothing) = False Then Exit Try
             result = nzInt(wert) = 0 'eigenschaft in not_userdefineable_fields nicht gefunden
         Catch ex As Exception
             showError(ex)

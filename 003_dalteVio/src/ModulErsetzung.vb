@@ -37,13 +37,13 @@ Public Module ModulErsetzung
 
             ' *** Prüfen, ob Bearbeitungsrecht besteht
             If Not applikation.getRechtÄndern(def) Then
-                ModulMeldung.pelnoRix("Sie besitzen kein Änderungrecht für '{Info1}'", def.actBezeichnung, "", "", False, MessageBoxImage.None, False)
+                ModulMeldung.aBMsgBox("Sie besitzen kein Änderungrecht für '{Info1}'", def.actBezeichnung, "", "", False, MessageBoxImage.None, False)
                 Exit Function
             End If
 
             ' With no conditions nothing could change; the user is told and the result is False.
             If ersetzungsBedingungen.actBedingungen.Count = 0 Then
-                ModulMeldung.pelnoRix("Keine Ersetzungen vorhanden", "", "", "", False, MessageBoxImage.None, False)
+                ModulMeldung.aBMsgBox("Keine Ersetzungen vorhanden", "", "", "", False, MessageBoxImage.None, False)
                 Exit Function
             End If
 
@@ -118,7 +118,7 @@ Public Module ModulErsetzung
                 ' conditions of this record are not saved, and the whole run stops.
                 feld = zeile.actDefinition.findEigenschaft(bedingung.actGebundenAn, True)
                 If feld Is Nothing Then
-                    ModulMeldung.pelnoRix("Ungültige Ersetzungsfeld '{Info1}'", bedingung.actGebundenAn, "", "", False, MessageBoxImage.None, False)
+                    ModulMeldung.aBMsgBox("Ungültige Ersetzungsfeld '{Info1}'", bedingung.actGebundenAn, "", "", False, MessageBoxImage.None, False)
                     Exit Function
                 End If
 
@@ -157,7 +157,7 @@ Public Module ModulErsetzung
                 If Not zeile.update(protokollInfo, True, False, False, False) Then
                     ' On a failed save the user chooses: Yes goes on with the next record without
                     ' counting this one, No ends the run.
-                    If ModulMeldung.pelnoRixX("Fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
+                    If ModulMeldung.aBMsgBoxX("Fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
                         Exit Function
                     End If
                 Else

@@ -42,7 +42,7 @@ Public Module ModulPlatzhalter
             If (rec Is Nothing) Then
                 ' A successful load that still returns no record counts as an evaluation error.
                 ' The formula is shown in the message.
-                pelnoRix("Fehler bei der Auswertung der Formel '{Info1}'", formel, "", "", False, System.Windows.MessageBoxImage.None, False)
+                aBMsgBox("Fehler bei der Auswertung der Formel '{Info1}'", formel, "", "", False, System.Windows.MessageBoxImage.None, False)
                 Exit Function
             End If
             ' The name must match the "AS Ergebnis" alias that was appended to the formula in the

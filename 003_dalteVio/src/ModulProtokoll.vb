@@ -277,7 +277,7 @@ Public Module ModulProtokoll
         Try
             ' Table names are compared without regard to case.
             If protokollDatensatz.actTabelle <> insertProtokoll.actTabelle Then
-                aBMsgBoxX("Die Protokoll-Einträge können nicht zusammengefügt werden, da sie sich auf unterschiedliche Tabellen beziehen!")
+                aBMsgBox("Die Protokoll-Einträge können nicht zusammengefügt werden, da sie sich auf unterschiedliche Tabellen beziehen!")
                 Exit Sub
             End If
 

@@ -128,6 +128,7 @@ Public Module ModulProvision
     End Enum
 
     Public Enum typZeitraum
+        nichts = 0
         Jahr = 1
         Monat = 2
         ZW = 3

@@ -54,7 +54,7 @@ Public Module ModulSollBuchungen
             ' Foreign contracts are always excluded, and the caller's filter is added with AND.
             selZusatzVertrag = "Fremdvertrag=0 AND " & ModulProvision.getVertragsStatusListe("Vertragsstatus")
             selZusatzVertrag = ModulSql.appendBedingung(selZusatzVertrag, vertragsfilter, "AND")
-            streamVertrag = New ClassObjektRecordStreamer(provisionsabrechnung.actApplikation, definVertrag, selZusatzVertrag)
+            streamVertrag = New ClassObjektRecordStreamer(provisionsabrechnung.actApplikation, definVertrag, selZusatzVertrag, "*")
             If streamVertrag Is Nothing Then Exit Function
 
             If fortschritt IsNot Nothing Then
@@ -712,11 +712,11 @@ insertBuchungenEnd:
                 Case ModulProvision.typFormelSuche.Fehler
                     Exit Function
                 Case ModulProvision.typFormelSuche.UngültigesTariffeld, ModulProvision.typFormelSuche.KeinePassendeFormel, ModulProvision.typFormelSuche.MehrereZutreffendeFormeln, ModulProvision.typFormelSuche.UngültigeVertragsFormel
-                    problem = ModulProvision.getFormelError(formelSuche)
+                    problem = ModulProvision.getFormelError(formelSuche, True)
                     getAgenturFormelAndBetrag = ModulProvision.typAgenturProvErg.typProblem
                     Exit Function
                 Case ModulProvision.typFormelSuche.KeineFormelnHinterlegt
-                    problem = ModulProvision.getFormelError(formelSuche)
+                    problem = ModulProvision.getFormelError(formelSuche, True)
                     getAgenturFormelAndBetrag = ModulProvision.typAgenturProvErg.typProblem
                     Exit Function
                 Case Else
@@ -829,7 +829,7 @@ insertBuchungenEnd:
                     ' off.
                     If agenturFormel.actStornoreserve = 0 Or (srMonate = 0 And provisionsabrechnung.actSRBuchenOhneHaftungszeit = False) Then
                         hauptBerechnung.runden()
-                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnung.getBetrag(), , buchungsInfo, hauptBerechnung.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErhöhung, referenzStatus, , aufteilung, vorgang)
+                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnung.getBetrag(), Nothing, buchungsInfo, hauptBerechnung.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErhöhung, referenzStatus, , aufteilung, vorgang)
                         If agenturBuchung Is Nothing Then Exit Function
                     Else
                         Dim hauptBerechnungSR As New ClassBerechnung(hauptBerechnung)
@@ -838,7 +838,7 @@ insertBuchungenEnd:
                         '# Erstmal 'Basis-Buchung anteilig ergänzen
                         hauptBerechnungSR.calcProzente(100 - agenturFormel.actStornoreserve, "Betrag abzgl. Stornoreserve")
                         hauptBerechnungSR.runden()
-                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), , buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, IDReferenzBuchungErhöhung, referenzStatus, , aufteilung, vorgang)
+                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), Nothing, buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, IDReferenzBuchungErhöhung, referenzStatus, , aufteilung, vorgang)
                         If agenturBuchung Is Nothing Then Exit Function
 
 
@@ -857,7 +857,7 @@ insertBuchungenEnd:
                         hauptBerechnungSR = New ClassBerechnung(hauptBerechnung)
                         hauptBerechnungSR.calcProzente(agenturFormel.actStornoreserve, "Stornoreserve")
                         hauptBerechnungSR.runden()
-                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), , buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornoreserve, , aufteilung, vorgang, "1022844939")
+                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), Nothing, buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornoreserve, , aufteilung, vorgang, "1022844939")
                         If BPBuchung Is Nothing Then Exit Function
                     End If
                 Case Else
@@ -876,7 +876,7 @@ insertBuchungenEnd:
                         hauptBerechnungDirekt = New ClassHauptberechnung(hauptBerechnung)
                         hauptBerechnungDirekt.calcProzente(100 - agenturFormel.actRatenProzent, "Direkt")
                         hauptBerechnungDirekt.runden()
-                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnungDirekt.getBetrag(), , buchungsInfo, hauptBerechnungDirekt.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang)
+                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnungDirekt.getBetrag(), Nothing, buchungsInfo, hauptBerechnungDirekt.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang)
                         If agenturBuchung Is Nothing Then Exit Function
                         If agenturBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
                             'Bei getPlusBetrag aufteilung ist nur insert-Aufrruf sonstr nix passiert
@@ -903,7 +903,7 @@ insertBuchungenEnd:
                         ' gets status folgebuchung. The first installment, when there is no direct
                         ' part, keeps the passed status and an empty reference.
                         If Not IDReferenzBuchungErstVerteilung = "" Then referenzStatus = ModulProvision.typReferenzStatus.folgebuchung
-                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnung.getBetrag(), , buchungsInfo, hauptBerechnung.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang, , AP_Buchung)
+                        agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnung.getBetrag(), Nothing, buchungsInfo, hauptBerechnung.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang, , AP_Buchung)
                         If agenturBuchung Is Nothing Then Exit Function
                         If IDReferenzBuchungErstVerteilung = "" Then IDReferenzBuchungErstVerteilung = agenturBuchung.actIDInstanz
                         If agenturBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
@@ -1189,7 +1189,7 @@ insertBuchungenEnd:
                 problem = "Keine Agentur in Zuordnung angegeben" : getAgenturFormelFilter = ModulProvision.typAgenturProvErg.typProblem : Exit Function
             Else
                 'Formel-Suchstring aufbauen...
-                formelFilter = ModulProvision.getFormelFilter(vonZeitraum, vertrag, IDagentur)
+                formelFilter = ModulProvision.getFormelFilter(vonZeitraum, vertrag, IDagentur, "", False)
             End If
 
 

@@ -121,7 +121,7 @@ Public Module ModulSonstiges3
 
             If backupPfad = "" Then
 
-                pelnoRix("Bitte stellen Sie unbedingt in den Arbeitsplatz-Einstellungen den korrekten Pfad für den Backup-Ordner ein!", "", "", "", False, MessageBoxImage.None, False)
+                aBMsgBox("Bitte stellen Sie unbedingt in den Arbeitsplatz-Einstellungen den korrekten Pfad für den Backup-Ordner ein!", "", "", "", False, MessageBoxImage.None, False)
                 Exit Function
 
             Else

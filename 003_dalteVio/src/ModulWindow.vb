@@ -37,7 +37,7 @@ Public Module ModulWindow
             If thema = "" Then
                 acroReader = ""
             Else
-                acroReader = nzStr(actOptionsAllgemein.getOption("System", "AdobeAcrobat"))
+                acroReader = nzStr(actOptionsAllgemein.getOption("System", "AdobeAcrobat", dbFeldTyp.typText, ""))
                 ' The configured viewer is used only while its file still exists. Otherwise the
                 ' fixed install paths are probed, Reader before Acrobat.
                 If acroReader = "" Or (Not existDatei(acroReader)) Then
@@ -95,8 +95,8 @@ Public Module ModulWindow
                 ' Zoom 0 applies the configured zoom factor.
                 setZoom(CType(frm.Content, FrameworkElement), 0)
                 Dim x, y As Integer
-                x = CInt(actOptionsAllgemein.getOption(key, "x", dbFeldTyp.typGanzeZahl))
-                y = CInt(actOptionsAllgemein.getOption(key, "y", dbFeldTyp.typGanzeZahl))
+                x = CInt(actOptionsAllgemein.getOption(key, "x", dbFeldTyp.typGanzeZahl, 0))
+                y = CInt(actOptionsAllgemein.getOption(key, "y", dbFeldTyp.typGanzeZahl, 0))
                 ' Both values 0 means no position was saved, so the window is centered instead.
                 If x = 0 And y = 0 Then
                     If frm.Parent Is Nothing Then
@@ -114,7 +114,7 @@ Public Module ModulWindow
                 If setSize Then
                     Dim dx, dy As Double
                     dx = nzDbl(actOptionsAllgemein.getOption(key, "dx", dbFeldTyp.typDezimalzahl, dxDefault))
-                    dy = nzDbl(actOptionsAllgemein.getOption(key, "dy", dbFeldTyp.typDezimalzahl))
+                    dy = nzDbl(actOptionsAllgemein.getOption(key, "dy", dbFeldTyp.typDezimalzahl, 0))
                     ' Maximizing waits for SourceInitialized, that is until the window handle
                     ' exists. A window saved as minimized comes back in normal state.
                     If dx = -1 Then

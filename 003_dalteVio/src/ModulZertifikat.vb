@@ -152,9 +152,9 @@ Public Module ModulZertifikat
             cmd = InstallPfad(False) & "\httpcfg.exe"
             ' Runs even when no binding exists yet, and its result is ignored. Each Shell call
             ' waits with no time limit.
-            Shell(cmd & " delete ssl -i 0.0.0.0:" & port, AppWinStyle.NormalFocus, True, -1)
+            Interaction.Shell(cmd & " delete ssl -i 0.0.0.0:" & port, AppWinStyle.NormalFocus, True, -1)
 
-            Shell(cmd & " set ssl -i 0.0.0.0:" & port & " -h " & fingerabdruck & " -c MY -g {a17b3edc-8e93-4fad-8969-25076be9b8e6}", AppWinStyle.NormalFocus, True, -1)
+            Interaction.Shell(cmd & " set ssl -i 0.0.0.0:" & port & " -h " & fingerabdruck & " -c MY -g {a17b3edc-8e93-4fad-8969-25076be9b8e6}", AppWinStyle.NormalFocus, True, -1)
 
 
             zertifikatBinden = True
@@ -247,7 +247,7 @@ Public Module ModulZertifikat
                 Environment.SetEnvironmentVariable("OPENSSL_CONF", openSslCfg, EnvironmentVariableTarget.Process)
             End If
 
-            Shell("""" & openSslPfad & """ " & parameter, winStyle, wait, -1)
+            Interaction.Shell("""" & openSslPfad & """ " & parameter, winStyle, wait, -1)
 
             executeOpenSslCommand = True
         Catch ex As Exception

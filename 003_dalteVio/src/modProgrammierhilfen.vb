@@ -4,6 +4,10 @@ Imports elteTra
 Public Module ModProgrammierhilfen
 
 #Region "Attribute"
+  ''' <summary>
+  ''' The application whose database isDbColumn asks.
+  ''' </summary>
+  Public app As ClassApplikationServer
 
 #End Region
 
@@ -27,9 +31,9 @@ Public Module ModProgrammierhilfen
       Dim Sql As String
       ' Single quotes are doubled so each name stays inside its string literal.
       Sql = "SELECT 1 FROM syscolumns WHERE id = object_id('" & Replace(table, "'", "''") & "') AND name = '" & Replace(column, "'", "''") & "'"
-      Dim v As Object = app.sqlInterface.getScalar(Sql)
+      Dim rst As ClassRecordset = app.getDbDirekt().createRst(Sql)
 
-      If CorrectValue(v) <> "" Then
+      If rst.open() AndAlso rst.count() > 0 Then
         result = True
       End If
     Catch ex As Exception

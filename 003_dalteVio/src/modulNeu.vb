@@ -125,9 +125,9 @@ Public Module ModulNeu
 
                 ' When the address field is system_ID it is left alone. Otherwise it receives the
                 ' parent record's address ID.
-                If Not neuRecord.actDefinition.actAdressFeld = "system_ID" Then neuRecord.setValue(neuRecord.actDefinition.actAdressFeld, record.getIDAdresse, True)
+                If Not neuRecord.actDefinition.actAdressFeld = "system_ID" Then neuRecord.setValue(neuRecord.actDefinition.actAdressFeld, getIDAdresse(record), True)
 
-                bezugBefüllen(neuRecord, record, , False)
+                bezugBefüllen(neuRecord, record, False, False)
 
                 ' Runs after the reference fields are filled, so formulas see the parent's values.
                 neuRecord.recalcFormeln()

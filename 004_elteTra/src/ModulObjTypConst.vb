@@ -47,6 +47,7 @@ Public Module ModulObjTypConst
         Objekt = 2
         Kodierung = 3
         Relation = 4 ' wird dies wirklich benötigt??
+        Funktion = 5 ' wird aus anderen Eigenschaften errechnet
         Bild = 8 ' wird dies wirklch benötigt??
         Recht = 9
         Eigenschaft = 20
@@ -132,6 +133,7 @@ Public Module ModulObjTypConst
         befehlIBANBerechnen = 33
 
         befehlTWAINDeviceWählen = 34
+        TestWizard = 35 ' nur in Applikation "16"
     End Enum
 
     Public Enum typCheckRecht As Integer
