@@ -125,6 +125,66 @@ Partial Public Class obveTor
     End Property
 
     ''' <summary>
+    ''' A heavy button shows its text in bold.
+    ''' </summary>
+    Public Property isHeavy() As Boolean
+        Get
+            Return actText.FontWeight = FontWeights.Bold
+        End Get
+        Set(ByVal value As Boolean)
+            actText.FontWeight = If(value, FontWeights.Bold, FontWeights.Normal)
+        End Set
+    End Property
+
+    Public Property isCancelButton() As Boolean
+        Get
+            Return IsCancel
+        End Get
+        Set(ByVal value As Boolean)
+            IsCancel = value
+        End Set
+    End Property
+
+    Public Property CancelButton() As Boolean
+        Get
+            Return IsCancel
+        End Get
+        Set(ByVal value As Boolean)
+            IsCancel = value
+        End Set
+    End Property
+
+    Public Property DefaultButton() As Boolean
+        Get
+            Return IsDefault
+        End Get
+        Set(ByVal value As Boolean)
+            IsDefault = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The icon key, as for imageSource.
+    ''' </summary>
+    Public Property Icon() As String
+        Get
+            Return imageSource
+        End Get
+        Set(ByVal value As String)
+            imageSource = value
+        End Set
+    End Property
+
+    Public Property ToolTipper() As String
+        Get
+            Return nzStr(ToolTip)
+        End Get
+        Set(ByVal value As String)
+            ToolTip = value
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Only the image is animated on hover; the text stays as it is.
     ''' </summary>
     Private Sub obveTor_MouseEnter(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.MouseEnter
