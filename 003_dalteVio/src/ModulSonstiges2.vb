@@ -129,7 +129,8 @@ Public Module ModulSonstiges2
                 pos += 1
 
                 ' With codedZeichen set, a delimiter directly followed by another delimiter does
-                ' not end the token.
+                ' not end the token; the pair is skipped.
+                If codedZeichen AndAlso s = endZeichen AndAlso Mid(text, pos, 1) = endZeichen Then pos += 1 : Continue While
                 If s = endZeichen AndAlso (Not codedZeichen OrElse Mid(text, pos, 1) <> endZeichen) Then Exit While
             End While
         Catch ex As Exception
