@@ -104,7 +104,7 @@ Public MustInherit Class ClassDatenordnerBenutzer
             ' No stored rights for the record type means everything is allowed.
             If getDefRecht Is Nothing Then
                 Dim r As New ClassRecht(typRecht.erlaubt, typRecht.erlaubt, typRecht.erlaubt, typRecht.erlaubt)
-                getDefRecht = New ClassRechtInclSel("", r)
+                getDefRecht = New ClassRechtInclSel("", r, "")
             Else
                 ' Inherited entries are resolved to erlaubt on the result of copy, not on the
                 ' instance that ClassRechte keeps and hands out to later callers.

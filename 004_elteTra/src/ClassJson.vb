@@ -11,7 +11,7 @@ Public Class ClassJson
             ' The top level must be a JSON object; anything else ends in showError with the
             ' dictionary left empty.
             Dim d As Dictionary(Of String, Object) = CType(jss.DeserializeObject(jsonstring), Dictionary(Of String, Object))
-            For Each item In d
+            For Each item As KeyValuePair(Of String, Object) In d
                 Add(item.Key, item.Value)
             Next
         Catch ex As Exception

@@ -20,7 +20,7 @@ Public MustInherit Class ClassMeldung
                              Optional ByVal buttons As MessageBoxButton = MessageBoxButton.OK, _
                              Optional ByVal flagLog As Boolean = False, _
                              Optional ByVal flagBox As Boolean = False, _
-                             Optional eventLogTyp As Diagnostics.EventLogEntryType = EventLogEntryType.Information, _
+                             Optional eventLogTyp As System.Diagnostics.EventLogEntryType = EventLogEntryType.Information, _
                              Optional ByVal msgBoxImage As MessageBoxImage = MessageBoxImage.None) _
        As MessageBoxResult
 

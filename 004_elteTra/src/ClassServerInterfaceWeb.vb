@@ -252,7 +252,7 @@ Public Class ClassServerInterfaceWeb
             End If
             With sitzung.actDatenordnerBenutzer
                 selektion = "system_ID='" & Replace(IDInstanz, "'", "''") & "'"
-                records = .loadRecords(IDObjekt, felder, selektion, ,, inclKlartext, delAuswahl)
+                records = .loadRecords(IDObjekt, felder, selektion, "",, inclKlartext, delAuswahl)
                 If records Is Nothing Then
                     Exit Function
                 End If
@@ -329,7 +329,7 @@ Public Class ClassServerInterfaceWeb
                 If objDef Is Nothing Then
                     Exit Function
                 End If
-                record = jsonToRecord(objDef, changes)
+                record = jsonToRecord(objDef, changes, False)
                 If record Is Nothing Then
                     Exit Function
                 End If

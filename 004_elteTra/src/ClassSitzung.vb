@@ -180,7 +180,7 @@ Public Class ClassSitzung
         loginUser = False
 
         Try
-            benutzer = actDatenordnerZugriff.benutzerLogin(benutzerName, kennwort)
+            benutzer = actDatenordnerZugriff.benutzerLogin(benutzerName, kennwort, False, "")
             If benutzer Is Nothing Then Exit Function
             actDatenordnerBenutzer = New ClassDatenordnerBenutzerServer(actDatenordnerZugriff, lizenzLimitedReadOnly, spezialOption, isWebApp, benutzer)
             loginUser = True

@@ -13,6 +13,11 @@ Public Module ModulColor
         Return ergebnis
     End Function
 
+    Public Function fromArgbInt(nummer As Long) As System.Windows.Media.Color
+        ' Umkehrung von toArgbInt: 0xRRGGBB, deckend
+        Return System.Windows.Media.Color.FromRgb(CByte((nummer \ 65536) And 255), CByte((nummer \ 256) And 255), CByte(nummer And 255))
+    End Function
+
     Public Function lightColor(c As System.Windows.Media.Color, faktor As Double) As System.Windows.Media.Color
         Dim neueFarbe As System.Windows.Media.Color = c
 

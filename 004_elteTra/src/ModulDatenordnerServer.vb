@@ -190,7 +190,7 @@ Public Module ModulDatenordnerServer
                 IDObjekt = nzStr(datenRecord.getValue("IDObject"))
 
                 relationsFeld = nzStr(datenRecord.getValue("relation_field"))
-                If relationsFeld <> "" Then aBMsgBox("Das Bezugs-Feld wird automatisch bestimmt",, showbox:=False)
+                If relationsFeld <> "" Then aBMsgBox("Das Bezugs-Feld wird automatisch bestimmt",, flagShowBoxAlways:=False)
                 relationsFeld = nzStr(datenRecord.getValue("bound_on"))
 
                 autoOpenRelationen = CBool(datenRecord.getValue("relation_auto_open"))
@@ -295,7 +295,7 @@ Public Module ModulDatenordnerServer
 
                 aBMsgBox("Der Daten-Ordner '{Info1}' existiert nicht",
                          datenOrdner,
-                         showbox:=False)
+                         flagShowBoxAlways:=False)
 
                 Exit Try
             End If
@@ -304,7 +304,7 @@ Public Module ModulDatenordnerServer
 
                 aBMsgBox("Ungültiger Daten-Ordner '{Info1}'",
                          datenOrdner,
-                         showbox:=False)
+                         flagShowBoxAlways:=False)
 
                 Exit Try
 
@@ -313,7 +313,7 @@ Public Module ModulDatenordnerServer
 
             If sqlAnmeldung Is Nothing Then
 
-                sqlAnmeldung = loadAnmeldung(datenOrdner, getPcName, optionFilename:="aBOptions.ini")
+                sqlAnmeldung = loadAnmeldung(datenOrdner, getPcName, dateiname:="aBOptions.ini")
                 If sqlAnmeldung Is Nothing Then Exit Try
             End If
 
@@ -408,8 +408,8 @@ Public Module ModulDatenordnerServer
 
             End If
 
-            If Not dbUser.dLookupSel("Info", "dbo.aBVersion()",,
-                                       dbLookupValue) Then
+            If Not dbUser.dLookupSel("Info", "dbo.aBVersion()", "",
+                                       dbLookupValue, Nothing) Then
 
                 aBMsgBox("Version der SQL-Assembly kann nicht bestimmt werden!")
 
@@ -505,7 +505,7 @@ Public Module ModulDatenordnerServer
                 End If
             Next
 
-            getFeldListe = eigenschaftenToFelder(aktEigenschaften)
+            getFeldListe = eigenschaftenToFelder(aktEigenschaften, True)
 
         Catch ex As Exception
             showError(ex)
@@ -523,7 +523,7 @@ Public Module ModulDatenordnerServer
         getApplikationInfoEx = Nothing
 
         Try
-            getApplikationInfoEx = New ClassDbRecord
+            getApplikationInfoEx = New ClassDbRecord(True)
             getApplikationInfoEx.add("maxHistorie", nzInt(datenordnerZugriff.actGlobalOptions.getOption("System", "MaxHistorie", dbFeldTyp.typGanzeZahl, 4)))
 
             getAppVersion(Reflection.Assembly.GetExecutingAssembly.Location, version1, version)

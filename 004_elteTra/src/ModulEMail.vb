@@ -106,6 +106,24 @@ Public Module ModulEMail
     End Function
 
 
+    ''' <summary>
+    ''' RFC-822-Text einer Mail: sie wird in ein eigenes Pickup-Verzeichnis im Temp-Ordner geschrieben und als .eml zurückgelesen
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
+    Public Function RawMessage(mail As MailMessage) As System.IO.Stream
+        Dim ordner As String = System.IO.Path.Combine(getTempOrdnerSystem(), newGUID())
+        System.IO.Directory.CreateDirectory(ordner)
+        Try
+            Using smtp As New SmtpClient With {.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory, .PickupDirectoryLocation = ordner}
+                smtp.Send(mail)
+            End Using
+            Return New System.IO.MemoryStream(System.IO.File.ReadAllBytes(System.IO.Directory.GetFiles(ordner, "*.eml")(0)))
+        Finally
+            System.IO.Directory.Delete(ordner, True)
+        End Try
+    End Function
+
+
     Private Function URLPathEncode(ByVal Text As String) As String
         Dim PStr As String = ""
 

@@ -12,6 +12,10 @@ Public Module ModulMeldung
         fehler = 1
         warnung = 2
     End Enum
+    ' Fehlernummer, die ModulString an showError übergibt (0: keine Nummer in der Meldung)
+    Public Enum ModulError
+        showError = 0
+    End Enum
     Public actErrorCode As errorCode
 
     ''' <summary>

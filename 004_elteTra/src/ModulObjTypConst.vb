@@ -168,6 +168,7 @@ Public Module ModulObjTypConst
         erlaubt = 1
         immerVerboten = 2
         erben = 3
+        unbekannt = 4
     End Enum
 
     Public Enum typStatusCheck As Integer
@@ -186,6 +187,7 @@ Public Module ModulObjTypConst
     ' irgendwo im System abgespeichert!
     ' auch überall löschen ...
     Public Enum optionUserFilter
+        keineAngabe = 0
         ''' <summary>
         ''' Starts at 1. As the note says the values are stored, existing numbers must keep their
         ''' meaning.

@@ -33,7 +33,7 @@ Public Module ModulRemote
             kanal.Open()
 
             ' With inklMeldung False the host opens without a status message.
-            If inklMeldung Then pelnoRix(klasse & " geöffnet (Protokoll: " & ProtokollInfo & ", Port: " & serverPort & ")", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+            If inklMeldung Then aBMsgBox(klasse & " geöffnet (Protokoll: " & ProtokollInfo & ", Port: " & serverPort & ")", "", "", "", False, System.Windows.MessageBoxImage.None, False)
             openKanal = True
         Catch ex As Exception
 
@@ -55,7 +55,7 @@ Public Module ModulRemote
 
             kanal.Close()
             kanal = Nothing
-            pelnoRix("Verbindung geschlossen", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+            aBMsgBox("Verbindung geschlossen", "", "", "", False, System.Windows.MessageBoxImage.None, False)
 
         Catch ex As Exception
 

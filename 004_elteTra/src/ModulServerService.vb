@@ -165,12 +165,12 @@ Public Module ModulServerService
 
             ' The group is looked up by workstation ID first, then by serial number, then by the
             ' "Sonstige Seriennummer" fallback.
-            gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "ArbeitsplatzID:" & arbeitsplatzID, dbFeldTyp.typText))
+            gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "ArbeitsplatzID:" & arbeitsplatzID, dbFeldTyp.typText, ""))
 
             If gruppe = "" Then
-                gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "Seriennummer:" & seriennummer, dbFeldTyp.typText))
+                gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "Seriennummer:" & seriennummer, dbFeldTyp.typText, ""))
                 If gruppe = "" Then
-                    gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "Sonstige Seriennummer", dbFeldTyp.typText))
+                    gruppe = nzStr(serverAccess.getPara("Datenbank:" & db, "Sonstige Seriennummer", dbFeldTyp.typText, ""))
                     If gruppe = "" Then
                         Exit Try
                     End If
@@ -186,14 +186,14 @@ Public Module ModulServerService
             If Right(tb, 1) = strQuoteRight Then tb = Left(tb, tb.Length - 1)
 
             'Über die Tabelle die Selektion bestimmen
-            selGruppe = nzStr(serverAccess.getPara("Gruppe:" & gruppe, "Tabelle:" & tb, dbFeldTyp.typText))
+            selGruppe = nzStr(serverAccess.getPara("Gruppe:" & gruppe, "Tabelle:" & tb, dbFeldTyp.typText, ""))
             ' A rule for the exact table wins over the group's "Sonstige Tabelle" rule.
             If selGruppe = "" Then
-                selGruppe = nzStr(serverAccess.getPara("Gruppe:" & gruppe, "Sonstige Tabelle", dbFeldTyp.typText))
+                selGruppe = nzStr(serverAccess.getPara("Gruppe:" & gruppe, "Sonstige Tabelle", dbFeldTyp.typText, ""))
             End If
 
             'Selektion Holen
-            Dim selOrdner As String = nzStr(serverAccess.getPara("Selektionen", selGruppe, dbFeldTyp.typText))
+            Dim selOrdner As String = nzStr(serverAccess.getPara("Selektionen", selGruppe, dbFeldTyp.typText, ""))
             ' "true" adds no condition and "false" adds "1=0". Any other text is used as the
             ' condition itself.
             Select Case selOrdner

@@ -314,7 +314,7 @@ Public Module ModulVerzeichnis
                     ' Without fortfahrenErlaubt, or when the user answers No, the copy ends with
                     ' False; Yes skips this folder and its subfolders but returns True, so the
                     ' parent goes on.
-                    If fortfahrenErlaubt Then erg = (ModulMeldung.pelnoRixX("Der Ordner '{Info1}' kann nicht angelegt werden! Fortfahren?", MessageBoxButton.YesNo,
+                    If fortfahrenErlaubt Then erg = (ModulMeldung.aBMsgBoxX("Der Ordner '{Info1}' kann nicht angelegt werden! Fortfahren?", MessageBoxButton.YesNo,
                                         MessageBoxResult.Yes, "", nach, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.Yes)
                     Exit Try
                 Else
@@ -356,7 +356,7 @@ Public Module ModulVerzeichnis
                     ' 260 characters is the Windows MAX_PATH limit. Any answer but No skips just
                     ' this file; this prompt appears even without fortfahrenErlaubt.
                     If nachDatei.Length > 260 Then
-                        If ModulMeldung.pelnoRixX("Die Datei kann nicht nach '{Info1}' kopiert werden, da der Pfad zu lang ist! Fortfahren?", MessageBoxButton.YesNo,
+                        If ModulMeldung.aBMsgBoxX("Die Datei kann nicht nach '{Info1}' kopiert werden, da der Pfad zu lang ist! Fortfahren?", MessageBoxButton.YesNo,
                                             MessageBoxResult.Yes, "", nachDatei, "", "", False, MessageBoxImage.None, False) <> MessageBoxResult.No Then Continue For
                         Exit Try
                     End If
@@ -366,7 +366,7 @@ Public Module ModulVerzeichnis
                         ' Without fortfahrenErlaubt a failed copy ends the whole run with False,
                         ' without asking.
                         If fortfahrenErlaubt = False Then Exit Try
-                        If ModulMeldung.pelnoRixX("Die Datei '{Info1}' konnte nicht kopiert werden! Fortfahren?", MessageBoxButton.YesNo,
+                        If ModulMeldung.aBMsgBoxX("Die Datei '{Info1}' konnte nicht kopiert werden! Fortfahren?", MessageBoxButton.YesNo,
                                             MessageBoxResult.Yes, "", vonDatei, "", "", False, MessageBoxImage.None, False) <> MessageBoxResult.No Then Continue For
                         Exit Try
                     End If

@@ -94,7 +94,7 @@ Public Module ModulWindowsService
             If getService(rechnerName, serviceName, service) = False Then
                 ' Answering No returns False with service Nothing; Yes goes on as if the service
                 ' were not installed.
-                If ModulMeldung.pelnoRixX("Es konnte nicht festgestellt werden, ob der veldeZa-Dienst auf dem Rechner '{Info1}' installiert ist!" & vbNewLine & "Sollte der Dienst installiert sein, führen Sie das Modul unter einem anderen Windows-Benutzer oder direkt am Rechner '{Info1}' aus." & vbNewLine & "Wollen Sie dennoch fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", rechnerName, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then Exit Try
+                If ModulMeldung.aBMsgBoxX("Es konnte nicht festgestellt werden, ob der veldeZa-Dienst auf dem Rechner '{Info1}' installiert ist!" & vbNewLine & "Sollte der Dienst installiert sein, führen Sie das Modul unter einem anderen Windows-Benutzer oder direkt am Rechner '{Info1}' aus." & vbNewLine & "Wollen Sie dennoch fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", rechnerName, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then Exit Try
             End If
 
             'Service beenden, wenn installiert

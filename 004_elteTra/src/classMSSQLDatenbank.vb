@@ -183,7 +183,7 @@ Public Class ClassMSSQLDatenbank
         Try
             ' Single quotes are doubled so that O'Neil becomes 'O''Neil' inside the literal. If
             ' dLookupSel fails, the result stays False.
-            If Not dLookupSel("sys.tables", "object_id", "name='" & Replace(tabelle, "'", "''") & "'", tabellenName) Then Exit Function
+            If Not dLookupSel("sys.tables", "object_id", "name='" & Replace(tabelle, "'", "''") & "'", tabellenName, Nothing) Then Exit Function
 
             checkTabelleVorhanden = (nzStr(tabellenName) <> "")
 
@@ -227,7 +227,7 @@ Public Class ClassMSSQLDatenbank
             ' Only the dbo schema is searched, e.g. tabelle "Kunde" gives
             ' OBJECT_ID(N'[dbo].[Kunde]').
             filter = "object_id = OBJECT_ID(N'[dbo].[" & Replace(tabelle, "'", "''") & "]') AND name = N'" & Replace(indexName, "'", "''") & "'"
-            If Not dLookupSel("sys.indexes", "COUNT(object_id)", filter, anzTreffer) Then Exit Function
+            If Not dLookupSel("sys.indexes", "COUNT(object_id)", filter, anzTreffer, Nothing) Then Exit Function
             ' COUNT yields 0 when nothing matches, so only a value above 0 means the index exists.
             If anzTreffer Is Nothing Then Exit Function
 

@@ -57,6 +57,37 @@ Partial Public Class ClassOleDbDatenbank
     End Function
 
 
+    '               Datenbank öffnen
+    Public Overrides Function open() As Boolean
+
+        Dim returnValue As Boolean = False
+
+        While True
+
+            Try
+                Call close()
+
+                actCnnOleDb = openVerbindungOleDb(actDatei, actMdwDatei, actBenutzer, actKennwort, actDatenbankKennwort, actOleTreiber, actNamenInErsterZeile, actDBaseVersion)
+                If actCnnOleDb Is Nothing Then Exit While
+
+                returnValue = True
+
+            Catch ex As Exception
+                If exceptionHandled(ex) Then
+                    Continue While
+                Else
+                    Call showError(ex)
+                End If
+            End Try
+
+            Exit While
+        End While
+
+        Return returnValue
+
+    End Function
+
+
     '               Recordset erzeugen
     Public Overrides Function createRst(ByVal sql As String, Optional ByVal mitBuilder As Boolean = False) As ClassRecordset
 

@@ -13,6 +13,48 @@ Public Class ClassOleDbRecordset
     End Sub
 
 
+    '               Recordset öffnen
+    Public Overrides Function open() As Boolean
+        Dim dbOleDb As ClassOleDbDatenbank = Nothing
+
+        open = False
+
+        While True
+
+            Try
+                Call close()
+                dbOleDb = actDatenbank
+
+                actDaOleDb = New System.Data.OleDb.OleDbDataAdapter(actSQL, dbOleDb.actCnnOleDb)
+                actDaOleDb.SelectCommand.CommandTimeout = dbOleDb.actTimeout
+
+                If actMitBuilder Then
+                    actCbOleDb = New System.Data.OleDb.OleDbCommandBuilder(actDaOleDb)
+                    actCbOleDb.QuotePrefix = "["
+                    actCbOleDb.QuoteSuffix = "]"
+                Else
+                    actCbOleDb = Nothing
+                End If
+
+                actDt = New Data.DataTable
+                actDaOleDb.Fill(actDt)
+
+                open = True
+
+            Catch ex As Exception
+                If actDatenbank.exceptionHandled(ex) AndAlso dbOleDb.open Then Continue While
+
+                Call close()
+                showError(ex)
+                aBMsgBox("Datenbank kann nicht geöffnet werden." & vbCrLf & vbCrLf & actSQL)
+            End Try
+
+            Exit While
+        End While
+
+    End Function
+
+
     '               Datenbank schließen
     Public Overrides Sub close()
 
