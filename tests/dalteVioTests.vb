@@ -1,17 +1,7 @@
-Imports System.Globalization
-Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.Serialization
-Imports System.Threading
-
 ''' <summary>
 ''' dalteVio jobs that compute their result without database, COM or WPF.
 ''' </summary>
 Public Class dalteVioTests
-
-    Public Sub New()
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
-    End Sub
 
     ' --- Commercial 30/360 dates
 
@@ -87,7 +77,7 @@ Public Class dalteVioTests
 
     Private Shared Function kontoPrüfen(methode As String, kto As String) As String
         Dim modul As Type = GetType(ClassBerechnung).Assembly.GetType("dalteVio.ModulKontonummerPrüfen")
-        Dim m As MethodInfo = modul.GetMethod(methode, BindingFlags.Public Or BindingFlags.Static, Nothing, {GetType(String), GetType(String)}, Nothing)
+        Dim m As Reflection.MethodInfo = modul.GetMethod(methode, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static, Nothing, {GetType(String), GetType(String)}, Nothing)
         Return CStr(m.Invoke(Nothing, New Object() {"10000000", kto}))
     End Function
 
@@ -164,7 +154,7 @@ Public Class dalteVioTests
 
     <Fact>
     Public Sub Html_SchreibtTabelle()
-        Dim datei As String = Path.Combine(Path.GetTempPath(), "dalteVioTest.html")
+        Dim datei As String = IO.Path.Combine(IO.Path.GetTempPath(), "dalteVioTest.html")
         Dim html As New ClassHtml
         Assert.True(html.create("Liste", datei))
         html.startTabelle(50)
@@ -173,8 +163,8 @@ Public Class dalteVioTests
         html.endZeile()
         html.endTabelle()
         html.close()
-        Dim text As String = File.ReadAllText(datei)
-        File.Delete(datei)
+        Dim text As String = IO.File.ReadAllText(datei)
+        IO.File.Delete(datei)
         Assert.StartsWith("<html><head><title>Liste</title>", text)
         Assert.Contains("<body bgcolor=""#FFFFFF""><table class=""standardKlasse"" width=""50%""><tr>x</tr>" & vbCrLf & "</table>", text)
         Assert.EndsWith("</body>" & vbCrLf & "</html>" & vbCrLf, text)
@@ -227,7 +217,7 @@ Public Class dalteVioTests
 
     <Fact>
     Public Sub Provision_SollBetragToleranz()
-        Dim abrechnung As ClassProvisionsabrechnung = CType(FormatterServices.GetUninitializedObject(GetType(ClassProvisionsabrechnung)), ClassProvisionsabrechnung)
+        Dim abrechnung As ClassProvisionsabrechnung = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(ClassProvisionsabrechnung)), ClassProvisionsabrechnung)
         abrechnung.actAbweichungsTyp = ModulProvision.abweichungsTyp.prozent
         abrechnung.actAbweichung = 2
         Dim soll As Double = 101.5

@@ -178,7 +178,7 @@ Public Class ClassApplikationClient
           If Not actVerbindung.open(startUpdate, updateInfo, True) Then
             Exit Try
           End If
-        ' A Remote path is refused here with a message and returns False.
+        ' A local path is refused here with a message and returns False.
         Case ModulDatenordnerPfad.typDatenordnerpfad.datenpfadLokal
           aBMsgBox("Erwarte Remote-Datenordner")
           Exit Try

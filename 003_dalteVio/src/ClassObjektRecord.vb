@@ -286,7 +286,7 @@ Public Class ClassObjektRecord
                     Dim selektion As String = "system_ID='" & actIDInstanz & "'"
                     Dim loadRecord As ClassDbRecord
 
-                    ' mitGelöschten lets soft-deleted records load their remaining fields too.
+                    ' alle lets soft-deleted records load their remaining fields too.
                     loadRecord = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, changeFields, selektion, "", True, ModulObjTypConst.deleteAuswahl.alle, False)
                     ' When nothing is found, the record stays marked as not fully loaded and later
                     ' reads retry.
@@ -731,8 +731,8 @@ Public Class ClassObjektRecord
     End Function
 
     ''' <summary>
-    ''' Deleted records never enter editing. statusVerboten is kept: later calls return False
-    ''' without asking again, and endEdit only acts on statusAktiv. New records become active
+    ''' Deleted records never enter editing. verboten is kept: later calls return False
+    ''' without asking again, and endEdit only acts on edit. New records become active
     ''' without a lock.
     ''' </summary>
     Public Function beginEdit(inclReload As Boolean) As Boolean
@@ -762,7 +762,7 @@ Public Class ClassObjektRecord
                         Else
 
                             Dim lockUser As String = getPcName() & "/" & Environment.UserName
-                            ' The returned status replaces actEditStatus. Anything but statusAktiv
+                            ' The returned status replaces actEditStatus. Anything but edit
                             ' leaves editing off.
                             actEditStatus = actApplikation.lockRecord(actDefinition, actIDInstanz, lockUser, actLockInfo)
 
@@ -799,7 +799,7 @@ Public Class ClassObjektRecord
 
     ''' <summary>
     ''' Does nothing unless editing is active or when actIgnoreEndEdit is set. If unlockRecord
-    ''' fails, the status stays statusAktiv. New records hold no lock, so only the status is reset.
+    ''' fails, the status stays edit. New records hold no lock, so only the status is reset.
     ''' </summary>
     Public Sub endEdit()
 
@@ -1149,7 +1149,7 @@ Public Class ClassObjektRecord
                     End If
                 End If
 
-                ' mitGelöschten lets soft-deleted records be reloaded as well.
+                ' alle lets soft-deleted records be reloaded as well.
                 record = actApplikation.loadRecordSel(actDefinition.actIDHauptGruppe, "*", selektion, "", True, ModulObjTypConst.deleteAuswahl.alle, True)
 
                 If record Is Nothing Then Exit Function

@@ -18,7 +18,7 @@ Public Class ClassObjektRecordStreamerDb
     Private actPaketIndex As Integer
     Public actGesamtIndex As Integer
     ''' <summary>
-    ''' Holds the result of the last nextRecord call. Once it is ERG_ENDE, no further server queries
+    ''' Holds the result of the last nextRecord call. Once it is ergEof, no further server queries
     ''' are made.
     ''' </summary>
     Private actErgStatus As elteTra.ClassRecordStreamer.ergNext
@@ -79,7 +79,7 @@ Public Class ClassObjektRecordStreamerDb
                 End If
 
                 ' Example with batch size 500 and 1200 records: the loads return 500, 500 and 200
-                ' records, and a fourth, empty load gives ERG_ENDE.
+                ' records, and a fourth, empty load gives ergEof.
                 Me.actPaket = actApplikation.loadRecords(Me.actDef.actIDObjekt, Me.actFelder, sel, "system_ID", Me.actPaketGroesse, False, Me.actDelAuswahl)
                 If actPaket Is Nothing Then
                     ' A failed load leaves the result at ERG_ERROR. The next call tries the same

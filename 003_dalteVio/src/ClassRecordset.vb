@@ -541,7 +541,7 @@ Public Class ClassObjektRecordStreamer
                 End If
                 Me.actPaket = Me.actApplikation.loadRecords(Me.actDef, Me.actFelder, nSel, "system_ID", Me.actPaketGroesse,
                                                             Me.actInklKlartext, Me.actDelAuswahl, Nothing, Nothing)
-                ' A failed load leaves the result at FehlKein, which is also what the caller gets
+                ' A failed load leaves the result at ergError, which is also what the caller gets
                 ' after an exception.
                 If Me.actPaket Is Nothing Then GoTo exitFunction
                 If Me.actPaket.Count = 0 Then

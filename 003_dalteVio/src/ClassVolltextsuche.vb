@@ -130,7 +130,7 @@ Public Class ClassVolltextsuche
 
             Do
                 Select Case recordstreamer.nextRecord(record)
-                    ' SequenceError and EOF both end the loop normally, and the hits collected so
+                    ' ergError and ergEof both end the loop normally, and the hits collected so
                     ' far are kept.
                     Case ClassRecordStreamer.ergNext.ergError
                         ' programmed error, not necessary to handle that, but to exit loop

@@ -336,7 +336,7 @@ Public Module ModulAbgleich
                     Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
                     Case ClassRecordStreamer.ergNext.ergError
-                        ' ergAbbruch from the streamer ends the object, and with it the whole
+                        ' ergError from the streamer ends the object, and with it the whole
                         ' sync, with False.
                         Exit Try
                     Case Else

@@ -1242,7 +1242,7 @@ insertBuchungenEnd:
         getEndeZW = Nothing
 
         Try
-            ' For a payment mode at or below Nachschüssig there is no period end, and Nothing is
+            ' For a payment mode at or below wieVertragBP there is no period end, and Nothing is
             ' returned. Callers turn this into a "Bis-Zeitraum" problem.
             If zw <= ModulProvision.typZahlungsweise.wieVertragBP Then Exit Function
 
