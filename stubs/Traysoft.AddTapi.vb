@@ -6,8 +6,13 @@ Namespace Traysoft.AddTapi
     <Flags>
     Public Enum TapiMediaMode
         Unknown = &H2
-        InteractiveVoice = &H4
         Data = &H10
+    End Enum
+
+    ''' <summary>The media modes a line offers (TAPI LINEMEDIAMODE flags).</summary>
+    <Flags>
+    Public Enum MediaModes
+        InteractiveVoice = &H4
     End Enum
 
     Public Enum TapiCallState
@@ -50,20 +55,20 @@ Namespace Traysoft.AddTapi
     Public Class TapiLine
         Public ReadOnly Property Name As String = ""
         Public ReadOnly Property PermanentID As Integer
-        Public ReadOnly Property AvailableMediaModes As TapiMediaMode
+        Public ReadOnly Property AvailableMediaModes As MediaModes
         Public ReadOnly Property Addresses As New List(Of TapiAddress)
         Public ReadOnly Property IsOpen As Boolean
         Public Property RingsToAnswer As Integer
         Public Property WaitForCallerID As Boolean
 
-        Public Sub Open(monitorCallerID As Boolean, callback As Object, Optional mediaModes As TapiMediaMode = TapiMediaMode.InteractiveVoice)
+        Public Sub Open(monitorCallerID As Boolean, callback As Object, Optional mediaMode As TapiMediaMode = TapiMediaMode.Unknown)
             Throw New NotSupportedException("TAPI (Traysoft AddTapi) is not available on this machine.")
         End Sub
 
         Public Sub Close()
         End Sub
 
-        Public Function Dial(number As String, waitUntilConnected As Boolean, Optional mediaMode As TapiMediaMode = TapiMediaMode.InteractiveVoice, Optional address As TapiAddress = Nothing) As TapiCall
+        Public Function Dial(number As String, waitUntilConnected As Boolean, Optional mediaMode As TapiMediaMode = TapiMediaMode.Unknown, Optional address As TapiAddress = Nothing) As TapiCall
             Throw New NotSupportedException("TAPI (Traysoft AddTapi) is not available on this machine.")
         End Function
     End Class
