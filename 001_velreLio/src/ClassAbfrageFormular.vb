@@ -70,11 +70,11 @@ Public Class ClassAbfrageFormular
 
             ' Styles
             style = styleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
-            actFormatierungText = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.Text)
+            actFormatierungText = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.typText)
             ' A separate instance, so making it read-only leaves actFormatierungText editable.
-            actFormatierungTextReadonly = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.Text)
+            actFormatierungTextReadonly = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.typText)
             actFormatierungTextReadonly.actSchreibschutz = True
-            actFormatierungBoolean = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.YesNo)
+            actFormatierungBoolean = New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.typJaNein)
             actFormatierungBoolean.actAusrichtung = HorizontalAlignment.Center
             anzeigeSpalte = checkAnzeige()
             selektionSpalte = checkSelektion()
@@ -122,7 +122,7 @@ Public Class ClassAbfrageFormular
                         letzteEigenschaft = eigenschaft
                         neueGruppe = True
                     End If
-                    gehtMichAn = (eigenschaft.actTyp <> eigenschaftTyp.objGruppe)
+                    gehtMichAn = (eigenschaft.actTyp <> eigenschaftTyp.Recht)
                     If Not gehtMichAn Then Continue For
                     If selektion Is Nothing Then
                         bedingung = Nothing
@@ -198,11 +198,11 @@ Public Class ClassAbfrageFormular
                     zusatzExpander.Height = HoeheInPixel
                     zusatzExpander.VerticalAlignment = VerticalAlignment.Bottom
                     style = actTabelle.actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
-                    Dim zusatzformatierung As New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.Text)
+                    Dim zusatzformatierung As New ClassTextelementFormatierung(applikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.typText)
                     zusatzformatierung.actBezeichnung = "Selektions-Formel"
                     zusatzformatierung.actIsRtfMemo = False
                     zusatzformatierung.actZeilenumbruch = True
-                    zusatzformatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(applikationUI.actApplikation, elteTra.ModulObjTypConst.typBefehl.ControlChanged)
+                    zusatzformatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(applikationUI.actApplikation, elteTra.ModulObjTypConst.typBefehl.befehlTexteditor)
                     zusatzformatierung.actHöheInZeilen = 3
                     actZusatzSelektion = New ClassTextelement(zusatzformatierung, Nothing, zusatzSelektion, False, "")
                     actZusatzSelektion.Margin = New Thickness(2, 2, 2, 2)
@@ -218,7 +218,7 @@ Public Class ClassAbfrageFormular
         Dim column As ClassTabellenColumn = Nothing
 
         Try
-            column = New ClassTabellenColumn(actTabelle, bezeichnung, breite, True, elteTra.ModulDatentypen.dbFeldTyp.Text, False, "")
+            column = New ClassTabellenColumn(actTabelle, bezeichnung, breite, True, elteTra.ModulDatentypen.dbFeldTyp.typText, False, "")
             actTabelle.addColumn(column, Nothing)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
@@ -285,13 +285,13 @@ Public Class ClassAbfrageFormular
                         actVaterAbfrageZeile.actAbfrageFormular.addFormBedingung(fb)
                         actVaterAbfrageZeile.actBedingung = fb
                     End If
-                    fb.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.ineinander
+                    fb.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.zutreffend
                     fb.actUnterselektion = actSelektion
                 Else
                     ' An inactive selection is detached from an existing parent condition. No
                     ' empty condition is created for it.
                     If Not fb Is Nothing Then
-                        fb.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.nichts
+                        fb.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.keineSelektion
                         fb.actUnterselektion = Nothing
                     End If
                 End If

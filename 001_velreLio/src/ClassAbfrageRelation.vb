@@ -48,7 +48,7 @@ Public Class ClassAbfrageRelation
         ' With no stored condition, start unset. Otherwise show the stored relationship so the
         ' combo box opens on it.
         If bedingung Is Nothing Then
-            Me.actSelektionsArt = selektionBeziehung.ungesetzt ' Ausgehend von Formulareinstellungen Formulartyp
+            Me.actSelektionsArt = selektionBeziehung.keineSelektion ' Ausgehend von Formulareinstellungen Formulartyp
         Else
             Me.actSelektionsArt = Me.actBedingung.actUnterSelektionBeziehung
         End If
@@ -80,7 +80,7 @@ Public Class ClassAbfrageRelation
 
             ' Entry values are selektionBeziehung members, so SelectedValue can be set straight
             ' from actSelektionsArt.
-            liste.Add(New ClassListeEintrag("Keine Selektion", ClassBedingung.selektionBeziehung.ungesetzt, False))
+            liste.Add(New ClassListeEintrag("Keine Selektion", ClassBedingung.selektionBeziehung.keineSelektion, False))
             liste.Add(New ClassListeEintrag("Zutreffend", ClassBedingung.selektionBeziehung.zutreffend, False))
             liste.Add(New ClassListeEintrag("Nicht zutreffend", ClassBedingung.selektionBeziehung.nichtZutreffend, False))
 
@@ -154,7 +154,7 @@ Public Class ClassAbfrageRelation
 
             ' A condition is kept only when a mode is chosen and the sub-selection is active.
             ' Otherwise any existing one is removed, so an empty sub-form stores nothing.
-            If Me.actSelektionsArt <> selektionBeziehung.ungesetzt AndAlso Me.actUnterabfrage.actSelektion.istAktiv Then
+            If Me.actSelektionsArt <> selektionBeziehung.keineSelektion AndAlso Me.actUnterabfrage.actSelektion.istAktiv Then
                 ' Bedingung neu setzen
                 If Me.actBedingung Is Nothing Then
                     ' Created once. Later saves reuse it, so this tab adds at most one entry to
@@ -204,7 +204,7 @@ Public Class ClassAbfrageRelation
     ''' </summary>
     Private Sub actUnterabfrage_artChanged() Handles actUnterabfrage.artChanged
         Try
-            If Me.actSelektionsArt <> selektionBeziehung.ungesetzt Then Exit Sub
+            If Me.actSelektionsArt <> selektionBeziehung.keineSelektion Then Exit Sub
             Me.actSelektionsArtComboBox.SelectedValue = selektionBeziehung.zutreffend
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")

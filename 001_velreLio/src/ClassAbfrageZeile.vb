@@ -300,8 +300,8 @@ Public Class ClassAbfrageZeile
         Try
             Dim selektionsArt As dalteVio.ClassBedingung.selektionsArt
             selektionsArt = CType(actArt.getValueX, dalteVio.ClassBedingung.selektionsArt)
-            If actBis IsNot Nothing Then actBis.IsEnabled = (selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstBetween)
-            If actVon IsNot Nothing Then actVon.IsEnabled = Not (selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstTrue Or selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstFalse)
+            If actBis IsNot Nothing Then actBis.IsEnabled = (selektionsArt = dalteVio.ClassBedingung.selektionsArt.bereich)
+            If actVon IsNot Nothing Then actVon.IsEnabled = Not (selektionsArt = dalteVio.ClassBedingung.selektionsArt.ja Or selektionsArt = dalteVio.ClassBedingung.selektionsArt.nein)
         Catch excp As Exception
             showError(excp, 0, "")
         End Try
@@ -333,7 +333,7 @@ Public Class ClassAbfrageZeile
             'Den Typ des vonValue ermitteln
             If dalteVio.ModulSelektion.vonIstCollection(selektionsart) Then
                 wertTyp = vonTyp.vonCollection
-            ElseIf selektionsart = dalteVio.ClassBedingung.selektionsArt.SelektionIstEvaluation Then
+            ElseIf selektionsart = dalteVio.ClassBedingung.selektionsArt.formel Then
                 wertTyp = vonTyp.vonFormel
             Else
                 wertTyp = vonTyp.vonStandard
@@ -425,24 +425,24 @@ Public Class ClassAbfrageZeile
             selektionsArt = CType(actArt.getValueX, dalteVio.ClassBedingung.selektionsArt)
 
             'Selektionsartzelle auf "Gleich" oder Wiausprägung  setzen
-            If Not selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstUnwichtig Then
+            If Not selektionsArt = dalteVio.ClassBedingung.selektionsArt.keineSelektion Then
                 Exit Sub
             ElseIf actEigenschaft.actTyp = elteTra.ModulObjTypConst.conEigenschaftstypObjektauswahl Then
-                selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstObjekt
+                selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
             Else
                 Select Case actEigenschaft.actDatentypUser
 
                     Case elteTra.ModulDatentypen.conDbFeldText
-                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstEnthalten
+                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.teilausdruck
 
                     Case elteTra.ModulDatentypen.conDbFeldBoolean
-                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstGleich
+                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
 
                     Case elteTra.ModulDatentypen.conDTUserBoolean
-                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstTrue
+                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.ja
 
                     Case Else
-                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.SelektionIstObjekt
+                        selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
                 End Select
             End If
             If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserBoolean Then actArt.Focus()
@@ -469,7 +469,7 @@ Public Class ClassAbfrageZeile
 
         Try
             anzeige = If(actAnzeige Is Nothing, If(actBedingung Is Nothing, False, actBedingung.actAnzeigen), CType(actAnzeige.getValueX, Boolean))
-            selektionsArt = If(actArt Is Nothing, dalteVio.ClassBedingung.selektionsArt.SelektionIstUnwichtig, CType(actArt.getValueX, dalteVio.ClassBedingung.selektionsArt))
+            selektionsArt = If(actArt Is Nothing, dalteVio.ClassBedingung.selektionsArt.keineSelektion, CType(actArt.getValueX, dalteVio.ClassBedingung.selektionsArt))
             vonValue = Nothing
             If dalteVio.ModulSelektion.vonIstCollection(selektionsArt) Then
                 If actVonCollectionx IsNot Nothing Then vonValue = actVonCollectionx.getListe

@@ -40,7 +40,7 @@ Public Class ClassBerichtsSpalte
             actSpaltenNr = spaltenNr
 
             ' Felder 
-            actFelder = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(getDataFromString(text, "Felder")), ",", False, elteTra.ModulDatentypen.dbFeldTyp.Text, True)
+            actFelder = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(getDataFromString(text, "Felder")), ",", False, elteTra.ModulDatentypen.dbFeldTyp.typText, True)
 
             ' With no field list, the heading itself serves as the only field.
             If actFelder.Count = 0 Then 'es kommt keine Feldnamen vor - nur Text
@@ -51,8 +51,8 @@ Public Class ClassBerichtsSpalte
                 actFeldnamenVorDaten = False
                 actLeereFelderAnzeigen = True
             Else
-                actFeldnamenVorDaten = elteTra.ModulDatentypenSystem.nzBool(getDataFromString(text, "FeldnamenVorDaten", elteTra.ModulDatentypen.dbFeldTyp.Logik, "nein"))
-                actLeereFelderAnzeigen = elteTra.ModulDatentypenSystem.nzBool(getDataFromString(text, "LeereFelderAnzeigen", elteTra.ModulDatentypen.dbFeldTyp.Logik, "ja"))
+                actFeldnamenVorDaten = elteTra.ModulDatentypenSystem.nzBool(getDataFromString(text, "FeldnamenVorDaten", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, "nein"))
+                actLeereFelderAnzeigen = elteTra.ModulDatentypenSystem.nzBool(getDataFromString(text, "LeereFelderAnzeigen", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, "ja"))
             End If
             ' Commas in the heading become line breaks. A ";" cannot appear here because it ends
             ' the value.
@@ -64,14 +64,14 @@ Public Class ClassBerichtsSpalte
             actFormel = elteTra.ModulDatentypenSystem.nzStr(getDataFromString(text, "Formel"))
             ' With Option Strict Off the returned object is converted at run time, and Nothing
             ' becomes False.
-            actFett = getDataFromString(text, "Fett", elteTra.ModulDatentypen.dbFeldTyp.Logik, "")
+            actFett = getDataFromString(text, "Fett", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, "")
             ' Totals are offered only for columns with exactly one field. A missing or unreadable
             ' Summe converts from Nothing to False.
-            actSummierbar = CBool(getDataFromString(text, "Summe", elteTra.ModulDatentypen.dbFeldTyp.Logik, "")) And actFelder.Count = 1
+            actSummierbar = CBool(getDataFromString(text, "Summe", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, "")) And actFelder.Count = 1
 
             actDatentyp = elteTra.ModulDatentypen.getTypFromName(elteTra.ModulDatentypenSystem.nzStr(getDataFromString(text, "Datentyp"))) 'Datentyp Usereingabe (überschreibbar mit Mapping)
             actFormatierung = elteTra.ModulDatentypenSystem.nzStr(getDataFromString(text, "Format"))      'Formatierung
-            actBildbreite = elteTra.ModulDatentypenSystem.nzInt(getDataFromString(text, "Bildbreite", elteTra.ModulDatentypen.dbFeldTyp.Integer, ""))
+            actBildbreite = elteTra.ModulDatentypenSystem.nzInt(getDataFromString(text, "Bildbreite", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, ""))
 
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
@@ -86,7 +86,7 @@ Public Class ClassBerichtsSpalte
             actSpaltenNr = spaltenNr
 
             ' Here fields are separated by ";", unlike the "," in the definition text.
-            actFelder = elteTra.ModulSonstiges.listeToCollection(felder, ";", False, elteTra.ModulDatentypen.dbFeldTyp.Text, True)
+            actFelder = elteTra.ModulSonstiges.listeToCollection(felder, ";", False, elteTra.ModulDatentypen.dbFeldTyp.typText, True)
 
             If actFelder.Count = 0 Then 'es kommt keine Feldnamen vor - nur Text
                 actFelder.Add(actBezeichnung)
@@ -113,7 +113,7 @@ Public Class ClassBerichtsSpalte
             elteTra.ModulMeldung.showError(ex, 0, "")
         End Try
     End Sub
-    Private Function getDataFromString(text As String, suchFeld As String, Optional datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.Text, Optional standardwert As String = "") As Object
+    Private Function getDataFromString(text As String, suchFeld As String, Optional datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.typText, Optional standardwert As String = "") As Object
         Dim b As String = ""
         Dim x As Object = Nothing
         getDataFromString = Nothing
@@ -154,10 +154,10 @@ Public Class ClassBerichtsSpalte
 
     Function getDatentyp() As elteTra.ModulDatentypen.dbFeldTyp
 
-        getDatentyp = elteTra.ModulDatentypen.dbFeldTyp.Text
+        getDatentyp = elteTra.ModulDatentypen.dbFeldTyp.typText
         Try
             ' With neither a property nor a known type, the column is treated as Text.
-            If actEigenschaft Is Nothing AndAlso actDatentyp = elteTra.ModulDatentypen.dbFeldTyp.undefiniert Then Exit Function
+            If actEigenschaft Is Nothing AndAlso actDatentyp = elteTra.ModulDatentypen.dbFeldTyp.typUnbekannt Then Exit Function
             ' An attached property's user type overrides actDatentyp.
             If actEigenschaft Is Nothing Then
                 getDatentyp = actDatentyp
@@ -178,13 +178,13 @@ Public Class ClassBerichtsSpalte
             If Not actEigenschaft Is Nothing Then
                 ' Properties of type Auflistung or Eigenschaft stay left-aligned whatever their
                 ' data type.
-                If actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Auflistung OrElse actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Eigenschaft Then Exit Function 'Abbruch
+                If actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Relation OrElse actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Eigenschaft Then Exit Function 'Abbruch
             End If
             ' Numbers align right, dates and times are centred, and everything else stays left.
             Select Case d
-                Case elteTra.ModulDatentypen.dbFeldTyp.Integer, elteTra.ModulDatentypen.dbFeldTyp.Dezimalzahl, elteTra.ModulDatentypen.dbFeldTyp.Prozent
+                Case elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulDatentypen.dbFeldTyp.typDezimalzahl, elteTra.ModulDatentypen.dbFeldTyp.typDezimalzahl
                     getAusrichtung = Word.WdParagraphAlignment.wdAlignParagraphRight
-                Case elteTra.ModulDatentypen.dbFeldTyp.Datum, elteTra.ModulDatentypen.dbFeldTyp.Zeit
+                Case elteTra.ModulDatentypen.dbFeldTyp.typDatum, elteTra.ModulDatentypen.dbFeldTyp.typUhrzeit
                     getAusrichtung = Word.WdParagraphAlignment.wdAlignParagraphCenter
             End Select
         Catch ex As Exception
@@ -207,11 +207,11 @@ Public Class ClassBerichtsSpalte
 
     Public Sub init(def As elteTra.ClassObjektDefinition)
 
-        Dim f As String, dt As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.undefiniert, o As elteTra.ClassObjektEigenschaft
+        Dim f As String, dt As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.typUnbekannt, o As elteTra.ClassObjektEigenschaft
         Try
             ' A data type given in the definition text or the constructor takes precedence, so
             ' only undefiniert columns are derived here.
-            If actDatentyp <> elteTra.ModulDatentypen.dbFeldTyp.undefiniert Then Exit Sub
+            If actDatentyp <> elteTra.ModulDatentypen.dbFeldTyp.typUnbekannt Then Exit Sub
             If actFelder.Count = 0 Then Exit Sub
 
             For Each f In actFelder
@@ -222,8 +222,8 @@ Public Class ClassBerichtsSpalte
                     ' the column falls back to Text. Fields without a matching property are
                     ' skipped, and if none match the type stays undefiniert. Example: Währung and
                     ' Währung give Währung; Dezimalzahl and Datum give Text.
-                    If dt <> elteTra.ModulDatentypen.dbFeldTyp.undefiniert And dt <> o.actDatentypUser Then
-                        dt = elteTra.ModulDatentypen.dbFeldTyp.Text
+                    If dt <> elteTra.ModulDatentypen.dbFeldTyp.typUnbekannt And dt <> o.actDatentypUser Then
+                        dt = elteTra.ModulDatentypen.dbFeldTyp.typText
                         Exit For
                     End If
                     dt = o.actDatentypUser

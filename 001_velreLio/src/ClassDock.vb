@@ -111,7 +111,7 @@ Public Class ClassDock
 
             ' The pinned state is stored per regName and defaults to pinned. An unpinned panel
             ' starts with its window hidden.
-            actIsDocked = actOptionsAllgemein.getOption("Dock", actRegName, dbFeldTyp.bit, True)
+            actIsDocked = actOptionsAllgemein.getOption("Dock", actRegName, dbFeldTyp.typJaNein, True)
             If actIsDocked Then
                 showControls(typDarstellung.docked)
             Else
@@ -140,7 +140,7 @@ Public Class ClassDock
             Else
                 showControls(typDarstellung.sichtbarUndock)
             End If
-            actOptionsAllgemein.setOption("Dock", actRegName, dbFeldTyp.bit, actIsDocked)
+            actOptionsAllgemein.setOption("Dock", actRegName, dbFeldTyp.typJaNein, actIsDocked)
 
             If Not flag Then
                 'Wenn von if auf else (undock) gestellt wird, das Fenster sofort ausblenden
@@ -326,7 +326,7 @@ Public Class ClassDock
             If actAnimate Then
                 ' The duration is in milliseconds, and 0 or less turns sliding off even when
                 ' actAnimate is set.
-                Dim duration As Integer = actOptionsAllgemein.getOption("System", "AnimationTime", dbFeldTyp.int, 500)
+                Dim duration As Integer = actOptionsAllgemein.getOption("System", "AnimationTime", dbFeldTyp.typGanzeZahl, 500)
                 If duration > 0 Then
                     actTa = New Animation.ThicknessAnimation()
                     actTa.Duration = New Duration(New TimeSpan(0, 0, 0, 0, duration))

@@ -120,7 +120,7 @@ Public Class ClassDokumentInArbeit
                 setSchreibschutz(editDatei, False)
                 Select Case typ
                     Case ModulArchiv.dokumentTyp.dokumentWord
-                        wordOpenResult = actOptionsAllgemein.getOption("System", "WordVisible", dbFeldTyp.dbBoolean, False)
+                        wordOpenResult = actOptionsAllgemein.getOption("System", "WordVisible", dbFeldTyp.typJaNein, False)
                         dokument = openWordDokument(Nothing, editDatei, wordOpenResult, False, openBeendet)
                         If dokument Is Nothing Then Exit Function
                         If istAlteBerichtsVorlage(dokument) Then

@@ -55,7 +55,7 @@ Public Class ClassErinnerungen
         Dim soundDatei As String
 
         Try
-            soundDatei = nzStr(actApplikationUI.actApplikation.getLokalOption("Scheduler", "ReminderSound", dbFeldTyp.TextClient, "", False))
+            soundDatei = nzStr(actApplikationUI.actApplikation.getLokalOption("Scheduler", "ReminderSound", dbFeldTyp.typText, "", False))
 
             If soundDatei <> "" Then
                 ' Option Compare Text makes this comparison case-insensitive.
@@ -74,7 +74,7 @@ Public Class ClassErinnerungen
         Dim interval As Integer
 
         Try
-            interval = nzInt(actApplikationUI.actApplikation.getGlobalUserOption("Scheduler", "ReminderInterval", dbFeldTyp.Zahl, 5, False))
+            interval = nzInt(actApplikationUI.actApplikation.getGlobalUserOption("Scheduler", "ReminderInterval", dbFeldTyp.typGanzeZahl, 5, False))
 
             If interval > 0 Then
                 If Not actErinnerungsTimer Is Nothing Then actErinnerungsTimer.Stop()
@@ -127,7 +127,7 @@ Public Class ClassErinnerungen
         Try
             objektDefinition = actApplikationUI.actApplikation.getObjektDefinition("-58", True)
             selektion = ModulAufgabenTermine.getSelektionErinnerungen("", actApplikationUI.actApplikation.actIDMitarbeiter)
-            selektionObj = New ClassSelektion(selektion, Nothing, deleteAuswahl.nichtGeloeschte)
+            selektionObj = New ClassSelektion(selektion, Nothing, deleteAuswahl.nurAktive)
             actAnzahlErinnerungen = actApplikationUI.actApplikation.getCount(objektDefinition, selektionObj, "")
         Catch ex As Exception
             showError(ex)

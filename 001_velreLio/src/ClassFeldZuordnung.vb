@@ -117,8 +117,8 @@ findeDefinitionExit:
         Dim zielWertTyp As ModulDatentypen.dbFeldTyp = Nothing
         Dim kodierungen As String
         Try
-            zielEigenschaftsName = nzStr(zuordnung.getPara(actFeld, "ZielEigenschaft", ModulDatentypen.dbFeldTyp.datentypString, ""))
-            idZielObjekt = nzStr(zuordnung.getPara(actFeld, "ZielObjekt", ModulDatentypen.dbFeldTyp.datentypString, ""))
+            zielEigenschaftsName = nzStr(zuordnung.getPara(actFeld, "ZielEigenschaft", ModulDatentypen.dbFeldTyp.typText, ""))
+            idZielObjekt = nzStr(zuordnung.getPara(actFeld, "ZielObjekt", ModulDatentypen.dbFeldTyp.typText, ""))
             If nurIDZielObjekt <> "" Then
                 ' A stored property name belongs to the stored target object. When a different
                 ' target object is forced, that name is dropped so it cannot be looked up on the
@@ -139,7 +139,7 @@ findeDefinitionExit:
                     End If
                 End If
             End If
-            typ = CType(zuordnung.getPara(actFeld, "Typ", ModulDatentypen.dbFeldTyp.datentypInteger, feldTyp.standard), feldTyp)
+            typ = CType(zuordnung.getPara(actFeld, "Typ", ModulDatentypen.dbFeldTyp.typGanzeZahl, feldTyp.standard), feldTyp)
             If Not zielDef Is Nothing Then
                 zielEigenschaft = zielDef.findEigenschaft(zielEigenschaftsName, True)
                 If Not zielEigenschaft Is Nothing Then
@@ -153,11 +153,11 @@ findeDefinitionExit:
             ' Formulas are always stored as strings, whatever the property's type. speichern
             ' applies the same rule, so saved and loaded values use the same type.
             If typ = feldTyp.formel Then
-                zielWertTyp = ModulDatentypen.dbFeldTyp.datentypString
+                zielWertTyp = ModulDatentypen.dbFeldTyp.typText
             ElseIf Not zielEigenschaft Is Nothing Then
                 zielWertTyp = zielEigenschaft.actDatentypDb
             End If
-            abgleichFeld = CBool(zuordnung.getPara(actFeld, "AbgleichFeld", ModulDatentypen.dbFeldTyp.datentypLogik, False))
+            abgleichFeld = CBool(zuordnung.getPara(actFeld, "AbgleichFeld", ModulDatentypen.dbFeldTyp.typJaNein, False))
             If typ <> feldTyp.standard Then
                 zielWert = zuordnung.getPara(actFeld, "ZielWert", zielWertTyp, "")
             End If
@@ -168,7 +168,7 @@ findeDefinitionExit:
             actAbgleichFeld = abgleichFeld
             actTyp = typ
             actZielWert = zielWert
-            kodierungen = nzStr(zuordnung.getPara(actFeld, "Kodierungen", ModulDatentypen.dbFeldTyp.datentypString, ""))
+            kodierungen = nzStr(zuordnung.getPara(actFeld, "Kodierungen", ModulDatentypen.dbFeldTyp.typText, ""))
             ' setKodierungen reads actZielEigenschaft to convert targets, so it must run after the
             ' property is assigned above. Stored codings are merged into the existing collection
             ' rather than replacing it.
@@ -202,15 +202,15 @@ findeDefinitionExit:
             Else
                 zielWert = actZielWert
                 If actTyp = feldTyp.formel Then
-                    zielWertTyp = ModulDatentypen.dbFeldTyp.datentypString
+                    zielWertTyp = ModulDatentypen.dbFeldTyp.typText
                 End If
             End If
             ' The first setPara that fails returns False, but parameters written before it stay
             ' written.
-            If Not zuordnung.setPara(actFeld, "ZielObjekt", dbFeldTyp.datentypString, idZielObjekt) Then GoTo speichernExit
-            If Not zuordnung.setPara(actFeld, "ZielEigenschaft", dbFeldTyp.datentypString, zielEigenschaftsName) Then GoTo speichernExit
-            If Not zuordnung.setPara(actFeld, "AbgleichFeld", dbFeldTyp.datentypLogik, actAbgleichFeld) Then GoTo speichernExit
-            If Not zuordnung.setPara(actFeld, "Typ", dbFeldTyp.datentypInteger, actTyp) Then GoTo speichernExit
+            If Not zuordnung.setPara(actFeld, "ZielObjekt", dbFeldTyp.typText, idZielObjekt) Then GoTo speichernExit
+            If Not zuordnung.setPara(actFeld, "ZielEigenschaft", dbFeldTyp.typText, zielEigenschaftsName) Then GoTo speichernExit
+            If Not zuordnung.setPara(actFeld, "AbgleichFeld", dbFeldTyp.typJaNein, actAbgleichFeld) Then GoTo speichernExit
+            If Not zuordnung.setPara(actFeld, "Typ", dbFeldTyp.typGanzeZahl, actTyp) Then GoTo speichernExit
             If Not zuordnung.setPara(actFeld, "ZielWert", zielWertTyp, zielWert) Then GoTo speichernExit
             ' Codings are saved as "source>target" pairs joined by ";". For example, A→1 and B
             ' with no target gives "A>1;B>". Since setKodierungen splits on the first ";" and the
@@ -220,7 +220,7 @@ findeDefinitionExit:
                 If strKodierungen <> "" Then strKodierungen = strKodierungen & ";"
                 strKodierungen = strKodierungen & nzStr(kodierung.actQuellKodierung) & ">" & nzStr(kodierung.actZielKodierung)
             Next
-            If Not zuordnung.setPara(actFeld, "Kodierungen", dbFeldTyp.datentypString, strKodierungen) Then GoTo speichernExit
+            If Not zuordnung.setPara(actFeld, "Kodierungen", dbFeldTyp.typText, strKodierungen) Then GoTo speichernExit
             result = True
 speichernExit:
         Catch ex As Exception
@@ -439,7 +439,7 @@ initkodierungenexit:
         Try
             ' Warns when a standard mapping targets a dependency or ObjArray property with no
             ' codings. Raw source values are then passed through unchanged.
-            If actTyp = feldTyp.standard AndAlso Not actZielEigenschaft Is Nothing AndAlso (actZielEigenschaft.actTyp = eigenschaftTyp.dependency Or actZielEigenschaft.actTyp = eigenschaftTyp.ObjArray) Then
+            If actTyp = feldTyp.standard AndAlso Not actZielEigenschaft Is Nothing AndAlso (actZielEigenschaft.actTyp = eigenschaftTyp.Kodierung Or actZielEigenschaft.actTyp = eigenschaftTyp.Objekt) Then
                 If Not hatKodierungen() Then
                     result = "ACHTUNG! Evtl. Kodierung anlegen!"
                 End If

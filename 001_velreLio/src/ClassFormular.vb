@@ -81,10 +81,10 @@ Public Class ClassFormular
                 ' have been found. Only then does the loop stop.
                 For Each bedingung As ClassBedingung In bedingungen.actBedingungen
                     Dim eig As ClassObjektEigenschaft = ModulObjektDefinitionEx.getBedingungEigenschaft(actDefinition, bedingung)
-                    If eig.actDatentypUser = dbFeldTyp.Memo And Not eig.actNotInRegister Then
+                    If eig.actDatentypUser = dbFeldTyp.typMemo And Not eig.actNotInRegister Then
                         actNotizenEigenschaft = eig
                     End If
-                    If eig.actTyp = eigenschaftTyp.Foto And Not eig.actNotInRegister Then
+                    If eig.actTyp = eigenschaftTyp.Bild And Not eig.actNotInRegister Then
                         actFotoEigenschaft = eig
                     End If
                     If actNotizenEigenschaft IsNot Nothing AndAlso actFotoEigenschaft IsNot Nothing Then Exit For
@@ -150,7 +150,7 @@ Public Class ClassFormular
             End If
             ' Only existing records are reloaded periodically.
             If Me.actRecord IsNot Nothing AndAlso Not Me.actRecord.isNew() And useReloadTimer Then
-                Dim dauer As Integer = actApplikationUI.actApplikation.getLokalOption("System", "AutoReload", dbFeldTyp.Integer, 15, False)
+                Dim dauer As Integer = actApplikationUI.actApplikation.getLokalOption("System", "AutoReload", dbFeldTyp.typGanzeZahl, 15, False)
                 ' Integer used as Boolean: zero turns automatic reload off.
                 If dauer Then
                     ' The interval is in milliseconds: a setting of 15 gives 15000. Elapsed fires
@@ -452,7 +452,7 @@ Public Class ClassFormular
                 '4. Unterselektion einfügen
                 If actApplikationUI.actApplikation.objektAnzeigen(def, eigenschaft, bedingung) Then
                     ' Deleted sub-records are left out.
-                    record2 = record.getObjektZeile(eigenschaft.actGebundenAn, True, False, deleteAuswahl.ohneGelöschte)
+                    record2 = record.getObjektZeile(eigenschaft.actGebundenAn, True, False, deleteAuswahl.nurAktive)
                     If record2 IsNot Nothing Then
                         Call createAbschnitte(record2, record2.actDefinition, bedingung.actUnterselektion, Nothing)
                     End If
@@ -519,7 +519,7 @@ Public Class ClassFormular
             Dim ownerWindow As Window = Window.GetWindow(Me)
             Dim showEinzelsatz As Boolean = False
             result = dialogExport(ownerWindow, actApplikationUI.actApplikation, dateiname, exportZielformatierung, showEinzelsatz)
-            If result = ModulExport.exportTyp.csvKeinExport Then Exit Sub
+            If result = ModulExport.exportTyp.kein Then Exit Sub
             ' The single record is wrapped in a one-row recordset, exported with tab as separator.
             Dim record As New ClassObjektRecordset(actApplikationUI.actApplikation, actRecord.actDefinition, Nothing)
             record.Add(actRecord)
@@ -528,9 +528,9 @@ Public Class ClassFormular
                 Exit Sub
             End If
             ' Only file results are opened afterwards.
-            If result = ModulExport.exportTyp.csvDatei Then
+            If result = ModulExport.exportTyp.txt Then
                 Call openDokument(dateiname)
-            ElseIf result = ModulExport.exportTyp.tabellenkalkulation Then
+            ElseIf result = ModulExport.exportTyp.xls Then
                 Call openDokument(dateiname)
             End If
         Catch ex As Exception
@@ -637,7 +637,7 @@ Public Class ClassFormular
                 Exit Sub
             End If
             Dim status As typEditStatus = actRecord.getEditStatus()
-            If status = typEditStatus.editStarted OrElse status = typEditStatus.tableEditted Then
+            If status = typEditStatus.edit OrElse status = typEditStatus.edit Then
                 Call actRecord.reload(False)
             End If
             ' free may have cleared the timer while the reload ran. Restarting it then would fail.

@@ -147,7 +147,7 @@ Public Class ClassImport
             ' Only records still flagged for creation or update are read. A successful write sets
             ' the record to zugeordnet, so running the import again does not copy it a second
             ' time.
-            suchFilter = "system_ImportStatus IN (" & ModulObjTypConst.typImportStatus.aktualisieren & ", " & ModulObjTypConst.typImportStatus.neuAnlegen & ")"
+            suchFilter = "system_ImportStatus IN (" & ModulObjTypConst.typImportStatus.aktualisieren & ", " & ModulObjTypConst.typImportStatus.neuEinfügen & ")"
             anzahl = actQuellApplikation.getCount(vonDef, suchFilter, delInaktiv, "")
             If anzahl = 0 Then
                 result = True
@@ -163,9 +163,9 @@ Public Class ClassImport
             fortschritt.setCount(anzahl)
             Do
                 Select Case stream.nextRecord(recordVon)
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
                     Case Else
                         zaehler = zaehler + 1
@@ -179,9 +179,9 @@ Public Class ClassImport
                         'oder vorhandenes Objekt ändern
                         '' vorhandenes Objekt anhand import_DestID suchen
                         destObjektId = nzStr(recordVon.getValue("system_ImportDestID"))
-                        If importZuordnungsStatus = ModulObjTypConst.typImportStatus.neuAnlegen Then
+                        If importZuordnungsStatus = ModulObjTypConst.typImportStatus.neuEinfügen Then
                             recordNach = Nothing
-                        ElseIf Not actZielApplikation.loadRecord(recordNach, suchDef, "*, system_changes", destObjektId, False, ModulObjTypConst.deleteAuswahl.delAlle) Then
+                        ElseIf Not actZielApplikation.loadRecord(recordNach, suchDef, "*, system_changes", destObjektId, False, ModulObjTypConst.deleteAuswahl.alle) Then
                             Exit Function
                         End If
                         If recordNach Is Nothing Then
@@ -291,7 +291,7 @@ Public Class ClassImport
 
                         For Each eigenschaft In sonderimportIDs
                             ' Standard system fields and UNIQUE fields are never copied.
-                            If Not eigenschaft.actIsStandardSystemFeld And eigenschaft.actTyp <> ModulObjTypConst.eigenschaftTyp.UNIQUE Then
+                            If Not eigenschaft.actIsStandardSystemFeld And eigenschaft.actTyp <> ModulObjTypConst.eigenschaftTyp.Eigenschaft Then
                                 If protokoll.findFeld(eigenschaft.actGebundenAn) Is Nothing AndAlso Not (eigenschaft.actIDAutoValue <> "" And autowerteBefüllen) Then Continue For
                                 flagCopy = True
                                 RaiseEvent checkCopyFeld(eigenschaft, recordNach, recordVon, flagCopy)
@@ -305,7 +305,7 @@ Public Class ClassImport
                                         ' Link values are source IDs and are translated through
                                         ' the mapping of the linked type. Unmapped IDs are copied
                                         ' unchanged, and null stays null.
-                                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.VERKNÜPFUNG Then
+                                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
                                             objDefImport = eigenschaft.getUnterObjektDefinition(Nothing)
                                             If Not isNull(copyWert, eigenschaft.actDatentypUser) Then
                                                 'copywert muss die destid der orfg datenbank sein
@@ -341,7 +341,7 @@ Public Class ClassImport
                         If Not recordNach.update(protokollInfo, True, False, False, False) Then Exit Function
                         ' The target ID is written back to the source with status zugeordnet. If
                         ' this fails, the type stops, but the target record is already saved.
-                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.zugeordnet, Nothing) Then Exit Function
+                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.aktualisieren, Nothing) Then Exit Function
 
                 End Select
             Loop
@@ -389,11 +389,11 @@ Public Class ClassImport
                 Select Case ergFNext
                     ' Only EOF and fehler leave the normal path; every other result goes on to
                     ' copy.
-                    Case ClassRecordStreamer.ergNext.ok
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
 
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
                 End Select
                 zaehler = zaehler + 1
@@ -472,9 +472,9 @@ Public Class ClassImport
     Public Sub raiseGetImportStatus(ByVal def As ClassObjektDefinition, ByVal importDestID As String, ByRef importStatus As ModulObjTypConst.typImportStatus)
         Try
             RaiseEvent getImportStatus(def, importDestID, importStatus)
-            If importStatus = ModulObjTypConst.typImportStatus.wieDatensatz Then
+            If importStatus = ModulObjTypConst.typImportStatus.aktualisieren Then
                 If def.actIDRootObjekt = "523458883" Or def.actIDApplikation = "4" Then
-                    importStatus = ModulObjTypConst.typImportStatus.zugeordnet
+                    importStatus = ModulObjTypConst.typImportStatus.aktualisieren
                 Else
                     importStatus = ModulObjTypConst.typImportStatus.aktualisieren
                 End If

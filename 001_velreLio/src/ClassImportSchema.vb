@@ -29,7 +29,7 @@ Public Class ClassImportSchema
             actDatei = datei
             actTabelle = tabelle
             actExcelÜberschrift = excelÜberschrift
-            actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatei, "", "", "", "", oleTyp.tabellenTypen, actExcelÜberschrift,
+            actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatei, "", "", "", "", oleTyp.oleExcel, actExcelÜberschrift,
                                             False, "")
             If Not openDb() Then Exit Sub
             Call initZuordnungen()
@@ -339,10 +339,10 @@ Public Class ClassImportSchema
             Next
 
             'Konstanten- und Verweisfelder initialisieren
-            konstantenVerweise = nzStr(actPara.getPara("Allgemein", "KonstantenVerweise", dbFeldTyp.vbtextTyp, ""))
+            konstantenVerweise = nzStr(actPara.getPara("Allgemein", "KonstantenVerweise", dbFeldTyp.typText, ""))
 
             If konstantenVerweise <> "" Then
-                verwListe = listeToCollection(konstantenVerweise, ";", False, dbFeldTyp.vbtextTyp, True)
+                verwListe = listeToCollection(konstantenVerweise, ";", False, dbFeldTyp.typText, True)
 
                 For Each verweis In verwListe
                     fZuordnung = New ClassFeldZuordnung(Me, verweis, "")
@@ -448,9 +448,9 @@ Public Class ClassImportSchema
 
             sektion = "Allgemein"
 
-            If Not actPara.setPara(sektion, "ExcelHeader", dbFeldTyp.vbjaNeinTyp, actExcelÜberschrift) Then Exit Function
-            If Not actPara.setPara(sektion, "Tabelle", dbFeldTyp.vbtextTyp, actTabelle) Then Exit Function
-            If Not actPara.setPara(sektion, "Import-Datei", dbFeldTyp.vbtextTyp, actDatei) Then Exit Function
+            If Not actPara.setPara(sektion, "ExcelHeader", dbFeldTyp.typJaNein, actExcelÜberschrift) Then Exit Function
+            If Not actPara.setPara(sektion, "Tabelle", dbFeldTyp.typText, actTabelle) Then Exit Function
+            If Not actPara.setPara(sektion, "Import-Datei", dbFeldTyp.typText, actDatei) Then Exit Function
 
             'Konstanten und Verweise
             For Each fzuordnung As ClassFeldZuordnung In actZuordnungen
@@ -465,14 +465,14 @@ Public Class ClassImportSchema
                 End Select
             Next
 
-            If Not actPara.setPara(sektion, "KonstantenVerweise", dbFeldTyp.vbtextTyp, konstanten) Then Exit Function
+            If Not actPara.setPara(sektion, "KonstantenVerweise", dbFeldTyp.typText, konstanten) Then Exit Function
 
             sektion = "Datenbank"
 
-            If Not actPara.setPara(sektion, "Datenbank", dbFeldTyp.vbtextTyp, actDatenbank) Then Exit Function
-            If Not actPara.setPara(sektion, "Benutzer", dbFeldTyp.vbtextTyp, actBenutzer) Then Exit Function
-            If Not actPara.setPara(sektion, "Kennwort", dbFeldTyp.vbtextTyp, actKennwort) Then Exit Function
-            If Not actPara.setPara(sektion, "Server", dbFeldTyp.vbtextTyp, actSQLServerName) Then Exit Function
+            If Not actPara.setPara(sektion, "Datenbank", dbFeldTyp.typText, actDatenbank) Then Exit Function
+            If Not actPara.setPara(sektion, "Benutzer", dbFeldTyp.typText, actBenutzer) Then Exit Function
+            If Not actPara.setPara(sektion, "Kennwort", dbFeldTyp.typText, actKennwort) Then Exit Function
+            If Not actPara.setPara(sektion, "Server", dbFeldTyp.typText, actSQLServerName) Then Exit Function
 
             Return applikationUI.actApplikation.saveTextServer(actZuordnungsDatei, konvertString(actPara.getParaString), False)
 
@@ -559,7 +559,7 @@ Public Class ClassImportSchema
                 actBenutzer = ""
                 actKennwort = ""
                 actSQLServerName = ""
-                typ = oleTyp.tabellenTypen
+                typ = oleTyp.oleExcel
 
                 actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatenbank, actBenutzer, actKennwort, "", "", typ,
                                                 actExcelÜberschrift, False, "")
@@ -568,7 +568,7 @@ Public Class ClassImportSchema
                 actBenutzer = ""
                 actKennwort = ""
                 actSQLServerName = ""
-                typ = oleTyp.offTyp
+                typ = oleTyp.oleAccess
 
                 actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatenbank, actBenutzer, actKennwort, "", "", typ,
                                                 actExcelÜberschrift, False, "")
@@ -585,12 +585,12 @@ Public Class ClassImportSchema
             Dim b As Boolean = actExcelÜberschrift
             If Not getImportTabelle(vaterForm, actDb, actTabelle, b, applikation.actApplHilfeDatei, typ) Then GoTo abbruch
 
-            If b <> actExcelÜberschrift And typ = oleTyp.tabellenTypen Then
+            If b <> actExcelÜberschrift And typ = oleTyp.oleExcel Then
                 'die db neu aufbauen, excelheader anders...
                 actExcelÜberschrift = b
                 Call closeDb()
 
-                actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatei, "", "", "", "", oleTyp.tabellenTypen, actExcelÜberschrift,
+                actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatei, "", "", "", "", oleTyp.oleExcel, actExcelÜberschrift,
                                                 False, "")
                 If Not openDb() Then GoTo abbruch
             End If
@@ -698,18 +698,18 @@ abbruch:
             sektion = "Allgemein"
 
 
-            actExcelÜberschrift = CBool(para.getPara(sektion, "ExcelHeader", dbFeldTyp.vbjaNeinTyp, True))
-            actTabelle = nzStr(para.getPara(sektion, "Tabelle", dbFeldTyp.vbtextTyp, Nothing))
-            actDatei = nzStr(para.getPara(sektion, "Import-Datei", dbFeldTyp.vbtextTyp, Nothing))
+            actExcelÜberschrift = CBool(para.getPara(sektion, "ExcelHeader", dbFeldTyp.typJaNein, True))
+            actTabelle = nzStr(para.getPara(sektion, "Tabelle", dbFeldTyp.typText, Nothing))
+            actDatei = nzStr(para.getPara(sektion, "Import-Datei", dbFeldTyp.typText, Nothing))
 
             sektion = "Datenbank"
 
-            actBenutzer = nzStr(para.getPara(sektion, "Benutzer", dbFeldTyp.vbtextTyp, ""))
-            actKennwort = nzStr(para.getPara(sektion, "Kennwort", dbFeldTyp.vbtextTyp, ""))
-            actDatenbank = nzStr(para.getPara(sektion, "Datenbank", dbFeldTyp.vbtextTyp, ""))
-            actSQLServerName = nzStr(para.getPara(sektion, "Server", dbFeldTyp.vbtextTyp, ""))
-            actAuthentifizierung = CInt(para.getPara(sektion, "Authentifizierung", dbFeldTyp.vblongTyp,
-                                                          typAuthentifizierung.userName))
+            actBenutzer = nzStr(para.getPara(sektion, "Benutzer", dbFeldTyp.typText, ""))
+            actKennwort = nzStr(para.getPara(sektion, "Kennwort", dbFeldTyp.typText, ""))
+            actDatenbank = nzStr(para.getPara(sektion, "Datenbank", dbFeldTyp.typText, ""))
+            actSQLServerName = nzStr(para.getPara(sektion, "Server", dbFeldTyp.typText, ""))
+            actAuthentifizierung = CInt(para.getPara(sektion, "Authentifizierung", dbFeldTyp.typLong,
+                                                          typAuthentifizierung.sqlServer))
 
         Catch ex As Exception
             Call showError(ex, 0, "")
@@ -730,12 +730,12 @@ abbruch:
             Dim extension As String = getExtension(actDatei)
 
             If extension = "xls" Or extension = "xlsx" Or extension = "xlsm" Or extension = "xlsb" Then
-                typ = oleTyp.tabellenTypen
+                typ = oleTyp.oleExcel
 
                 ret.actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatenbank, actBenutzer, actKennwort, "", "", typ,
                                                     actExcelÜberschrift, False, "")
             ElseIf extension = "mdb" OrElse extension = "accdb" Then
-                typ = oleTyp.offTyp
+                typ = oleTyp.oleAccess
 
                 ret.actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatenbank, actBenutzer, actKennwort, "", "", typ,
                                                     actExcelÜberschrift, False, "")

@@ -36,7 +36,7 @@ Public Class ClassKontextMenuVorschau
             DockPanel.SetDock(actVorschau.actPanelKnöpfe, newDock)
             ' The choice is stored as the Dock enum's integer (Top = 1, Bottom = 3) under
             ' DokVorschau/KnopfPosition, so reading it back must use the same mapping.
-            actVorschau.actApplikationUI.actApplikation.setGlobalUserOption("DokVorschau", "KnopfPosition", dbFeldTyp.String, CInt(newDock))
+            actVorschau.actApplikationUI.actApplikation.setGlobalUserOption("DokVorschau", "KnopfPosition", dbFeldTyp.typText, CInt(newDock))
             ' Refreshed after the change so the entry names the opposite position again.
             updateMenuPositionKnöpfe()
         Catch ex As Exception

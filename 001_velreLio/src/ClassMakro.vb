@@ -135,13 +135,13 @@ Public Class ClassMakro
                                     Exit Function
                                 End If
                                 Dim feldZeile = feldHinweis.actZeile
-                                If feldZeile.getEditStatus <> ModulObjTypConst.typEditStatus.ES_edit Then
+                                If feldZeile.getEditStatus <> ModulObjTypConst.typEditStatus.edit Then
                                     If Not feldZeile.beginEdit(False) Then
                                         pelnoRix("Datensatz ist gesperrt", "", "", "", False, MessageBoxImage.None, False)
                                         Exit Function
                                     End If
                                 End If
-                                If neuerTyp <> dbFeldTyp.DT_none Then
+                                If neuerTyp <> dbFeldTyp.typUnbekannt Then
                                     feldHinweis.setValue(neuerWert)
                                 End If
                                 If feldZeile.isChanged Then
@@ -215,7 +215,7 @@ weiter:
                                 pelnoRix("Für die Funktion '{Info1}' wurde keine Formel angegeben", befehl, "", "", False, MessageBoxImage.None, False)
                                 GoTo weiter2
                             End If
-                            If Not fff.evalFeldFormel("=" & getArg0, objZeile, Nothing, dbFeldTyp.DT_text, neuerTyp, neuerWert, _
+                            If Not fff.evalFeldFormel("=" & getArg0, objZeile, Nothing, dbFeldTyp.typText, neuerTyp, neuerWert, _
                                                       "Makro-Zeile " & zeilenNr, "{", "}") Then
                                 Exit Function
                             End If

@@ -116,7 +116,7 @@ Public Class ClassObjektComboBox
         Try
             ' With Ctrl held and the option on, the search is cancelled and a new record is
             ' created instead.
-            If (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control And CBool(actOptionsAllgemein.getOption("System", "objektNeuEinfügen", dbFeldTyp.Bool, False)) = True Then
+            If (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control And CBool(actOptionsAllgemein.getOption("System", "objektNeuEinfügen", dbFeldTyp.typJaNein, False)) = True Then
                 abbruch = True
 
                 Dim objDef As ClassObjektDefinition
@@ -129,7 +129,7 @@ Public Class ClassObjektComboBox
                 End If
                 If objDef Is Nothing Then Exit Sub
 
-                Dim objRecord As ClassObjektRecord = newObjektRecord(actApplikationUI.actApplikation, objDef, "", deleteAuswahl.deleteStandard, "*", True, True)
+                Dim objRecord As ClassObjektRecord = newObjektRecord(actApplikationUI.actApplikation, objDef, "", deleteAuswahl.nurAktive, "*", True, True)
                 ' Copies the address value from the form's record into the new one, only when both
                 ' definitions have an address field.
                 If Not actTextelement.actRecord Is Nothing AndAlso objDef.actAdressFeld <> "" AndAlso actTextelement.actRecord.actDefinition.actAdressFeld <> "" Then
@@ -150,7 +150,7 @@ Public Class ClassObjektComboBox
                 If Me.actTextelement.actFormatierung.actBefehl Is Nothing Then Exit Sub
 
                 Select Case Me.actTextelement.actFormatierung.actBefehl.actID
-                    Case typBefehl.csDorbenexSparte
+                    Case typBefehl.befehlSparteAuswählen
                         abbruch = True
                         Dim sparteID As String = ""
                         Dim sparteName As String = ""
@@ -170,7 +170,7 @@ Public Class ClassObjektComboBox
             ' The icon swap mirrors the Ctrl check in beforeSuche and applies only when editing
             ' and creation are allowed.
             If schreibschutz = True Then Exit Sub
-            If CBool(actOptionsAllgemein.getOption("System", "objektNeuEinfügen", dbFeldTyp.Bool, False)) = False Then Exit Sub
+            If CBool(actOptionsAllgemein.getOption("System", "objektNeuEinfügen", dbFeldTyp.typJaNein, False)) = False Then Exit Sub
 
             If (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control Then
                 actBtnSuchenNeuEinfügen.imageSource = "data_add.ico"

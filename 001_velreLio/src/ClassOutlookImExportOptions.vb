@@ -21,75 +21,75 @@ Public Class ClassOutlookImExportOptions
             ' The stored key names differ from the property names. Changing a key string
             ' orphans values already stored under the old key. The last argument is the value
             ' returned when nothing is stored yet.
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importCompletedTasks", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importCompletedTasks", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
             ' Each setter writes immediately. Several options changed together are not written
             ' as one unit.
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importCompletedTasks", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importCompletedTasks", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actNichtZugeordneteAufgabenTermineEinfügen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAppointmentsTasks", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAppointmentsTasks", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAppointmentsTasks", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAppointmentsTasks", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actOutlookAdresseEinfügen As Boolean
         'Adresse Zuordnen versus Adresse erstellen
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertOutlookContact", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertOutlookContact", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertOutlookContact", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertOutlookContact", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actOutlookAufgabenTerminAbgleichGlobal As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "compareOutlookAppTasksGlobally", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "compareOutlookAppTasksGlobally", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "compareOutlookAppTasksGlobally", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "compareOutlookAppTasksGlobally", dbFeldTyp.typJaNein, value)
         End Set
     End Property
     Public Property actKontaktInfosInOutlookNotizen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "contactDataInNotes", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "contactDataInNotes", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "contactDataInNotes", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "contactDataInNotes", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actNachrichtenLöschen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "deleteMails", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "deleteMails", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "deleteMails", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "deleteMails", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actMailadresseÜbernehmen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "setMailAddress", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "setMailAddress", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "setMailAddress", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "setMailAddress", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actMailSelektionBereich As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "mailSelectionArea", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "mailSelectionArea", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "mailSelectionArea", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "mailSelectionArea", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
@@ -97,56 +97,56 @@ Public Class ClassOutlookImExportOptions
 
     Public Property actNichtZugeordneteAdressenEinfügen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAddresses", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAddresses", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAddresses", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "importNotAllocatedAddresses", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actNeueAdresseEinfügenAls As String
         Get
             ' When nothing is stored, the default string given here is returned.
-            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.zt_string, "96357322"))
+            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.typText, "96357322"))
         End Get
         Set(value As String)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.zt_string, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.typText, value)
         End Set
     End Property
 
     Public Property actGeburtsdatumÜbertragen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "SendBirthdayToOutlook", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "SendBirthdayToOutlook", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "SendBirthdayToOutlook", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "SendBirthdayToOutlook", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     'Felder werden mit den übergebenen Default-Werten belegt
     Public Property actStandardwerteSetzen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "SetDefaultValuesOnImport", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "SetDefaultValuesOnImport", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "SetDefaultValuesOnImport", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "SetDefaultValuesOnImport", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
     Public Property actTelNrOhneSonderzeichen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "TelNumberWithoutSpecials", dbFeldTyp.zt_boolean, False)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "TelNumberWithoutSpecials", dbFeldTyp.typJaNein, False)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "TelNumberWithoutSpecials", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "TelNumberWithoutSpecials", dbFeldTyp.typJaNein, value)
         End Set
     End Property
     Public Property actOutlookAdressAbgleichGlobal As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "compareOutlookAddressesGlobally", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "compareOutlookAddressesGlobally", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "compareOutlookAddressesGlobally", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "compareOutlookAddressesGlobally", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
@@ -154,19 +154,19 @@ Public Class ClassOutlookImExportOptions
     Public Property actOutlookAdresseEinfügenIn As String
         Get
             ' Empty when no folder has been chosen yet.
-            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertOutlookContactsInFolder", dbFeldTyp.zt_string, ""))
+            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertOutlookContactsInFolder", dbFeldTyp.typText, ""))
         End Get
         Set(value As String)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertOutlookContactsInFolder", dbFeldTyp.zt_string, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertOutlookContactsInFolder", dbFeldTyp.typText, value)
         End Set
     End Property
 
     Public Property actArtbaseAdresseEinfügen As Boolean
         Get
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertArtbaseAddress", dbFeldTyp.zt_boolean, True)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "insertArtbaseAddress", dbFeldTyp.typJaNein, True)
         End Get
         Set(value As Boolean)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertArtbaseAddress", dbFeldTyp.zt_boolean, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "insertArtbaseAddress", dbFeldTyp.typJaNein, value)
         End Set
     End Property
 
@@ -174,11 +174,11 @@ Public Class ClassOutlookImExportOptions
         Get
             ' Stored as a short with default 2 and returned as typUmfang. Enum values must
             ' therefore fit in a short.
-            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "direction", dbFeldTyp.zt_short, 2)
+            Return actApplikation.getGlobalUserOption(actOptionsAbschnitt, "direction", dbFeldTyp.typGanzeZahl, 2)
         End Get
         Set(value As ModulOutlookAbgleich.typUmfang)
             ' nzInt converts the enum to the integer that is written as a short.
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "direction", dbFeldTyp.zt_short, nzInt(value))
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "direction", dbFeldTyp.typGanzeZahl, nzInt(value))
         End Set
     End Property
 
@@ -188,10 +188,10 @@ Public Class ClassOutlookImExportOptions
             ' "LastOutlookFolder_FirstLast", so each user keeps their own last folder. Names
             ' that differ only in spaces share one key. This needs actOutlook initialised,
             ' since getBenutzer reads the current user.
-            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "LastOutlookFolder_" & actOutlook.getBenutzer(True), dbFeldTyp.zt_string, ""))
+            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "LastOutlookFolder_" & actOutlook.getBenutzer(True), dbFeldTyp.typText, ""))
         End Get
         Set(value As String)
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "LastOutlookFolder_" & actOutlook.getBenutzer(True), dbFeldTyp.zt_string, value)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "LastOutlookFolder_" & actOutlook.getBenutzer(True), dbFeldTyp.typText, value)
         End Set
     End Property
 
@@ -201,12 +201,12 @@ Public Class ClassOutlookImExportOptions
             ' There is one key per Outlook folder ID, and the result is empty when nothing is
             ' stored for that folder. This property is read-only, so values are written only
             ' through setLastDorbenexObjekt.
-            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "LastDorbenexObjekt_" & outlookfolderID, dbFeldTyp.zt_string, ""))
+            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "LastDorbenexObjekt_" & outlookfolderID, dbFeldTyp.typText, ""))
         End Get
     End Property
     Public Sub setLastDorbenexObjekt(outlookfolderID As String, IDObjekt As String)
         Try
-            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "LastDorbenexObjekt_" & outlookfolderID, dbFeldTyp.zt_string, IDObjekt)
+            actApplikation.setGlobalUserOption(actOptionsAbschnitt, "LastDorbenexObjekt_" & outlookfolderID, dbFeldTyp.typText, IDObjekt)
         Catch ex As Exception
             showError(ex)
         End Try

@@ -140,7 +140,7 @@ Public Class ClassPages
             If actAnimate Then
                 ' Duration in milliseconds, 500 by default. A value of 0 or less switches the
                 ' pages at once without animating.
-                dauer = CInt(ModulSystem.actOptionsAllgemein.getOption("System", "AnimationTime", dbFeldTyp.Zahl_Integer, 500))
+                dauer = CInt(ModulSystem.actOptionsAllgemein.getOption("System", "AnimationTime", dbFeldTyp.typGanzeZahl, 500))
                 If (dauer > 0) Then
                     actTa1 = New ThicknessAnimation
                     actTa1.Duration = New Duration(New TimeSpan(0, 0, 0, 0, dauer))

@@ -22,9 +22,9 @@ Public Class ClassProtokoll
         Try
             actZeile = zeile
             actAbDatum = abDatum
-            actFormatierung = New ClassTextelementFormatierung(applikationUI, applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld), elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt)
+            actFormatierung = New ClassTextelementFormatierung(applikationUI, applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld), elteTra.ModulDatentypen.dbFeldTyp.typText)
             actFormatierung.actSchreibschutz = True
-            actFormatierungAnzahl = New ClassTextelementFormatierung(applikationUI, applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld), elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldInt)
+            actFormatierungAnzahl = New ClassTextelementFormatierung(applikationUI, applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld), elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl)
             actFormatierungAnzahl.actSchreibschutz = True
             actFormatierungAnzahl.actAusrichtung = HorizontalAlignment.Center
             actMaxHistorie = getMaxHistorie(applikationUI.actApplikation.actDatenordnerBenutzer)
@@ -55,13 +55,13 @@ Public Class ClassProtokoll
 
         Try
             For s = 1 To anzahlSpalten
-                tzc = New ClassTabellenColumn(Me, CStr(s) + ". Änderung", CDbl(actApplikationUI.actStyleset.actBreiteDatenfeld), True, elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, False, "")
+                tzc = New ClassTabellenColumn(Me, CStr(s) + ". Änderung", CDbl(actApplikationUI.actStyleset.actBreiteDatenfeld), True, elteTra.ModulDatentypen.dbFeldTyp.typText, False, "")
                 addColumn(tzc, Nothing)
             Next
 
             ' The "Gelöschte" column is always appended last, even when anzahlSpalten is 0 and
             ' no numbered column exists.
-            tzc = New ClassTabellenColumn(Me, "Gelöschte", 100, True, elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, False, "")
+            tzc = New ClassTabellenColumn(Me, "Gelöschte", 100, True, elteTra.ModulDatentypen.dbFeldTyp.typText, False, "")
             addColumn(tzc, Nothing)
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
@@ -155,7 +155,7 @@ Public Class ClassProtokoll12
         Dim tzc As ClassTabellenColumn
 
         Try
-            tzc = New ClassTabellenColumn(Me, bezeichnung, dx, True, elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, False, "")
+            tzc = New ClassTabellenColumn(Me, bezeichnung, dx, True, elteTra.ModulDatentypen.dbFeldTyp.typText, False, "")
             addColumn(tzc, Nothing)
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
@@ -313,7 +313,7 @@ Public Class ClassProtokollZeile12
 
         Try
             Dim style As ClassTextStyle = getTextStyle()
-            Dim formatierung As New ClassTextelementFormatierung(actTabelle.actApplikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt)
+            Dim formatierung As New ClassTextelementFormatierung(actTabelle.actApplikationUI, style, elteTra.ModulDatentypen.dbFeldTyp.typText)
 
             Select Case actArt
                 Case ClassProtokoll12.ProtokollArt12.ProtokollNeu
@@ -379,7 +379,7 @@ Public Module ModulProtokoll12
             daten = loadbrimeVex12Lizenz(applikationUI.actApplikation.actDatenordnerPfad.actPfad)
             If daten = "" Then Exit Try
 
-            _SQLDatenbank = New elteTra.ClassParameter(daten, "").getPara("Lizenzdaten", "SQLDatenbank", elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, "")
+            _SQLDatenbank = New elteTra.ClassParameter(daten, "").getPara("Lizenzdaten", "SQLDatenbank", elteTra.ModulDatentypen.dbFeldTyp.typText, "")
 
             ' An ident.liz with no SQLDatenbank entry selects the Access file Protokol.mdb in
             ' the data folder. Otherwise SQL Server is used with server and login from the
@@ -391,7 +391,7 @@ Public Module ModulProtokoll12
 
                 ' The Access database is opened through the workgroup file in the install
                 ' folder under the user "Anwender".
-                protokollDb12 = New elteTra.ClassOleDbDatenbank(0, daten2, "Anwender", "", "", elteTra.ModulSystem.InstallPfad(False) + "\aBDorbenex_AccessDb.mdw", elteTra.ModulDbVerbindungen.oleTyp.typOleDb, False, False, "")
+                protokollDb12 = New elteTra.ClassOleDbDatenbank(0, daten2, "Anwender", "", "", elteTra.ModulSystem.InstallPfad(False) + "\aBDorbenex_AccessDb.mdw", elteTra.ModulDbVerbindungen.oleTyp.oleAccess, False, False, "")
 
                 If protokollDb12.open() = False Then Exit Try
 
@@ -403,12 +403,12 @@ Public Module ModulProtokoll12
 
                 Dim parameter As New elteTra.ClassParameter(brimeVex_daten, "")
                 Dim abschnitt As String = "anmeldung"
-                _Server = parameter.getPara(abschnitt, "Server", elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, "")
-                _Benutzer = parameter.getPara(abschnitt, "Benutzer", elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, "")
-                _Kennwort = parameter.getPara(abschnitt, "Kennwort", elteTra.ModulDatentypen.dbFeldTyp.dbFltFeldTxt, "")
+                _Server = parameter.getPara(abschnitt, "Server", elteTra.ModulDatentypen.dbFeldTyp.typText, "")
+                _Benutzer = parameter.getPara(abschnitt, "Benutzer", elteTra.ModulDatentypen.dbFeldTyp.typText, "")
+                _Kennwort = parameter.getPara(abschnitt, "Kennwort", elteTra.ModulDatentypen.dbFeldTyp.typText, "")
 
 
-                protokollDb12 = New elteTra.ClassMSSQLDatenbank(0, _Server, _SQLDatenbank, _Benutzer, _Kennwort, elteTra.ModulDbVerbindungen.typAuthentifizierung.msSqlVerbindung)
+                protokollDb12 = New elteTra.ClassMSSQLDatenbank(0, _Server, _SQLDatenbank, _Benutzer, _Kennwort, elteTra.ModulDbVerbindungen.typAuthentifizierung.sqlServer)
 
                 If protokollDb12.open() = False Then Exit Try
 

@@ -135,8 +135,8 @@ Public Class ClassRelationTV
             End If
 
             abfrage = actApplikationUI.actApplikation.newAbfrage(objektDefinition, _
-                                                                 ClassAbfrage.abfrageTyp.infoAbfrage, _
-                                                                 ClassAbfrage.abfrageAuswahl.einzelneObjekte, , selektion, delAuswahl)
+                                                                 ClassAbfrage.abfrageTyp.Selektion, _
+                                                                 ClassAbfrage.abfrageAuswahl.NurKurzinfo, , selektion, delAuswahl)
 
             'die Relation nicht anzeigen
             bedingung = abfrage.actSelektion.actBedingungen.findBedingung(actEigenschaft.actRelationNachFeld)

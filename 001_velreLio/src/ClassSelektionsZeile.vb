@@ -52,11 +52,11 @@ Public Class ClassSelektionsZeile
                 ' format and cannot be edited.
                 defaultZelleEingabeElement.actSchreibschutz = True
                 'Selektionsart
-                If Me.actEigenschaft.actDatentypUser = dbFeldTyp.bool Then
+                If Me.actEigenschaft.actDatentypUser = dbFeldTyp.typJaNein Then
                     actListeninhalte = getBoolSelektionsArten()
-                ElseIf (Me.actEigenschaft.actTyp = eigenschaftTyp.objektCode Or Me.actEigenschaft.actTyp = eigenschaftTyp.objektID) Then '2xobjekt: Objektcode und ID
+                ElseIf (Me.actEigenschaft.actTyp = eigenschaftTyp.Objekt Or Me.actEigenschaft.actTyp = eigenschaftTyp.Objekt) Then '2xobjekt: Objektcode und ID
                     actListeninhalte = getObjCodeSelektionsArten()
-                ElseIf Me.actEigenschaft.actDatentypUser = dbFeldTyp.text Then
+                ElseIf Me.actEigenschaft.actDatentypUser = dbFeldTyp.typText Then
                     actListeninhalte = getTextSelektionsArten()
                 Else
                     actListeninhalte = getStandardSelektionsArten()
@@ -67,7 +67,7 @@ Public Class ClassSelektionsZeile
                 actZelleEingabeElement = actTabelle.actZelleFormatierung
                 ' For the list kinds actVon must be a Collection. It is shown as one text joined
                 ' with "; " in the plain text format.
-                If Me.actBedingung.actArt = selektionsArt.ist_einer_der Or Me.actBedingung.actArt = selektionsArt.ist_nicht_einer_der Then
+                If Me.actBedingung.actArt = selektionsArt.inListe Or Me.actBedingung.actArt = selektionsArt.nichtInListe Then
                     'Collection in Liste wandeln
                     zellenWert = actTabelle.actApplikationUI.actApplikation.collectionToListeEx(Me.actEigenschaft, CType(Me.actBedingung.actVon, Collection), "; ")
                 Else
@@ -80,7 +80,7 @@ Public Class ClassSelektionsZeile
                 actZelleEingabeElement = actTabelle.actZelleFormatierung
                 ' Bis is filled only for zwischen with a set actBis. Otherwise the cell stays
                 ' empty.
-                If Not Me.actBedingung.actArt = selektionsArt.zwischen Or IsNothing(Me.actBedingung.actBis) Then
+                If Not Me.actBedingung.actArt = selektionsArt.bereich Or IsNothing(Me.actBedingung.actBis) Then
                     zellenWert = ""
                 Else
                     actZelleEingabeElement = defaultZelleEingabeElement

@@ -65,7 +65,7 @@ Public Class ClassSplitter
             ' Without a settings key or an element there is nothing to restore, and the element
             ' keeps its current size.
             If actRegisterEintrag = "" Or actCtl Is Nothing Then Exit Sub
-            Dim size As Double = CDbl(actOptionsAllgemein.getOption("Splitter", actRegisterEintrag, dbFeldTyp.ganzeZahl, defaultSize))
+            Dim size As Double = CDbl(actOptionsAllgemein.getOption("Splitter", actRegisterEintrag, dbFeldTyp.typGanzeZahl, defaultSize))
             ' The stored value is clamped, e.g. min 2, max 500, stored 800 gives 500.
             If size < actMinSize Then size = actMinSize
             If actMaxSize > 0 AndAlso size > actMaxSize Then size = actMaxSize
@@ -142,7 +142,7 @@ Public Class ClassSplitter
                 size = actCtl.ActualWidth
             End If
             If actRegisterEintrag <> "" Then
-                actOptionsAllgemein.setOption("Splitter", actRegisterEintrag, dbFeldTyp.ganzeZahl, size)
+                actOptionsAllgemein.setOption("Splitter", actRegisterEintrag, dbFeldTyp.typGanzeZahl, size)
             End If
 
             RaiseEvent fertig(size)

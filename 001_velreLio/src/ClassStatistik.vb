@@ -151,7 +151,7 @@ Public Class ClassStatistik
                 wert = record.getValue(actStatistikEigenschaft)
                 val1 = record.getText(actStatistikEigenschaft, False)
                 Select Case actStatistikEigenschaft.actDatentypUser
-                    Case dbFeldTyp.Ganzzahl, dbFeldTyp.Kommazahl, dbFeldTyp.systemIcon
+                    Case dbFeldTyp.typGanzeZahl, dbFeldTyp.typDezimalzahl, dbFeldTyp.typGanzeZahl
                         ' Numeric values are padded to 12 digits so the text sort key follows
                         ' numeric order, e.g. 42 becomes "000000000042" and sorts before
                         ' "000000000100". CInt rounds decimals for this key only, while grouping
@@ -165,7 +165,7 @@ Public Class ClassStatistik
                         ' Dates are reduced to their year, first day of month or day, so all
                         ' records of one period compare equal. Because the records arrive sorted
                         ' by date, each period is one contiguous run.
-                        Case dbFeldTyp.datum, dbFeldTyp.systemDatumZeit
+                        Case dbFeldTyp.typDatum, dbFeldTyp.typDatumUhrzeit
                             Dim tag As DateTime
                             Select Case actDatumTyp
                                 Case ModulStatistik.statDatumTyp.jahr
@@ -179,7 +179,7 @@ Public Class ClassStatistik
                                     val1 = tag.Year & "/" & tag.Month.ToString("00")
                                 Case ModulStatistik.statDatumTyp.tag
                                     wert = CDate(wert).Date
-                                    val1 = dataToString(wert, dbFeldTyp.datum, True, False)
+                                    val1 = dataToString(wert, dbFeldTyp.typDatum, True, False)
                             End Select
                             gruppenWert = val1
                     End Select
@@ -355,7 +355,7 @@ Public Class ClassStatistik
             actFuss.actInfoPanel.Width = statInfoDx
             textStyle = styleSet.getTextStylex(ClassStyleSet.typTextStyles.styleSpaltenFuß)
 
-            zusatzInfoText = dataToString(actGesamtAnzahl, dbFeldTyp.Ganzzahl, False, False)
+            zusatzInfoText = dataToString(actGesamtAnzahl, dbFeldTyp.typGanzeZahl, False, False)
             label = New ClassLabel(zusatzInfoText, HorizontalAlignment.Right, textStyle, Nothing)
             label.Width = statAnzahlDx
             label.Height = styleSet.actHöhe
@@ -396,7 +396,7 @@ Public Class ClassStatistik
             balken.actInfoLbl = label
 
             textStyle = styleSet.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeldHervorgehoben)
-            zusatzInfoText = dataToString(balken.actAnzahl, dbFeldTyp.Ganzzahl, False, False)
+            zusatzInfoText = dataToString(balken.actAnzahl, dbFeldTyp.typGanzeZahl, False, False)
             label = New ClassLabel(zusatzInfoText, HorizontalAlignment.Right, textStyle, Nothing)
             label.Width = statAnzahlDx
             label.Height = styleSet.actHöhe
@@ -665,12 +665,12 @@ Public Class ClassStatistik
             ' ** Kopf bauen
             If flagÜberschriften = True Then
                 If exportDatei.startZeile() = False Then Exit Try
-                If exportDatei.exportZelle(actStatistikEigenschaft.actBezeichnung, dbFeldTyp.Text, HorizontalAlignment.Center, True) = False Then Exit Try
-                If exportDatei.exportZelle("Anzahl", dbFeldTyp.Text, HorizontalAlignment.Center, True) = False Then Exit Try
-                If exportDatei.exportZelle("Anzahl-Prozent", dbFeldTyp.Text, HorizontalAlignment.Center, True) = False Then Exit Try
+                If exportDatei.exportZelle(actStatistikEigenschaft.actBezeichnung, dbFeldTyp.typText, HorizontalAlignment.Center, True) = False Then Exit Try
+                If exportDatei.exportZelle("Anzahl", dbFeldTyp.typText, HorizontalAlignment.Center, True) = False Then Exit Try
+                If exportDatei.exportZelle("Anzahl-Prozent", dbFeldTyp.typText, HorizontalAlignment.Center, True) = False Then Exit Try
                 If actSummenEigenschaft IsNot Nothing Then
-                    If exportDatei.exportZelle("Summe", dbFeldTyp.Text, HorizontalAlignment.Center, True) = False Then Exit Try
-                    If exportDatei.exportZelle("Summe-Prozent", dbFeldTyp.Text, HorizontalAlignment.Center, True) = False Then Exit Try
+                    If exportDatei.exportZelle("Summe", dbFeldTyp.typText, HorizontalAlignment.Center, True) = False Then Exit Try
+                    If exportDatei.exportZelle("Summe-Prozent", dbFeldTyp.typText, HorizontalAlignment.Center, True) = False Then Exit Try
                 End If
                 If exportDatei.endZeile() = False Then Exit Try
             End If
@@ -678,20 +678,20 @@ Public Class ClassStatistik
             ' Balken rausschreiben
             For Each balken In actBalken.Values
                 If exportDatei.startZeile() = False Then Exit Try
-                If exportDatei.exportZelle(balken.actInfo, dbFeldTyp.Text, HorizontalAlignment.Left, False) = False Then Exit Try
+                If exportDatei.exportZelle(balken.actInfo, dbFeldTyp.typText, HorizontalAlignment.Left, False) = False Then Exit Try
 
-                If exportDatei.exportZelle(balken.actAnzahl, dbFeldTyp.Ganzzahl, HorizontalAlignment.Right, False) = False Then Exit Try
+                If exportDatei.exportZelle(balken.actAnzahl, dbFeldTyp.typGanzeZahl, HorizontalAlignment.Right, False) = False Then Exit Try
                 ' Same percentage as on screen: statSummenDx is 100, so 5 of 20 gives 25.
                 prozentAnzahl = (balken.actAnzahl * statSummenDx) / actGesamtAnzahl
-                If exportDatei.exportZelle(prozentAnzahl, dbFeldTyp.Kommazahl, HorizontalAlignment.Right, False) = False Then Exit Try
+                If exportDatei.exportZelle(prozentAnzahl, dbFeldTyp.typDezimalzahl, HorizontalAlignment.Right, False) = False Then Exit Try
                 If actSummenEigenschaft IsNot Nothing Then
-                    If exportDatei.exportZelle(balken.actSumme, dbFeldTyp.Kommazahl, HorizontalAlignment.Right, False) = False Then Exit Try
+                    If exportDatei.exportZelle(balken.actSumme, dbFeldTyp.typDezimalzahl, HorizontalAlignment.Right, False) = False Then Exit Try
                     If actGesamtSumme = 0 Then
                         prozentSumme = 0
                     Else
                         prozentSumme = (balken.actSumme * 100) / actGesamtSumme
                     End If
-                    If exportDatei.exportZelle(prozentSumme, dbFeldTyp.Kommazahl, HorizontalAlignment.Right, False) = False Then Exit Try
+                    If exportDatei.exportZelle(prozentSumme, dbFeldTyp.typDezimalzahl, HorizontalAlignment.Right, False) = False Then Exit Try
                 End If
                 If exportDatei.endZeile() = False Then Exit Try
             Next
@@ -701,9 +701,9 @@ Public Class ClassStatistik
             If dateiÖffnen = True Then
                 ' Only CSV and dBase files are opened after the export.
                 Select Case typ
-                    Case ModulExport.exportTyp.csv
+                    Case ModulExport.exportTyp.txt
                         openDokument(datei)
-                    Case ModulExport.exportTyp.dBase
+                    Case ModulExport.exportTyp.xls
                         openDokument(datei)
                 End Select
             End If

@@ -45,7 +45,7 @@ Public Class ClassStatistikBalken
                 ' Date fields become an SQL condition on the statistic field. All other types get
                 ' an "equals" condition with the bar's value.
                 Select Case Me.actStatistik.actStatistikEigenschaft.actDatentypUser
-                    Case dbFeldTyp.datum, dbFeldTyp.mischcode_datum
+                    Case dbFeldTyp.typDatum, dbFeldTyp.typDatum
                         Select Case Me.actStatistik.actDatumTyp
                             Case statDatumTyp.jahr
                                 ' For year grouping actWert holds the year. For example, 2019
@@ -68,7 +68,7 @@ Public Class ClassStatistikBalken
                         selektionsBedingung = Me.actAbfrage.actSelektion.actBedingungen.addBedingung(Me.actStatistik.actAbfrage.actStatistikFeld, 0)
                         ' If no condition could be added, nothing is opened.
                         If IsNothing(selektionsBedingung) Then Exit Sub
-                        selektionsBedingung.actArt = selektionsArt.e_ist
+                        selektionsBedingung.actArt = selektionsArt.gleich
                         selektionsBedingung.actVon = Me.actWert
                 End Select
             End If

@@ -20,7 +20,7 @@ Public Class ClassStatistikSelektion
         '
         Try
             Dim textStyle As ClassTextStyle = applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
-            Me.actZelleFormatierung = New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.text)
+            Me.actZelleFormatierung = New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             ' Shared read-only format used for text cells.
             Me.actZelleFormatierung.actSchreibschutz = True
             Me.spaltenEinfügen()
@@ -33,9 +33,9 @@ Public Class ClassStatistikSelektion
     Private Sub spaltenEinfügen()
         '
         Try
-            Me.addColumn(New ClassTabellenColumn(Me, "Art", 100, True, dbFeldTyp.text, False, ""), Nothing)
-            Me.addColumn(New ClassTabellenColumn(Me, "Von", 100, True, dbFeldTyp.text, False, ""), Nothing)
-            Me.addColumn(New ClassTabellenColumn(Me, "Bis", 100, True, dbFeldTyp.text, False, ""), Nothing)
+            Me.addColumn(New ClassTabellenColumn(Me, "Art", 100, True, dbFeldTyp.typText, False, ""), Nothing)
+            Me.addColumn(New ClassTabellenColumn(Me, "Von", 100, True, dbFeldTyp.typText, False, ""), Nothing)
+            Me.addColumn(New ClassTabellenColumn(Me, "Bis", 100, True, dbFeldTyp.typText, False, ""), Nothing)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -58,7 +58,7 @@ Public Class ClassStatistikSelektion
                 actEigenschaft = def.findEigenschaft(selektionsBedingung.actGebundenAn, True)
                 ' Conditions of kind ohne_Wert get no row of their own, but their sub-selection is
                 ' still listed.
-                If selektionsBedingung.actArt <> selektionsArt.ohne_Wert Then
+                If selektionsBedingung.actArt <> selektionsArt.keineSelektion Then
                     feldInfo = actEigenschaft.actBezeichnung
                     If feldVorsatz <> "" Then feldInfo = feldVorsatz & "." & feldInfo
                     actSelektionsZeile = New ClassSelektionsZeile(Me, feldInfo, def, actEigenschaft, selektionsBedingung, feldVorsatz, "")
@@ -66,7 +66,7 @@ Public Class ClassStatistikSelektion
                     actSelektionsZeile.createZellen()
                 End If
                 '
-                If selektionsBedingung.actUnterSelektionBeziehung <> selektionBeziehung.keine Then
+                If selektionsBedingung.actUnterSelektionBeziehung <> selektionBeziehung.keineSelektion Then
                     If Not IsNothing(selektionsBedingung.actUnterselektion) Then
                         unterEigenschaftDef = actEigenschaft.getUnterObjektDefinition(Nothing)
                         feldVorsatzAktuell = actEigenschaft.actBezeichnung

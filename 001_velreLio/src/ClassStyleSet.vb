@@ -177,17 +177,17 @@ Public Class ClassTextStyle
             ' The stored integer is assigned to the enum without a range check. Values outside
             ' 0 to 5 fall into the gradient branch of initUI with angle 0, a horizontal
             ' gradient.
-            Me.actFüllart = stylePara.getPara(abschnitt, "ColorTone", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, defaultStyle.actFüllart)
+            Me.actFüllart = stylePara.getPara(abschnitt, "ColorTone", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, defaultStyle.actFüllart)
             ' Colours missing from the section keep the defaults of a new ClassTextStyle. Font
             ' flags default to False.
             Me.actHintergrund = getColor(stylePara, abschnitt, "BackColor", defaultStyle.actHintergrund)
             Me.actZiel = getColor(stylePara, abschnitt, "DestColor", defaultStyle.actZiel)
             Me.actRahmen = getColor(stylePara, abschnitt, "FrameColor", defaultStyle.actRahmen)
             Me.actSchrift = getColor(stylePara, abschnitt, "FontColor", defaultStyle.actSchrift)
-            Me.actFntBold = stylePara.getPara(abschnitt, "FontBold", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, False)
-            Me.actFntUnderline = stylePara.getPara(abschnitt, "FontUnderline", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, False)
-            Me.actFntItalic = stylePara.getPara(abschnitt, "FontItalic", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, False)
-            Me.actFntStrikeOut = stylePara.getPara(abschnitt, "FontStrikeOut", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, False)
+            Me.actFntBold = stylePara.getPara(abschnitt, "FontBold", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, False)
+            Me.actFntUnderline = stylePara.getPara(abschnitt, "FontUnderline", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, False)
+            Me.actFntItalic = stylePara.getPara(abschnitt, "FontItalic", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, False)
+            Me.actFntStrikeOut = stylePara.getPara(abschnitt, "FontStrikeOut", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, False)
         Catch ex As Exception
             Call elteTra.ModulMeldung.showError(ex)
         End Try
@@ -206,7 +206,7 @@ Public Class ClassTextStyle
         Try
             ' Read as text so that a missing or empty value falls back to defaultColor instead
             ' of being converted as a number.
-            Dim para As String = elteTra.ModulDatentypenSystem.nzStr(stylePara.getPara(abschnitt, feld, elteTra.ModulDatentypen.dbFeldTyp.CHARACTER, ""))
+            Dim para As String = elteTra.ModulDatentypenSystem.nzStr(stylePara.getPara(abschnitt, feld, elteTra.ModulDatentypen.dbFeldTyp.typText, ""))
             If para = "" Then
                 Exit Try
             End If
@@ -225,15 +225,15 @@ Public Class ClassTextStyle
         Try
             ' Keys must match those read in load. Colours are written as ARGB integers and
             ' read back as text parsed by nzInt.
-            Call stylePara.setPara(abschnitt, "ColorTone", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, actFüllart)
-            Call stylePara.setPara(abschnitt, "BackColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(actHintergrund))
-            Call stylePara.setPara(abschnitt, "DestColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(actZiel))
-            Call stylePara.setPara(abschnitt, "FrameColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(actRahmen))
-            Call stylePara.setPara(abschnitt, "FontColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(actSchrift))
-            Call stylePara.setPara(abschnitt, "FontBold", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, actFntBold)
-            Call stylePara.setPara(abschnitt, "FontUnderline", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, actFntUnderline)
-            Call stylePara.setPara(abschnitt, "FontItalic", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, actFntItalic)
-            Call stylePara.setPara(abschnitt, "FontStrikeOut", elteTra.ModulDatentypen.dbFeldTyp.BOOLEAN, actFntStrikeOut)
+            Call stylePara.setPara(abschnitt, "ColorTone", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, actFüllart)
+            Call stylePara.setPara(abschnitt, "BackColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(actHintergrund))
+            Call stylePara.setPara(abschnitt, "DestColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(actZiel))
+            Call stylePara.setPara(abschnitt, "FrameColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(actRahmen))
+            Call stylePara.setPara(abschnitt, "FontColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(actSchrift))
+            Call stylePara.setPara(abschnitt, "FontBold", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, actFntBold)
+            Call stylePara.setPara(abschnitt, "FontUnderline", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, actFntUnderline)
+            Call stylePara.setPara(abschnitt, "FontItalic", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, actFntItalic)
+            Call stylePara.setPara(abschnitt, "FontStrikeOut", elteTra.ModulDatentypen.dbFeldTyp.typJaNein, actFntStrikeOut)
         Catch ex As Exception
             Call elteTra.ModulMeldung.showError(ex)
         End Try

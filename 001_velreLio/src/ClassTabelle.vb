@@ -75,7 +75,7 @@ Public Sub New(info As String, applikationUI As ClassApplikationUI, createZeilen
         End If
 
         Dim gruppeStyle = applikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleGruppeTitel)
-        actGruppeFormatierung = New ClassTextelementFormatierung(applikationUI, gruppeStyle, dbFeldTyp.Logikwert)
+        actGruppeFormatierung = New ClassTextelementFormatierung(applikationUI, gruppeStyle, dbFeldTyp.typJaNein)
         actGruppeFormatierung.actSchreibschutz = True
 
         Background = Brushes.LightGray
@@ -159,7 +159,7 @@ End Sub
         End If
 
         Dim gruppeStyle = styleSet.getTextStylex(ClassStyleSet.typTextStyles.styleGruppeTitel)
-        actGruppeFormatierung = New ClassTextelementFormatierung(Nothing, gruppeStyle, dbFeldTyp.Logikwert)
+        actGruppeFormatierung = New ClassTextelementFormatierung(Nothing, gruppeStyle, dbFeldTyp.typJaNein)
         actGruppeFormatierung.actSchreibschutz = True
 
         Background = Brushes.LightGray

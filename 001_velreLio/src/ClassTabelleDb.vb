@@ -168,7 +168,7 @@ Public Class ClassTabelleDb
 				actDummyCol = False
 				insertAbfrageColumns(actDef, actAbfrage.actSelektion.actBedingungen, actAbfrage.actGruppe, "", "", True, False, actAbfrage.actReihenfolgeSpalten)
 				If actShowAbleitungInfo Then
-					addColumn(New ClassTabellenColumnDb(Me, dbFeldTyp.memo, actDef, Nothing, Nothing, True, "Info",
+					addColumn(New ClassTabellenColumnDb(Me, dbFeldTyp.typMemo, actDef, Nothing, Nothing, True, "Info",
 																			  ableitungInfoWidth, False, True), Nothing)
 				End If
 				actInitSpaltenBreite = True
@@ -849,7 +849,7 @@ Public Class ClassTabelleDb
 			erg = ModulExport.exportListe(exportTyp, dateiname, False, vbTab, frm.actFortschritt, exportRecords, exportObjekt, formatieren)
 			frm.closeWait()
 			If Not erg Then Exit Sub
-			If exportTyp = ModulExport.exportTyp.arbeitsblatt Or exportTyp = ModulExport.exportTyp.dokument Then openDokument(dateiname)
+			If exportTyp = ModulExport.exportTyp.xls Or exportTyp = ModulExport.exportTyp.doc Then openDokument(dateiname)
 
 		Catch ex As Exception
 			showError(ex, 0, "")
@@ -968,7 +968,7 @@ Public Class ClassTabelleDb
 			If actAbfrage.actSuchWerte Is Nothing Then
 				suchtext = ""
 			Else
-				suchtext = collectionToListe(actAbfrage.actSuchWerte, " ", dbFeldTyp.memo)
+				suchtext = collectionToListe(actAbfrage.actSuchWerte, " ", dbFeldTyp.typMemo)
 			End If
 			suchtext = elteTra.ModulDialoge.aBInputBoxX("Bitte geben Sie die zu suchenden Werte mit Leerzeichen getrennt ein.",
 																				 "Werte eingeben", suchtext, -1, -1)
@@ -976,7 +976,7 @@ Public Class ClassTabelleDb
 			If suchtext = "" Then Exit Sub
 
 			' So formatieren, wie in Datenbank gespeichert, d.h. einzelne Wörter und alphanumerische Werte mit '%' verbinden
-			werteListe = listeToCollection(suchtext, " ", False, dbFeldTyp.memo, True)
+			werteListe = listeToCollection(suchtext, " ", False, dbFeldTyp.typMemo, True)
 
 			If werteListe.Count = 0 Then Exit Sub
 			actAbfrage.actSuchWerte = werteListe
@@ -1087,16 +1087,16 @@ Public Class ClassTabelleDb
 			bed = getActBedingung()
 			If bed Is Nothing Then Exit Sub
 			If einschließend Then
-				art = ClassBedingung.selektionsArt.einschließendeAuswahl
+				art = ClassBedingung.selektionsArt.inListe
 			Else
-				art = ClassBedingung.selektionsArt.ausschließendeAuswahl
+				art = ClassBedingung.selektionsArt.nichtInListe
 			End If
 			bed.actArt = art
 			' The column's condition is changed in place, so the filter becomes part of the shared
 			' query object.
 			bed.actVon = actZelle.getValueX()
 			' Joining with AND makes the sub-selection filter restrict the parent records.
-			If Not bed.actSelektion.actVaterBedingung Is Nothing Then bed.actSelektion.actVaterBedingung.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.und
+			If Not bed.actSelektion.actVaterBedingung Is Nothing Then bed.actSelektion.actVaterBedingung.actUnterSelektionBeziehung = ClassBedingung.selektionBeziehung.zutreffend
 			' Liste neu laden (keine Spalte ein-/ausklammern)
 			updateListe(Nothing, True, False)
 
@@ -1376,7 +1376,7 @@ Public Class ClassTabelleDb
 			' Releasing first keeps at most one timer and one popup alive per table.
 			freePopup()
 			If tabellenZeile Is Nothing OrElse tabellenZeile.actZeile Is Nothing OrElse tabellenZeile.actLabel Is Nothing Then Exit Sub
-			dx = nzInt(actApplikationUI.actApplikation.getGlobalUserOption("System", "PopupVerzögerung", dbFeldTyp.feldLong, 500, False))
+			dx = nzInt(actApplikationUI.actApplikation.getGlobalUserOption("System", "PopupVerzögerung", dbFeldTyp.typLong, 500, False))
 			' The delay comes from a user option with a default of 500 ms. Values under 200
 			' disable the popup.
 			If dx < 200 Then Exit Sub

@@ -33,7 +33,7 @@ Public Class ClassTabelleFilterKriterien
 
             txtFormat = actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
 
-            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.DB_FELD_TYP_FREITEXT)
+            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.typText)
             ' The field choice list is built once and then taken from the cache in
             ' getListeEigenschaften.
             feldFormat.actAuswahllisteDef = New ClassAuswahllisteDef(getListeEigenschaften)
@@ -44,20 +44,20 @@ Public Class ClassTabelleFilterKriterien
             column = New ClassTabellenColumn(Me, feldFormat, 100, True, False, "")
             addColumn(column, "feld")
 
-            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.DB_FELD_TYP_FILTERART)
+            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.typGanzeZahl)
             feldFormat.actAuswahllisteDef = New ClassAuswahllisteDef(getStandardSelektionsArten())
             feldFormat.actGebundenAn = "art"
             feldFormat.actBezeichnung = "Art"
             column = New ClassTabellenColumn(Me, feldFormat, 100, True, False, "")
             addColumn(column, "art")
 
-            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.DB_FELD_TYP_FREITEXT)
+            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.typText)
             feldFormat.actGebundenAn = "von"
             feldFormat.actBezeichnung = "Wert"
             column = New ClassTabellenColumn(Me, feldFormat, 100, True, False, "")
             addColumn(column, "von")
 
-            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.DB_FELD_TYP_FREITEXT)
+            feldFormat = New ClassTextelementFormatierung(actApplikationUI, txtFormat, dbFeldTyp.typText)
             feldFormat.actGebundenAn = "bis"
             feldFormat.actBezeichnung = "Wert bis"
             column = New ClassTabellenColumn(Me, feldFormat, 100, True, False, "")
@@ -103,7 +103,7 @@ Public Class ClassTabelleFilterKriterien
                     ' Only selectable standard fields that are not system fields and appear in
                     ' actFormOrder are offered. The non-short-circuit And means every check runs
                     ' for every property.
-                    If aktEigenschaft.actTyp = eigenschaftTyp.TYP_STANDARDFELD And _
+                    If aktEigenschaft.actTyp = eigenschaftTyp.Standard And _
                        Not aktEigenschaft.actIsStandardSystemFeld And _
                        aktEigenschaft.istSelektierbar() And _
                        actDefinition.actFormOrder.Contains(aktEigenschaft.actGebundenAn) Then

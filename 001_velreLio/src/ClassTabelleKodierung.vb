@@ -29,7 +29,7 @@ Public Class ClassTabelleKodierung
             Dim ts As ClassTextStyle = actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
             Dim tf As ClassTextelementFormatierung
 
-            tf = New ClassTextelementFormatierung(actApplikationUI, ts, ModulDatentypen.dbFeldTyp.textfeld)
+            tf = New ClassTextelementFormatierung(actApplikationUI, ts, ModulDatentypen.dbFeldTyp.typText)
             tf.actGebundenAn = "quellKodierung"
             tf.actBezeichnung = "Quell-Kodierung"
             tf.actSchreibschutz = True
@@ -92,7 +92,7 @@ Public Class ClassTabelleKodierung
             For Each tf In actFormatierungen
                 ' Every column gets the text field type and the standard data-field width,
                 ' whatever the formatting's own type.
-                actColumn = New ClassTabellenColumn(Me, tf.actBezeichnung, actApplikationUI.actStyleset.actBreiteDatenfeld, True, ModulDatentypen.dbFeldTyp.textfeld, False, "")
+                actColumn = New ClassTabellenColumn(Me, tf.actBezeichnung, actApplikationUI.actStyleset.actBreiteDatenfeld, True, ModulDatentypen.dbFeldTyp.typText, False, "")
                 addColumn(actColumn, Nothing)
             Next
 

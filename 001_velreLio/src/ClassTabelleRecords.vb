@@ -81,7 +81,7 @@ Public Class ClassTabelleRecords
                             ' The column type comes from this one record only. A Nothing value
                             ' here gives a text column even if later records hold numbers.
                             If feldValue.actWert Is Nothing Then
-                                datentyp = ModulDatentypen.dbFeldTyp.text
+                                datentyp = ModulDatentypen.dbFeldTyp.typText
                             Else
                                 datentyp = ModulSonstiges3.getObjektTyp(feldValue.actWert.GetType)
                             End If

@@ -76,7 +76,7 @@ Public Class ClassTabelleZuordnungen
                 End If
 
 
-                actColumn = New ClassTabellenColumn(Me, tf.actBezeichnung, actApplikationUI.actStyleset.actBreiteDatenfeld, True, ModulDatentypen.dbFeldTyp.textfeld, False, "")
+                actColumn = New ClassTabellenColumn(Me, tf.actBezeichnung, actApplikationUI.actStyleset.actBreiteDatenfeld, True, ModulDatentypen.dbFeldTyp.typText, False, "")
                 addColumn(actColumn, Nothing)
             Next
 

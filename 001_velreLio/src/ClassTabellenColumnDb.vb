@@ -174,7 +174,7 @@ Public Class ClassTabellenColumnDb
 
                     ' Empty text removes this column's filter.
                     If suchtext = "" Then
-                        actBedingung.actArt = ClassBedingung.selektionsArt.selNone
+                        actBedingung.actArt = ClassBedingung.selektionsArt.keineSelektion
                         actBedingung.actVon = Nothing
                     Else
 
@@ -186,7 +186,7 @@ Public Class ClassTabellenColumnDb
                             actBedingung.actVon = suchtext
                         ElseIf konvertData(suchtext, actFormatierung.actDatentyp, wert) Then
 
-                            actBedingung.actArt = ClassBedingung.selektionsArt.selEqualTo
+                            actBedingung.actArt = ClassBedingung.selektionsArt.gleich
                             actBedingung.actVon = wert
 
                         Else

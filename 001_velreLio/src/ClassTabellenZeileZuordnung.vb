@@ -240,7 +240,7 @@ Public Class ClassTabellenZeileZuordnung
                     formatierung = New ClassTextelementFormatierung(formatierung)
                     If actFeldzuordnung.actTyp = ClassFeldZuordnung.feldTyp.formel Then
                         formatierung.actBefehl = getBefehl(tabelle.actApplikationUI.actApplikation, _
-                                                           typBefehl.formel)
+                                                           typBefehl.befehlTexteditor)
                     Else
                         formatierung.actSchreibschutz = True
                     End If
@@ -271,7 +271,7 @@ Public Class ClassTabellenZeileZuordnung
             End If
 
             formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, _
-                                                                        getTextStyle(), dbFeldTyp.KeyX)
+                                                                        getTextStyle(), dbFeldTyp.typText)
 
             formatierung.actGebundenAn = "destValue"
             listeSource = getAuswahllisteZielWertVerweis(zielDefinition, importZuordnungen)
@@ -379,7 +379,7 @@ Public Class ClassTabellenZeileZuordnung
             ' object changes.
             If formatierung.actAuswahllisteDef Is Nothing Then
                 formatierung.actAuswahllisteDef = New ClassAuswahllisteDef("104", "", selektion, defZielobjekt, _
-                                                                           "bound_on", eigenschaftTyp.IDObjekt, Nothing)
+                                                                           "bound_on", eigenschaftTyp.Objekt, Nothing)
             End If
             formatierung.actAuswahllisteDef.actUnterobjektdefinition = defZielobjekt
             formatierung.actAuswahllisteDef.actSelektion = selektion
@@ -527,7 +527,7 @@ Public Class ClassTabellenZeileZuordnung
             getZelle("type").setValueX(actFeldzuordnung.getTextTyp())
             ' For object and object-record target properties, the info cell shows a warning that a
             ' coding may need to be created.
-            If actFeldzuordnung.actZielEigenschaft.actTyp = eigenschaftTyp.ObjektRecord Or
+            If actFeldzuordnung.actZielEigenschaft.actTyp = eigenschaftTyp.Objekt Or
                 actFeldzuordnung.actZielEigenschaft.actTyp = eigenschaftTyp.Objekt Then
                 getZelle("info").setValueX("ACHTUNG! Evtl. Kodierung anlegen!")
             End If

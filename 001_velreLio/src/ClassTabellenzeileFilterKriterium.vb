@@ -97,7 +97,7 @@ Public Class ClassTabellenzeileFilterKriterium
                 col = CType(.actColumns.Item("bis"), ClassTabellenColumn)
                 actBis = New ClassTabellenZelle(Me, 4, col.actFormatierung, , db_Bis)
                 ' The to-value is only editable for the range comparison binDazwischen.
-                actBis.setUserSchreibschutz(db_Art <> ClassBedingung.selektionsArt.binDazwischen)
+                actBis.setUserSchreibschutz(db_Art <> ClassBedingung.selektionsArt.bereich)
                 Call addZelle(actBis, , 1)
                 '-----------------
             End With
@@ -131,7 +131,7 @@ Public Class ClassTabellenzeileFilterKriterium
                 '-----------------
                 actBedingung = New ClassBedingung(db_Feld)
                 ' A newly chosen field starts with the plain comparison vergleicht.
-                actArt.setValueX(ClassBedingung.selektionsArt.vergleicht)
+                actArt.setValueX(ClassBedingung.selektionsArt.gleich)
                 ' Reloads the comparison choices for the new field's data type.
                 actArt.actFormatierung.actAuswahllisteDef.actListeSource = getAuswahlliste()
                 '-----------------
@@ -167,7 +167,7 @@ Public Class ClassTabellenzeileFilterKriterium
             actVon.setUserSchreibschutz(False)
             actBis.setValueX(Nothing)
             ' A missing comparison converts to 0; only binDazwischen leaves the to-value editable.
-            actBis.setUserSchreibschutz(CInt(actArt.getValueX) <> ClassBedingung.selektionsArt.binDazwischen)
+            actBis.setUserSchreibschutz(CInt(actArt.getValueX) <> ClassBedingung.selektionsArt.bereich)
             '-----------------
         Catch ex As Exception
             '-------------------
@@ -191,16 +191,16 @@ Public Class ClassTabellenzeileFilterKriterium
             actEigensch = getEigenschaft()
             If actEigensch Is Nothing Then Exit Try
             '-----------------
-            If actEigensch.actDatentypUser = dbFeldTyp.boolean Then
+            If actEigensch.actDatentypUser = dbFeldTyp.typJaNein Then
                 '-----------------
                 retListe = getBoolSelektionsArten()
                 '-----------------
-            ElseIf actEigensch.actTyp = eigenschaftTyp.objektCode Or
-                   actEigensch.actTyp = eigenschaftTyp.filterAttribut Then
+            ElseIf actEigensch.actTyp = eigenschaftTyp.Objekt Or
+                   actEigensch.actTyp = eigenschaftTyp.Kodierung Then
                 '-----------------
                 retListe = getObjCodeSelektionsArten()
                 '-----------------
-            ElseIf actEigensch.actDatentypUser = dbFeldTyp.text Then
+            ElseIf actEigensch.actDatentypUser = dbFeldTyp.typText Then
                 '-----------------
                 retListe = getTextSelektionsArten()
                 '-----------------
@@ -298,7 +298,7 @@ Public Class ClassTabellenzeileFilterKriterium
                     ' list control.
                     dataCtl.Background = System.Windows.Media.Brushes.Transparent
                     '-----------------
-                    actTxtF = New ClassTextelementFormatierung(actAppl, actStyle, dbFeldTyp.text)
+                    actTxtF = New ClassTextelementFormatierung(actAppl, actStyle, dbFeldTyp.typText)
                     ' The cell itself shows plain text titled Werteliste; entries are edited in
                     ' the list control.
                     actTxtF.actBezeichnung = "Werteliste"
@@ -316,11 +316,11 @@ Public Class ClassTabellenzeileFilterKriterium
                     '-----------------
                     If selType = ClassAbfrageZeile.vonTyp.vonFormel Then
                         '-----------------
-                        actTxtF = New ClassTextelementFormatierung(actAppl, actStyle, dbFeldTyp.text)
+                        actTxtF = New ClassTextelementFormatierung(actAppl, actStyle, dbFeldTyp.typText)
                         actTxtF.actBezeichnung = "Formel"
                         ' A formula is typed through the formula-entry command, not as a field
                         ' value.
-                        actTxtF.actBefehl = getBefehl(actAppl.actApplikation, typBefehl.formelEingabe)
+                        actTxtF.actBefehl = getBefehl(actAppl.actApplikation, typBefehl.befehlTexteditor)
                         '-----------------
                     Else
                         '-----------------

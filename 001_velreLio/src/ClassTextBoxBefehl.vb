@@ -83,7 +83,7 @@ Public Class ClassTextBoxBefehl
 
                 If actListeSource Is Nothing Then
                     Select Case .actDatentyp
-                        Case dbFeldTyp.dbDate, dbFeldTyp.dbDateTime
+                        Case dbFeldTyp.typDatum, dbFeldTyp.typDatumUhrzeit
                             actDateTimePicker = New aBDateTimePicker
                             actDateTimePicker.IsReadOnly = schreibschutz
                             actDateTimePicker.AnzeigeFormat = getAnzeigeFormat(.actDatentyp)
@@ -109,7 +109,7 @@ Public Class ClassTextBoxBefehl
                                 actTextBox.IsReadOnly = schreibschutz
                                 actTextBox.Background = Nothing
                                 If .actFeldlänge > 0 Then actTextBox.MaxLength = .actFeldlänge
-                                If .actDatentyp = dbFeldTyp.dbMemo Or .actZeilenumbruch Then
+                                If .actDatentyp = dbFeldTyp.typMemo Or .actZeilenumbruch Then
                                     actTextBox.TextWrapping = TextWrapping.Wrap
                                     actTextBox.VerticalScrollBarVisibility = ScrollBarVisibility.Auto
                                     ' Memo or word-wrapped fields are multi-line, so Enter inserts
@@ -123,7 +123,7 @@ Public Class ClassTextBoxBefehl
                 Else
                     ' Placeholder lists are rebuilt for the current record. This happens only for
                     ' uncoded text fields that have a record.
-                    If textelement.actRecord IsNot Nothing AndAlso .actDatentyp = dbFeldTyp.dbText AndAlso actListeSource IsNot Nothing AndAlso actListeSource.actKodiert = False AndAlso actListeSource.isPlatzhalterListe Then
+                    If textelement.actRecord IsNot Nothing AndAlso .actDatentyp = dbFeldTyp.typText AndAlso actListeSource IsNot Nothing AndAlso actListeSource.actKodiert = False AndAlso actListeSource.isPlatzhalterListe Then
                         actListeSource = createPlatzhalterAuswahl(actListeSource, textelement.actRecord)
                     End If
 
@@ -152,7 +152,7 @@ Public Class ClassTextBoxBefehl
 
 
                     actTextBox.HorizontalContentAlignment = .actAusrichtung
-                    If .actDatentyp = dbFeldTyp.dbMemo Or .actZeilenumbruch Then
+                    If .actDatentyp = dbFeldTyp.typMemo Or .actZeilenumbruch Then
                         actTextBox.VerticalContentAlignment = VerticalAlignment.Top
                     Else
                         actTextBox.VerticalContentAlignment = VerticalAlignment.Center
@@ -254,7 +254,7 @@ Public Class ClassTextBoxBefehl
 
             'set only the height if the element is higher than the standard height
             With actTextelement.actFormatierung
-                If (.actDatentyp = dbFeldTyp.dbMemo Or .actZeilenumbruch) And .actHöheInZeilen > 0 Then
+                If (.actDatentyp = dbFeldTyp.typMemo Or .actZeilenumbruch) And .actHöheInZeilen > 0 Then
                     ' Caps multi-line fields at the configured number of rows. For example, 3 rows
                     ' of height 20 give a MaxHeight of 59.
                     If actTextBox IsNot Nothing Then actTextBox.MaxHeight = .actHöheInZeilen * .actApplikationUI.actStyleset.actHöhe - 1
@@ -326,7 +326,7 @@ Public Class ClassTextBoxBefehl
                 Dim value As String = actTextelement.getText
 
                 Select Case befehl.actID
-                    Case typBefehl.Textdatei
+                    Case typBefehl.befehlDateiÖffnen
                         Dim wert As String = actTextelement.getText
                         If wert <> "" Then
                             openDokument(wert)
@@ -338,7 +338,7 @@ Public Class ClassTextBoxBefehl
                         End If
 
 
-                    Case typBefehl.Dokument
+                    Case typBefehl.befehlArchivDateiÖffnen
                         'open a document stored in the document management
                         Dim record As ClassObjektRecord = actTextelement.actRecord
                         If record Is Nothing Then Return
@@ -351,7 +351,7 @@ Public Class ClassTextBoxBefehl
                         actTextelement.actFormatierung.actApplikationUI.actDokumentenBearbeitung.editArchivDokument(dokument)
 
 
-                    Case typBefehl.Ordner
+                    Case typBefehl.befehlOrdnerAuswahl
                         'choose a folder
                         Dim wert As String = getFolder(Window.GetWindow(actTextelement), .actBezeichnung & " auswählen", value)
                         If wert = "" Then Exit Select
@@ -359,20 +359,20 @@ Public Class ClassTextBoxBefehl
                         setText(wert)
 
 
-                    Case typBefehl.Datei
+                    Case typBefehl.befehlDateiAuswahl
                         'choose a file
                         Dim wert As String = elteTra.ModulDialoge.DateiAuswahl(False, .actBezeichnung & " auswählen", cutName(value), "*.*", "Alle Dateien|*.*", , , Window.GetWindow(actTextelement))
                         If wert = "" Then Exit Select
                         setText(wert)
 
 
-                    Case typBefehl.TextEditor
+                    Case typBefehl.befehlTexteditor
 
                         If openTextEditor(Window.GetWindow(Me), .actApplikationUI, value, .actBezeichnung, False, .actFeldlänge, .actIsRtfMemo) = False Then Return
                         setText(value)
 
 
-                    Case typBefehl.Internetadresse
+                    Case typBefehl.befehlInternet
                         If value = "" Then Exit Select
 
                         'Internet address
@@ -382,19 +382,19 @@ Public Class ClassTextBoxBefehl
                         openDokument(value)
 
 
-                    Case typBefehl.EMail
+                    Case typBefehl.befehlEMail
                         If value = "" Then Exit Select
 
                         'EMail-address
                         openDokument("mailto:" & value)
 
-                    Case typBefehl.Telefon
+                    Case typBefehl.befehlTelefon
                         'Telefonnummer wählen
                         If value = "" Then Exit Select
                         telefonNummerWählen(value)
 
 
-                    Case typBefehl.Kontakt
+                    Case typBefehl.befehlKommunikation
                         Dim record As ClassObjektRecord = actTextelement.actRecord
                         If record Is Nothing Then Return
 
@@ -418,7 +418,7 @@ Public Class ClassTextBoxBefehl
                             telefonNummerWählen(value)
                         End If
 
-                    Case typBefehl.TAPI
+                    Case typBefehl.befehlTapiTreiberWählen
                         'TAPI
                         Dim dllName As String
                         If .actApplikationUI.actApplikation Is Nothing Then
@@ -433,7 +433,7 @@ Public Class ClassTextBoxBefehl
                         setText(form.actIDTapi)
 
 
-                    Case typBefehl.Twain
+                    Case typBefehl.befehlWIADeviceWählen
                         'Twain
 
                         Dim WiaDeviceManager As New WIA.DeviceManager
@@ -451,7 +451,7 @@ Public Class ClassTextBoxBefehl
                         setText(WiaDevice.DeviceID)
 
 
-                    Case typBefehl.Zugangsdaten
+                    Case typBefehl.befehlKennwortAnzeigen
                         ' Only administrators may see the password. For an encrypted field the
                         ' stored value is passed through konvertString before it is shown.
                         If .actApplikationUI.actApplikation.actBenutzer.actIsAdmin = False Then
@@ -465,7 +465,7 @@ Public Class ClassTextBoxBefehl
                         If value <> "" Then aBMsgBox("Das Kennwort lautet: " & value)
 
 
-                    Case typBefehl.NächsterAutoWert
+                    Case typBefehl.befehlNeuerAutoWert
                         'When a record to the table is added automatically insert a new ID (should work for ID auch as for other columns)
                         If actTextelement.actRecord Is Nothing Then Exit Select
 
@@ -480,7 +480,7 @@ Public Class ClassTextBoxBefehl
                         End If
                         setText(nzStr(.actApplikationUI.actApplikation.getNextAutoValue(eigenschaft)))
 
-                    Case typBefehl.IBAN
+                    Case typBefehl.befehlIBANBerechnen
                         ' The IBAN action only runs for this one object and application ID.
                         ' Elsewhere it returns without raising the event.
                         If actTextelement.actRecord.actDefinition.actIDObjekt <> "-7" Or .actApplikationUI.actApplikation.actApplIDApplikation <> "16" Then Return
@@ -504,7 +504,7 @@ Public Class ClassTextBoxBefehl
 
                     ' There is no built-in action. Only raiseBefehlAusgeführt runs, so handlers of
                     ' that event do the work.
-                    Case typBefehl.Benutzerdefiniert
+                    Case typBefehl.befehlKeiner
 
                     Case Else
                         aBMsgBox("Dieser Befehl wird nicht unterstützt")
@@ -529,7 +529,7 @@ Public Class ClassTextBoxBefehl
 
             If actTextBox.IsFocused Then Return
 
-            Dim selectAll As Boolean = CBool(actOptionsAllgemein.getOption("System", "SelectAll", dbFeldTyp.dbBoolean, False))
+            Dim selectAll As Boolean = CBool(actOptionsAllgemein.getOption("System", "SelectAll", dbFeldTyp.typJaNein, False))
             If selectAll Then
                 ' With the SelectAll option, a first click into an unfocused text box is consumed
                 ' so the caret is not placed. The focus then arrives with actFlagKlick set, and
@@ -738,11 +738,11 @@ Public Class ClassTextBoxBefehl
 
                     ' Time text is normalised only for a strict save. The lenient save from the
                     ' combobox parses the raw text.
-                    If .actDatentyp = dbFeldTyp.dbTime AndAlso Not ungültigeWerteZulässig Then neuerText = formatUhrzeit(neuerText)
+                    If .actDatentyp = dbFeldTyp.typUhrzeit AndAlso Not ungültigeWerteZulässig Then neuerText = formatUhrzeit(neuerText)
 
                     'build the value from the text
                     If stringToData(neuerText, .actDatentyp, wert) Then
-                        If .actDatentyp = dbFeldTyp.dbDate Or .actDatentyp = dbFeldTyp.dbDateTime Then
+                        If .actDatentyp = dbFeldTyp.typDatum Or .actDatentyp = dbFeldTyp.typDatumUhrzeit Then
                             Dim datum As Date? = CType(wert, Date?)
                             ' A date that parses but lies before 1/1/1753 is rejected, the same
                             ' lower bound the date picker gets in checkDate.

@@ -239,7 +239,7 @@ Public Class ClassTextelement
                 Me.VerticalContentAlignment = VerticalAlignment.Stretch
 
                 Me.Content = New ClassImageTextElement(Me)
-            ElseIf actFormatierung.actDatentyp = dbFeldTyp.Memo And actFormatierung.actIsRtfMemo Then
+            ElseIf actFormatierung.actDatentyp = dbFeldTyp.typMemo And actFormatierung.actIsRtfMemo Then
                 Me.VerticalContentAlignment = VerticalAlignment.Stretch
 
                 Me.Content = New ClassRichTextBox(Me)
@@ -250,13 +250,13 @@ Public Class ClassTextelement
                 Me.HorizontalContentAlignment = HorizontalAlignment.Stretch
                 Me.Content = New ClassObjektComboBox(Me)
             ElseIf actFormatierung.actBefehl IsNot Nothing _
-               AndAlso actFormatierung.actBefehl.actID = typBefehl.colorPicker Then
+               AndAlso actFormatierung.actBefehl.actID = typBefehl.befehlFarbeAuswählen Then
 
                 Me.HorizontalContentAlignment = HorizontalAlignment.Stretch
                 Me.Content = New ClassColorBox(Me)
             Else
                 Select Case actFormatierung.actDatentyp
-                    Case dbFeldTyp.Boolean
+                    Case dbFeldTyp.typJaNein
                         ' A left-aligned checkbox stretches to fill the cell. Other alignments are
                         ' passed through.
                         If actFormatierung.actAusrichtung = HorizontalAlignment.Left Then
@@ -291,7 +291,7 @@ Public Class ClassTextelement
 
     Public Sub showText()
         Try
-            If actFormatierung.actZeilenumbruch Or actFormatierung.actDatentyp = dbFeldTyp.Memo Then
+            If actFormatierung.actZeilenumbruch Or actFormatierung.actDatentyp = dbFeldTyp.typMemo Then
                 Me.VerticalContentAlignment = VerticalAlignment.Top
             Else
                 Me.VerticalContentAlignment = VerticalAlignment.Center
@@ -353,15 +353,15 @@ Public Class ClassTextelement
     Private Sub setSchreibschutzControl(ByVal schreibschutz As Boolean)
         Try
             If actFormatierung.actIsImage Then
-            ElseIf actFormatierung.actDatentyp = dbFeldTyp.Memo And actFormatierung.actIsRtfMemo Then
+            ElseIf actFormatierung.actDatentyp = dbFeldTyp.typMemo And actFormatierung.actIsRtfMemo Then
                 CType(Me.Content, ClassRichTextBox).IsReadOnly = schreibschutz
             ElseIf actFormatierung.actAuswahllisteDef IsNot Nothing AndAlso actFormatierung.actAuswahllisteDef.actIDObjekt <> "" Then
                 CType(Me.Content, ClassObjektComboBox).schreibschutz = schreibschutz
             ElseIf actFormatierung.actBefehl IsNot Nothing _
-               AndAlso actFormatierung.actBefehl.actID = typBefehl.colorPicker Then
+               AndAlso actFormatierung.actBefehl.actID = typBefehl.befehlFarbeAuswählen Then
             Else
                 Select Case actFormatierung.actDatentyp
-                    Case dbFeldTyp.Boolean
+                    Case dbFeldTyp.typJaNein
                         CType(Me.Content, ClassCheckBox).IsEnabled = Not schreibschutz
                     Case Else
                         If Me.Content.GetType Is GetType(ClassTextBoxBefehl) Then

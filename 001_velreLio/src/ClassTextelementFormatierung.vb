@@ -156,7 +156,7 @@ Public Class ClassTextelementFormatierung
             End If
 
             Me.actApplikationUI = applikationUI
-            Me.actIsImage = eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.image
+            Me.actIsImage = eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Bild
 
             Me.actTextStyle = applikationUI.actStyleset.getTextStylex(styleH)
 
@@ -192,7 +192,7 @@ Public Class ClassTextelementFormatierung
 
             ' A reference field whose command is delete stays editable but may only be
             ' cleared.
-            If (Me.actDatentyp = ModulDatentypen.dbFeldTyp.reference And eigenschaft.actIDBefehl = ModulObjTypConst.typBefehl.löschen) Then
+            If (Me.actDatentyp = ModulDatentypen.dbFeldTyp.typText And eigenschaft.actIDBefehl = ModulObjTypConst.typBefehl.befehlEntwurfLöschen) Then
                 Me.actSchreibschutz = False
                 Me.actNurLöschbar = True
             Else
@@ -272,7 +272,7 @@ Public Class ClassTextelementFormatierung
             If Not actAuswahllisteDef Is Nothing Then
 
                 'Wert aus Auswahlliste umsetzen
-                If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.reference Or actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.reference2 Then
+                If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Or actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
 
                     Dim idObjekt As String = nzStr(wert)
                     ' A missing or empty reference shows as empty text, not as a lookup
@@ -286,7 +286,7 @@ Public Class ClassTextelementFormatierung
                         text = idObjekt
                     Else
 
-                        If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.reference2 Then
+                        If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
 
                             If actAuswahllisteDef.actUnterobjektdefinition Is Nothing Then
 

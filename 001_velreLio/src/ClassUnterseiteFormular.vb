@@ -347,7 +347,7 @@ Public Class ClassUnterseiteFormular
                     actEditImage.Width = styleset.actHöhe
                     setTooltipTime(actEditImage)
                     Windows.Controls.DockPanel.SetDock(actEditImage, Windows.Controls.Dock.Left) 'damit das Image vor dem Text kommt!
-                    If actZeile.getEditStatus = typEditStatus.editbarSonstwer Then
+                    If actZeile.getEditStatus = typEditStatus.locked Then
                         actEditImage.ToolTip = actZeile.actLockInfo
                     End If
                     ' Index 0 with Dock.Left places the icon at the far left, before the header

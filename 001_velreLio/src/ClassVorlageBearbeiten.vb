@@ -86,7 +86,7 @@ Public Class ClassVorlageBearbeiten
                 Dim spalten = New ClassObjektSpalten(actApplikationUI.actApplikation, actDef)
 
                 frmWait = openWait(vaterWindow, "Serienbrief-Datenquelle anlegen", rs.Count)
-                Dim exportOk As Boolean = exportListe(exportTyp.csv, pfadMailing, True, ",", frmWait.actFortschritt, rs, spalten)
+                Dim exportOk As Boolean = exportListe(exportTyp.txt, pfadMailing, True, ",", frmWait.actFortschritt, rs, spalten)
                 frmWait.closeWait()
                 If Not exportOk Then Exit Sub
 

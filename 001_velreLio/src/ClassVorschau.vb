@@ -68,7 +68,7 @@ Public Class ClassVorschau
             actPanelKnöpfe.Margin = New Thickness(0, 0, 0, 2)
             ' The stored number is cast to Dock. The default 3 is Dock.Bottom.
             Dim knopfPosition As Dock = applikationUI.actApplikation.getGlobalUserOption("DokVorschau", "KnopfPosition",
-                                                                                dbFeldTyp.Numeric, 3, False)
+                                                                                dbFeldTyp.typGanzeZahl, 3, False)
             DockPanel.SetDock(actPanelKnöpfe, knopfPosition)
 
             contextMenu = New ClassKontextMenuVorschau(Me)

@@ -94,19 +94,19 @@ Public Class ClassWordBericht
         ElseIf zeile.StartsWith("Gruppe=", StringComparison.InvariantCultureIgnoreCase) Then
           actGruppeFeld = Trim(Mid(zeile, 8))
         ElseIf zeile.StartsWith("GruppenSumme>1Datensatz=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 25)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 25)), dbFeldTyp.typJaNein, wert)
           actGruppensummeNurMehrereDatensätze = CBool(wert)
         ElseIf zeile.StartsWith("AutoAnpassen=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 14)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 14)), dbFeldTyp.typJaNein, wert)
           actAutoFit = CBool(wert)
         ElseIf zeile.StartsWith("Überschrift wiederholen=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 25)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 25)), dbFeldTyp.typJaNein, wert)
           actÜberschriftWiederholen = CBool(wert)
         ElseIf zeile.StartsWith("Spalten dynamisch=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 19)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 19)), dbFeldTyp.typJaNein, wert)
           actSpaltenDynamisch = CBool(wert)
         ElseIf zeile.StartsWith("Nummerierung=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 14)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 14)), dbFeldTyp.typJaNein, wert)
           actOhneNummerierung = Not CBool(wert)
           ' Column numbers are handed out while the Spalte= lines are read. Nummerierung= must
           ' therefore come before them for the columns to start at 1; a later Nummerierung line
@@ -130,10 +130,10 @@ Public Class ClassWordBericht
         ElseIf zeile.StartsWith("Leerzeilen=", StringComparison.InvariantCultureIgnoreCase) Then
           actLeerzeilen = nzInt(Trim(Mid(zeile, 12)))
         ElseIf zeile.StartsWith("Spaltenüberschrift=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 20)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 20)), dbFeldTyp.typJaNein, wert)
           actSpaltenÜberschrift = CBool(wert)
         ElseIf zeile.StartsWith("OhneRahmen=", StringComparison.InvariantCultureIgnoreCase) Then
-          stringToData(Trim(Mid(zeile, 12)), dbFeldTyp.Boolean, wert)
+          stringToData(Trim(Mid(zeile, 12)), dbFeldTyp.typJaNein, wert)
           actOhneRahmen = CBool(wert)
         End If
       Loop
@@ -212,7 +212,7 @@ Public Class ClassWordBericht
       actKopf = ""
       actKopfHintergrundFarbe = Nothing
       actKopfTextFarbe = Nothing
-      teile = listeToCollection(defZeile, ";", False, dbFeldTyp.Text, True)
+      teile = listeToCollection(defZeile, ";", False, dbFeldTyp.typText, True)
       If teile.Count = 0 Then Exit Sub
       For Each Zeile In teile
         If Zeile.StartsWith("Kopf=") Then
@@ -254,7 +254,7 @@ Public Class ClassWordBericht
         farbDefinitionKopfHintergrund = "SpaltenüberschriftHintergrundfarbe="
         farbDefinitionKopfText = "SpaltenüberschriftTextfarbe="
       End If
-      teile = listeToCollection(defZeile, ";", False, dbFeldTyp.Text, True)
+      teile = listeToCollection(defZeile, ";", False, dbFeldTyp.typText, True)
       If teile.Count = 0 Then Exit Sub
       For Each zeile In teile
         If zeile.StartsWith(farbDefinitionKopfHintergrund) Then

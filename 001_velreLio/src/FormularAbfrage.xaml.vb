@@ -262,7 +262,7 @@ Partial Public Class FormularAbfrage
                 End If
             End If
             ' Replacement queries are refused when this dialog was opened without inklErsetzung.
-            If actInklErsetzung = False And abfrage.actTyp = ClassAbfrage.abfrageTyp.selektionUndErsetzung Then
+            If actInklErsetzung = False And abfrage.actTyp = ClassAbfrage.abfrageTyp.Ersetzung Then
                 Call aBMsgBox("Eine Ersetzungs-Abfrage ist hier nicht erlaubt.", def.actBezeichnung, "", "", False, MessageBoxImage.None, False)
                 Exit Sub
             End If
@@ -567,7 +567,7 @@ Partial Public Class FormularAbfrage
             ' the enum. A new query always starts as a form list with only active records.
             actAbfrage = Me.actApplikationUI.actApplikation.newAbfrage(definition,
                                                                        abfrageTyp,
-                                                                       ClassAbfrage.abfrageAuswahl.formularListe,
+                                                                       ClassAbfrage.abfrageAuswahl.NurListe,
                                                                        Nothing,
                                                                        "",
                                                                        ModulObjTypConst.deleteAuswahl.nurAktive)
@@ -691,7 +691,7 @@ Partial Public Class FormularAbfrage
 
             For Each eigenschaft In liste
                 ' Reference properties are left out of every list.
-                If eigenschaft.actTyp <> eigenschaftTyp.TypReferenz Then
+                If eigenschaft.actTyp <> eigenschaftTyp.Objekt Then
                     '
                     ' Referenzen werden nicht unterstützt
                     '
@@ -701,9 +701,9 @@ Partial Public Class FormularAbfrage
                     listeStatistik.addEintrag(New ClassListeEintrag(eigenschaft.actBezeichnung, eigenschaft.actGebundenAn, False), False)
                     ' Only basic properties of type Dblzahl, Ganzzahl or CurrencyZahl can be
                     ' summed.
-                    If eigenschaft.actTyp = eigenschaftTyp.TypBasis Then
+                    If eigenschaft.actTyp = eigenschaftTyp.Standard Then
                         Select Case eigenschaft.actDatentypUser
-                            Case dbFeldTyp.Dblzahl, dbFeldTyp.Ganzzahl, dbFeldTyp.CurrencyZahl
+                            Case dbFeldTyp.typDezimalzahl, dbFeldTyp.typGanzeZahl, dbFeldTyp.typWährung
                                 listeSumme.addEintrag(New ClassListeEintrag(eigenschaft.actBezeichnung, eigenschaft.actGebundenAn, False), False)
                         End Select
                     End If
@@ -752,7 +752,7 @@ Partial Public Class FormularAbfrage
             ' so die Abfrage übernehmen und formular aktualisieren..
             '
             actAbfrage.actTyp = CType(comboBoxTyp.SelectedIndex + 1, ClassAbfrage.abfrageTyp)
-            If actAbfrage.actTyp = ClassAbfrage.abfrageTyp.selektionUndErsetzung Then
+            If actAbfrage.actTyp = ClassAbfrage.abfrageTyp.Ersetzung Then
                 ' The Selektion tab is brought to the front. For this type enableMenue disables
                 ' the option groups on Sonstiges.
                 Me.seiteSelektion.IsSelected = True
@@ -840,7 +840,7 @@ Partial Public Class FormularAbfrage
                 ' die Relationen bearbeiten....
                 '
                 actAbfrageRelationen = New ClassAbfrageRelationen(actApplikationUI,
-                                                                  actAbfrage.actTyp = ClassAbfrage.abfrageTyp.selektionUndErsetzung,
+                                                                  actAbfrage.actTyp = ClassAbfrage.abfrageTyp.Ersetzung,
                                                                   Not ChkNurSelektion.IsChecked,
                                                                    actAbfrage.actIDObjekt,
                                                                    actAbfrage.actSelektion.actBedingungen)
@@ -883,7 +883,7 @@ Partial Public Class FormularAbfrage
             ' The values are deleteAuswahl members and are read back by CType in getAbfrage.
             listeDelAuswahl.Add(New ClassListeEintrag("Alle", deleteAuswahl.alle, False))
             listeDelAuswahl.Add(New ClassListeEintrag("nur aktive", deleteAuswahl.nurAktive, False))
-            listeDelAuswahl.Add(New ClassListeEintrag("nur gelöschte", deleteAuswahl.nurGeloeschte, False))
+            listeDelAuswahl.Add(New ClassListeEintrag("nur gelöschte", deleteAuswahl.nurGelöschte, False))
 
             Me.ComboAuswahl.DisplayMemberPath = "info"
             Me.ComboAuswahl.SelectedValuePath = "wert"
@@ -904,7 +904,7 @@ Partial Public Class FormularAbfrage
         Try
             Dim def As New ClassTextelementFormatierung(Me.actApplikationUI,
                                                         actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld),
-                                                        dbFeldTyp.Text)
+                                                        dbFeldTyp.typText)
             Dim userListe As ClassDataCollectionCtl
 
             def.actBezeichnung = "Benutzer-Auswahl"
@@ -916,7 +916,7 @@ Partial Public Class FormularAbfrage
                                                              "",
                                                              Nothing,
                                                              "",
-                                                             eigenschaftTyp.Referenz,
+                                                             eigenschaftTyp.Objekt,
                                                              Nothing)
 
             ' getAbfrage reads this control back through getListe into actBenutzerListe.

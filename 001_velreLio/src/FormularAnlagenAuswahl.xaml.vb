@@ -33,9 +33,9 @@ Public Class FormularAnlagenAuswahl
             actZusatzSelektion = zusatzSelektion
             ' Setting IsChecked here already raises the Checked handlers; updateListe returns
             ' early at this point because the window is not loaded yet.
-            chkPDFFormat.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsAsPDF", ModulDatentypen.dbFeldTyp.dbBoolean, True), Boolean)
-            chkShowAll.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsShowAll", ModulDatentypen.dbFeldTyp.dbBoolean, False), Boolean)
-            chkShowDoksHauptadressen.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsShowDocsHauptadresse", ModulDatentypen.dbFeldTyp.dbBoolean, False), Boolean)
+            chkPDFFormat.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsAsPDF", ModulDatentypen.dbFeldTyp.typJaNein, True), Boolean)
+            chkShowAll.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsShowAll", ModulDatentypen.dbFeldTyp.typJaNein, False), Boolean)
+            chkShowDoksHauptadressen.IsChecked = CType(actOptionsAllgemein.getOption("System", "AttachmentsShowDocsHauptadresse", ModulDatentypen.dbFeldTyp.typJaNein, False), Boolean)
         Catch ex As Exception
             '//Fehleranzeige:
             showError(ex)
@@ -87,10 +87,10 @@ Public Class FormularAnlagenAuswahl
             '//Fenstermaße sichern:
             checkWindowSize(Me, "SelectAttachments", False)
             '//PDF-Kennwort sichern:
-            actApplikationUI.actApplikation.setGlobalDbOption("System", "PDFPassword", ModulDatentypen.dbFeldTyp.dbText, konvertString(txtPDFKennwort.Password))
-            actOptionsAllgemein.setOption("System", "AttachmentsAsPDF", ModulDatentypen.dbFeldTyp.dbBoolean, chkPDFFormat.IsChecked)
-            actOptionsAllgemein.setOption("System", "AttachmentsShowAll", ModulDatentypen.dbFeldTyp.dbBoolean, chkShowAll.IsChecked)
-            actOptionsAllgemein.setOption("System", "AttachmentsShowDocsHauptadresse", ModulDatentypen.dbFeldTyp.dbBoolean, chkShowDoksHauptadressen.IsChecked)
+            actApplikationUI.actApplikation.setGlobalDbOption("System", "PDFPassword", ModulDatentypen.dbFeldTyp.typText, konvertString(txtPDFKennwort.Password))
+            actOptionsAllgemein.setOption("System", "AttachmentsAsPDF", ModulDatentypen.dbFeldTyp.typJaNein, chkPDFFormat.IsChecked)
+            actOptionsAllgemein.setOption("System", "AttachmentsShowAll", ModulDatentypen.dbFeldTyp.typJaNein, chkShowAll.IsChecked)
+            actOptionsAllgemein.setOption("System", "AttachmentsShowDocsHauptadresse", ModulDatentypen.dbFeldTyp.typJaNein, chkShowDoksHauptadressen.IsChecked)
         Catch ex As Exception
             '//Fehleranzeige:
             showError(ex)
@@ -388,8 +388,8 @@ Public Class FormularAnlagenAuswahl
             '//Abfrage "Tabelle" vorbereiten:
             If actListe Is Nothing Then
                 '//Abfrage anlegen:
-                abfrage = actApplikationUI.actApplikation.newAbfrage(objDef, ClassAbfrage.abfrageTyp.standard,
-                                                                        ClassAbfrage.abfrageAuswahl.tabelle, Nothing,
+                abfrage = actApplikationUI.actApplikation.newAbfrage(objDef, ClassAbfrage.abfrageTyp.Selektion,
+                                                                        ClassAbfrage.abfrageAuswahl.NurListe, Nothing,
                                                                         bedingung)
             Else
                 '//Abfrage laden:

@@ -75,7 +75,7 @@ Partial Public Class FormularDatensatzAuswahl
             ' lists in the grid.
             If Not IsNothing(Me.actFormularListe) Then Me.actFormularListe.free()
             Me.actGridDaten.Children.Clear()
-            Dim abfrage As ClassAbfrage = Me.actApplikationUI.actApplikation.newAbfrage(Me.actDef, ClassAbfrage.abfrageTyp.record, ClassAbfrage.abfrageAuswahl.normal, Nothing, Me.actSelektion, ModulObjTypConst.deleteAuswahl.nichtGeloeschte)
+            Dim abfrage As ClassAbfrage = Me.actApplikationUI.actApplikation.newAbfrage(Me.actDef, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, Me.actSelektion, ModulObjTypConst.deleteAuswahl.nurAktive)
             ' This narrows the query to system_idObject = 1, and only when inklObjektFeld was
             ' passed as True.
             If Me.actInklObjektFeld Then abfrage.actSelektion.actBedingungen.addBedingung("system_idObject", 1)

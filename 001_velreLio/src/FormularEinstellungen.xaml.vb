@@ -168,27 +168,27 @@ Public Class FormularEinstellungen
 
             scannerParameterAnpassen()
 
-            actScannerTyp = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Schnittstelle", cAbschnitt, "Typ", dbFeldTyp.Ganzzahl, False, Nothing, False, False, "", Nothing, Nothing, scanSchnittstelle).actFormularfeld.actTextelement
+            actScannerTyp = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Schnittstelle", cAbschnitt, "Typ", dbFeldTyp.typGanzeZahl, False, Nothing, False, False, "", Nothing, Nothing, scanSchnittstelle).actFormularfeld.actTextelement
 
             ' The scanner field depends on the stored interface. WIA gets the ScannerQuellen
             ' picker, TWAIN a list of installed sources, and anything else a read-only text field
             ' (last argument True).
             Select Case CType(actScannerTyp.actDatenUser, scannerEinstellungen)
                 Case scannerEinstellungen.WIA
-                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.ScannerQuellen, False, False, "").actFormularfeld.actTextelement
+                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlTWAINDeviceWählen, False, False, "").actFormularfeld.actTextelement
                 Case scannerEinstellungen.TWAIN
-                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.Zeichenkette, "", Nothing, False, False, "", , , getTwainTreiberListe()).actFormularfeld.actTextelement
+                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.typText, "", Nothing, False, False, "", , , getTwainTreiberListe()).actFormularfeld.actTextelement
                 Case Else
-                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.Zeichenkette, "", Nothing, False, False, "", , , Nothing, True).actFormularfeld.actTextelement
+                    actScanner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scanner", cAbschnitt, "Scanner", dbFeldTyp.typText, "", Nothing, False, False, "", , , Nothing, True).actFormularfeld.actTextelement
             End Select
 
             ' Default 70, at most 99.
-            actKomrimierungsrate = newRegisterDatenfeld(optionTyp.allgemein, panel, "Komprimierungs-Rate", cAbschnitt, "Komprimierungsrate", dbFeldTyp.Currency, 70, Nothing, False, False, "", Nothing, 99).actFormularfeld.actTextelement
-            actScanProgramm = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Programm", cAbschnitt, "Program", dbFeldTyp.Zeichenkette, getDefaultScanProgramm, ModulObjTypConst.typBefehl.lokaleAnwendung, False, False, "", , , , False).actFormularfeld.actTextelement
+            actKomrimierungsrate = newRegisterDatenfeld(optionTyp.allgemein, panel, "Komprimierungs-Rate", cAbschnitt, "Komprimierungsrate", dbFeldTyp.typWährung, 70, Nothing, False, False, "", Nothing, 99).actFormularfeld.actTextelement
+            actScanProgramm = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Programm", cAbschnitt, "Program", dbFeldTyp.typText, getDefaultScanProgramm, ModulObjTypConst.typBefehl.befehlDateiAuswahl, False, False, "", , , , False).actFormularfeld.actTextelement
             ' The default folder is derived from the application name, so this field exists only
             ' with an application. Otherwise actScanOrdner stays Nothing and its handler never
             ' fires.
-            If actApplikationUI.actApplikation IsNot Nothing Then actScanOrdner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Ordner", cAbschnitt, "Path", dbFeldTyp.Zeichenkette, getDefaultScanOrdner(actApplikationUI.actApplikation.actApplBezeichnung), ModulObjTypConst.typBefehl.lokalesVerzeichnis, False, False, "", , , , False).actFormularfeld.actTextelement
+            If actApplikationUI.actApplikation IsNot Nothing Then actScanOrdner = newRegisterDatenfeld(optionTyp.allgemein, panel, "Scan-Ordner", cAbschnitt, "Path", dbFeldTyp.typText, getDefaultScanOrdner(actApplikationUI.actApplikation.actApplBezeichnung), ModulObjTypConst.typBefehl.befehlOrdnerAuswahl, False, False, "", , , , False).actFormularfeld.actTextelement
 
             'Telefon-Funktion
             '*****************
@@ -196,48 +196,48 @@ Public Class FormularEinstellungen
             sp.Children.Add(b)
 
             cAbschnitt = "TAPI"
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Aktivieren", cAbschnitt, "Active", dbFeldTyp.Boolean, False)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Aktivieren", cAbschnitt, "Active", dbFeldTyp.typJaNein, False)
 
             ' useDeviceName decides whether the TAPI line is stored by name (key "Device", string)
             ' or by permanent ID (key "DeviceID"). It has to be read before getTapiTreiberListe,
             ' which keys its entries with the same switch.
-            actTapiUseDeviceName = elteTra.ModulSystem.actOptionsAllgemein.getOption(cAbschnitt, "useDeviceName", dbFeldTyp.Boolean, False)
+            actTapiUseDeviceName = elteTra.ModulSystem.actOptionsAllgemein.getOption(cAbschnitt, "useDeviceName", dbFeldTyp.typJaNein, False)
 
             l = getTapiTreiberListe()
             If actTapiUseDeviceName Then
-                actTapiTreiber = newRegisterDatenfeld(optionTyp.allgemein, panel, "Treiber", cAbschnitt, "Device", dbFeldTyp.Zeichenkette, "", Nothing, False, False, "", , , l, False).actFormularfeld.actTextelement
+                actTapiTreiber = newRegisterDatenfeld(optionTyp.allgemein, panel, "Treiber", cAbschnitt, "Device", dbFeldTyp.typText, "", Nothing, False, False, "", , , l, False).actFormularfeld.actTextelement
             Else
-                actTapiTreiber = newRegisterDatenfeld(optionTyp.allgemein, panel, "Treiber", cAbschnitt, "DeviceID", dbFeldTyp.Roll, 0, Nothing, False, False, "", , , l, False).actFormularfeld.actTextelement
+                actTapiTreiber = newRegisterDatenfeld(optionTyp.allgemein, panel, "Treiber", cAbschnitt, "DeviceID", dbFeldTyp.typText, 0, Nothing, False, False, "", , , l, False).actFormularfeld.actTextelement
             End If
-            actTapiAdresse = newRegisterDatenfeld(optionTyp.allgemein, panel, "Wähl-Adresse", cAbschnitt, "wählAdresse", dbFeldTyp.Zeichenkette, "", Nothing, False, False, "", , , , False).actFormularfeld.actTextelement
+            actTapiAdresse = newRegisterDatenfeld(optionTyp.allgemein, panel, "Wähl-Adresse", cAbschnitt, "wählAdresse", dbFeldTyp.typText, "", Nothing, False, False, "", , , , False).actFormularfeld.actTextelement
             ' Runs only after both fields exist: it reads the driver and fills the address field's
             ' list.
             setTapiAdressen()
 
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Anruf-Erkennung", cAbschnitt, "Identify", dbFeldTyp.Boolean, True)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Amtskennziffer", cAbschnitt, "Prefix", dbFeldTyp.Zeichenkette, "")
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Ortsvorwahl", cAbschnitt, "AreaCode", dbFeldTyp.Zeichenkette, "")
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Landesvorwahl", cAbschnitt, "CountryCode", dbFeldTyp.Zeichenkette, landesVorwahlBestimmen)
-            actTapiSonderzeichenLöschen = newRegisterDatenfeld(optionTyp.allgemein, panel, "Sonderzeichen ignorieren", cAbschnitt, "cutSpecialCharacters", dbFeldTyp.Boolean, True).actFormularfeld.actTextelement
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Anruf-Erkennung", cAbschnitt, "Identify", dbFeldTyp.typJaNein, True)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Amtskennziffer", cAbschnitt, "Prefix", dbFeldTyp.typText, "")
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Ortsvorwahl", cAbschnitt, "AreaCode", dbFeldTyp.typText, "")
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Landesvorwahl", cAbschnitt, "CountryCode", dbFeldTyp.typText, landesVorwahlBestimmen)
+            actTapiSonderzeichenLöschen = newRegisterDatenfeld(optionTyp.allgemein, panel, "Sonderzeichen ignorieren", cAbschnitt, "cutSpecialCharacters", dbFeldTyp.typJaNein, True).actFormularfeld.actTextelement
             ' Editable only while "Sonderzeichen ignorieren" is on, so that field must be created
             ' first. actTapiSonderzeichenLöschen_changedx keeps the two in sync afterwards.
-            actTapiLandesVorwahlAbschneiden = newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Landesvorwahl beim Wählen abschneiden", cAbschnitt, "landesVorwahlBeimWählenAbscheiden", dbFeldTyp.Boolean, False, , , , , , , , Not nzBool(actTapiSonderzeichenLöschen.getValueX)).actFormularfeld.actTextelement
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Ausblenden in System-Tray", cAbschnitt, "hideInTray", dbFeldTyp.Boolean, True)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Fenster immer im Vordergrund", cAbschnitt, "alwaysOnTop", dbFeldTyp.Boolean, True, , , , "Soll das Fenster der Telefon-Funktion immer auf oberster Ebene angezeigt werden?")
+            actTapiLandesVorwahlAbschneiden = newRegisterDatenfeld(optionTyp.allgemein, panel, "eigene Landesvorwahl beim Wählen abschneiden", cAbschnitt, "landesVorwahlBeimWählenAbscheiden", dbFeldTyp.typJaNein, False, , , , , , , , Not nzBool(actTapiSonderzeichenLöschen.getValueX)).actFormularfeld.actTextelement
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Ausblenden in System-Tray", cAbschnitt, "hideInTray", dbFeldTyp.typJaNein, True)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Fenster immer im Vordergrund", cAbschnitt, "alwaysOnTop", dbFeldTyp.typJaNein, True, , , , "Soll das Fenster der Telefon-Funktion immer auf oberster Ebene angezeigt werden?")
 
             'Drucken
             '********
             b = getAbschnittExpander(styleset, "Druck-Optionen", "printer.ico", panel)
             sp.Children.Add(b)
             cAbschnitt = "Print"
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Automatisch zoomen", cAbschnitt, "AutoZoom", dbFeldTyp.Boolean, True)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Links (cm)", cAbschnitt, "LeftMargin", dbFeldTyp.Currency, 1)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Rechts (cm)", cAbschnitt, "RightMargin", dbFeldTyp.Currency, 1)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Oben (cm)", cAbschnitt, "TopMargin", dbFeldTyp.Currency, 1)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Unten (cm)", cAbschnitt, "BottomMargin", dbFeldTyp.Currency, 1)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Automatisch zoomen", cAbschnitt, "AutoZoom", dbFeldTyp.typJaNein, True)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Links (cm)", cAbschnitt, "LeftMargin", dbFeldTyp.typWährung, 1)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Rechts (cm)", cAbschnitt, "RightMargin", dbFeldTyp.typWährung, 1)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Oben (cm)", cAbschnitt, "TopMargin", dbFeldTyp.typWährung, 1)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Unten (cm)", cAbschnitt, "BottomMargin", dbFeldTyp.typWährung, 1)
             ' At least one form per page.
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Formulare pro Seite", cAbschnitt, "FormulareProSeite", dbFeldTyp.Ganzzahl, 3, , , , , 1)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Formular-Liste ohne leere Felder", cAbschnitt, "FormulareLeereFelderAusblenden", dbFeldTyp.Boolean, False)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Formulare pro Seite", cAbschnitt, "FormulareProSeite", dbFeldTyp.typGanzeZahl, 3, , , , , 1)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Formular-Liste ohne leere Felder", cAbschnitt, "FormulareLeereFelderAusblenden", dbFeldTyp.typJaNein, False)
 
 
             'Sonstiges
@@ -245,15 +245,15 @@ Public Class FormularEinstellungen
             b = getAbschnittExpander(styleset, "Sonstiges", "113", panel)
             sp.Children.Add(b)
             cAbschnitt = "System"
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Adobe Acrobat", cAbschnitt, "AdobeAcrobat", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.lokaleAnwendung)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Anzeigedauer Tooltip in Sekunden", cAbschnitt, "TooltipTime", dbFeldTyp.Ganzzahl, 5)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Daten komplett markieren", cAbschnitt, "SelectAll", dbFeldTyp.Boolean, False)
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Temporärer Ordner", cAbschnitt, "TempPath", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.lokalesVerzeichnis)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Adobe Acrobat", cAbschnitt, "AdobeAcrobat", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlDateiAuswahl)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Anzeigedauer Tooltip in Sekunden", cAbschnitt, "TooltipTime", dbFeldTyp.typGanzeZahl, 5)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Daten komplett markieren", cAbschnitt, "SelectAll", dbFeldTyp.typJaNein, False)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Temporärer Ordner", cAbschnitt, "TempPath", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlOrdnerAuswahl)
             ' Kept between 50 and 200 percent.
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Zoom in %", cAbschnitt, "ZoomFactorFx", dbFeldTyp.Ganzzahl, 100, , , , , 50, 200)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Zoom in %", cAbschnitt, "ZoomFactorFx", dbFeldTyp.typGanzeZahl, 100, , , , , 50, 200)
 
             cAbschnitt = "Database"
-            newRegisterDatenfeld(optionTyp.allgemein, panel, "Timeout in Sekunden", cAbschnitt, "TimeoutSeconds", dbFeldTyp.Ganzzahl, 300)
+            newRegisterDatenfeld(optionTyp.allgemein, panel, "Timeout in Sekunden", cAbschnitt, "TimeoutSeconds", dbFeldTyp.typGanzeZahl, 300)
 
             applOptionenEinfügen(sp, optionTyp.allgemein)
             applOptionenEinfügen(sp, optionTyp.datenbankLokal)
@@ -280,12 +280,12 @@ Public Class FormularEinstellungen
                     backupPfad = getDefaultBackupPfad(actApplikationUI.actApplikation.actDatenordnerPfad.actPfad)
                 End If
                 '## Datenbanken oben und global, weil immer nur das aktuell angemeldete Projekt betrifft 
-                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Backup-Ordner", cAbschnitt, "BackupPath", dbFeldTyp.Zeichenkette, backupPfad, ModulObjTypConst.typBefehl.lokalesVerzeichnis, True, False, "", , , , flagAdmin)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Aktiviert", cAbschnitt, "Active", dbFeldTyp.Boolean, True, , True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Nur geänderte", cAbschnitt, "OnlyChanges", dbFeldTyp.Boolean, True, , True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Nur neue Dokumente", cAbschnitt, "OnlyNewDocuments", dbFeldTyp.Boolean, True, , True)
+                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Backup-Ordner", cAbschnitt, "BackupPath", dbFeldTyp.typText, backupPfad, ModulObjTypConst.typBefehl.befehlOrdnerAuswahl, True, False, "", , , , flagAdmin)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Aktiviert", cAbschnitt, "Active", dbFeldTyp.typJaNein, True, , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Nur geänderte", cAbschnitt, "OnlyChanges", dbFeldTyp.typJaNein, True, , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Nur neue Dokumente", cAbschnitt, "OnlyNewDocuments", dbFeldTyp.typJaNein, True, , True)
                 If Not flagAdmin Then
-                    newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Backup-Ordner für externe Sicherung", cAbschnitt, "BackupPathExtern", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.lokalesVerzeichnis, True, False, "", , , , False)
+                    newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Backup-Ordner für externe Sicherung", cAbschnitt, "BackupPathExtern", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlOrdnerAuswahl, True, False, "", , , , False)
                 End If
 
                 'Kalender/Termine
@@ -293,78 +293,78 @@ Public Class FormularEinstellungen
                 spApp.Children.Add(b)
                 cAbschnitt = "Scheduler"
                 ' Hour of the day, 0 to 23.
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Start Tagesübersicht", cAbschnitt, "DayBeginHour", dbFeldTyp.Ganzzahl, "7", , , , , 0, 23)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Termine beim Start", cAbschnitt, "ShowOnProgramStart", dbFeldTyp.Boolean, True)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Erinnerungs-Intervall Minuten", cAbschnitt, "ReminderInterval", dbFeldTyp.Ganzzahl, 5, , , , , 0)
-                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Erinnerungs-Sound", cAbschnitt, "ReminderSound", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.lokaleAnwendung)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Tages-Breite in Pixel", cAbschnitt, "BreiteTag", dbFeldTyp.Currency, ModulAufgabenTermine.actBreiteTage, , , , , 0)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Zeitraster", cAbschnitt, "Zeitraster", dbFeldTyp.Ganzzahl, 2, , , , , , , getTerminplanerZeitrasterListe)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Immer aktualisieren beim Öffnen", cAbschnitt, "TermineAutoUpdate", dbFeldTyp.Boolean, True)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Start Tagesübersicht", cAbschnitt, "DayBeginHour", dbFeldTyp.typGanzeZahl, "7", , , , , 0, 23)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Termine beim Start", cAbschnitt, "ShowOnProgramStart", dbFeldTyp.typJaNein, True)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Erinnerungs-Intervall Minuten", cAbschnitt, "ReminderInterval", dbFeldTyp.typGanzeZahl, 5, , , , , 0)
+                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Erinnerungs-Sound", cAbschnitt, "ReminderSound", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlDateiAuswahl)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Tages-Breite in Pixel", cAbschnitt, "BreiteTag", dbFeldTyp.typWährung, ModulAufgabenTermine.actBreiteTage, , , , , 0)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Zeitraster", cAbschnitt, "Zeitraster", dbFeldTyp.typGanzeZahl, 2, , , , , , , getTerminplanerZeitrasterListe)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Immer aktualisieren beim Öffnen", cAbschnitt, "TermineAutoUpdate", dbFeldTyp.typJaNein, True)
 
                 'Dokumente
                 b = getAbschnittExpander(styleset, "Dokumenten-Verwaltung", "document.ico", panel)
                 spApp.Children.Add(b)
                 cAbschnitt = "System"
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Archiv komprimieren", cAbschnitt, "CompressionActiv", dbFeldTyp.Boolean, True, , True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumenten-Ansicht nur vorgangsbezogen", cAbschnitt, "dokumentenAblageVorgangsbezogen", dbFeldTyp.Boolean, False, , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Archiv komprimieren", cAbschnitt, "CompressionActiv", dbFeldTyp.typJaNein, True, , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumenten-Ansicht nur vorgangsbezogen", cAbschnitt, "dokumentenAblageVorgangsbezogen", dbFeldTyp.typJaNein, False, , True)
                 l = getListeDatumsfelderDokumente()
                 ' The list holds only the date fields from getListeDatumsfelderDokumente; the
                 ' default is system_last_change_at.
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumente ins Archiv nach Feld", cAbschnitt, "documentsInArchiveField", dbFeldTyp.Zeichenkette, "system_last_change_at", , True, False, "", 0, , l)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumente ins Archiv nach Monaten", cAbschnitt, "documentsInArchiveMonths", dbFeldTyp.Ganzzahl, 6, ModulObjTypConst.typBefehl.disabled, True, False, "", 0)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumente ins Archiv nach Feld", cAbschnitt, "documentsInArchiveField", dbFeldTyp.typText, "system_last_change_at", , True, False, "", 0, , l)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumente ins Archiv nach Monaten", cAbschnitt, "documentsInArchiveMonths", dbFeldTyp.typGanzeZahl, 6, ModulObjTypConst.typBefehl.befehlKeiner, True, False, "", 0)
                 l = dalteVio.ModulAuswahllisteDef.getListeSourceEx(actApplikationUI.actApplikation.getAuswahlliste("342566584597634976"))
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Standard Scan-Typ", cAbschnitt, "StandardScanTyp", dbFeldTyp.Zeichenkette, "Scan", , True, , , , , l)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Excel-Spalten anpassen", cAbschnitt, "AutoFitColumns", dbFeldTyp.Boolean, True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Standard-Entwurfsstatus", cAbschnitt, "DocumentState", dbFeldTyp.Boolean, False)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Standard Scan-Typ", cAbschnitt, "StandardScanTyp", dbFeldTyp.typText, "Scan", , True, , , , , l)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Excel-Spalten anpassen", cAbschnitt, "AutoFitColumns", dbFeldTyp.typJaNein, True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Standard-Entwurfsstatus", cAbschnitt, "DocumentState", dbFeldTyp.typJaNein, False)
 
                 cAbschnitt = "DokumentenVerwaltung"
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Standard-Eingabefeld", cAbschnitt, "StandardEingabefeld", dbFeldTyp.Zeichenkette, "info", , , , , , , getFeldListeDokumente)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Standard-Eingabefeld", cAbschnitt, "StandardEingabefeld", dbFeldTyp.typText, "info", , , , , , , getFeldListeDokumente)
 
                 'Sonstiges
                 '*********
                 b = getAbschnittExpander(styleset, "Sonstiges", "113", panel)
                 spApp.Children.Add(b)
                 cAbschnitt = "System"
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Auswahl Folge-/Vorvertrag kundenbezogen", cAbschnitt, "Vor_FolgevertragProKunde", dbFeldTyp.Boolean, True, , True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Autowert-Vorsatz", cAbschnitt, "prefixAutoValues", dbFeldTyp.Zeichenkette, "", , True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Farbe der Registerkarten", cAbschnitt, "registerColor", dbFeldTyp.Ganzzahl, 0, ModulObjTypConst.typBefehl.Farbpalette, True)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Maximale Protokolleinträge", cAbschnitt, "MaxHistorie", dbFeldTyp.Ganzzahl, 4, , True, , , 0)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Auswahl Folge-/Vorvertrag kundenbezogen", cAbschnitt, "Vor_FolgevertragProKunde", dbFeldTyp.typJaNein, True, , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Autowert-Vorsatz", cAbschnitt, "prefixAutoValues", dbFeldTyp.typText, "", , True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Farbe der Registerkarten", cAbschnitt, "registerColor", dbFeldTyp.typGanzeZahl, 0, ModulObjTypConst.typBefehl.befehlFarbeAuswählen, True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Maximale Protokolleinträge", cAbschnitt, "MaxHistorie", dbFeldTyp.typGanzeZahl, 4, , True, , , 0)
                 ' At least 2 months.
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Monate im Papierkorb", cAbschnitt, "deleteDataBeforeMonths", dbFeldTyp.Ganzzahl, 2, , True, , , 2)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Abfrage bei Speichern", cAbschnitt, "RequestBeforeSave", dbFeldTyp.Boolean, True)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Monate im Papierkorb", cAbschnitt, "deleteDataBeforeMonths", dbFeldTyp.typGanzeZahl, 2, , True, , , 2)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Abfrage bei Speichern", cAbschnitt, "RequestBeforeSave", dbFeldTyp.typJaNein, True)
                 ' Stored in section "Replication", not in cAbschnitt.
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Abgleich-Infos pro Benutzer speichern", "Replication", "saveReplInfoPerUser", dbFeldTyp.Boolean, False)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Aktualisierungsintervall Autostart-Abfragen in Minuten", cAbschnitt, "IntervallAutostartAutoupdate", dbFeldTyp.Ganzzahl, 10, , , , , 0)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Anzahlen im Hauptmenü", cAbschnitt, "CountsOnMainMenu", dbFeldTyp.Boolean, True)
-                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Formular-Autoupdate in Sekunden", cAbschnitt, "AutoReload", dbFeldTyp.Ganzzahl, 15)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Geöffnete Register wiederherstellen", cAbschnitt, "RestoreRegisters", dbFeldTyp.Boolean, True, , , , "Die zuletzt geöffneten Register beim nächsten Programmstart wiederherstellen")
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Laufende Rechnungsnummer", cAbschnitt, "CounterBill", dbFeldTyp.Ganzzahl, 1)
-                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Lernfähige Listen-Einträge", cAbschnitt, "LearningListValues", dbFeldTyp.Ganzzahl, 10, , , , , 0)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Neues Formular-Design", cAbschnitt, "NeuesFormularDesign", dbFeldTyp.Boolean, True)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Nur Daten im Formular anzeigen", cAbschnitt, "fromShowDataOnly", dbFeldTyp.Boolean, False)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Papierkorb löschen alle x Tage", cAbschnitt, "papierkorbLöschenNachTagen", dbFeldTyp.Ganzzahl, 7, , , , "Die Abfrage für die automatische Löschung des Papierkorbs erscheint alle x Tage. 0 schaltet die automatische Löschung des Papierkorbs ab.")
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Suche innerhalb der Hauptgruppe", cAbschnitt, "searchInMainGroup", dbFeldTyp.Boolean, False)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Suchkriterien speichern", cAbschnitt, "saveSearchCriteria", dbFeldTyp.Boolean, False)
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "In Textfeldern standardmäßig nach Teilausdruck suchen", cAbschnitt, "SucheImmerTeilausdruck", dbFeldTyp.Boolean, False, , , , "Zu suchende Zeichenfolgen werden nicht am Textanfang, sondern im gesamten Text gesucht")
-                newRegisterDatenfeld(optionTyp.benutzer, panel, "Verzögerung Listeninfo in ms", cAbschnitt, "PopupVerzögerung", dbFeldTyp.Ganzzahl, 500, , , , "Werte kleiner als 200ms werden ignoriert und es wird keine Listeninfo angezeigt.")
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Abgleich-Infos pro Benutzer speichern", "Replication", "saveReplInfoPerUser", dbFeldTyp.typJaNein, False)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Aktualisierungsintervall Autostart-Abfragen in Minuten", cAbschnitt, "IntervallAutostartAutoupdate", dbFeldTyp.typGanzeZahl, 10, , , , , 0)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Anzahlen im Hauptmenü", cAbschnitt, "CountsOnMainMenu", dbFeldTyp.typJaNein, True)
+                newRegisterDatenfeld(optionTyp.datenbankLokal, panel, "Formular-Autoupdate in Sekunden", cAbschnitt, "AutoReload", dbFeldTyp.typGanzeZahl, 15)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Geöffnete Register wiederherstellen", cAbschnitt, "RestoreRegisters", dbFeldTyp.typJaNein, True, , , , "Die zuletzt geöffneten Register beim nächsten Programmstart wiederherstellen")
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Laufende Rechnungsnummer", cAbschnitt, "CounterBill", dbFeldTyp.typGanzeZahl, 1)
+                newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Lernfähige Listen-Einträge", cAbschnitt, "LearningListValues", dbFeldTyp.typGanzeZahl, 10, , , , , 0)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Neues Formular-Design", cAbschnitt, "NeuesFormularDesign", dbFeldTyp.typJaNein, True)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Nur Daten im Formular anzeigen", cAbschnitt, "fromShowDataOnly", dbFeldTyp.typJaNein, False)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Papierkorb löschen alle x Tage", cAbschnitt, "papierkorbLöschenNachTagen", dbFeldTyp.typGanzeZahl, 7, , , , "Die Abfrage für die automatische Löschung des Papierkorbs erscheint alle x Tage. 0 schaltet die automatische Löschung des Papierkorbs ab.")
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Suche innerhalb der Hauptgruppe", cAbschnitt, "searchInMainGroup", dbFeldTyp.typJaNein, False)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Suchkriterien speichern", cAbschnitt, "saveSearchCriteria", dbFeldTyp.typJaNein, False)
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "In Textfeldern standardmäßig nach Teilausdruck suchen", cAbschnitt, "SucheImmerTeilausdruck", dbFeldTyp.typJaNein, False, , , , "Zu suchende Zeichenfolgen werden nicht am Textanfang, sondern im gesamten Text gesucht")
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Verzögerung Listeninfo in ms", cAbschnitt, "PopupVerzögerung", dbFeldTyp.typGanzeZahl, 500, , , , "Werte kleiner als 200ms werden ignoriert und es wird keine Listeninfo angezeigt.")
 
                 b = getAbschnittExpander(styleset, "Ordner", "", panel)
                 spApp.Children.Add(b)
                 cAbschnitt = "Archiv"
                 ' actArchivPfad_checkWert accepts only empty or UNC paths here.
-                actArchivPfad = newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumenten-Archiv-Pfad", cAbschnitt, "ArchivOrdner", dbFeldTyp.Zeichenkette, "", ModulObjTypConst.typBefehl.lokalesVerzeichnis, True).actFormularfeld.actTextelement
+                actArchivPfad = newRegisterDatenfeld(optionTyp.datenbankGlobal, panel, "Dokumenten-Archiv-Pfad", cAbschnitt, "ArchivOrdner", dbFeldTyp.typText, "", ModulObjTypConst.typBefehl.befehlOrdnerAuswahl, True).actFormularfeld.actTextelement
 
                 cAbschnitt = "Vorlagen"
                 ' The checkWert handlers accept only subfolder names for these fields, not full
                 ' paths.
-                actBriefvorlagenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Brief-Vorlagen-Unterordner", cAbschnitt, "Einzelbriefe", dbFeldTyp.Zeichenkette, "").actFormularfeld.actTextelement
-                actSerienbriefePfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Serienbrief-Vorlagen-Unterordner", cAbschnitt, "Serienbriefe", dbFeldTyp.Zeichenkette, "").actFormularfeld.actTextelement
+                actBriefvorlagenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Brief-Vorlagen-Unterordner", cAbschnitt, "Einzelbriefe", dbFeldTyp.typText, "").actFormularfeld.actTextelement
+                actSerienbriefePfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Serienbrief-Vorlagen-Unterordner", cAbschnitt, "Serienbriefe", dbFeldTyp.typText, "").actFormularfeld.actTextelement
 
                 cAbschnitt = "Abfragen"
-                actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Abfragen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.Zeichenkette, "").actFormularfeld.actTextelement
+                actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Abfragen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.typText, "").actFormularfeld.actTextelement
 
                 cAbschnitt = "Notizen"
-                actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Notizen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.Zeichenkette, "").actFormularfeld.actTextelement
+                actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Notizen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.typText, "").actFormularfeld.actTextelement
 
                 applOptionenEinfügen(spApp, optionTyp.datenbankGlobal)
                 applOptionenEinfügen(spApp, optionTyp.benutzer)
@@ -498,7 +498,7 @@ Public Class FormularEinstellungen
             eigenschaften = objDef.getDefaultEigenschaften()
 
             For Each dfeigenschaft In eigenschaften
-                If dfeigenschaft.actGebundenAn <> "system_delete_at" AndAlso objDef.actFormOrder.Contains(dfeigenschaft.actGebundenAn) AndAlso (dfeigenschaft.actDatentypUser = dbFeldTyp.Datumzeit OrElse dfeigenschaft.actDatentypUser = dbFeldTyp.Kalenderdatum) Then
+                If dfeigenschaft.actGebundenAn <> "system_delete_at" AndAlso objDef.actFormOrder.Contains(dfeigenschaft.actGebundenAn) AndAlso (dfeigenschaft.actDatentypUser = dbFeldTyp.typDatumUhrzeit OrElse dfeigenschaft.actDatentypUser = dbFeldTyp.typDatum) Then
                     kriterien.addEintrag(dfeigenschaft.actGebundenAn, dfeigenschaft.actBezeichnung)
                 End If
             Next
@@ -594,7 +594,7 @@ Public Class FormularEinstellungen
             Dim kriterien As New ClassListeSource(True)
 
             For Each dfeigenschaft In eigenschaften
-                If Not dfeigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.BemerkungMultiline And Not dfeigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.dokumente And Not dfeigenschaft.actIsStandardSystemFeld AndAlso Not actApplikationUI.actApplikation.getEigenschaftRecht(objDef, dfeigenschaft).getRechtÄndern Then
+                If Not dfeigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Standard And Not dfeigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Relation And Not dfeigenschaft.actIsStandardSystemFeld AndAlso Not actApplikationUI.actApplikation.getEigenschaftRecht(objDef, dfeigenschaft).getRechtÄndern Then
                     kriterien.addEintrag(dfeigenschaft.actGebundenAn, dfeigenschaft.actBezeichnung)
                 End If
             Next
@@ -692,7 +692,7 @@ Public Class FormularEinstellungen
 
 
         Try
-            sichtbareFerien = elteTra.ModulSonstiges.listeToCollection(nzStr(actApplikationUI.actApplikation.getGlobalDbOption("Scheduler", "showHolidaysFrom", dbFeldTyp.Zeichenkette, "", False)), ",")
+            sichtbareFerien = elteTra.ModulSonstiges.listeToCollection(nzStr(actApplikationUI.actApplikation.getGlobalDbOption("Scheduler", "showHolidaysFrom", dbFeldTyp.typText, "", False)), ",")
 
             actListeFerienKalender = New List(Of ClassCheckedListItem)
             feiertage = actApplikationUI.actApplikation.loadSystemRecords("System_Calendar", "ID,bezeichnung", "typ=" & nzStr(tagestyp.ferien), "bezeichnung")
@@ -797,7 +797,7 @@ Public Class FormularEinstellungen
                                             regName As String,
                                             regDatentyp As dbFeldTyp,
                                             regDefaultWert As Object,
-                                            Optional IDBefehl As ModulObjTypConst.typBefehl = ModulObjTypConst.typBefehl.disabled,
+                                            Optional IDBefehl As ModulObjTypConst.typBefehl = ModulObjTypConst.typBefehl.befehlKeiner,
                                             Optional adminRechtNotwendig As Boolean = False,
                                             Optional verschlüsselt As Boolean = False,
                                             Optional infoText As String = "",
@@ -937,7 +937,7 @@ Public Class FormularEinstellungen
                 ' For example, checked IDs 3 and 12 are saved as "3,12". With nothing checked, an
                 ' empty string is written and every calendar is hidden.
                 ids = collectionToListe(actFeiertageFerien, ",")
-                newAppl.setGlobalDbOption("Scheduler", "showHolidaysFrom", dbFeldTyp.Zeichenkette, ids)
+                newAppl.setGlobalDbOption("Scheduler", "showHolidaysFrom", dbFeldTyp.typText, ids)
             End If
 
         Catch ex As Exception
@@ -1161,19 +1161,19 @@ Public Class FormularEinstellungen
         Try
             Select Case CType(actScannerTyp.actDatenUser, scannerEinstellungen)
                 Case scannerEinstellungen.WIA
-                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.ScannerQuellen)
+                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.befehlTWAINDeviceWählen)
                     liste = Nothing
                     schreibschutzWert = False
                     actKomrimierungsrate.actFormatierung.actSchreibschutz = True
                     actScanProgramm.actFormatierung.actSchreibschutz = True
                 Case scannerEinstellungen.TWAIN
-                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.disabled)
+                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.befehlKeiner)
                     liste = getTwainTreiberListe()
                     schreibschutzWert = False
                     actKomrimierungsrate.actFormatierung.actSchreibschutz = False
                     actScanProgramm.actFormatierung.actSchreibschutz = True
                 Case Else
-                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.disabled)
+                    befehl = getBefehl(actApplikationUI.actApplikation, ModulObjTypConst.typBefehl.befehlKeiner)
                     liste = Nothing
                     schreibschutzWert = True
                     actKomrimierungsrate.actFormatierung.actSchreibschutz = True

@@ -15,7 +15,7 @@ Partial Class FormularExport
     ''' <summary>
     ''' Stays None unless OK is clicked while a format is checked.
     ''' </summary>
-    Public actTyp As ModulExport.exportTyp = ModulExport.exportTyp.None
+    Public actTyp As ModulExport.exportTyp = ModulExport.exportTyp.kein
     Public actOptionÜberschrift As Boolean
     Public actOptionKeineDatensatzAuswahl As Boolean
 
@@ -31,7 +31,7 @@ Partial Class FormularExport
 
             actApplikation = applikation
 
-            Dim defaultFormat As String = CStr(applikation.getGlobalUserOption("Export", "Format", ModulDatentypen.dbFeldTyp.String_KURZ, "txt"))
+            Dim defaultFormat As String = CStr(applikation.getGlobalUserOption("Export", "Format", ModulDatentypen.dbFeldTyp.typText, "txt"))
             ' Every child of GruppeFormate must be a RadioButton, or the cast throws. Option
             ' Compare Text makes the tag match case-insensitive. If the stored format matches no
             ' tag, no button is checked.
@@ -42,7 +42,7 @@ Partial Class FormularExport
                 End If
             Next
 
-            OptionÜberschrift.IsChecked = CBool(applikation.getGlobalUserOption("Export", "WithHeaders", ModulDatentypen.dbFeldTyp.Bool, True))
+            OptionÜberschrift.IsChecked = CBool(applikation.getGlobalUserOption("Export", "WithHeaders", ModulDatentypen.dbFeldTyp.typJaNein, True))
 
 
         Catch ex As Exception
@@ -62,11 +62,11 @@ Partial Class FormularExport
 
             For Each aRadio As RadioButton In GruppeFormate.Children
                 If aRadio.IsChecked Then
-                    actApplikation.setGlobalUserOption("Export", "Format", ModulDatentypen.dbFeldTyp.String_KURZ, CStr(aRadio.Tag))
+                    actApplikation.setGlobalUserOption("Export", "Format", ModulDatentypen.dbFeldTyp.typText, CStr(aRadio.Tag))
                     Exit For
                 End If
             Next
-            actApplikation.setGlobalUserOption("Export", "WithHeaders", ModulDatentypen.dbFeldTyp.Bool, OptionÜberschrift.IsChecked)
+            actApplikation.setGlobalUserOption("Export", "WithHeaders", ModulDatentypen.dbFeldTyp.typJaNein, OptionÜberschrift.IsChecked)
 
             checkWindowSize(Me, "Export")
 
@@ -98,11 +98,11 @@ Partial Class FormularExport
             If FormatHTML.IsChecked = True Then
                 actTyp = ModulExport.exportTyp.HTML
             ElseIf FormatTXT.IsChecked = True Then
-                actTyp = ModulExport.exportTyp.Text
+                actTyp = ModulExport.exportTyp.txt
             ElseIf FormatXLS.IsChecked = True Then
-                actTyp = ModulExport.exportTyp.Excel
+                actTyp = ModulExport.exportTyp.xls
             ElseIf FormatDOC.IsChecked = True Then
-                actTyp = ModulExport.exportTyp.Word
+                actTyp = ModulExport.exportTyp.doc
             End If
 
             actOptionÜberschrift = OptionÜberschrift.IsChecked

@@ -29,7 +29,7 @@ Partial Public Class FormularFavoriten
 
             ' Same definition ID as in findFavorit; both must change together.
             Dim objektDef = applikationUI.actApplikation.getObjektDefinition("-111994576", True)
-            Dim abfrage As ClassAbfrage = applikationUI.actApplikation.newAbfrage(objektDef, ClassAbfrage.abfrageTyp.Maske, ClassAbfrage.abfrageAuswahl.WhereClause, Nothing, whereClause, ModulObjTypConst.deleteAuswahl.Aktiv)
+            Dim abfrage As ClassAbfrage = applikationUI.actApplikation.newAbfrage(objektDef, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, whereClause, ModulObjTypConst.deleteAuswahl.nurAktive)
 
             actListe = New ClassTabelleDb(applikationUI, abfrage, False, True, 0, False, False, False, True, False, True, False)
             actFavoriten.Children.Add(actListe)
@@ -68,7 +68,7 @@ Partial Public Class FormularFavoriten
             Dim instanzID As String = actZeile.actIDInstanz
             Dim name As String = Strings.Left(actZeile.getKurzinfo(), 128)   ' bei Deflist darf im Feld name max 128 Zeichen sein.
 
-            Dim favRec = newObjektRecord(actApplikationUI.actApplikation, actListe.actDef, "", ModulObjTypConst.deleteAuswahl.Aktiv, "*", True, True)
+            Dim favRec = newObjektRecord(actApplikationUI.actApplikation, actListe.actDef, "", ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
             ' If no record can be created, nothing is inserted and Insert stays enabled.
             If favRec Is Nothing Then Exit Sub
 
@@ -153,7 +153,7 @@ Partial Public Class FormularFavoriten
 
             ' The chosen record is loaded fresh from its definition and instance ID, not taken
             ' from the list row.
-            Me.actErgZeile = newObjektRecord(actApplikationUI.actApplikation, objDef, instanzID, ModulObjTypConst.deleteAuswahl.Aktiv, "*", True, True)
+            Me.actErgZeile = newObjektRecord(actApplikationUI.actApplikation, objDef, instanzID, ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
             Me.Close()
         Catch ex As Exception
             showError(ex, 0, "")
@@ -216,7 +216,7 @@ Partial Public Class FormularFavoriten
             whereClause = "IDobject='" & Replace(IDObjekt, "'", "''") & "' AND IDinstance='" & Replace(IDInstanz, "'", "''") & "' AND system_delete_at is null AND (IDuser IS NULL OR IDuser='" & Replace(actApplikationUI.actApplikation.actIDBenutzer, "'", "''") & "')"
 
             Dim objektDef = actApplikationUI.actApplikation.getObjektDefinition("-111994576", True)
-            If actApplikationUI.actApplikation.dlookupSel(objektDef, "system_ID", whereClause, tmpValue, Nothing, "", ModulObjTypConst.deleteAuswahl.Aktiv) = False Then Exit Function
+            If actApplikationUI.actApplikation.dlookupSel(objektDef, "system_ID", whereClause, tmpValue, Nothing, "", ModulObjTypConst.deleteAuswahl.nurAktive) = False Then Exit Function
 
             findFavorit = nzStr(tmpValue)
         Catch ex As Exception

@@ -402,9 +402,9 @@ Partial Public Class aBObjektComboBox
                 defaultSortierung = Not checkAlleFelderAnzeigen(actApplikationUI.actApplikation, actDef)
 
                 If defaultSortierung Then
-                    abfageAuswahlMenge = abfrageAuswahl.kurzinfoFelder
+                    abfageAuswahlMenge = abfrageAuswahl.NurKurzinfo
                 Else
-                    abfageAuswahlMenge = abfrageAuswahl.alleAnzeigefelder
+                    abfageAuswahlMenge = abfrageAuswahl.Alle
                 End If
 
 

@@ -113,7 +113,7 @@ Public Class ClassTabellenColumn
     ''' <remarks></remarks>
     Public Sub New(ByVal tabelle As ClassTabelle, ByVal bezeichnung As String, ByVal standardBreite As Double, _
                    ByVal autoSizeOnStart As Boolean, _
-                   Optional ByVal datentyp As ModulDatentypen.dbFeldTyp = dbFeldTyp.string, _
+                   Optional ByVal datentyp As ModulDatentypen.dbFeldTyp = dbFeldTyp.typText, _
                    Optional ByVal spaltenBreiteSpeichern As Boolean = False, _
                    Optional ByVal registerAbschnittSpaltenbreite As String = "")
 
@@ -263,7 +263,7 @@ Public Class ClassTabellenColumn
 
                 'Spaltenbreite aus global User-Optionen; Standardwert soll als zuerst zu verwendendes Datenformat gesetzt werden und dann abgepasst werden auf den letzten Typ 
                 ergebnis = nzDbl(actTabelle.actApplikationUI.actApplikation.getGlobalUserOption(actRegisterAbschnittSpaltenbreite, actFormatierung.actGebundenAn, _
-                                                                                     ModulDatentypen.dbFeldTyp.double, _
+                                                                                     ModulDatentypen.dbFeldTyp.typDezimalzahl, _
                                                                                      standardBreite, False))
 
             End If
@@ -343,7 +343,7 @@ Public Class ClassTabellenColumn
                 ' The value is saved under the same section and key (actGebundenAn) that
                 ' getSpaltenBreite reads. A width saved here is picked up the next time a column
                 ' with the same formatting is built.
-                actTabelle.actApplikationUI.actApplikation.setGlobalUserOption(actRegisterAbschnittSpaltenbreite, actFormatierung.actGebundenAn, ModulDatentypen.dbFeldTyp.double, actDx)
+                actTabelle.actApplikationUI.actApplikation.setGlobalUserOption(actRegisterAbschnittSpaltenbreite, actFormatierung.actGebundenAn, ModulDatentypen.dbFeldTyp.typDezimalzahl, actDx)
             End If
         Catch ex As Exception
             showError(ex, 0, "")

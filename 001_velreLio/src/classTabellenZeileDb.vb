@@ -159,7 +159,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
 
             ' lockInfo stays Nothing unless the record is locked, so an unlocked row has its
             ' tooltip cleared here.
-            If zeile.getEditStatus = elteTra.ModulObjTypConst.typEditStatus.einStatusVerriegelt Then
+            If zeile.getEditStatus = elteTra.ModulObjTypConst.typEditStatus.locked Then
                 lockInfo = zeile.actLockInfo
             End If
 
@@ -345,7 +345,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
                     If zeile Is Nothing Then
                         unterZeile = Nothing
                     Else
-                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, False, False, elteTra.ModulObjTypConst.deleteAuswahl.deleteAuswaahlAlsDelete)
+                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, False, False, elteTra.ModulObjTypConst.deleteAuswahl.alle)
                     End If
 
                     insertZeileTextElemente(spaltenNr,

@@ -310,7 +310,7 @@ Public Class ClassWorkbase
 
             If Not Me.actTextelement Is Nothing Then
 
-                Me.actIsMemo = (Me.actTextelement.actFormatierung.actDatentyp = ModulDatentypen.dbFeldTyp.memo)
+                Me.actIsMemo = (Me.actTextelement.actFormatierung.actDatentyp = ModulDatentypen.dbFeldTyp.typMemo)
                 ' Exact type comparison, so a subclass of ClassRichTextBox does not match.
                 If Me.actTextelement.Content.GetType Is GetType(ClassRichTextBox) Then Me.actRichTextBox = Me.actTextelement.Content
                 ' True only when the text element's record is the same instance as the current

@@ -75,7 +75,7 @@ Public Class FormularArchivDokument
             End If
 
             ' Falls back to the "info" binding when the user has no StandardEingabefeld option.
-            actFocusFeld = nzStr(actApplikationUI.actApplikation.getGlobalUserOption("DokumentenVerwaltung", "StandardEingabefeld", dbFeldTyp.Text, "info", False))
+            actFocusFeld = nzStr(actApplikationUI.actApplikation.getGlobalUserOption("DokumentenVerwaltung", "StandardEingabefeld", dbFeldTyp.typText, "info", False))
         Catch exc As Exception
             showError(exc, 0, "")
         End Try

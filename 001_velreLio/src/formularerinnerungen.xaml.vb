@@ -35,7 +35,7 @@ Public Class FormularErinnerungen
             ' The separation option is read per user and defaults to False.
             optionAufgabenTermineTrennen.IsChecked =
                 nzBool(erinnerungen.actApplikationUI.actApplikation.getGlobalUserOption(
-                    "Erinnerungen", "AufgabenTermineTrennen", dbFeldTyp.bool, False, False))
+                    "Erinnerungen", "AufgabenTermineTrennen", dbFeldTyp.typJaNein, False, False))
 
             setVisibility()
 
@@ -59,7 +59,7 @@ Public Class FormularErinnerungen
 
             ' von 18.11.2015 - Einführung der Trennung von Aufgaben Termine
             actErinnerungen.actApplikationUI.actApplikation.setGlobalUserOption(
-                "Erinnerungen", "AufgabenTermineTrennen", dbFeldTyp.bool, optionAufgabenTermineTrennen.IsChecked)
+                "Erinnerungen", "AufgabenTermineTrennen", dbFeldTyp.typJaNein, optionAufgabenTermineTrennen.IsChecked)
 
             ' wenn die Anwendung im Tridion-Modus ist mus die Grösse angepasst werden
 
@@ -87,12 +87,12 @@ Public Class FormularErinnerungen
                 Dim actODefTermine As ClassObjektDefinition = applikation.getObjektDefinition("-674684324", True)
                 Dim selektionTermine As String = getSelektionErinnerungen(actODefTermine.actIDObjekt, applikation.actIDMitarbeiter)
 
-                Dim cntTermin As Integer = applikation.getCount(actODefTermine, selektionTermine, deleteAuswahl.sichtbare, "")
+                Dim cntTermin As Integer = applikation.getCount(actODefTermine, selektionTermine, deleteAuswahl.nurAktive, "")
 
                 Dim actODefAufgaben As ClassObjektDefinition = applikation.getObjektDefinition("-674684326", True)
                 Dim selektionAufgaben As String = getSelektionErinnerungen(actODefAufgaben.actIDObjekt, applikation.actIDMitarbeiter)
 
-                Dim cntAufgabe As Integer = applikation.getCount(actODefAufgaben, selektionAufgaben, deleteAuswahl.sichtbare, "")
+                Dim cntAufgabe As Integer = applikation.getCount(actODefAufgaben, selektionAufgaben, deleteAuswahl.nurAktive, "")
 
                 ' The window closes once neither list has any reminders left. Exit Sub stops the
                 ' lists from being built for a closed window.
@@ -106,7 +106,7 @@ Public Class FormularErinnerungen
                 If actTabelleTermine Is Nothing Then
 
                     abfrage = applikation.newAbfrage(
-                        actODefTermine, ClassAbfrage.abfrageTyp.liste, ClassAbfrage.abfrageAuswahl.leerSuche, Nothing, selektionTermine, deleteAuswahl.sichtbare)
+                        actODefTermine, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurListe, Nothing, selektionTermine, deleteAuswahl.nurAktive)
 
                     actTabelleTermine = newTabelle(actErinnerungen.actApplikationUI, abfrage, False, True, False, False, True, False, False, False)
                     actTabTermine.Content = actTabelleTermine
@@ -123,7 +123,7 @@ Public Class FormularErinnerungen
                 If actTabelleAufgaben Is Nothing Then
 
                     abfrage = applikation.newAbfrage(
-                        actODefAufgaben, ClassAbfrage.abfrageTyp.liste, ClassAbfrage.abfrageAuswahl.leerSuche, Nothing, selektionAufgaben, deleteAuswahl.sichtbare)
+                        actODefAufgaben, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurListe, Nothing, selektionAufgaben, deleteAuswahl.nurAktive)
 
                     actTabelleAufgaben = newTabelle(actErinnerungen.actApplikationUI, abfrage, False, True, False, False, True, False, False, False)
                     actTabAufgaben.Content = actTabelleAufgaben
@@ -161,7 +161,7 @@ Public Class FormularErinnerungen
                 Dim actODef As ClassObjektDefinition = applikation.getObjektDefinition("-58", True)
                 Dim selektion As String = getSelektionErinnerungen("", applikation.actIDMitarbeiter)
 
-                Dim anzahlErinnerungen As Integer = applikation.getCount(actODef, selektion, deleteAuswahl.sichtbare, "")
+                Dim anzahlErinnerungen As Integer = applikation.getCount(actODef, selektion, deleteAuswahl.nurAktive, "")
 
                 If anzahlErinnerungen = 0 Then
                     Me.Close()
@@ -173,7 +173,7 @@ Public Class FormularErinnerungen
                 If actTabelleTermine Is Nothing Then
 
                     abfrage = applikation.newAbfrage(
-                        actODef, ClassAbfrage.abfrageTyp.liste, ClassAbfrage.abfrageAuswahl.leerSuche, Nothing, selektion, deleteAuswahl.sichtbare)
+                        actODef, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurListe, Nothing, selektion, deleteAuswahl.nurAktive)
 
                     actTabelleTermine = newTabelle(actErinnerungen.actApplikationUI, abfrage, False, True, False, False, True, False, False, False)
                     ' In combined mode, actTabelleTermine holds the single mixed list and sits in
