@@ -137,7 +137,7 @@ Public Class ClassDokumentInArbeit
 
                         If createResult = False Then
                             If Not wordDokument Is Nothing Then
-                                wordDokument.Close(False)
+                                CType(wordDokument, Word._Document).Close(False)
                             End If
 
                             ' On a user abort the copy is closed unsaved. Word is quit only when
@@ -145,7 +145,7 @@ Public Class ClassDokumentInArbeit
                             ' stays open for the user to finish.
                             If platzhalter.actAbbruch Then
                                 wordApp = dokument.Application
-                                dokument.Close(False)
+                                CType(dokument, Word._Document).Close(False)
                                 If openBeendet Then
                                     wordApp.Quit()
                                 End If
@@ -156,7 +156,7 @@ Public Class ClassDokumentInArbeit
                             Exit Function
                         Else
                             If Not wordDokument Is Nothing Then
-                                wordDokument.Close(False)
+                                CType(wordDokument, Word._Document).Close(False)
                             End If
                         End If
 
@@ -187,7 +187,7 @@ Public Class ClassDokumentInArbeit
                         ' send, so that ItemAdd can match the sent copy.
                         setOutlookID()
                         If Not outlookMailPlatzhalterErsetzen(platzhalter, zeileOrg, zeileAlternative, actOutlookMail, True) Then
-                            actOutlookMail.Close(Outlook.OlInspectorClose.olDiscard)
+                            CType(actOutlookMail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
                             Exit Function
                         End If
                     Case ModulArchiv.dokumentTyp.dokumentExcel

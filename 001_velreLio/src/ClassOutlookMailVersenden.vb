@@ -85,13 +85,13 @@ Public Class ClassOutlookMailVersenden
             End If
             ' With no To, CC or BCC the mail is discarded unsent and False is returned.
             If actOutlookMail.To = "" And actOutlookMail.CC = "" And actOutlookMail.BCC = "" Then
-                actOutlookMail.Close(Outlook.OlInspectorClose.olDiscard)
+                CType(actOutlookMail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
                 Exit Function
             End If
             For Each recipient As Outlook.Recipient In actOutlookMail.Recipients
                 recipient.Resolve()
             Next
-            actOutlookMail.Send()
+            CType(actOutlookMail, Outlook._MailItem).Send()
             erg = True
         Catch
         End Try

@@ -105,18 +105,18 @@ Public Class ClassPlatzhalterDokument
                     Dim ersterTermin As String = ""
                     Dim anzahlTermine As String = ""
                     If wordPlatzhalterErsetzen(platzhalterErsetzung, record, recordAlternativ, wordDoku, wordVorlage, docTyp, ersterTermin, anzahlTermine) = False Then
-                        If wordVorlage IsNot Nothing Then wordVorlage.Close(False)
+                        If wordVorlage IsNot Nothing Then CType(wordVorlage, Word._Document).Close(False)
                         ' On cancel the copy is thrown away. Otherwise Word stays open on the copy
                         ' so that the user can finish it.
                         If platzhalterErsetzung.actAbbruch Then
-                            wordDoku.Close(False)
+                            CType(wordDoku, Word._Document).Close(False)
                             actWord.Quit(False)
                         Else
                             activateWord(wordDoku)
                         End If
                         Exit Function
                     End If
-                    If wordVorlage IsNot Nothing Then wordVorlage.Close(False)
+                    If wordVorlage IsNot Nothing Then CType(wordVorlage, Word._Document).Close(False)
                     If actWordExcelNachPDFKonvertieren Then
                         ' Only the PDF is written, e.g. "Brief.docx" becomes "Brief.pdf". The
                         ' filled Word copy is closed without saving.
@@ -125,7 +125,7 @@ Public Class ClassPlatzhalterDokument
                     Else
                         wordDoku.Save()
                     End If
-                    wordDoku.Close(False)
+                    CType(wordDoku, Word._Document).Close(False)
             End Select
             platzhalterErsetzen = editDatei
             Exit Function

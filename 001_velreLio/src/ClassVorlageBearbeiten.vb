@@ -241,7 +241,7 @@ Public Class ClassVorlageBearbeiten
             actOutlookMail.SaveAs(ergDatei)
             ' The mail is already saved, so it is discarded. Clearing the reference keeps Finally
             ' from closing it a second time.
-            actOutlookMail.Close(Outlook.OlInspectorClose.olDiscard)
+            CType(actOutlookMail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
             actOutlookMail = Nothing
 
             upload(ergDatei)
@@ -252,7 +252,7 @@ Public Class ClassVorlageBearbeiten
             ' Every early exit, including cancelling the dialog or an error, closes the mail
             ' without saving.
             If actOutlookMail IsNot Nothing Then
-                actOutlookMail.Close(Outlook.OlInspectorClose.olDiscard)
+                CType(actOutlookMail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
                 actOutlookMail = Nothing
             End If
         End Try

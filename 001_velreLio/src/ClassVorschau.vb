@@ -470,7 +470,7 @@ Public Class ClassVorschau
                             Next
 
                             olk = mail.Application
-                            mail.Close(Outlook.OlInspectorClose.olDiscard)
+                            CType(mail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
                             mail = Nothing
 
                         Case "ReportItem"
@@ -684,7 +684,7 @@ Public Class ClassVorschau
 
                     End If
 
-                    doc.Close(False)
+                    CType(doc, Word._Document).Close(False)
                     doc = Nothing
                 End SyncLock
             ElseIf ext = "xls" Or ext = "xlsx" Or ext = "xlsm" Then

@@ -162,7 +162,7 @@ Public Class ClassMailAnhang
 
             ' Items are closed with olDiscard so nothing is saved back. Outlook is quit only when
             ' addMail came back True.
-            If Not itm1 Is Nothing Then itm1.Close(Outlook.OlInspectorClose.olDiscard) : itm1 = Nothing
+            If Not itm1 Is Nothing Then CType(itm1, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard) : itm1 = Nothing
             If Not itm2 Is Nothing Then itm2.Close(Outlook.OlInspectorClose.olDiscard) : itm2 = Nothing
             If Not itm3 Is Nothing Then itm3.Close(Outlook.OlInspectorClose.olDiscard) : itm3 = Nothing
 
