@@ -43,6 +43,7 @@ Namespace Microsoft.Office.Interop.Word
         ReadOnly Property Fields As Object
         ReadOnly Property Bookmarks As Object
         ReadOnly Property Shapes As Object
+        ReadOnly Property InlineShapes As Object
         ReadOnly Property StoryRanges As Object
         ReadOnly Property Windows As Object
         ReadOnly Property MailMerge As Object

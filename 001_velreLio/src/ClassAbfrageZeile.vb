@@ -85,7 +85,7 @@ Public Class ClassAbfrageZeile
 
             ' Only object-selection properties outside relation pages get the button that opens a
             ' sub-query.
-            If actEigenschaft.actTyp = elteTra.ModulObjTypConst.conEigenschaftstypObjektauswahl And Not actAbfrageFormular.actTyp = ModulAbfrageFormular.AbfrageTyp.Relation Then
+            If actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Objekt And Not actAbfrageFormular.actTyp = ModulAbfrageFormular.AbfrageTyp.Relation Then
                 Dim Button As New System.Windows.Controls.Button
                 Button.Padding = New System.Windows.Thickness(0)
                 Button.VerticalContentAlignment = Windows.VerticalAlignment.Center
@@ -132,18 +132,18 @@ Public Class ClassAbfrageZeile
 
                     ' The boolean test comes first, so a boolean property gets the boolean kinds
                     ' even if it is also an object type.
-                    If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserBoolean Then
+                    If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                         selektionsDef = ModulAbfrageFormular.getBoolSelektionsArten
-                    ElseIf actEigenschaft.actTyp = elteTra.ModulObjTypConst.conEigenschaftstypObjektauswahl Or actEigenschaft.actTyp = elteTra.ModulObjTypConst.conEigenschaftstypObjektReferenz Then
+                    ElseIf actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Objekt Or actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Objekt Then
                         selektionsDef = ModulAbfrageFormular.getObjCodeSelektionsArten
-                    ElseIf actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserText Then
+                    ElseIf actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typText Then
                         selektionsDef = ModulAbfrageFormular.getTextSelektionsArten
                     Else
                         selektionsDef = ModulAbfrageFormular.getStandardSelektionsArten
                     End If
 
                     'Selektionsart
-                    formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.conDBFeldAuswahlliste)
+                    formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl)
                     formatierung.actAuswahllisteDef = New dalteVio.ClassAuswahllisteDef(selektionsDef)
                     formatierung.actHideLeereFelder = False
                     ' Art must exist before Von and Bis, because updateVonTextelement and
@@ -154,7 +154,7 @@ Public Class ClassAbfrageZeile
 
                     'Von
                     actSpaltenNrVon = spaltennummer
-                    formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.conDbFeldText)
+                    formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.dbFeldTyp.typText)
                     ' Starts without a value; updateVonTextelement fills it in below.
                     actVon = New ClassTabellenZelle(Me, spaltennummer, formatierung, Nothing, Nothing, "")
                     addZelle(actVon, Nothing, 1, Nothing)
@@ -168,7 +168,7 @@ Public Class ClassAbfrageZeile
                     updateVonTextelement(True)
 
                     'Bis
-                    If Not actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserBoolean Then
+                    If Not actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                         formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, actDef, actEigenschaft)
                         formatierung.actSchreibschutz = False
                         actBis = New ClassTabellenZelle(Me, spaltennummer, formatierung, Nothing, bedingung.actBis, "")
@@ -200,9 +200,9 @@ Public Class ClassAbfrageZeile
 
                 'Formel
                 textStyle = style.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
-                formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.conDbFeldText)
+                formatierung = New ClassTextelementFormatierung(actTabelle.actApplikationUI, textStyle, elteTra.ModulDatentypen.dbFeldTyp.typText)
                 formatierung.actBezeichnung = "Ersetzungs-Formel"
-                formatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(appUI.actApplikation, elteTra.ModulObjTypConst.conTypBefehlFelderkonstruktor)
+                formatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(appUI.actApplikation, elteTra.ModulObjTypConst.typBefehl.befehlTexteditor)
                 actErsetzenFormel = New ClassTabellenZelle(Me, spaltennummer, formatierung, Nothing, bedingung.actErsetzenFormel, "")
                 addZelle(actErsetzenFormel, Nothing, 1, Nothing)
                 spaltennummer = spaltennummer + 1
@@ -348,7 +348,7 @@ Public Class ClassAbfrageZeile
 
             'Wert übernehmen, wenn nicht anders gewünscht oder Typen bereits seit Beginn gleich
             If actBedingung Is Nothing Or Not vonWertÜbernehmen Then
-                If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserBoolean Then
+                If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                     wert = False
                 Else
                     wert = Nothing
@@ -372,7 +372,7 @@ Public Class ClassAbfrageZeile
 
                 End If
 
-                formatierung = New ClassTextelementFormatierung(appUI, textStyle, elteTra.ModulDatentypen.conDbFeldText)
+                formatierung = New ClassTextelementFormatierung(appUI, textStyle, elteTra.ModulDatentypen.dbFeldTyp.typText)
                 formatierung.actBezeichnung = "Werteliste"
                 actVon.actFormatierung = formatierung
                 actVon.actDatenUser = wert
@@ -384,9 +384,9 @@ Public Class ClassAbfrageZeile
                 hoehe = appUI.actStyleset.actHöhe * 3
 
             ElseIf wertTyp = vonTyp.vonFormel Then
-                formatierung = New ClassTextelementFormatierung(appUI, textStyle, elteTra.ModulDatentypen.conDbFeldText)
+                formatierung = New ClassTextelementFormatierung(appUI, textStyle, elteTra.ModulDatentypen.dbFeldTyp.typText)
                 formatierung.actBezeichnung = "Formel"
-                formatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(appUI.actApplikation, elteTra.ModulObjTypConst.conTypBefehlFelderkonstruktor)
+                formatierung.actBefehl = dalteVio.ModulBefehl.getBefehl(appUI.actApplikation, elteTra.ModulObjTypConst.typBefehl.befehlTexteditor)
 
                 actVon.HorizontalContentAlignment = Windows.HorizontalAlignment.Left
                 actVon.VerticalContentAlignment = Windows.VerticalAlignment.Center
@@ -427,25 +427,25 @@ Public Class ClassAbfrageZeile
             'Selektionsartzelle auf "Gleich" oder Wiausprägung  setzen
             If Not selektionsArt = dalteVio.ClassBedingung.selektionsArt.keineSelektion Then
                 Exit Sub
-            ElseIf actEigenschaft.actTyp = elteTra.ModulObjTypConst.conEigenschaftstypObjektauswahl Then
+            ElseIf actEigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Objekt Then
                 selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
             Else
                 Select Case actEigenschaft.actDatentypUser
 
-                    Case elteTra.ModulDatentypen.conDbFeldText
+                    Case elteTra.ModulDatentypen.dbFeldTyp.typText
                         selektionsArt = dalteVio.ClassBedingung.selektionsArt.teilausdruck
 
-                    Case elteTra.ModulDatentypen.conDbFeldBoolean
+                    Case elteTra.ModulDatentypen.dbFeldTyp.typJaNein
                         selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
 
-                    Case elteTra.ModulDatentypen.conDTUserBoolean
+                    Case elteTra.ModulDatentypen.dbFeldTyp.typJaNein
                         selektionsArt = dalteVio.ClassBedingung.selektionsArt.ja
 
                     Case Else
                         selektionsArt = dalteVio.ClassBedingung.selektionsArt.gleich
                 End Select
             End If
-            If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.conDTUserBoolean Then actArt.Focus()
+            If actEigenschaft.actDatentypUser = elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then actArt.Focus()
             ' Setting the kind raises Art's changedx, which runs handleArtChanged again.
             actArt.setValueX(selektionsArt)
 

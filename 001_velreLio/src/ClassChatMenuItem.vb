@@ -72,18 +72,19 @@ Public Class ClassChatMenuItem
 
             Call Me.Items.Clear()
 
-            objDef = actApplikationUI.actApplikation.getObjektDefinition(OBJEKTDEF_BENUTZER)
+            objDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektChatBenutzer)
             If objDef Is Nothing = True Then Exit Sub
 
             ' Looks up the user record for the current login; without its system_ID no list is
             ' built.
-            Dim aktBenutzer As String = ModulDatentypenSystem.nzStr(actApplikationUI.actApplikation.dlookup(objDef, "system_ID", "mitglieder='" & Replace(actApplikationUI.actApplikation.actIDBenutzer, "'", "''") & "'"))
+            Dim aktBenutzerWert As Object = Nothing : actApplikationUI.actApplikation.dlookupSel(objDef, "system_ID", "mitglieder='" & Replace(actApplikationUI.actApplikation.actIDBenutzer, "'", "''") & "'", aktBenutzerWert)
+            Dim aktBenutzer As String = ModulDatentypenSystem.nzStr(aktBenutzerWert)
             If aktBenutzer = "" Then Exit Sub
             Dim aktBenutzerSql As String = Replace(aktBenutzer, "'", "''")
             ' Lists every user and group except the current user, but groups only when mitglieder
             ' holds the user as a whole entry. Wrapping in ';' lets the first and last entries
             ' match: ';a;b;' matches '%;b;%', while ';ab;' does not.
-            Dim Where = "system_ID<>'" & aktBenutzerSql & "' AND (system_idObject<>'" & OBJEKTDEF_CHATMEMBERGROUP & "' OR ';' + mitglieder + ';' like '%;" & aktBenutzerSql & ";%')"
+            Dim Where = "system_ID<>'" & aktBenutzerSql & "' AND (system_idObject<>'" & ModulObjTypConst.IDObjektChatBenutzerGruppen & "' OR ';' + mitglieder + ';' like '%;" & aktBenutzerSql & ";%')"
 
             rst = actApplikationUI.actApplikation.loadRecords(objDef, "name", Where, "system_idObject,name")
             If rst Is Nothing = True Then Exit Sub

@@ -72,7 +72,7 @@ Public Class ClassContextMenuFormular
 
             ' The chat item is added only when the chat module is open, so actMenuChat can be
             ' Nothing.
-            If ModulSchnittstelle.modulGeöffnet(actFormular.actApplikationUI.actApplikation, ModDatenbank.ModulNummer.CHAT) Then
+            If ModulSchnittstelle.modulGeöffnet(actFormular.actApplikationUI.actApplikation, ModulObjTypConst.IDModulChat) Then
                 Me.Items.Add(New Separator)
 
                 actMenuChat = New ClassChatMenuItem(formular.actRecord, formular.actApplikationUI, "46", True, "Datensatz an ausgewählten Chat-Teilnehmer senden", "An Chat-Teilnehmer senden", Nothing)

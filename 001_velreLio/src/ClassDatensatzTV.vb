@@ -515,9 +515,9 @@ Public Class ClassDatensatzTV
       ' A deleted record shows only deleted related records, and a normal one hides them. After
       ' an error the enum's default value is returned.
       If actRecord.getDeleted Then
-        Return deleteAuswahlNurGelöschte
+        Return deleteAuswahl.nurGelöschte
       Else
-        Return deleteAuswahlOhneGelöschte
+        Return deleteAuswahl.nurAktive
       End If
     Catch ex As Exception
       ModulMeldung.showError(ex, 0, "")

@@ -54,7 +54,7 @@ Public Class ClassGroupBox
     ''' </summary>
     Private Sub GroupBox_MouseEnter(ByVal sender As System.Object, e As Input.MouseEventArgs) Handles MyBase.MouseEnter
         Try
-            ModulControl.animateMouseEnter(actImage)
+            dalteVio.ModulControl.animateMouseEnter(actImage)
 
         Catch ex As Exception
             showError(ex)
@@ -63,7 +63,7 @@ Public Class ClassGroupBox
 
     Private Sub GroupBox_MouseLeave(ByVal sender As System.Object, ByVal e As Input.MouseEventArgs) Handles MyBase.MouseLeave
         Try
-            ModulControl.animateMouseLeave(actImage)
+            dalteVio.ModulControl.animateMouseLeave(actImage)
 
         Catch ex As Exception
             showError(ex)

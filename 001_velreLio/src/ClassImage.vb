@@ -66,7 +66,7 @@ Public Class ClassImage
     Private Sub TreeViewItemAnimation_MouseEnter(ByVal sender As System.Object, e As MouseEventArgs) Handles MyBase.MouseEnter
         Try
             ' The flag is read on each hover, so changing animate takes effect at once.
-            If actAnimate Then ModulControl.animateMouseEnter(Me)
+            If actAnimate Then dalteVio.ModulControl.animateMouseEnter(Me)
 
         Catch ex As Exception
             showError(ex)
@@ -75,7 +75,7 @@ Public Class ClassImage
 
     Private Sub TreeViewItemAnimation_MouseLeave(ByVal sender As System.Object, ByVal e As Input.MouseEventArgs) Handles MyBase.MouseLeave
         Try
-            If actAnimate Then ModulControl.animateMouseLeave(Me)
+            If actAnimate Then dalteVio.ModulControl.animateMouseLeave(Me)
 
         Catch ex As Exception
             showError(ex)

@@ -63,14 +63,14 @@ Public Class ClassImport
             ' Read once and used as the history limit for every type.
             abgleichVerlauf = getMaxHistorie(actZielApplikation.actDatenordnerBenutzer)
             filter = getImportObjektFilter(actQuellApplikation, inklSystemObjekte, ausschlussObjektliste, False, nurObjekte)
-            datensatzListe = actQuellApplikation.loadRecords("984577711", "system_ID", filter, "import_order, name", 0, False, delInaktiv)
+            datensatzListe = actQuellApplikation.loadRecords("984577711", "system_ID", filter, "import_order, name", 0, False, deleteAuswahl.alle)
             If Not datensatzListe Is Nothing Then
                 For Each datensatzTemp In datensatzListe
                     vondefID = nzStr(datensatzTemp.getValue("system_ID", True))
                     objDefDatenordner = actQuellApplikation.getObjektDefinition(vondefID, True)
                     If Not actQuellApplikation.getRechtÖffnen(objDefDatenordner) Then
                         ' Answering Yes does not skip this type; it is still imported below.
-                        If pelnoRixX("Sie besitzen nicht die nötigen Rechte um '{Info1}' zu importieren! Wollen Sie fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", objDefDatenordner.actBezeichnung, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
+                        If aBMsgBoxX("Sie besitzen nicht die nötigen Rechte um '{Info1}' zu importieren! Wollen Sie fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", objDefDatenordner.actBezeichnung, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
                             Exit Function
                         End If
                     End If
@@ -148,7 +148,7 @@ Public Class ClassImport
             ' the record to zugeordnet, so running the import again does not copy it a second
             ' time.
             suchFilter = "system_ImportStatus IN (" & ModulObjTypConst.typImportStatus.aktualisieren & ", " & ModulObjTypConst.typImportStatus.neuEinfügen & ")"
-            anzahl = actQuellApplikation.getCount(vonDef, suchFilter, delInaktiv, "")
+            anzahl = actQuellApplikation.getCount(vonDef, suchFilter, deleteAuswahl.alle, "")
             If anzahl = 0 Then
                 result = True
                 Exit Function
@@ -158,7 +158,7 @@ Public Class ClassImport
             sonderimportIDs = vonDef.getDefaultEigenschaften
             ' Reads in batches of 1000. system_changes is fetched because it controls which fields
             ' are copied further down.
-            stream = New ClassObjektRecordStreamer(actQuellApplikation, vonDef, suchFilter, "*, system_changes", 1000, delInaktiv, False)
+            stream = New ClassObjektRecordStreamer(actQuellApplikation, vonDef, suchFilter, "*, system_changes", 1000, deleteAuswahl.alle, False)
             anzahl = stream.count()
             fortschritt.setCount(anzahl)
             Do
@@ -191,7 +191,7 @@ Public Class ClassImport
                             If importZuordnungsStatus = ModulObjTypConst.typImportStatus.aktualisieren Then
                                 Continue Do
                             End If
-                            recordNach = newObjektRecord(actZielApplikation, destObjDef, "", delInaktiv, "*", True, True)
+                            recordNach = newObjektRecord(actZielApplikation, destObjDef, "", deleteAuswahl.alle, "*", True, True)
 
                             ' The ID is set both in the raw record and on the object, so the
                             ' update and setZuordnung below use the same ID.
@@ -380,7 +380,7 @@ Public Class ClassImport
             vonHauptOrder = actQuellApplikation.getArchivHauptordner
             nachHauptOrder = actZielApplikation.getArchivHauptordner
             ppfadDoc = "Dateninfo"
-            stream = New ClassObjektRecordStreamer(actQuellApplikation, quellDef, "", ppfadDoc, 500, delInaktiv, False)
+            stream = New ClassObjektRecordStreamer(actQuellApplikation, quellDef, "", ppfadDoc, 500, deleteAuswahl.alle, False)
             If stream Is Nothing Then Exit Function
             anzahl = stream.count
             fortschritt.setCount(anzahl)

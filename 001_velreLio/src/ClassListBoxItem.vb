@@ -44,7 +44,7 @@ Public Class ClassListBoxItem
     Private Sub ExpanderAnimation_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseEnter
 
         Try
-            ModulControl.animateMouseEnter(actImage)
+            dalteVio.ModulControl.animateMouseEnter(actImage)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try
@@ -54,7 +54,7 @@ Public Class ClassListBoxItem
     Private Sub ExpanderAnimation_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
 
         Try
-            ModulControl.animateMouseLeave(actImage)
+            dalteVio.ModulControl.animateMouseLeave(actImage)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try

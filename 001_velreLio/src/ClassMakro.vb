@@ -117,7 +117,7 @@ Public Class ClassMakro
                                 getArg1 = Mid(getArg1, 2, getArg1.Length - 2)
                                 feldHinweis = fff.getPlatzhalter(objZeile, Nothing, getArg1, def)
                                 If feldHinweis Is Nothing Then
-                                    pelnoRix("Datenfeld '{Info1}' nicht gefunden", getArg1, "", "", False, MessageBoxImage.None, False)
+                                    aBMsgBox("Datenfeld '{Info1}' nicht gefunden", getArg1, "", "", False, MessageBoxImage.None, False)
                                     Exit Function
                                 End If
                             Else
@@ -137,7 +137,7 @@ Public Class ClassMakro
                                 Dim feldZeile = feldHinweis.actZeile
                                 If feldZeile.getEditStatus <> ModulObjTypConst.typEditStatus.edit Then
                                     If Not feldZeile.beginEdit(False) Then
-                                        pelnoRix("Datensatz ist gesperrt", "", "", "", False, MessageBoxImage.None, False)
+                                        aBMsgBox("Datensatz ist gesperrt", "", "", "", False, MessageBoxImage.None, False)
                                         Exit Function
                                     End If
                                 End If
@@ -182,7 +182,7 @@ Public Class ClassMakro
                             fff.actDatenEntschlüsseln = True
                             getArg0 = getString(nzStr(col(1)))
                             If getArg0 = "" Then
-                                pelnoRix("Für die Funktion '{Info1}' wurde keine URL angegeben", befehl, "", "", False, MessageBoxImage.None, False)
+                                aBMsgBox("Für die Funktion '{Info1}' wurde keine URL angegeben", befehl, "", "", False, MessageBoxImage.None, False)
                                 GoTo weiter
                             End If
                             Dim urlencode As Boolean = False
@@ -212,7 +212,7 @@ weiter:
                         Case "copyClipboard"
                             getArg0 = getString(nzStr(col(1)))
                             If getArg0 = "" Then
-                                pelnoRix("Für die Funktion '{Info1}' wurde keine Formel angegeben", befehl, "", "", False, MessageBoxImage.None, False)
+                                aBMsgBox("Für die Funktion '{Info1}' wurde keine Formel angegeben", befehl, "", "", False, MessageBoxImage.None, False)
                                 GoTo weiter2
                             End If
                             If Not fff.evalFeldFormel("=" & getArg0, objZeile, Nothing, dbFeldTyp.typText, neuerTyp, neuerWert, _
@@ -223,14 +223,14 @@ weiter:
 weiter2:
 
                         Case Else
-                            pelnoRix("Ungültiger Makro-Befehl '{Info1}'", befehl, "", "", False, MessageBoxImage.None, False)
+                            aBMsgBox("Ungültiger Makro-Befehl '{Info1}'", befehl, "", "", False, MessageBoxImage.None, False)
                     End Select
                     executeZeile = True
                     Exit Function
                 End If
             End If
 ungueltig:
-            pelnoRix("Ungültige Makro-Zeile '{Info1}'", makroZeile, "", "", False, MessageBoxImage.None, False)
+            aBMsgBox("Ungültige Makro-Zeile '{Info1}'", makroZeile, "", "", False, MessageBoxImage.None, False)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try

@@ -10,7 +10,7 @@ Public Class ClassMenuItem
     ''' Raised only for clicks on this item itself, not for clicks coming up from its sub-items.
     ''' </summary>
     Public Event ClickX()
-    Private actImage As dalteVio.ClassImage = Nothing
+    Private actImage As ClassImage = Nothing
 
     Public Sub New(ByVal info As String, ByVal bildIndex As String, Optional ByVal tooltipText As String = "")
 
@@ -57,7 +57,7 @@ Public Class ClassMenuItem
 
         Try
             ' actImage is Nothing when the item has no icon.
-            ModulControl.animateMouseEnter(actImage)
+            dalteVio.ModulControl.animateMouseEnter(actImage)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try
@@ -67,7 +67,7 @@ Public Class ClassMenuItem
     Private Sub actMenuItem_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
 
         Try
-            ModulControl.animateMouseLeave(actImage)
+            dalteVio.ModulControl.animateMouseLeave(actImage)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try

@@ -56,7 +56,7 @@ Public Class ClassPlatzhalterDokument
                 platzhalterErsetzen = orgDatei
                 Exit Function
             End If
-            If typ = ModulArchiv.dokumentTyp.keinTyp Then typ = getVorlagenTyp(orgDatei)
+            If typ = ModulArchiv.dokumentTyp.unbekannt Then typ = getVorlagenTyp(orgDatei)
             Dim extension As String = getExtension(orgDatei)
             Select Case extension
                 Case "doc", "docx", "docm", "rtf"

@@ -301,6 +301,8 @@ Public Class ClassEintragTV
         datensatz = 1
         gruppe = 2
         relation = 3
+        listenEintrag = 4
+        formular = 5
     End Enum
 
     Public actTyp As typFormularDaten

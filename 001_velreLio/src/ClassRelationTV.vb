@@ -148,7 +148,7 @@ Public Class ClassRelationTV
             ' The group condition is added hidden, and abfrage.actGruppe is cleared because the
             ' query already covers a single group.
             If gruppeTV IsNot Nothing And actGruppenEigenschaft IsNot Nothing Then
-                bedingung = abfrage.actSelektion.actBedingungen.addBedingung(actGruppenEigenschaft.actGebundenAn, ClassObjektRecord.vergleichsTyp.istGleich)
+                bedingung = abfrage.actSelektion.actBedingungen.addBedingung(actGruppenEigenschaft.actGebundenAn) : bedingung.actArt = ClassBedingung.selektionsArt.gleich
                 bedingung.actAnzeigen = False
 
                 abfrage.actGruppe = ""
@@ -156,7 +156,7 @@ Public Class ClassRelationTV
 
             ' For group objects a visible system_idObject "not equal" condition is added.
             If objektDefinition.actIsGroup Then
-                bedingung = abfrage.actSelektion.actBedingungen.addBedingung("system_idObject", ClassObjektRecord.vergleichsTyp.istUngleich)
+                bedingung = abfrage.actSelektion.actBedingungen.addBedingung("system_idObject") : bedingung.actArt = ClassBedingung.selektionsArt.ungleich
                 bedingung.actAnzeigen = True
             End If
 
@@ -281,7 +281,7 @@ Public Class ClassRelationTV
             If actGruppenEigenschaft IsNot Nothing Then
                 'Gruppen
                 felder = "DISTINCT " & actGruppenEigenschaft.actGebundenAn
-                actGruppenRecords = actApplikationUI.actApplikation.loadRecords(objektDefinition.actIDObjekt, felder, selektion, , 0, True, delAuswahl)
+                actGruppenRecords = actApplikationUI.actApplikation.loadRecords(objektDefinition.actIDObjekt, felder, selektion, "", 0, True, delAuswahl)
             Else
                 'Liste
                 felder = ModulObjektEigenschaften.eigenschaftenToFelder(objektDefinition.getKurzinfoEigenschaften, False)

@@ -19,7 +19,7 @@ Public Class ClassRichTextBox
             With textelement.actFormatierung
 
                 '===> Styling
-                Dim selStyle As ClassStyleSet.structTextStyle = .actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleSelectedAktiv)
+                Dim selStyle As ClassTextStyle = .actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleSelectedAktiv)
 
                 ' No border or background, so the box blends into the form and the parent's
                 ' background shows through.

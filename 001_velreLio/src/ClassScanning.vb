@@ -96,14 +96,14 @@ Public Class ClassScanning
                 actFlagEntwurf = appl.getStandardEntwurfStatus()
             End If
 
-            actScanTyp = actOptionsAllgemein.getOption(actAbschnitt, "Typ", vbDBString, 0)
+            actScanTyp = actOptionsAllgemein.getOption(actAbschnitt, "Typ", dbFeldTyp.typText, 0)
 
             If actScanTyp = scannerEinstellungen.ExternesProgramm Then
                 actBwScanVorgang = New System.ComponentModel.BackgroundWorker
                 actBwScanVorgang.WorkerSupportsCancellation = False
 
-                actScanProgramm = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Program", vbDBText, getDefaultScanProgramm()))
-                actScanordner = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Path", vbDBText, getDefaultScanOrdner(appl.actApplBezeichnung)))
+                actScanProgramm = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Program", dbFeldTyp.typText, getDefaultScanProgramm()))
+                actScanordner = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Path", dbFeldTyp.typText, getDefaultScanOrdner(appl.actApplBezeichnung)))
 
                 If actScanProgramm = "" Or actScanordner = "" Then
                     aBMsgBox("Tragen Sie zunächst unter den Arbeitsplatz-Einstellungen die Scan-Einstellungen ein.")
@@ -448,7 +448,7 @@ frageWeitereSeite:
             standardScanner = False
 
 
-            zzScannerName = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Scanner", vbDBText, ""))
+            zzScannerName = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Scanner", dbFeldTyp.typText, ""))
 
             If zzScannerName <> "" Then
 
@@ -488,7 +488,7 @@ frageWeitereSeite:
                 End Try
                 ' The chosen device is stored so that the next scan opens it without the selection
                 ' dialog.
-                actOptionsAllgemein.setOption(actAbschnitt, "Scanner", vbDBText, actTwain.GetSourceProductName(actTwain.SourceIndex))
+                actOptionsAllgemein.setOption(actAbschnitt, "Scanner", dbFeldTyp.typText, actTwain.GetSourceProductName(actTwain.SourceIndex))
             End If
 
             geöffnet = actTwain.OpenDataSource()

@@ -227,7 +227,7 @@ Public Class ClassStatistik
             ' Skips empty groups, which only occur for the first call from calcWerte.
             If anzahl = 0 Then Exit Try
             Select Case actAbfrage.actStatistikSortierung
-                Case ClassAbfrage.typStatistikSortierung.Gruppenfeld
+                Case ClassAbfrage.typStatistikSortierung.Statistikfeld
                     sortKey = gruppeSortKey
                 Case ClassAbfrage.typStatistikSortierung.Anzahl
                     sortKey = anzahl.ToString("000000000000")

@@ -74,7 +74,7 @@ Public Class ClassTabellenColumnDb
 
             If einzelSortAktion = True Then Exit Sub
 
-            tabelle.setSortierung(actDef, actBedingung)
+            tabelle.setSortierung(actDef, actBedingung, "")
 
             e.Handled = True
 
@@ -139,15 +139,15 @@ Public Class ClassTabellenColumnDb
             ' Only plain property fields qualify.
             If Not (e.LeftButton = Input.MouseButtonState.Pressed And
                     Input.Keyboard.Modifiers = Input.ModifierKeys.Control And
-                    eig.actTyp = TEIGENSCHAFTTYP) Then Exit Sub
+                    eig.actTyp = eigenschaftTyp.Standard) Then Exit Sub
 
             ' Date/time, distinct, time and password fields get no search box.
-            If eig.actDatentypUser = TDATETIME Then Exit Sub
+            If eig.actDatentypUser = dbFeldTyp.typDatumUhrzeit Then Exit Sub
 
-            If eig.actDatentypUser = TDISTINCT Then Exit Sub
-            If eig.actDatentypUser = TTIME Then Exit Sub
+            If eig.actAuswahlSystemDistinctSelection Then Exit Sub
+            If eig.actDatentypUser = dbFeldTyp.typUhrzeit Then Exit Sub
 
-            If eig.actDatentypUser = TPASSWORD Then Exit Sub
+            If eig.actVerschlüsselt Then Exit Sub
 
             switchTextboxSuche()
 
@@ -181,7 +181,7 @@ Public Class ClassTabellenColumnDb
                         ' Text fields derive the match kind from the typed text, falling back to
                         ' the application's default. Other types must convert and then match
                         ' exactly.
-                        If actFormatierung.actDatentyp = TSTRING Or actFormatierung.actDatentyp = TMEMO Then
+                        If actFormatierung.actDatentyp = dbFeldTyp.typText Or actFormatierung.actDatentyp = dbFeldTyp.typMemo Then
                             actBedingung.actArt = getSelektionsartFromWert(suchtext, ModulSonstiges.getStandardSelektionsArt(tabelle.actApplikationUI.actApplikation))
                             actBedingung.actVon = suchtext
                         ElseIf konvertData(suchtext, actFormatierung.actDatentyp, wert) Then
@@ -200,7 +200,7 @@ Public Class ClassTabellenColumnDb
 
 
                     ' Reloads the list with the table's current query.
-                    tabelle.updateListe(tabelle.actAbfrage, True)
+                    tabelle.updateListe(tabelle.actAbfrage, True, False)
 
                 Case Else
 

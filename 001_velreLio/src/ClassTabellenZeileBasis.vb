@@ -159,7 +159,7 @@ Public Class ClassTabellenZeileBasis
 
             ' The label sits in the marker grid at the same row index the cells use in the cell
             ' grid.
-            insertGridItem(actTabelle.actMarkierer.actGrid, actLabel, actInterneZeilenNr)
+            insertGridItem(actTabelle.actMarkierer.actGrid, actLabel, actInterneZeilenNr, 1)
 
             RaiseEvent labelErstellt()
 

@@ -73,7 +73,7 @@ Public Class ClassTabellenzeileFilterKriterium
                 col = CType(.actColumns.Item("feld"), ClassTabellenColumn)
                 ' The field cell is the only one always editable; the others unlock as the user's
                 ' choices allow.
-                actFeld = New ClassTabellenZelle(Me, 1, col.actFormatierung, , db_Feld)
+                actFeld = New ClassTabellenZelle(Me, 1, col.actFormatierung, Nothing, db_Feld)
                 Call addZelle(actFeld, , 1)
                 '-----------------
                 col = CType(.actColumns.Item("art"), ClassTabellenColumn)
@@ -84,18 +84,18 @@ Public Class ClassTabellenzeileFilterKriterium
                 txtF.actAuswahllisteDef = getNeueAuswahllisteDef(txtF.actAuswahllisteDef)
                 txtF.actAuswahllisteDef.actListeSource = getAuswahlliste()
                 '-----------------
-                actArt = New ClassTabellenZelle(Me, 2, txtF, , db_Art)
+                actArt = New ClassTabellenZelle(Me, 2, txtF, Nothing, db_Art)
                 ' A new, empty row keeps comparison and from-value locked until a field is chosen.
                 actArt.setUserSchreibschutz(actBedingung Is Nothing)
                 Call addZelle(actArt, , 1)
                 '-----------------
                 col = CType(.actColumns.Item("von"), ClassTabellenColumn)
-                actVon = New ClassTabellenZelle(Me, 3, col.actFormatierung, , db_Von)
+                actVon = New ClassTabellenZelle(Me, 3, col.actFormatierung, Nothing, db_Von)
                 actVon.setUserSchreibschutz(actBedingung Is Nothing)
                 Call addZelle(actVon, , 1)
                 '-----------------
                 col = CType(.actColumns.Item("bis"), ClassTabellenColumn)
-                actBis = New ClassTabellenZelle(Me, 4, col.actFormatierung, , db_Bis)
+                actBis = New ClassTabellenZelle(Me, 4, col.actFormatierung, Nothing, db_Bis)
                 ' The to-value is only editable for the range comparison binDazwischen.
                 actBis.setUserSchreibschutz(db_Art <> ClassBedingung.selektionsArt.bereich)
                 Call addZelle(actBis, , 1)

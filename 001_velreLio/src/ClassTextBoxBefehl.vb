@@ -68,7 +68,7 @@ Public Class ClassTextBoxBefehl
             actTextelement = textelement
             With actTextelement.actFormatierung
 
-                Dim markierung As ClassApplikationUI.structStyle = .actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleSelectedAktiv)
+                Dim markierung As ClassTextStyle = .actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleSelectedAktiv)
 
                 'create the control
                 Dim listeDef As ClassAuswahllisteDef = .actAuswahllisteDef

@@ -107,7 +107,7 @@ Public Class ClassTextelement
                 ' content being edited is not replaced.
                 actIgnoreReload = True
 
-                beginEdit = actRecord.beginEdit()
+                beginEdit = actRecord.beginEdit(True)
 
                 actIgnoreReload = False
             End If
@@ -138,7 +138,7 @@ Public Class ClassTextelement
             ElseIf actRecord.getEditStatus <> typEditStatus.edit Then
                 ' A bound value can only be set while the record is in edit mode. Otherwise a
                 ' message is shown and the value is dropped.
-                pelnoRix("Zeile ist nicht im Bearbeitungsmodus", "", "", "", False, MessageBoxImage.None, False)
+                aBMsgBox("Zeile ist nicht im Bearbeitungsmodus", "", "", "", False, MessageBoxImage.None, False)
             Else
                 ' The flag makes doValueChanged skip dataToCtl for the change this element writes
                 ' itself, so the editor it came from is not reloaded while in use. changedx is

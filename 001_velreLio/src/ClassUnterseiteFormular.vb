@@ -35,7 +35,7 @@ Public Class ClassUnterseiteFormular
 
         ' Header text is the definition name plus ":", and the info text comes from
         ' getFormularListeInfo; updateInfo rebuilds both the same way.
-        MyBase.New(formularSeite, typUnterseite.formular, zeile.actDefinition, HorizontalAlignment.Right, getDefName(zeile.actDefinition, bezeichnung) & ":", getFormularListeInfo(zeile), Nothing)
+        MyBase.New(formularSeite, typUnterseite.formular, zeile.actDefinition, HorizontalAlignment.Right, getDefName(zeile.actDefinition, bezeichnung) & ":", getFormularListeInfo(zeile, ""), Nothing)
         actZeile = zeile
         actBezeichnung = bezeichnung 'Bezeichnung=Name der Formular-Definition
 
@@ -273,10 +273,10 @@ Public Class ClassUnterseiteFormular
 
             'wenn dieses Unterseite gelöscht wird, dann kann updateInfo trotzdem noch ausgelöst werden und wirft einen Fehler
             'das Rauslöschen der Unterseite erfolgt jedoch asynchron, deshalb ist hier ein Exception-Handing nötig -> Diese Unterseite ist bereits gelöscht
-            If actTyp = typUnterseite.vorige Then Exit Sub
+            If actTyp = typUnterseite.leer Then Exit Sub
 
             setBezeichnung(getDefName(actZeile.actDefinition, actBezeichnung) & ":")
-            setInfo(getFormularListeInfo(actZeile))
+            setInfo(getFormularListeInfo(actZeile, ""))
             updateEditStatus()
 
         Catch ex As Exception

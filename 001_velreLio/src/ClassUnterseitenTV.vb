@@ -28,7 +28,7 @@ Public Class ClassUnterseiteFormularTV
 
         Try
             ' Records marked unvollständig are never selected in the tree from here.
-            If actDatensatzTV.actTyp = ClassDatensatzTV.typDatensatzTV.unvollständig Then Exit Sub
+            If actDatensatzTV.actIsUnvollständig Then Exit Sub
 
             actDatensatzTV.selectItem(False)
         Catch ex As Exception
@@ -91,7 +91,7 @@ Public Class ClassUnterseiteListeTV
 
         Try
             ' While the relation is unset, row changes in the list are ignored.
-            If actRelationTV.actTyp = ClassRelationTV.typRelationTV.ungesetzt Then Exit Sub
+            If actRelationTV.actTyp = ClassEintragTV.typFormularDaten.leer Then Exit Sub
 
             Dim satz As ClassObjektRecord = actListe.getActZeile
             If satz Is Nothing Then Exit Sub

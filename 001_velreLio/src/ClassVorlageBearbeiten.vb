@@ -64,7 +64,7 @@ Public Class ClassVorlageBearbeiten
                 If datei = "" Then Exit Sub
             End If
 
-            Dim frmWait = openWait(vaterWindow, "Vorlage '" & getName(datei) & "' laden")
+            Dim frmWait = openWait(vaterWindow, "Vorlage '" & getName(datei) & "' laden", 0)
             actVorlageLokal = actApplikationUI.actApplikation.downloadFileSync(datei, frmWait.actFortschritt)
 
             ' The wait window closes before the empty-result check, so it never stays open when
@@ -81,12 +81,12 @@ Public Class ClassVorlageBearbeiten
                 Dim verzMailing As String = cutName(pfadMailing)
                 If Not existOrdner(verzMailing) Then createOrdner(verzMailing, True)
 
-                Dim rs As ClassObjektRecordset = actApplikationUI.actApplikation.loadRecords(actDef, "*")
+                Dim rs As ClassObjektRecordset = actApplikationUI.actApplikation.loadRecords(actDef, "*", "")
                 If rs Is Nothing Then Exit Sub
-                Dim spalten = New ClassObjektSpalten(actApplikationUI.actApplikation, actDef)
+                Dim spalten = New ClassObjektSpalten(actApplikationUI.actApplikation, actDef, False)
 
                 frmWait = openWait(vaterWindow, "Serienbrief-Datenquelle anlegen", rs.Count)
-                Dim exportOk As Boolean = exportListe(exportTyp.txt, pfadMailing, True, ",", frmWait.actFortschritt, rs, spalten)
+                Dim exportOk As Boolean = exportListe(exportTyp.txt, pfadMailing, True, ",", frmWait.actFortschritt, rs, spalten, True)
                 frmWait.closeWait()
                 If Not exportOk Then Exit Sub
 

@@ -143,7 +143,7 @@ Public Class ClassWordBericht
       ' Requires actRecord to be set, since the relation is looked up on its definition.
       actRelationsEigenschaft = findRelationInclAbleitungen(actRecord.actDefinition, upperRelation, relationsDefinition)
       If actRelationsEigenschaft Is Nothing Then
-        pelnoRix("Die angegebene Relation kann nicht gefunden werden!")
+        aBMsgBox("Die angegebene Relation kann nicht gefunden werden!")
         Exit Try
       End If
       If unterRelation = "" Then
@@ -154,7 +154,7 @@ Public Class ClassWordBericht
         ' Both the property and its definition are needed, because that definition becomes the one
         ' the records are loaded from.
         If unterRelationsEigenschaft Is Nothing OrElse unterRelationsDefinition Is Nothing Then
-          pelnoRix("Die angegebene Unter-Relation kann nicht gefunden werden!")
+          aBMsgBox("Die angegebene Unter-Relation kann nicht gefunden werden!")
           Exit Try
         End If
         actDefinition = unterRelationsDefinition
@@ -908,7 +908,7 @@ Public Class ClassWordBericht
           formelString = "=" & Replace(Replace(spaltenDef.actFormel, "{", "["), "}", "]")
           ' If the formula cannot be evaluated, the row stays as added and its remaining cells
           ' stay empty.
-          If Not platzhalter.getPlatzhalterValue(formelString, wert, record) Then Return
+          If Not platzhalter.getPlatzhalterValue(formelString, wert, record, Nothing, Nothing) Then Return
           wertString = dataToString(wert, spaltenDef.getDatentyp)
           ' An empty result leaves the cell unformatted and adds nothing to the sums.
           If wertString <> "" Then

@@ -93,7 +93,7 @@ Partial Public Class FormularAbfrage
             ' The type is locked only when asked for and a query is given. btnLoad then accepts
             ' only definitions derived from this one, and btnNew passes it to objektAuswahl.
             If festeDefinition And Not abfrage Is Nothing Then
-                actFesteDefinition = actApplikationUI.actApplikation.getAbfrageDef(abfrage)
+                actFesteDefinition = getAbfrageDef(actApplikationUI.actApplikation, abfrage)
             Else
                 actFesteDefinition = Nothing
             End If
@@ -247,7 +247,7 @@ Partial Public Class FormularAbfrage
             '
             ' die Definition ermitteln
             '
-            def = actApplikationUI.actApplikation.getAbfrageDef(abfrage)
+            def = getAbfrageDef(actApplikationUI.actApplikation, abfrage)
             If def Is Nothing Then Exit Sub
             '
             ' sind die Abfragen erlaubt??
@@ -466,7 +466,7 @@ Partial Public Class FormularAbfrage
             '
             ' die Formulare gültig machen
             '
-            def = actApplikationUI.actApplikation.getAbfrageDef(actAbfrage)
+            def = getAbfrageDef(actApplikationUI.actApplikation, actAbfrage)
             ' Both user controls must save first. If the first succeeds and the second fails, the
             ' first one's changes are already in actAbfrage.
             If Not actAbfrageFormularListe.saveActAbfrageFormular() Then Exit Function
@@ -539,7 +539,7 @@ Partial Public Class FormularAbfrage
             If actAbfrage Is Nothing Then
                 definition = Nothing
             Else
-                definition = Me.actApplikationUI.actApplikation.getAbfrageDef(actAbfrage)
+                definition = getAbfrageDef(Me.actApplikationUI.actApplikation, actAbfrage)
             End If
             '
             ' zunächst auswählen
@@ -631,6 +631,57 @@ Partial Public Class FormularAbfrage
         End Try
 
     End Sub
+    ''' <summary>
+    ''' Shows actAbfrage in the form: file, object and type, the options on Sonstiges (the fields
+    ''' getAbfrage reads back), then the two user controls and the menu state.
+    ''' </summary>
+    Private Sub showAbfrage()
+        '
+        ' zeigt die aktuelle Abfrage an
+        '
+        Try
+            Dim def As ClassObjektDefinition
+            Dim sortierung() As String
+
+            Call showDatei()
+            If actAbfrage Is Nothing Then
+                txtObjekt.Text = ""
+            Else
+                def = getAbfrageDef(actApplikationUI.actApplikation, actAbfrage)
+                txtObjekt.Text = def.actBezeichnung
+                ' Setting the type raises SelectionChanged, which must not save and redraw here.
+                ignoreMessage = True
+                comboBoxTyp.SelectedIndex = actAbfrage.actTyp - 1
+                ignoreMessage = False
+                Call updateSortGrp()
+                '
+                ' die übrigen Daten anzeigen
+                '
+                ComboAuswahl.SelectedValue = actAbfrage.actSelektion.actDelAuswahl
+                comboBoxGroup.SelectedValue = findSelEigenschaft(def, actAbfrage.actGruppe)
+                ' actSortierung is "Haupt[ DESC][,Unter[ DESC]]", as getAbfrage writes it.
+                sortierung = Split(nzStr(actAbfrage.actSortierung) & ",", ",")
+                ChkHauptsortierungDesc.IsChecked = (Right(sortierung(0), 5) = " DESC")
+                ComboBoxHSort.SelectedValue = findSelEigenschaft(def, Replace(sortierung(0), " DESC", ""))
+                ChkUntersortierungDesc.IsChecked = (Right(sortierung(1), 5) = " DESC")
+                ComboBoxUSort.SelectedValue = findSelEigenschaft(def, Replace(sortierung(1), " DESC", ""))
+                txtUserSortierung.Text = actAbfrage.actUserSortierung
+                ComboBoxStatistik.SelectedValue = nzStr(actAbfrage.actStatistikFeld)
+                ComboBoxSumme.SelectedValue = nzStr(actAbfrage.actSummenFeld)
+                ComboStatistikSortierung.SelectedValue = CStr(CInt(actAbfrage.actStatistikSortierung))
+                ChkStatistiksortierungDesc.IsChecked = actAbfrage.actStatistikSortierungAbsteigend
+                optionNoAutostart.IsChecked = actAbfrage.actKeinAutoStart
+                optionAutoUpdate.IsChecked = actAbfrage.actAutoUpdate
+                txtBemerkungen.Text = actAbfrage.actBemerkungen
+                Call initBenutzerAuswahl()
+            End If
+            Call createFormular()
+            Call enableMenue()
+        Catch ex As Exception
+            Call showError(ex)
+        End Try
+
+    End Sub
 
     ''' <summary>
     ''' Returns "" when the property is not found or on error.
@@ -669,7 +720,7 @@ Partial Public Class FormularAbfrage
             If Not actSortGrpObjekt Is Nothing Then
                 If actSortGrpObjekt.actIDObjekt = actAbfrage.actIDObjekt Then Exit Sub
             End If
-            actSortGrpObjekt = actApplikationUI.actApplikation.getAbfrageDef(actAbfrage)
+            actSortGrpObjekt = getAbfrageDef(actApplikationUI.actApplikation, actAbfrage)
             Dim liste As Collection = actSortGrpObjekt.getDefaultEigenschaften
 
             ' actSortGrpObjekt is already updated at this point. A later call for the same object

@@ -151,7 +151,7 @@ Class FormularAdressAuswahl
         Try
             Dim objektDefinition As elteTra.ClassObjektDefinition = zeile.actDefinition
             Dim bildIndex As String
-            Dim styleset As System.Windows.ResourceDictionary
+            Dim styleset As ClassStyleSet
 
             If objektDefinition.actBildIndex <> "" Then
                 bildIndex = objektDefinition.actBildIndex
@@ -184,7 +184,7 @@ Class FormularAdressAuswahl
             End If
 
             Me.actFormularListe = New ClassFormularListe(Me.actApplikationUI, Nothing, Nothing, False, Nothing, True, 0, 0, True, 0, False, False)
-            Me.actFormularListe.actRecordNavigation.actDefRelationsFilter() = zeile.actDefinition
+            Me.actFormularListe.actRecordNavigation.actDefRelationsFilter = zeile.actDefinition
             Me.actFormularListe.actRecordNavigation.setHauptZeile(zeile, True, True)
             Call System.Windows.Controls.DockPanel.SetDock(Me.actFormularListe, System.Windows.Controls.Dock.Top)
 

@@ -25,7 +25,7 @@ Public Class FormularAnlagenAuswahl
             ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
 
             '//Fenstergröße festlegen:
-            checkWindowSize(Me, "SelectAttachments")
+            checkWindowSize(Me, "SelectAttachments", True)
             '//Übernehmen:
             actZeile = zeile
             actApplikationUI = applikationUI
@@ -409,7 +409,7 @@ Public Class FormularAnlagenAuswahl
                 actGrid.Children.Add(actListe)
             Else
                 '//Liste aktualisieren:
-                actListe.updateListe(abfrage)
+                actListe.updateListe(abfrage, True, True)
             End If
 
         Catch ex As Exception
@@ -440,7 +440,7 @@ Public Class FormularAnlagenAuswahl
                 hauptAdresse = Nothing
                 ' A failed lookup or an empty parent ID ends the walk, so the list holds at least
                 ' the starting address.
-                If Not actApplikationUI.actApplikation.dlookup(objDef, "IDHauptadresse", IDAdresse, hauptAdresse) Then Exit While
+                If Not actApplikationUI.actApplikation.dlookup(objDef, "IDHauptadresse", IDAdresse, hauptAdresse, Nothing) Then Exit While
                 IDAdresse = nzStr(hauptAdresse)
             End While
             '//SQL-Liste generieren:

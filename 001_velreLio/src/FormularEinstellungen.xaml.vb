@@ -749,7 +749,7 @@ Public Class FormularEinstellungen
             If actApplikationUI.actApplikation IsNot Nothing Then
                 Dim pfad As String
 
-                pfad = actApplikationUI.actApplikation.getVorlagenPfad
+                pfad = actApplikationUI.actApplikation.getVorlagenPfad(True)
                 If Not actApplikationUI.actApplikation.existOrdnerServer(pfad) Then
                     actApplikationUI.actApplikation.createOrdnerServer(pfad)
                     actApplikationUI.actApplikation.createOrdnerServer(pfad & "\Adressen")
@@ -757,19 +757,19 @@ Public Class FormularEinstellungen
                     actApplikationUI.actApplikation.createOrdnerServer(pfad & "\Schäden")
                 End If
 
-                pfad = actApplikationUI.actApplikation.getSerienbriefPfad
+                pfad = actApplikationUI.actApplikation.getSerienbriefPfad(True)
                 If Not actApplikationUI.actApplikation.existOrdnerServer(pfad) Then
                     actApplikationUI.actApplikation.createOrdnerServer(pfad)
                 End If
 
-                pfad = actApplikationUI.actApplikation.getAbfragenPfad
+                pfad = actApplikationUI.actApplikation.getAbfragenPfad(True)
                 If Not actApplikationUI.actApplikation.existOrdnerServer(pfad) Then
                     actApplikationUI.actApplikation.createOrdnerServer(pfad)
                     actApplikationUI.actApplikation.createOrdnerServer(pfad & "\AutoStart")
                     actApplikationUI.actApplikation.createOrdnerServer(pfad & "\Hauptmenü")
                 End If
 
-                initBreiteTag(actApplikationUI.actApplikation)
+                initBreiteTag(actApplikationUI.actApplikation, False)
 
             End If
 

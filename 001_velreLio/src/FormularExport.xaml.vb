@@ -68,7 +68,7 @@ Partial Class FormularExport
             Next
             actApplikation.setGlobalUserOption("Export", "WithHeaders", ModulDatentypen.dbFeldTyp.typJaNein, OptionÜberschrift.IsChecked)
 
-            checkWindowSize(Me, "Export")
+            checkWindowSize(Me, "Export", False)
 
         Catch ex As Exception
             showError(ex)

@@ -76,7 +76,7 @@ Partial Public Class FormularbrimeVexSparten
     Private Sub FormularListe_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Closed
         Try
             ' Set Window Size
-            checkWindowSize(Me, "Products")
+            checkWindowSize(Me, "Products", False)
         Catch ex As Exception
             showError(ex)
         End Try

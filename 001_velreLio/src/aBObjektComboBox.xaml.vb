@@ -418,13 +418,13 @@ Partial Public Class aBObjektComboBox
 
                 Dim auswahlSelektion = getAuswahlSelektion(suchFeld, suchbegriff)
 
-                abf = actApplikationUI.actApplikation.newAbfrage(actDef, abfrageTyp.suchliste, abfageAuswahlMenge, Nothing, auswahlSelektion, deleteAuswahl.nurAktive)
+                abf = actApplikationUI.actApplikation.newAbfrage(actDef, ClassAbfrage.abfrageTyp.Selektion, abfageAuswahlMenge, Nothing, auswahlSelektion, deleteAuswahl.nurAktive)
                 abf.actSortierung = actSortierung
 
                 ' Reads the raw field, so the extra condition is added only when a binding was
                 ' given explicitly, not for the system_ID default.
                 If actWertGebundenAn <> "" Then
-                    abf.actSelektion.actBedingungen.addBedingung(actWertGebundenAn, ClassBedingungen.bedingungsTypen.gleich)
+                    abf.actSelektion.actBedingungen.addBedingung(actWertGebundenAn).actArt = ClassBedingung.selektionsArt.gleich
                 End If
 
                 ' This only starts loading. The popup is opened by the dataLoaded handler.

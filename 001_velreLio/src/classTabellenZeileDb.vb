@@ -217,7 +217,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
                         ' Clear the old slot first so the cell never belongs to two rows.
                         zeileWiederverwendbar.setZelle(i, Nothing)
                         setZelle(i, zelle)
-                        zelle.setUserSchreibschutz()
+                        zelle.setUserSchreibschutz(Nothing)
 
                     End If
 

@@ -33,7 +33,7 @@ Public Class ClassTabellenZelle
         ' Index 0 is rejected with a message. The cell is then left without a row and with index
         ' 0, so its focus handlers fail and only report errors.
         If spaltenNr = 0 Then
-            pelnoRix("Spalten-Index angeben", "", "", "", False, MessageBoxImage.None, False)
+            aBMsgBox("Spalten-Index angeben", "", "", "", False, MessageBoxImage.None, False)
             Exit Sub
         End If
 
