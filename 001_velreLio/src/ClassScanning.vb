@@ -129,7 +129,7 @@ Public Class ClassScanning
 
             erfolgreich = True
 
-        Catch ex As IO.IOException
+        Catch ex As System.IO.IOException
             showError(ex)
             aBMsgBox("Der Inhalt des Scan-Ordners kann nicht gelöscht werden")
         Catch ex As Exception
@@ -203,7 +203,7 @@ Public Class ClassScanning
 ' Later acquisitions skip the device dialog. The loop repeats until the user answers No, and then
 ' all collected pages are saved as one PDF.
 frageWeitereSeite:
-                    antwort = aBMsgBoxX(frage, MessageBoxButton.YesNo)
+                    antwort = aBMsgBoxX(frage, MessageBoxButton.YesNo, MessageBoxResult.No)
 
                     If antwort = MessageBoxResult.Yes Then
                         actTwain.ShowUI = False
@@ -269,7 +269,7 @@ frageWeitereSeite:
         Dim dateiInfo As FileInfo
         Try
 
-            antwort = aBMsgBoxX("Sollen die gescannten Dateien im Archiv abgelegt werden?", MessageBoxButton.YesNo)
+            antwort = aBMsgBoxX("Sollen die gescannten Dateien im Archiv abgelegt werden?", MessageBoxButton.YesNo, MessageBoxResult.Yes)
 
             If antwort = MessageBoxResult.Yes Then
 

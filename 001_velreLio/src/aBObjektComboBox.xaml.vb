@@ -744,7 +744,7 @@ Partial Public Class aBObjektComboBox
 
             selektion = getAuswahlSelektion(suchFeld, prefix)
 
-            Dim record As ClassObjektRecord
+            Dim record As ClassDbRecord
             record = actApplikationUI.actApplikation.loadRecordSel(actDef.actIDObjekt, wertGebundenAn, selektion, actSortierung, False, deleteAuswahl.nurAktive, True)
 
             erg = nzStr(record.getValue(wertGebundenAn, True))

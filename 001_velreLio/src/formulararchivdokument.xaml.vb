@@ -2,11 +2,11 @@ Option Compare Text
 
 Imports System.Windows
 Imports System.Windows.Input
-Imports velreLio.elteTra
-Imports velreLio.elteTra.ModulDatentypen
-Imports velreLio.elteTra.ModulObjektTypen
-Imports velreLio.dalteVio
-Imports velreLio.dalteVio.ModulWindow
+Imports elteTra
+Imports elteTra.ModulDatentypen
+Imports elteTra.ModulObjTypConst
+Imports dalteVio
+Imports dalteVio.ModulWindow
 
 ''' <summary>
 ''' Formular zur Bearbeitung der Angaben eines Archivdokuments.
