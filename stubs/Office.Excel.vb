@@ -23,6 +23,15 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property ActiveWindow As Object
         Public ReadOnly Property Selection As Object
         Public ReadOnly Property Dialogs As Object
+        Public ReadOnly Property Cells As Object
+        Public ReadOnly Property Columns As Object
+        Public ReadOnly Property Rows As Object
+
+        Default Public ReadOnly Property _Default(Cell1 As Object) As Object
+            Get
+                Throw New NotSupportedException()
+            End Get
+        End Property
 
         Public Sub Quit()
             Throw New NotSupportedException()
@@ -48,7 +57,7 @@ Namespace Microsoft.Office.Interop.Excel
         Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing, Optional RouteWorkbook As Object = Nothing)
         Sub Save()
         Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing)
-        Sub PrintOut(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing)
+        Sub PrintOut(Optional Collate As Object = Nothing)
         Sub ExportAsFixedFormat(Type As Integer, Optional Filename As Object = Nothing)
     End Interface
 

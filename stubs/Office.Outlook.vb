@@ -112,13 +112,12 @@ Namespace Microsoft.Office.Interop.Outlook
         Sub Delete()
     End Interface
 
-    Public Interface ItemEvents_10_Event
-        Event Close As ItemEvents_10_CloseEventHandler
-        Event Send As ItemEvents_10_SendEventHandler
-    End Interface
-
+    ' MailItem adds the Close and Send events to _MailItem (as the PIA's ItemEvents_10_Event does),
+    ' so "Handles mail.Close/Send" works; the methods are then called through _MailItem.
     Public Interface MailItem
-        Inherits _MailItem, ItemEvents_10_Event
+        Inherits _MailItem
+        Shadows Event Close As ItemEvents_10_CloseEventHandler
+        Shadows Event Send As ItemEvents_10_SendEventHandler
     End Interface
 
     Public Interface AppointmentItem

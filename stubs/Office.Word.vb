@@ -57,7 +57,7 @@ Namespace Microsoft.Office.Interop.Word
         Sub Close(Optional ByRef SaveChanges As Object = Nothing, Optional ByRef OriginalFormat As Object = Nothing, Optional ByRef RouteDocument As Object = Nothing)
         Sub Save()
         Sub SaveAs(Optional ByRef FileName As Object = Nothing, Optional ByRef FileFormat As Object = Nothing)
-        Sub PrintOut(Optional ByRef Background As Object = Nothing)
+        Sub PrintOut(Optional ByRef Background As Object = Nothing, Optional ByRef Collate As Object = Nothing)
         Sub Protect(Type As WdProtectionType, Optional ByRef NoReset As Object = Nothing, Optional ByRef Password As Object = Nothing)
         Sub Unprotect(Optional ByRef Password As Object = Nothing)
         Sub [Select]()
@@ -67,16 +67,11 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Delegate Sub DocumentEvents2_CloseEventHandler()
 
-    Public Interface DocumentEvents2
-    End Interface
-
-    <ComEventInterface(GetType(DocumentEvents2), GetType(Object)), ComVisible(False)>
-    Public Interface DocumentEvents2_Event
-        Event Close As DocumentEvents2_CloseEventHandler
-    End Interface
-
+    ' Document adds the Close event to _Document (as the PIA's DocumentEvents2_Event does), so
+    ' "Handles doc.Close" works; the method is then called through _Document.
     Public Interface Document
-        Inherits _Document, DocumentEvents2_Event
+        Inherits _Document
+        Shadows Event Close As DocumentEvents2_CloseEventHandler
     End Interface
 
     Public Interface Table

@@ -33,7 +33,7 @@ Public Class ClassRibbonDropDownButton
             showError(ex, 0, "")
         End Try
     End Sub
-    Private Sub ClassRibbonDropDownButton_PopupOpening(ByVal sender As Object, ByVal e As CancelRoutedEventArgs) Handles Me.PopupOpening
+    Private Sub ClassRibbonDropDownButton_PopupOpening(ByVal sender As Object, ByVal e As ActiproSoftware.Windows.CancelRoutedEventArgs) Handles Me.PopupOpening
         Try
             RaiseEvent SubmenuOpenedX()
         Catch ex As Exception

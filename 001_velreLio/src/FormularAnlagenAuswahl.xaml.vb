@@ -192,7 +192,7 @@ Public Class FormularAnlagenAuswahl
                                     Exit Sub
                                 End If
                                 '//Dokument schließen:
-                                actWordDokument.Close(False)
+                                CType(actWordDokument, Word._Document).Close(False)
                                 actWordDokument = Nothing
                                 ' From here on datei points to the PDF, so the password step and
                                 ' the result list use the converted file.
