@@ -8,7 +8,6 @@ Namespace Acrobat
         Function [Exit]() As Boolean
         Function Hide() As Boolean
         Function Show() As Boolean
-        Function GetNumAVDocs() As Integer
     End Interface
 
     Public Interface CAcroAVDoc
@@ -17,7 +16,6 @@ Namespace Acrobat
         Function Close(bNoSave As Integer) As Boolean
         Function GetPDDoc() As Object
         Function PrintPagesSilent(nFirstPage As Integer, nLastPage As Integer, nPSLevel As Integer, bBinaryOk As Integer, bShrinkToFit As Integer) As Boolean
-        Function IsValid() As Boolean
     End Interface
 
     Public Interface AcroAVDoc
@@ -27,7 +25,6 @@ Namespace Acrobat
     Public Interface CAcroPDDoc
         Function Save(nType As Short, szFullPath As String) As Boolean
         Function Close() As Boolean
-        Function GetNumPages() As Integer
     End Interface
 
 End Namespace

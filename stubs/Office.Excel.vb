@@ -1,23 +1,19 @@
 ' Stand-in for Microsoft Excel's COM type library (Microsoft.Office.Interop.Excel): Excel is a host program
 ' that is not installed here. Only the types, members, enums and events the project uses are declared;
 ' starting Excel (New Excel.Application / ApplicationClass) throws NotSupportedException.
-Imports System.Runtime.InteropServices
-
 Namespace Microsoft.Office.Interop.Excel
 
-    <ProgId("Excel.Application")>
+    <System.Runtime.InteropServices.ProgId("Excel.Application")>
     Public Class Application
         Public Sub New()
             Throw New NotSupportedException("Microsoft Excel ist auf diesem Rechner nicht verfügbar.")
         End Sub
 
         Public Property Visible As Boolean
-        Public Property DisplayAlerts As Boolean
         Public Property ScreenUpdating As Boolean
         Public Property WindowState As XlWindowState
         Public Property CutCopyMode As Object
         Public ReadOnly Property Workbooks As Object
-        Public ReadOnly Property ActiveWorkbook As Workbook
         Public ReadOnly Property ActiveSheet As Object
         Public ReadOnly Property ActiveCell As Range
         Public ReadOnly Property ActiveWindow As Object
@@ -51,7 +47,6 @@ Namespace Microsoft.Office.Interop.Excel
         ReadOnly Property Application As Application
         ReadOnly Property ActiveSheet As Object
         ReadOnly Property Worksheets As Object
-        ReadOnly Property Sheets As Object
         Property Saved As Boolean
         Sub Activate()
         Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing, Optional RouteWorkbook As Object = Nothing)
@@ -80,9 +75,7 @@ Namespace Microsoft.Office.Interop.Excel
         ReadOnly Property Application As Application
         Property NumberFormat As Object
         Property Value As Object
-        Property Value2 As Object
         Property Text As Object
-        Property Formula As Object
         ReadOnly Property Row As Integer
         ReadOnly Property Column As Integer
         ReadOnly Property Left As Object
@@ -94,12 +87,10 @@ Namespace Microsoft.Office.Interop.Excel
         ReadOnly Property Rows As Range
         ReadOnly Property Columns As Range
         ReadOnly Property EntireRow As Range
-        ReadOnly Property EntireColumn As Range
         ReadOnly Property Font As Object
         ReadOnly Property Count As Integer
         Default ReadOnly Property Item(RowIndex As Object, Optional ColumnIndex As Object = Nothing) As Object
         Function Find(What As Object, Optional After As Object = Nothing, Optional LookIn As Object = Nothing, Optional LookAt As Object = Nothing, Optional SearchOrder As Object = Nothing, Optional SearchDirection As Object = Nothing, Optional MatchCase As Object = Nothing) As Range
-        Function FindNext(Optional After As Object = Nothing) As Range
         Function Copy(Optional Destination As Object = Nothing) As Object
         Function Delete(Optional Shift As Object = Nothing) As Object
         Function Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing) As Object
@@ -121,7 +112,6 @@ Namespace Microsoft.Office.Interop.Excel
     Public Enum XlWindowState
         xlMaximized = -4137
         xlMinimized = -4140
-        xlNormal = -4143
     End Enum
     Public Enum XlVAlign
         xlVAlignTop = -4160

@@ -1,11 +1,9 @@
 ' Stand-in for Microsoft Outlook's COM type library (Microsoft.Office.Interop.Outlook): Outlook (MAPI) is a
 ' host program that is not installed here. Only the types, members, enums and events the project uses are
 ' declared; starting Outlook (New Outlook.Application) throws NotSupportedException.
-Imports System.Runtime.InteropServices
-
 Namespace Microsoft.Office.Interop.Outlook
 
-    <ProgId("Outlook.Application")>
+    <System.Runtime.InteropServices.ProgId("Outlook.Application")>
     Public Class Application
         Public Sub New()
             Throw New NotSupportedException("Microsoft Outlook ist auf diesem Rechner nicht verfügbar.")
@@ -30,10 +28,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Throw New NotSupportedException()
         End Function
 
-        Public Function ActiveInspector() As Inspector
-            Throw New NotSupportedException()
-        End Function
-
         Public Sub Quit()
             Throw New NotSupportedException()
         End Sub
@@ -47,7 +41,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Function GetFolderFromID(EntryIDFolder As String, Optional EntryIDStore As Object = Nothing) As MAPIFolder
         Function GetItemFromID(EntryIDItem As String, Optional EntryIDStore As Object = Nothing) As Object
         Function PickFolder() As MAPIFolder
-        Sub Logon(Optional Profile As Object = Nothing, Optional Password As Object = Nothing, Optional ShowDialog As Object = Nothing, Optional NewSession As Object = Nothing)
     End Interface
 
     Public Interface MAPIFolder
@@ -56,7 +49,6 @@ Namespace Microsoft.Office.Interop.Outlook
         ReadOnly Property DefaultItemType As OlItemType
         ReadOnly Property EntryID As String
         ReadOnly Property FolderPath As String
-        ReadOnly Property StoreID As String
         ReadOnly Property Parent As Object
         Property Name As String
     End Interface
@@ -71,10 +63,8 @@ Namespace Microsoft.Office.Interop.Outlook
         Default ReadOnly Property Item(Index As Object) As Object
         Function Add(Optional Type As Object = Nothing) As Object
         Function Find(Filter As String) As Object
-        Function FindNext() As Object
         Function Restrict(Filter As String) As Items
         Function GetFirst() As Object
-        Function GetNext() As Object
         Sub Sort([Property] As String, Optional Descending As Object = Nothing)
     End Interface
 
@@ -97,9 +87,6 @@ Namespace Microsoft.Office.Interop.Outlook
         ReadOnly Property EntryID As String
         ReadOnly Property Sent As Boolean
         ReadOnly Property SentOn As Date
-        ReadOnly Property ReceivedTime As Date
-        ReadOnly Property SenderName As String
-        ReadOnly Property SenderEmailAddress As String
         Property SentOnBehalfOfName As String
         Property SaveSentMessageFolder As MAPIFolder
         ReadOnly Property LastModificationTime As Date
@@ -181,19 +168,15 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Interface ContactItem
         Property FirstName As String
         Property LastName As String
-        Property MiddleName As String
         Property FullName As String
         Property Title As String
         Property Suffix As String
         Property CompanyName As String
-        Property JobTitle As String
-        Property Department As String
         Property Birthday As Date
         Property Gender As OlGender
         Property Email1Address As String
         Property Email2Address As String
         Property Email3Address As String
-        Property WebPage As String
         Property PersonalHomePage As String
         Property BusinessHomePage As String
         Property Profession As String
@@ -208,14 +191,6 @@ Namespace Microsoft.Office.Interop.Outlook
         Property MobileTelephoneNumber As String
         Property BusinessFaxNumber As String
         Property HomeFaxNumber As String
-        Property BusinessAddressStreet As String
-        Property BusinessAddressPostalCode As String
-        Property BusinessAddressCity As String
-        Property BusinessAddressCountry As String
-        Property HomeAddressStreet As String
-        Property HomeAddressPostalCode As String
-        Property HomeAddressCity As String
-        Property HomeAddressCountry As String
         Property Body As String
         Property Categories As String
         ReadOnly Property Links As Object
@@ -238,7 +213,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
     Public Interface Attachment
         ReadOnly Property FileName As String
-        ReadOnly Property DisplayName As String
         Sub SaveAsFile(Path As String)
     End Interface
 
@@ -251,13 +225,11 @@ Namespace Microsoft.Office.Interop.Outlook
     Public Interface Inspector
         ReadOnly Property EditorType As OlEditorType
         ReadOnly Property WordEditor As Object
-        ReadOnly Property CurrentItem As Object
         Sub Activate()
         Sub Display(Optional Modal As Object = Nothing)
     End Interface
 
     Public Interface Explorer
-        ReadOnly Property CurrentFolder As MAPIFolder
         ReadOnly Property Selection As Object
         Sub Activate()
     End Interface
@@ -279,28 +251,19 @@ Namespace Microsoft.Office.Interop.Outlook
     End Interface
 
     Public Enum OlItemType
-        olMailItem = 0
         olAppointmentItem = 1
         olContactItem = 2
         olTaskItem = 3
     End Enum
     Public Enum OlDefaultFolders
         olFolderDeletedItems = 3
-        olFolderSentMail = 5
-        olFolderInbox = 6
-        olFolderCalendar = 9
         olFolderContacts = 10
-        olFolderTasks = 13
     End Enum
     Public Enum OlInspectorClose
-        olSave = 0
         olDiscard = 1
-        olPromptForSave = 2
     End Enum
     Public Enum OlSaveAsType
-        olTXT = 0
         olMSG = 3
-        olHTML = 5
     End Enum
     Public Enum OlGender
         olUnspecified = 0
@@ -308,21 +271,17 @@ Namespace Microsoft.Office.Interop.Outlook
         olMale = 2
     End Enum
     Public Enum OlBodyFormat
-        olFormatPlain = 1
         olFormatHTML = 2
         olFormatRichText = 3
     End Enum
     Public Enum OlEditorType
         olEditorText = 1
-        olEditorHTML = 2
-        olEditorRTF = 3
         olEditorWord = 4
     End Enum
     Public Enum OlRecurrenceState
         olApptNotRecurring = 0
     End Enum
     Public Enum OlSensitivity
-        olNormal = 0
         olPrivate = 2
     End Enum
 

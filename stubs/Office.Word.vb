@@ -1,11 +1,9 @@
 ' Stand-in for Microsoft Word's COM type library (Microsoft.Office.Interop.Word): Word is a host program that
 ' is not installed here. Only the types, members, enums and events the project uses are declared; starting
 ' Word (New Word.Application) throws NotSupportedException, so no document is ever opened.
-Imports System.Runtime.InteropServices
-
 Namespace Microsoft.Office.Interop.Word
 
-    <ProgId("Word.Application")>
+    <System.Runtime.InteropServices.ProgId("Word.Application")>
     Public Class Application
         Public Event WindowSelectionChange(Sel As Selection)
 
@@ -16,7 +14,6 @@ Namespace Microsoft.Office.Interop.Word
         Public Property Visible As Boolean
         Public Property ScreenUpdating As Boolean
         Public Property WindowState As WdWindowState
-        Public Property DisplayAlerts As Object
         Public ReadOnly Property FocusInMailHeader As Boolean
         Public ReadOnly Property Documents As Object
         Public ReadOnly Property ActiveDocument As Document
@@ -148,8 +145,6 @@ Namespace Microsoft.Office.Interop.Word
         Sub Copy()
         Sub Paste()
         Sub Delete()
-        Sub InsertAfter(Text As String)
-        Sub InsertBefore(Text As String)
     End Interface
 
     Public Interface Selection
@@ -172,25 +167,19 @@ Namespace Microsoft.Office.Interop.Word
         Sub TypeText(Text As String)
         Sub TypeParagraph()
         Sub InsertParagraphBefore()
-        Sub InsertParagraphAfter()
         Sub InsertBreak(Optional ByRef Type As Object = Nothing)
         Sub InsertRowsAbove(Optional ByRef NumRows As Object = Nothing)
         Sub InsertRowsBelow(Optional ByRef NumRows As Object = Nothing)
         Sub Paste()
         Sub Copy()
         Function EndKey(Optional ByRef Unit As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
-        Function HomeKey(Optional ByRef Unit As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
         Function MoveDown(Optional ByRef Unit As Object = Nothing, Optional ByRef Count As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
-        Function MoveRight(Optional ByRef Unit As Object = Nothing, Optional ByRef Count As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
-        Function MoveLeft(Optional ByRef Unit As Object = Nothing, Optional ByRef Count As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
-        Function MoveUp(Optional ByRef Unit As Object = Nothing, Optional ByRef Count As Object = Nothing, Optional ByRef Extend As Object = Nothing) As Integer
     End Interface
 
     Public Interface Section
         ReadOnly Property Application As Application
         ReadOnly Property Range As Range
         ReadOnly Property Headers As Object
-        ReadOnly Property Footers As Object
         ReadOnly Property PageSetup As Object
     End Interface
 
@@ -210,7 +199,6 @@ Namespace Microsoft.Office.Interop.Word
     Public Interface InlineShape
         Property Width As Single
         Property Height As Single
-        Property LockAspectRatio As Integer
     End Interface
 
     Public Interface Dialog
