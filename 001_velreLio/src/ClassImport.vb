@@ -63,14 +63,14 @@ Public Class ClassImport
             ' Read once and used as the history limit for every type.
             abgleichVerlauf = getMaxHistorie(actZielApplikation.actDatenordnerBenutzer)
             filter = getImportObjektFilter(actQuellApplikation, inklSystemObjekte, ausschlussObjektliste, False, nurObjekte)
-            datensatzListe = actQuellApplikation.loadRecords("984577711", "system_ID", filter, "import_order, name", 0, False, delInaktiv)
+            datensatzListe = actQuellApplikation.loadRecords("984577711", "system_ID", filter, "import_order, name", 0, False, deleteAuswahl.alle)
             If Not datensatzListe Is Nothing Then
                 For Each datensatzTemp In datensatzListe
                     vondefID = nzStr(datensatzTemp.getValue("system_ID", True))
                     objDefDatenordner = actQuellApplikation.getObjektDefinition(vondefID, True)
                     If Not actQuellApplikation.getRechtÖffnen(objDefDatenordner) Then
                         ' Answering Yes does not skip this type; it is still imported below.
-                        If pelnoRixX("Sie besitzen nicht die nötigen Rechte um '{Info1}' zu importieren! Wollen Sie fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", objDefDatenordner.actBezeichnung, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
+                        If aBMsgBoxX("Sie besitzen nicht die nötigen Rechte um '{Info1}' zu importieren! Wollen Sie fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", objDefDatenordner.actBezeichnung, "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then
                             Exit Function
                         End If
                     End If
@@ -147,8 +147,8 @@ Public Class ClassImport
             ' Only records still flagged for creation or update are read. A successful write sets
             ' the record to zugeordnet, so running the import again does not copy it a second
             ' time.
-            suchFilter = "system_ImportStatus IN (" & ModulObjTypConst.typImportStatus.aktualisieren & ", " & ModulObjTypConst.typImportStatus.neuAnlegen & ")"
-            anzahl = actQuellApplikation.getCount(vonDef, suchFilter, delInaktiv, "")
+            suchFilter = "system_ImportStatus IN (" & ModulObjTypConst.typImportStatus.aktualisieren & ", " & ModulObjTypConst.typImportStatus.neuEinfügen & ")"
+            anzahl = actQuellApplikation.getCount(vonDef, suchFilter, deleteAuswahl.alle, "")
             If anzahl = 0 Then
                 result = True
                 Exit Function
@@ -158,14 +158,14 @@ Public Class ClassImport
             sonderimportIDs = vonDef.getDefaultEigenschaften
             ' Reads in batches of 1000. system_changes is fetched because it controls which fields
             ' are copied further down.
-            stream = New ClassObjektRecordStreamer(actQuellApplikation, vonDef, suchFilter, "*, system_changes", 1000, delInaktiv, False)
+            stream = New ClassObjektRecordStreamer(actQuellApplikation, vonDef, suchFilter, "*, system_changes", 1000, deleteAuswahl.alle, False)
             anzahl = stream.count()
             fortschritt.setCount(anzahl)
             Do
                 Select Case stream.nextRecord(recordVon)
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
                     Case Else
                         zaehler = zaehler + 1
@@ -179,9 +179,9 @@ Public Class ClassImport
                         'oder vorhandenes Objekt ändern
                         '' vorhandenes Objekt anhand import_DestID suchen
                         destObjektId = nzStr(recordVon.getValue("system_ImportDestID"))
-                        If importZuordnungsStatus = ModulObjTypConst.typImportStatus.neuAnlegen Then
+                        If importZuordnungsStatus = ModulObjTypConst.typImportStatus.neuEinfügen Then
                             recordNach = Nothing
-                        ElseIf Not actZielApplikation.loadRecord(recordNach, suchDef, "*, system_changes", destObjektId, False, ModulObjTypConst.deleteAuswahl.delAlle) Then
+                        ElseIf Not actZielApplikation.loadRecord(recordNach, suchDef, "*, system_changes", destObjektId, False, ModulObjTypConst.deleteAuswahl.alle) Then
                             Exit Function
                         End If
                         If recordNach Is Nothing Then
@@ -191,7 +191,7 @@ Public Class ClassImport
                             If importZuordnungsStatus = ModulObjTypConst.typImportStatus.aktualisieren Then
                                 Continue Do
                             End If
-                            recordNach = newObjektRecord(actZielApplikation, destObjDef, "", delInaktiv, "*", True, True)
+                            recordNach = newObjektRecord(actZielApplikation, destObjDef, "", deleteAuswahl.alle, "*", True, True)
 
                             ' The ID is set both in the raw record and on the object, so the
                             ' update and setZuordnung below use the same ID.
@@ -291,7 +291,7 @@ Public Class ClassImport
 
                         For Each eigenschaft In sonderimportIDs
                             ' Standard system fields and UNIQUE fields are never copied.
-                            If Not eigenschaft.actIsStandardSystemFeld And eigenschaft.actTyp <> ModulObjTypConst.eigenschaftTyp.UNIQUE Then
+                            If Not eigenschaft.actIsStandardSystemFeld And eigenschaft.actTyp <> ModulObjTypConst.eigenschaftTyp.Eigenschaft Then
                                 If protokoll.findFeld(eigenschaft.actGebundenAn) Is Nothing AndAlso Not (eigenschaft.actIDAutoValue <> "" And autowerteBefüllen) Then Continue For
                                 flagCopy = True
                                 RaiseEvent checkCopyFeld(eigenschaft, recordNach, recordVon, flagCopy)
@@ -305,7 +305,7 @@ Public Class ClassImport
                                         ' Link values are source IDs and are translated through
                                         ' the mapping of the linked type. Unmapped IDs are copied
                                         ' unchanged, and null stays null.
-                                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.VERKNÜPFUNG Then
+                                        If eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
                                             objDefImport = eigenschaft.getUnterObjektDefinition(Nothing)
                                             If Not isNull(copyWert, eigenschaft.actDatentypUser) Then
                                                 'copywert muss die destid der orfg datenbank sein
@@ -341,7 +341,7 @@ Public Class ClassImport
                         If Not recordNach.update(protokollInfo, True, False, False, False) Then Exit Function
                         ' The target ID is written back to the source with status zugeordnet. If
                         ' this fails, the type stops, but the target record is already saved.
-                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.zugeordnet, Nothing) Then Exit Function
+                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.aktualisieren, Nothing) Then Exit Function
 
                 End Select
             Loop
@@ -380,7 +380,7 @@ Public Class ClassImport
             vonHauptOrder = actQuellApplikation.getArchivHauptordner
             nachHauptOrder = actZielApplikation.getArchivHauptordner
             ppfadDoc = "Dateninfo"
-            stream = New ClassObjektRecordStreamer(actQuellApplikation, quellDef, "", ppfadDoc, 500, delInaktiv, False)
+            stream = New ClassObjektRecordStreamer(actQuellApplikation, quellDef, "", ppfadDoc, 500, deleteAuswahl.alle, False)
             If stream Is Nothing Then Exit Function
             anzahl = stream.count
             fortschritt.setCount(anzahl)
@@ -389,11 +389,11 @@ Public Class ClassImport
                 Select Case ergFNext
                     ' Only EOF and fehler leave the normal path; every other result goes on to
                     ' copy.
-                    Case ClassRecordStreamer.ergNext.ok
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
 
-                    Case ClassRecordStreamer.ergNext.EOF
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
-                    Case ClassRecordStreamer.ergNext.fehler
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Function
                 End Select
                 zaehler = zaehler + 1
@@ -472,9 +472,9 @@ Public Class ClassImport
     Public Sub raiseGetImportStatus(ByVal def As ClassObjektDefinition, ByVal importDestID As String, ByRef importStatus As ModulObjTypConst.typImportStatus)
         Try
             RaiseEvent getImportStatus(def, importDestID, importStatus)
-            If importStatus = ModulObjTypConst.typImportStatus.wieDatensatz Then
+            If importStatus = ModulObjTypConst.typImportStatus.aktualisieren Then
                 If def.actIDRootObjekt = "523458883" Or def.actIDApplikation = "4" Then
-                    importStatus = ModulObjTypConst.typImportStatus.zugeordnet
+                    importStatus = ModulObjTypConst.typImportStatus.aktualisieren
                 Else
                     importStatus = ModulObjTypConst.typImportStatus.aktualisieren
                 End If

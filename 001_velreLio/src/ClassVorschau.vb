@@ -68,7 +68,7 @@ Public Class ClassVorschau
             actPanelKnöpfe.Margin = New Thickness(0, 0, 0, 2)
             ' The stored number is cast to Dock. The default 3 is Dock.Bottom.
             Dim knopfPosition As Dock = applikationUI.actApplikation.getGlobalUserOption("DokVorschau", "KnopfPosition",
-                                                                                dbFeldTyp.Numeric, 3, False)
+                                                                                dbFeldTyp.typGanzeZahl, 3, False)
             DockPanel.SetDock(actPanelKnöpfe, knopfPosition)
 
             contextMenu = New ClassKontextMenuVorschau(Me)
@@ -470,7 +470,7 @@ Public Class ClassVorschau
                             Next
 
                             olk = mail.Application
-                            mail.Close(Outlook.OlInspectorClose.olDiscard)
+                            CType(mail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
                             mail = Nothing
 
                         Case "ReportItem"
@@ -684,7 +684,7 @@ Public Class ClassVorschau
 
                     End If
 
-                    doc.Close(False)
+                    CType(doc, Word._Document).Close(False)
                     doc = Nothing
                 End SyncLock
             ElseIf ext = "xls" Or ext = "xlsx" Or ext = "xlsm" Then

@@ -402,9 +402,9 @@ Partial Public Class aBObjektComboBox
                 defaultSortierung = Not checkAlleFelderAnzeigen(actApplikationUI.actApplikation, actDef)
 
                 If defaultSortierung Then
-                    abfageAuswahlMenge = abfrageAuswahl.kurzinfoFelder
+                    abfageAuswahlMenge = abfrageAuswahl.NurKurzinfo
                 Else
-                    abfageAuswahlMenge = abfrageAuswahl.alleAnzeigefelder
+                    abfageAuswahlMenge = abfrageAuswahl.Alle
                 End If
 
 
@@ -418,13 +418,13 @@ Partial Public Class aBObjektComboBox
 
                 Dim auswahlSelektion = getAuswahlSelektion(suchFeld, suchbegriff)
 
-                abf = actApplikationUI.actApplikation.newAbfrage(actDef, abfrageTyp.suchliste, abfageAuswahlMenge, Nothing, auswahlSelektion, deleteAuswahl.nurAktive)
+                abf = actApplikationUI.actApplikation.newAbfrage(actDef, ClassAbfrage.abfrageTyp.Selektion, abfageAuswahlMenge, Nothing, auswahlSelektion, deleteAuswahl.nurAktive)
                 abf.actSortierung = actSortierung
 
                 ' Reads the raw field, so the extra condition is added only when a binding was
                 ' given explicitly, not for the system_ID default.
                 If actWertGebundenAn <> "" Then
-                    abf.actSelektion.actBedingungen.addBedingung(actWertGebundenAn, ClassBedingungen.bedingungsTypen.gleich)
+                    abf.actSelektion.actBedingungen.addBedingung(actWertGebundenAn).actArt = ClassBedingung.selektionsArt.gleich
                 End If
 
                 ' This only starts loading. The popup is opened by the dataLoaded handler.
@@ -744,7 +744,7 @@ Partial Public Class aBObjektComboBox
 
             selektion = getAuswahlSelektion(suchFeld, prefix)
 
-            Dim record As ClassObjektRecord
+            Dim record As ClassDbRecord
             record = actApplikationUI.actApplikation.loadRecordSel(actDef.actIDObjekt, wertGebundenAn, selektion, actSortierung, False, deleteAuswahl.nurAktive, True)
 
             erg = nzStr(record.getValue(wertGebundenAn, True))

@@ -159,7 +159,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
 
             ' lockInfo stays Nothing unless the record is locked, so an unlocked row has its
             ' tooltip cleared here.
-            If zeile.getEditStatus = elteTra.ModulObjTypConst.typEditStatus.einStatusVerriegelt Then
+            If zeile.getEditStatus = elteTra.ModulObjTypConst.typEditStatus.locked Then
                 lockInfo = zeile.actLockInfo
             End If
 
@@ -217,7 +217,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
                         ' Clear the old slot first so the cell never belongs to two rows.
                         zeileWiederverwendbar.setZelle(i, Nothing)
                         setZelle(i, zelle)
-                        zelle.setUserSchreibschutz()
+                        zelle.setUserSchreibschutz(Nothing)
 
                     End If
 
@@ -345,7 +345,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
                     If zeile Is Nothing Then
                         unterZeile = Nothing
                     Else
-                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, False, False, elteTra.ModulObjTypConst.deleteAuswahl.deleteAuswaahlAlsDelete)
+                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, False, False, elteTra.ModulObjTypConst.deleteAuswahl.alle)
                     End If
 
                     insertZeileTextElemente(spaltenNr,

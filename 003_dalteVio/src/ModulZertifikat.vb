@@ -152,9 +152,9 @@ Public Module ModulZertifikat
             cmd = InstallPfad(False) & "\httpcfg.exe"
             ' Runs even when no binding exists yet, and its result is ignored. Each Shell call
             ' waits with no time limit.
-            Shell(cmd & " delete ssl -i 0.0.0.0:" & port, AppWinStyle.NormalFocus, True, -1)
+            Interaction.Shell(cmd & " delete ssl -i 0.0.0.0:" & port, AppWinStyle.NormalFocus, True, -1)
 
-            Shell(cmd & " set ssl -i 0.0.0.0:" & port & " -h " & fingerabdruck & " -c MY -g {a17b3edc-8e93-4fad-8969-25076be9b8e6}", AppWinStyle.NormalFocus, True, -1)
+            Interaction.Shell(cmd & " set ssl -i 0.0.0.0:" & port & " -h " & fingerabdruck & " -c MY -g {a17b3edc-8e93-4fad-8969-25076be9b8e6}", AppWinStyle.NormalFocus, True, -1)
 
 
             zertifikatBinden = True
@@ -212,7 +212,7 @@ Public Module ModulZertifikat
         Try
             'openssl.exe muss im Path und die openssl.cfg muss unter C:\OpenSSL-Win64 oder C:\OpenSSL-Win32 hinterlegt sein.
             'kann unter OpenSSL-Win32/63 heruntergeladen werden.
-            openSslPfad = nzStr(actOptionsAllgemein.getOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.String, ""))
+            openSslPfad = nzStr(actOptionsAllgemein.getOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.typText, ""))
 
             If existDatei(openSslPfad) = False Then
                 openSslPfad = openSslPfadErraten()
@@ -234,7 +234,7 @@ Public Module ModulZertifikat
             End If
 
             'Pfad merken
-            actOptionsAllgemein.setOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.String, openSslPfad)
+            actOptionsAllgemein.setOption("Zertifikat", "OpenSSLPfad", dbFeldTyp.typText, openSslPfad)
 
             'Shell execute
             'für shell execute muss die OenSSLCfg gesetzt werden...(die openssl.config ist bei der Win64 Version leer, um den path hinzuzufügen!)...
@@ -247,7 +247,7 @@ Public Module ModulZertifikat
                 Environment.SetEnvironmentVariable("OPENSSL_CONF", openSslCfg, EnvironmentVariableTarget.Process)
             End If
 
-            Shell("""" & openSslPfad & """ " & parameter, winStyle, wait, -1)
+            Interaction.Shell("""" & openSslPfad & """ " & parameter, winStyle, wait, -1)
 
             executeOpenSslCommand = True
         Catch ex As Exception
