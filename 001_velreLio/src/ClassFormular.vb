@@ -637,7 +637,7 @@ Public Class ClassFormular
                 Exit Sub
             End If
             Dim status As typEditStatus = actRecord.getEditStatus()
-            If status = typEditStatus.edit OrElse status = typEditStatus.edit Then
+            If status = typEditStatus.edit Then
                 Call actRecord.reload(False)
             End If
             ' free may have cleared the timer while the reload ran. Restarting it then would fail.

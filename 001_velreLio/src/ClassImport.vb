@@ -341,7 +341,7 @@ Public Class ClassImport
                         If Not recordNach.update(protokollInfo, True, False, False, False) Then Exit Function
                         ' The target ID is written back to the source with status zugeordnet. If
                         ' this fails, the type stops, but the target record is already saved.
-                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.aktualisieren, Nothing) Then Exit Function
+                        If Not setZuordnung(recordVon, Now, recordNach.actIDInstanz, ModulObjTypConst.typImportStatus.keineAktion, Nothing) Then Exit Function
 
                 End Select
             Loop
@@ -472,9 +472,9 @@ Public Class ClassImport
     Public Sub raiseGetImportStatus(ByVal def As ClassObjektDefinition, ByVal importDestID As String, ByRef importStatus As ModulObjTypConst.typImportStatus)
         Try
             RaiseEvent getImportStatus(def, importDestID, importStatus)
-            If importStatus = ModulObjTypConst.typImportStatus.aktualisieren Then
+            If importStatus = ModulObjTypConst.typImportStatus.undefiniert Then
                 If def.actIDRootObjekt = "523458883" Or def.actIDApplikation = "4" Then
-                    importStatus = ModulObjTypConst.typImportStatus.aktualisieren
+                    importStatus = ModulObjTypConst.typImportStatus.keineAktion
                 Else
                     importStatus = ModulObjTypConst.typImportStatus.aktualisieren
                 End If
