@@ -272,7 +272,7 @@ Public Class ClassTextelementFormatierung
             If Not actAuswahllisteDef Is Nothing Then
 
                 'Wert aus Auswahlliste umsetzen
-                If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Or actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
+                If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Or actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Eigenschaft Then
 
                     Dim idObjekt As String = nzStr(wert)
                     ' A missing or empty reference shows as empty text, not as a lookup
@@ -286,7 +286,7 @@ Public Class ClassTextelementFormatierung
                         text = idObjekt
                     Else
 
-                        If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Objekt Then
+                        If actAuswahllisteDef.actAuswahlTyp = ModulObjTypConst.eigenschaftTyp.Eigenschaft Then
 
                             If actAuswahllisteDef.actUnterobjektdefinition Is Nothing Then
 
