@@ -63,7 +63,7 @@ Partial Public Class FormularKategorien
             Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition("7711bfbd-ac5c-4ce3-960d-a021782799cc", True)
             If actObjektDefinition Is Nothing Then Exit Sub
 
-            Dim actAbfrage As ClassAbfrage = actApplikationUI.actApplikation.newAbfrage(actObjektDefinition, ClassAbfrage.abfrageTyp.tabelle, ClassAbfrage.abfrageAuswahl.neuLaden, Nothing, "", deleteAuswahl.delMinimum)
+            Dim actAbfrage As ClassAbfrage = actApplikationUI.actApplikation.newAbfrage(actObjektDefinition, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, "", deleteAuswahl.nurAktive)
             If actAbfrage Is Nothing Then Exit Sub
 
             ' actTabelle stays Nothing until this runs. It also stays Nothing if the definition or
@@ -102,7 +102,7 @@ Partial Public Class FormularKategorien
 
             ' This local shadows the actRecord field. The field changes only through row
             ' selection, so Delete and Save act on whatever row the table reports as current.
-            Dim actRecord As ClassObjektRecord = newObjektRecord(actApplikationUI.actApplikation, actObjektDefinition, "", deleteAuswahl.delMinimum, "*", True, True)
+            Dim actRecord As ClassObjektRecord = newObjektRecord(actApplikationUI.actApplikation, actObjektDefinition, "", deleteAuswahl.nurAktive, "*", True, True)
             actRecord.beginEdit(False)
 
             Dim actZeile As ClassTabellenZeileDb = actTabelle.insertZeile(actRecord, True)
@@ -125,10 +125,10 @@ Partial Public Class FormularKategorien
 
             ' The usage check only runs when deleting. A restore skips it, and so does a category
             ' with no appointments.
-            If Not actRecord.getDeleted() AndAlso actApplikationUI.actApplikation.datenVorhanden(actObjektDefinition, "Kategorie='" & actRecord.actIDInstanz & "'", deleteAuswahl.delMinimum) Then
+            If Not actRecord.getDeleted() AndAlso actApplikationUI.actApplikation.datenVorhanden(actObjektDefinition, "Kategorie='" & actRecord.actIDInstanz & "'", deleteAuswahl.nurAktive) Then
                 If aBMsgBoxX("Diese Kategorie wird noch in einigen Datensätzen verwendet. Wenn Sie diese jetzt löschen, wird die Kategorie in diesen Datensätzen ebenfalls gelöscht. Fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.No, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.No Then Exit Sub
 
-                Dim actRecordset As ClassObjektRecordset = actApplikationUI.actApplikation.loadRecords(actObjektDefinition, "Kategorie", "Kategorie='" & actRecord.actIDInstanz & "'", "", 0, True, deleteAuswahl.delMinimum, Nothing, Nothing)
+                Dim actRecordset As ClassObjektRecordset = actApplikationUI.actApplikation.loadRecords(actObjektDefinition, "Kategorie", "Kategorie='" & actRecord.actIDInstanz & "'", "", 0, True, deleteAuswahl.nurAktive, Nothing, Nothing)
                 If actRecordset Is Nothing Then Exit Sub
 
                 For Each actRecord_ As ClassObjektRecord In actRecordset
@@ -209,7 +209,7 @@ Partial Public Class FormularKategorien
             Dim actRecord_ As ClassObjektRecord = actTabelle.getActZeile()
 
             ' Save is enabled only for a selected row that is changed or new.
-            btnSpeichern.IsEnabled = actRecord_ IsNot Nothing AndAlso (actRecord_.isChanged() OrElse actRecord_.getEditStatus() = typEditStatus.neu OrElse actRecord_.isNew())
+            btnSpeichern.IsEnabled = actRecord_ IsNot Nothing AndAlso (actRecord_.isChanged() OrElse actRecord_.getEditStatus() = typEditStatus.edit OrElse actRecord_.isNew())
 
             btnLöschen.text = If(actRecord_ IsNot Nothing AndAlso actRecord_.getDeleted(), "Wiederherstellen", "Löschen")
             btnLöschen.IsEnabled = actRecord_ IsNot Nothing

@@ -143,9 +143,9 @@ Partial Public Class LoginFormular
 
             ' Under Option Compare Text, this check only catches a completely empty name.
             If Me.txtUser.Text = "" Then
-                Call ModulMeldung.pelnoRix("Bitte geben Sie einen Benutzernamen ein!", "", "", "", False, Windows.MessageBoxImage.None, False)
+                Call ModulMeldung.aBMsgBox("Bitte geben Sie einen Benutzernamen ein!", "", "", "", False, Windows.MessageBoxImage.None, False)
             ElseIf Not String.Equals(Me.txtPassword.Password, Me.txtBestätigung.Password) Then
-                Call ModulMeldung.pelnoRix("Kennwort und Bestätigung stimmen nicht überein!", "", "", "", False, Windows.MessageBoxImage.None, False)
+                Call ModulMeldung.aBMsgBox("Kennwort und Bestätigung stimmen nicht überein!", "", "", "", False, Windows.MessageBoxImage.None, False)
             Else
 
                 ' The dialog result is the return value of the save call. Setting DialogResult

@@ -78,7 +78,7 @@ Public Class FormularManuellerAbgleich
 
             ' 0 means no stored splitter height, and the XAML height of 320 is kept. The stored
             ' double is read back as an integer.
-            Dim splitter_ManuellerAbgleich As Integer = nzInt(actOptionsAllgemein.getOption("ManuellerAbgleich", "Splitter_ManuellerAbgleich", dbFeldTyp.dbDouble, 0))
+            Dim splitter_ManuellerAbgleich As Integer = nzInt(actOptionsAllgemein.getOption("ManuellerAbgleich", "Splitter_ManuellerAbgleich", dbFeldTyp.typDezimalzahl, 0))
             If splitter_ManuellerAbgleich <> 0 Then actGrid.RowDefinitions(0).Height = New GridLength(splitter_ManuellerAbgleich)
 
 
@@ -152,8 +152,8 @@ Public Class FormularManuellerAbgleich
 
             ' The display choice and splitter height are read back by initComboBoxen and the
             ' constructor.
-            actZielApplikationUI.actApplikation.setGlobalUserOption("ManuellerAbgleich", "DatensatzAnzeige", dbFeldTyp.dbInteger, nzInt(getSelectedValue(comboboxDatensatzAnzeige)))
-            actOptionsAllgemein.setOption("ManuellerAbgleich", "Splitter_ManuellerAbgleich", dbFeldTyp.dbDouble, actGrid.RowDefinitions(0).Height.Value)
+            actZielApplikationUI.actApplikation.setGlobalUserOption("ManuellerAbgleich", "DatensatzAnzeige", dbFeldTyp.typGanzeZahl, nzInt(getSelectedValue(comboboxDatensatzAnzeige)))
+            actOptionsAllgemein.setOption("ManuellerAbgleich", "Splitter_ManuellerAbgleich", dbFeldTyp.typDezimalzahl, actGrid.RowDefinitions(0).Height.Value)
 
             ' The object is remembered only when a field for it was given.
             If actFeldLastIDObjekt <> "" Then setLastObjektManAbgleich(actFeldLastIDObjekt, comboboxObjekte.actIDInstanz)
@@ -269,7 +269,7 @@ Public Class FormularManuellerAbgleich
 
             ' The temp record is linked to the newly stored target record with status
             ' Datensatz_beibehalten, then the target list is rebuilt to show it.
-            If Not änderungenÜbernehmen(actTempApplikationUI.actApplikation, actImport, actWorkbaseTempDaten.actRecord, tempDaten, typImportStatus.Datensatz_beibehalten, False, aktualisieren) Then Exit Sub
+            If Not änderungenÜbernehmen(actTempApplikationUI.actApplikation, actImport, actWorkbaseTempDaten.actRecord, tempDaten, typImportStatus.keineAktion, False, aktualisieren) Then Exit Sub
             zielListeAktualisieren()
 
         Catch ex As Exception
@@ -381,10 +381,10 @@ Public Class FormularManuellerAbgleich
                 actImport.raiseGetImportStatus(rec.actDefinition, rec.actIDInstanz, status)
                 If status = 0 Then
                     If rec.actDefinition.actIDRootObjekt = "523458883" Then
-                        status = typImportStatus.Datensatz_beibehalten
+                        status = typImportStatus.keineAktion
 
                     Else
-                        status = typImportStatus.Datensatz_aktualisieren
+                        status = typImportStatus.aktualisieren
 
                     End If
                 End If
@@ -418,7 +418,7 @@ Public Class FormularManuellerAbgleich
     Private Sub zielListeAktualisieren()
 
         Dim importDestID As String = ""
-        Dim importStatus As typImportStatus = typImportStatus.Neuanlegen
+        Dim importStatus As typImportStatus = typImportStatus.neuEinfügen
         Dim suchPrinzip As String
         Dim selKrit As ClassSelKriterium = Nothing
         Dim selKrits As Collection = Nothing
@@ -442,13 +442,13 @@ Public Class FormularManuellerAbgleich
             If selKrits Is Nothing OrElse selKrits.Count = 0 Then
 
                 If actWorkbaseRecordTempDaten.actDefinition.actIDRootObjekt = "523458883" Then
-                    selKrit = New ClassSelKriterium("Name", actWorkbaseRecordTempDaten.getValue("Name"), Nothing, ClassBedingung.selektionsArt.EntältNichtText)
+                    selKrit = New ClassSelKriterium("Name", actWorkbaseRecordTempDaten.getValue("Name"), Nothing, ClassBedingung.selektionsArt.keinTeilausdruck)
 
                 ElseIf actWorkbaseRecordTempDaten.actDefinition.actVaterFeld <> "" Then
                     ' getDestVater returns "" when no target parent is found. In that case no
                     ' criterion is built.
                     suchPrinzip = getDestVater(actWorkbaseRecordTempDaten.actApplikation, actWorkbaseRecordTempDaten.actDefinition, nzStr(actWorkbaseRecordTempDaten.getValue(actWorkbaseRecordTempDaten.actDefinition.actVaterFeld)), actWorkbaseRecordTempDaten.actDefinition.actVaterFeld)
-                    If suchPrinzip <> "" Then selKrit = New ClassSelKriterium(actWorkbaseRecordTempDaten.actDefinition.actVaterFeld, suchPrinzip, Nothing, ClassBedingung.selektionsArt.EntältText)
+                    If suchPrinzip <> "" Then selKrit = New ClassSelKriterium(actWorkbaseRecordTempDaten.actDefinition.actVaterFeld, suchPrinzip, Nothing, ClassBedingung.selektionsArt.teilausdruck)
                 End If
 
                 If selKrit IsNot Nothing Then
@@ -533,7 +533,7 @@ Public Class FormularManuellerAbgleich
                 ' selection.
                 If zusatzBedingung <> "" Then selektion = appendBedingung(selektion, zusatzBedingung, "AND")
 
-                abfrage = actTempApplikationUI.actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Liste, ClassAbfrage.abfrageAuswahl.Infoselektion, Nothing, selektion, deleteAuswahl.ohneGelöschte)
+                abfrage = actTempApplikationUI.actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurKurzinfo, Nothing, selektion, deleteAuswahl.nurAktive)
                 abfrage.actGruppe = ""
                 abfrage.setInfo(def.actBezeichnung & " " & actInfo)
 
@@ -699,7 +699,7 @@ Public Class FormularManuellerAbgleich
         Dim zielTabelleZeileDb As ClassTabellenZeileDb = Nothing
         Dim actWorkbaseRecordTempDaten As ClassObjektRecord
         Dim importID As String = ""
-        Dim importStatus As typImportStatus = typImportStatus.Neuanlegen
+        Dim importStatus As typImportStatus = typImportStatus.neuEinfügen
 
         Try
 
@@ -753,7 +753,7 @@ Public Class FormularManuellerAbgleich
             ' Otherwise the existing query is re-filtered or only the assigned row is selected.
             If zielTabelleDb Is Nothing OrElse IDObjekt <> zielTabelleDb.actAbfrage.actIDObjekt Then
 
-                abfrage = actZielApplikationUI.actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Liste, ClassAbfrage.abfrageAuswahl.Infoselektion, Nothing, "", deleteAuswahl.ohneGelöschte)
+                abfrage = actZielApplikationUI.actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurKurzinfo, Nothing, "", deleteAuswahl.nurAktive)
                 abfrage.actGruppe = ""
                 abfrage.setInfo(def.actBezeichnung & " (brimeVex)")
                 checkListenfelder(def, abfrage)
@@ -1038,7 +1038,7 @@ Public Class FormularManuellerAbgleich
             selektion = selektionStr
             ' The assigned target is ORed onto the criteria so it stays listed even when it fails
             ' them. With no criteria the result is only the system_ID condition for importDestID.
-            If importDestID <> "" Then selektion = appendBedingung(selektion, getFeldSelektion("system_ID", dbFeldTyp.dbText, importDestID), "OR")
+            If importDestID <> "" Then selektion = appendBedingung(selektion, getFeldSelektion("system_ID", dbFeldTyp.typText, importDestID), "OR")
 
         Catch ex As Exception
             showError(ex)
@@ -1055,9 +1055,9 @@ Public Class FormularManuellerAbgleich
         Try
 
             listeSource = New ClassListeSource(True)
-            listeSource.addEintrag(typImportStatus.Neuanlegen, "Datensatz neu einfügen")
-            listeSource.addEintrag(typImportStatus.Datensatz_aktualisieren, "Datensatz aktualisieren")
-            listeSource.addEintrag(typImportStatus.Datensatz_beibehalten, "Datensatz beibehalten")
+            listeSource.addEintrag(typImportStatus.neuEinfügen, "Datensatz neu einfügen")
+            listeSource.addEintrag(typImportStatus.aktualisieren, "Datensatz aktualisieren")
+            listeSource.addEintrag(typImportStatus.keineAktion, "Datensatz beibehalten")
             ' Value 0 with empty text is the "no status" entry. resetComboboxStatus selects it,
             ' and 0 also means "not supplied" from raiseGetImportStatus.
             listeSource.addEintrag(0, "")
@@ -1077,7 +1077,7 @@ Public Class FormularManuellerAbgleich
             comboboxDatensatzAnzeige.SelectedValuePath = "wert"
             ' Defaults to display value 1 when no user option is stored. The value is written back
             ' in Closed.
-            comboboxDatensatzAnzeige.SelectedValue = CType(CInt(actZielApplikationUI.actApplikation.getGlobalUserOption("ManuellerAbgleich", "DatensatzAnzeige", dbFeldTyp.dbInteger, 1)), typDatensatzAnzeige)
+            comboboxDatensatzAnzeige.SelectedValue = CType(CInt(actZielApplikationUI.actApplikation.getGlobalUserOption("ManuellerAbgleich", "DatensatzAnzeige", dbFeldTyp.typGanzeZahl, 1)), typDatensatzAnzeige)
 
         Catch ex As Exception
             showError(ex)
@@ -1144,7 +1144,7 @@ Public Class FormularManuellerAbgleich
 
             ' Saving is offered only while the record is in edit status
             ' Records_da_EditStatus_terminiert.
-            If actWorkbaseTempDaten.actRecord IsNot Nothing AndAlso actWorkbaseTempDaten.actRecord.getEditStatus = typEditStatus.Records_da_EditStatus_terminiert Then
+            If actWorkbaseTempDaten.actRecord IsNot Nothing AndAlso actWorkbaseTempDaten.actRecord.getEditStatus = typEditStatus.offen Then
                 enableSaveDatensatz = True
 
             Else
@@ -1226,7 +1226,7 @@ Public Class FormularManuellerAbgleich
             saveTempRecID = nzStr(actWorkbaseRecordTempDaten.getValue("system_ImportDestID"))
 
             selectedImportStatus = CInt(getSelectedValue(comboBoxStatus))
-            If selectedImportStatus <> typImportStatus.Neuanlegen Then
+            If selectedImportStatus <> typImportStatus.neuEinfügen Then
 
                 If actFormularListeZielDaten Is Nothing Then
                     selIDInstanz = ""

@@ -54,7 +54,7 @@ Public Class FormularSerienbriefErstellung
             Me.actPlatzhalterErsetzen = platzhalterErsetzen
             Me.actAbfrage = New dalteVio.ClassAbfrage(abfrage)
 
-            optionAnhängeAlsPDF.IsChecked = CBool(ModulSystem.actOptionsAllgemein.getOption("System", "AttachmentsAsPDF", cDbFeldTypBoolean, True))
+            optionAnhängeAlsPDF.IsChecked = CBool(ModulSystem.actOptionsAllgemein.getOption("System", "AttachmentsAsPDF", dbFeldTyp.typJaNein, True))
             ' The PDF option defaults to checked when no setting exists yet.
             Dim pdfKennwort As String = ModulPDF.getPDFKennwort(actApplikationUI.actApplikation)
             If pdfKennwort = "-1" Then
@@ -88,9 +88,9 @@ Public Class FormularSerienbriefErstellung
 
             ' The password goes to a global database option, while the PDF switch goes to the
             ' general options.
-            Me.actApplikationUI.actApplikation.setGlobalDbOption("System", "PDFPassword", cDbFeldTypText, konvertString(Me.txtPDFKennwort.Password))
+            Me.actApplikationUI.actApplikation.setGlobalDbOption("System", "PDFPassword", dbFeldTyp.typText, konvertString(Me.txtPDFKennwort.Password))
 
-            ModulSystem.actOptionsAllgemein.setOption("System", "AttachmentsAsPDF", cDbFeldTypBoolean, Me.optionAnhängeAlsPDF.IsChecked)
+            ModulSystem.actOptionsAllgemein.setOption("System", "AttachmentsAsPDF", dbFeldTyp.typJaNein, Me.optionAnhängeAlsPDF.IsChecked)
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -226,7 +226,7 @@ Public Class FormularSerienbriefErstellung
             If Me.actArchivMasterRecord Is Nothing Then
                 Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition("-8", True)
                 If defDokumente Is Nothing Then Exit Function
-                Me.actArchivMasterRecord = newObjektRecord(Me.actApplikationUI.actApplikation, defDokumente, "", cObjektLoeschenAusBenutzerliste, "*", True, True)
+                Me.actArchivMasterRecord = newObjektRecord(Me.actApplikationUI.actApplikation, defDokumente, "", deleteAuswahl.nurAktive, "*", True, True)
                 initNeueZeile(Me.actArchivMasterRecord, "", "", Nothing)
                 Dim fileName As String = getName(Me.actTempEditDatei, "\")
                 Dim typ As String
@@ -926,7 +926,7 @@ Public Class FormularSerienbriefErstellung
             ' the search. Otherwise the last object field with actObjektFeld set supplies a
             ' generic relation pair of ID field and definition field.
             For Each feldDef In feldDefs
-                If feldDef.actTyp = cFeldTypObjektFeld Then
+                If feldDef.actTyp = eigenschaftTyp.Objekt Then
                     If bezugRecord.actDefinition.istAbleitung(feldDef.getUnterObjektDefinition(Nothing)) Then
                         feld = feldDef.actGebundenAn
                         Exit For
@@ -941,11 +941,11 @@ Public Class FormularSerienbriefErstellung
             If feld = "" Then
                 ' With the relation pair, both the instance ID and the definition's
                 ' actIDHauptGruppe must match, so equal IDs of different types are not confused.
-                sel = appendBedingung(dokuSel, getFeldSelektion(relationsFeld, cDbFeldTypText, bezugRecord.actIDInstanz, False, Nothing, "", "", True) & _
-                                               " AND " & getFeldSelektion(relationsDef, cDbFeldTypText, bezugRecord.actDefinition.actIDHauptGruppe, False, Nothing, "", "", True), _
+                sel = appendBedingung(dokuSel, getFeldSelektion(relationsFeld, dbFeldTyp.typText, bezugRecord.actIDInstanz, False, Nothing, "", "", True) & _
+                                               " AND " & getFeldSelektion(relationsDef, dbFeldTyp.typText, bezugRecord.actDefinition.actIDHauptGruppe, False, Nothing, "", "", True), _
                                       "AND")
             Else
-                sel = appendBedingung(dokuSel, getFeldSelektion(feld, cDbFeldTypText, bezugRecord.actIDInstanz, False, Nothing, "", "", True), "AND")
+                sel = appendBedingung(dokuSel, getFeldSelektion(feld, dbFeldTyp.typText, bezugRecord.actIDInstanz, False, Nothing, "", "", True), "AND")
             End If
 
             If Not Me.actApplikationUI.actApplikation.loadRecordSel(anhangDokuRecord, _
@@ -954,7 +954,7 @@ Public Class FormularSerienbriefErstellung
                                                                     sel, _
                                                                     "StatusDatum DESC", _
                                                                     False, _
-                                                                    cObjektLoeschenAusBenutzerliste, _
+                                                                    deleteAuswahl.nurAktive, _
                                                                     False, _
                                                                     "") Then Exit Function
 

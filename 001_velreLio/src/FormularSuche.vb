@@ -63,12 +63,12 @@ Partial Public Class FormularSuche
             actAuswahlAktiv = auswahlAktiv
             ' Criteria are saved and restored only when the global user option is on and the
             ' caller has not suppressed them.
-            actSuchKriterienSpeichern = CBool(applikationUI.actApplikation.getGlobalUserOption("System", "saveSearchCriteria", dbFeldTyp.dbBit, False)) And (Not gespeicherteSuchkriterienNichtAnzeigen)
+            actSuchKriterienSpeichern = CBool(applikationUI.actApplikation.getGlobalUserOption("System", "saveSearchCriteria", dbFeldTyp.typJaNein, False)) And (Not gespeicherteSuchkriterienNichtAnzeigen)
             ' The box starts checked when the caller's selection is anything other than current
             ' records only. When inklPapierkorb is False, it stays unchecked and disabled, and
             ' doSuche falls back to the selection's own delete choice.
             If inklPapierkorb And Not sel Is Nothing Then
-                ChkPapierkorb.IsChecked = (sel.actDelAuswahl <> deleteAuswahl.delStatus_akt)
+                ChkPapierkorb.IsChecked = (sel.actDelAuswahl <> deleteAuswahl.nurAktive)
             End If
             ChkPapierkorb.IsEnabled = inklPapierkorb
 
@@ -128,7 +128,7 @@ Partial Public Class FormularSuche
 
         Try
 
-            Dim abfrage As ClassAbfrage = actApplikationUI.actApplikation.newAbfrage(actDefinition, abfrageTyp.AdHoc, abfrageAuswahl.DB, Nothing, "")
+            Dim abfrage As ClassAbfrage = actApplikationUI.actApplikation.newAbfrage(actDefinition, ClassAbfrage.abfrageTyp.Selektion, abfrageAuswahl.Alle, Nothing, "")
 
             ' Without conditions, only the caller's base selection is carried over. With
             ' conditions, a new ClassSelektion is built from the caller's selection.
@@ -145,11 +145,11 @@ Partial Public Class FormularSuche
             ' and it may be trash only. Current records apply only when there is no caller
             ' selection. The same value also goes to the result list.
             If ChkPapierkorb.IsChecked Then
-                delAuswahl = deleteAuswahl.delAlle
+                delAuswahl = deleteAuswahl.alle
             Else
                 ' Achtung: actSelektion.actDelAuswahl kann auch 'Papierkorb' beinhalten
                 If actSelektion Is Nothing Then
-                    delAuswahl = deleteAuswahl.delStatus_akt
+                    delAuswahl = deleteAuswahl.nurAktive
                 Else
                     delAuswahl = actSelektion.actDelAuswahl
                 End If
@@ -178,7 +178,7 @@ Partial Public Class FormularSuche
                     ' This is stored after every successful standard search, even when it is
                     ' empty. Searching with all fields cleared therefore also clears the criteria
                     ' saved for this object type.
-                    actApplikationUI.actApplikation.setGlobalUserOption("System", "searchCriteria_" & actDefinition.actIDObjekt, dbFeldTyp.dbText, ergebnisAbteilung)
+                    actApplikationUI.actApplikation.setGlobalUserOption("System", "searchCriteria_" & actDefinition.actIDObjekt, dbFeldTyp.typText, ergebnisAbteilung)
                 End If
             Else
                 ' Volltextsuche
@@ -186,7 +186,7 @@ Partial Public Class FormularSuche
                 If volltextSuche = "" Then
                     Return
                 Else
-                    abfrage.actSuchWerte = listeToCollection(volltextSuche, " ", False, dbFeldTyp.dbText)
+                    abfrage.actSuchWerte = listeToCollection(volltextSuche, " ", False, dbFeldTyp.typText)
                     If abfrage.actSuchWerte.Count = 0 Then
                         Return
                     End If
@@ -433,7 +433,7 @@ Partial Public Class FormularSuche
                     Exit Function
                 End If
                 If actSuchKriterienSpeichern Then
-                    suchKriterienHeap = ";" & nzStr(actApplikationUI.actApplikation.actBenutzer().actGlobalUserOptions.getOption("System", "searchCriteria_" & objektDefinition.actIDObjekt, dbFeldTyp.dbText)) & ";"
+                    suchKriterienHeap = ";" & nzStr(actApplikationUI.actApplikation.actBenutzer().actGlobalUserOptions.getOption("System", "searchCriteria_" & objektDefinition.actIDObjekt, dbFeldTyp.typText)) & ";"
                 End If
                 For Each eigenschaft In eigenschaftenList
 
@@ -448,7 +448,7 @@ Partial Public Class FormularSuche
                             neuerAbschnitt = True
                         End If
 
-                        If eigenschaft.istSelektierbar And eigenschaft.actDatentypUser <> dbFeldTyp.dbBit Then
+                        If eigenschaft.istSelektierbar And eigenschaft.actDatentypUser <> dbFeldTyp.typJaNein Then
                             If eigenschaft.actBezeichnungHervorgehoben Then
                                 pStil = styleSet.getTextStylex(ClassStyleSet.typTextStyles.styleBezeichnungHervorgehoben)
                             Else
@@ -536,7 +536,7 @@ Partial Public Class FormularSuche
                 suchFormular.Children.Add(expander)
                 txStyle = styleSet.getTextStylex(ClassStyleSet.typTextStyles.styleDatenfeld)
 
-                Dim tf As New ClassTextelementFormatierung(actApplikationUI, txStyle, dbFeldTyp.dbText)
+                Dim tf As New ClassTextelementFormatierung(actApplikationUI, txStyle, dbFeldTyp.typText)
                 elem = New ClassTextelement(tf, Nothing)
                 elem.Margin = New Thickness(0, 1, 0, 0)
                 focusTextelement = elem
@@ -592,7 +592,7 @@ Partial Public Class FormularSuche
                     ' For text and access-right fields the selection type is derived from the
                     ' entered text, with the application's standard type as the fallback. All
                     ' other types match for equality.
-                    If formatierung.actDatentyp = dbFeldTyp.dbText Or formatierung.actDatentyp = dbFeldTyp.dbZugriffsrecht Then
+                    If formatierung.actDatentyp = dbFeldTyp.typText Or formatierung.actDatentyp = dbFeldTyp.typText Then
                         x = nzStr(wert)
                         bed.actArt = getSelektionsartFromWert(x, getStandardSelektionsArt(actApplikationUI.actApplikation))
                         bed.actVon = x

@@ -72,7 +72,7 @@ Public Class FormularTermin
         Try
             ' This runs in ContentRendered because ActualWidth is only known after layout.
             ' Example: option 300 and a border 250 wide widen the window by 300 - 250 + 100 = 150.
-            breiteNavigation = actOptionsAllgemein.getOption("Splitter", "NavigationWidth", dbFeldTyp.dbLongInteger, 300)
+            breiteNavigation = actOptionsAllgemein.getOption("Splitter", "NavigationWidth", dbFeldTyp.typLong, 300)
 
             If actBorderFormularliste.ActualWidth < breiteNavigation Then
                 Me.Width += breiteNavigation - actBorderFormularliste.ActualWidth + 100
@@ -160,8 +160,8 @@ Public Class FormularTermin
             ' Records of root object -58 are printed through termineDrucken with a selection on
             ' their system_ID, excluding deleted rows. Everything else prints the form list.
             If actTermin.actDefinition.actIDRootObjekt() = "-58" Then
-                selektionString = getFeldSelektion("system_ID", dbFeldTyp.dbText, actTermin.getValue("system_ID"), False, dbFeldTyp.dbUnKnow, "", "", True)
-                auswahl = New ClassSelektion(selektionString, Nothing, deleteAuswahl.nurNichtGeloeschte)
+                selektionString = getFeldSelektion("system_ID", dbFeldTyp.typText, actTermin.getValue("system_ID"), False, dbFeldTyp.typUnbekannt, "", "", True)
+                auswahl = New ClassSelektion(selektionString, Nothing, deleteAuswahl.nurAktive)
 
                 termineDrucken(Me, actApplikationUI, auswahl, "", "")
             Else
@@ -306,11 +306,11 @@ Public Class FormularTermin
             ' the same flag is passed on to the selection dialog.
             showAlleFelder = Not checkAlleFelderAnzeigen(actApplikationUI.actApplikation, objDefinitionAdressen)
             If showAlleFelder Then
-                auswahlTyp = abfrageAuswahl.AuswahlDatenschutz
+                auswahlTyp = abfrageAuswahl.NurKurzinfo
             Else
-                auswahlTyp = abfrageAuswahl.alleDatensaetze
+                auswahlTyp = abfrageAuswahl.Alle
             End If
-            rootAbfrage = actApplikationUI.actApplikation.newAbfrage(objDefinitionAdressen, abfrageTyp.alleDatensaetze, auswahlTyp, Nothing, "", deleteAuswahl.nurNichtGeloeschte)
+            rootAbfrage = actApplikationUI.actApplikation.newAbfrage(objDefinitionAdressen, ClassAbfrage.abfrageTyp.Selektion, auswahlTyp, Nothing, "", deleteAuswahl.nurAktive)
             rootAbfrage.actSelektion.actGrundSelektion = selektionString
             formZeilenAuswahl = New FormularZeilenAuswahl("Neue Termin-Teilnehmer wählen", objDefinitionBeteiligte.actBildIndex, actApplikationUI, rootAbfrage, False, False, -1, False, True, False, Nothing, True, showAlleFelder)
             openForm(formZeilenAuswahl, Me, True)
@@ -318,7 +318,7 @@ Public Class FormularTermin
             If formZeilenAuswahl.actRecords Is Nothing Then Exit Sub
 
             For Each zeile In formZeilenAuswahl.actRecords
-                neuerTeilnehmer = newObjektRecord(actApplikationUI.actApplikation, objDefinitionBeteiligte, "", deleteAuswahl.nurNichtGeloeschte, "*", True, True)
+                neuerTeilnehmer = newObjektRecord(actApplikationUI.actApplikation, objDefinitionBeteiligte, "", deleteAuswahl.nurAktive, "*", True, True)
                 neuerTeilnehmer.setValue("IDAufgabeTermin", actDatensatzTV.actRecord.actIDInstanz, True)
                 neuerTeilnehmer.setValue("IDAdresse", zeile.actIDInstanz, True)
                 ' The loop stops at the first failed update. Participants saved before it stay
@@ -363,7 +363,7 @@ Public Class FormularTermin
             ersterTeilnehmerID = nzStr(recordTermin.getValue("IDMitarbeiter"))
             ' Single quotes are doubled so each ID stays one SQL string literal.
             If ersterTeilnehmerID <> "" Then str1 = "'" & Replace(ersterTeilnehmerID, "'", "''") & "'"
-            recordset = actApplikationUI.actApplikation.loadRecords(defTeilnehmer, "IDAdresse", "IDAufgabeTermin='" & Replace(recordTermin.actIDInstanz, "'", "''") & "'", "", 0, False, deleteAuswahl.nurNichtGeloeschte, Nothing, Nothing)
+            recordset = actApplikationUI.actApplikation.loadRecords(defTeilnehmer, "IDAdresse", "IDAufgabeTermin='" & Replace(recordTermin.actIDInstanz, "'", "''") & "'", "", 0, False, deleteAuswahl.nurAktive, Nothing, Nothing)
             ' If loading fails, an empty string is returned instead of the type filter.
             If recordset Is Nothing Then Return str2
 
@@ -438,7 +438,7 @@ Public Class FormularTermin
                     ' for employee 17. Its value is the folder EntryID saved further down.
                     calendarNameOption = "calendar_" & MitarbeiterID
                     If MitarbeiterID <> "" Then
-                        IDOutlookOrdner = nzStr(actOptionsAllgemein.getOption(optionsBereich, calendarNameOption, dbFeldTyp.dbText, ""))
+                        IDOutlookOrdner = nzStr(actOptionsAllgemein.getOption(optionsBereich, calendarNameOption, dbFeldTyp.typText, ""))
                         If IDOutlookOrdner <> "" Then
                             ' If the stored EntryID no longer resolves to a folder, outlookOrdner
                             ' stays Nothing and the user is asked again.
@@ -462,7 +462,7 @@ Public Class FormularTermin
                             ' is built from it.
                             If MitarbeiterID <> "" Then
                                 If aBMsgBoxX("Soll die getroffene Kalender-Zuordnung für diesen Mitarbeiter für zukünftige Übertragungen gespeichert werden?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.Yes Then
-                                    actOptionsAllgemein.setOption(optionsBereich, calendarNameOption, dbFeldTyp.dbText, outlookOrdner.EntryID)
+                                    actOptionsAllgemein.setOption(optionsBereich, calendarNameOption, dbFeldTyp.typText, outlookOrdner.EntryID)
                                 End If
                             End If
                         End If

@@ -45,24 +45,24 @@ Public Module ModulAbfrageFormular
 
             actTextCollectionSelektionsArten = New ClassListeSource(True)
             ' Entry order is display order. "Keine Selektion" comes first in every list.
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.ungesetzt, "Keine Selektion", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.keineSelektion, "Keine Selektion", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.leer, "Leer", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.nichtLeer, "Nicht leer", False)
 
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.gleich, "Gleich", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.ungleich, "Ungleich", False)
 
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.wortAnfang, "Wortanfang", False)
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.wortEnde, "Wortende", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.prefix, "Wortanfang", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.suffix, "Wortende", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.teilAusdruck, "Teilausdruck", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.keinTeilAusdruck, "Kein Teilausdruck", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.inListe, "In Liste", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.nichtInListe, "Nicht in Liste", False)
 
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.groesser, "Größer", False)
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.groesserGleich, "Größer gleich", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.größer, "Größer", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.ab, "Größer gleich", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.kleiner, "Kleiner", False)
-            actTextCollectionSelektionsArten.addEintrag(selektionsArt.kleinerGleich, "Kleiner gleich", False)
+            actTextCollectionSelektionsArten.addEintrag(selektionsArt.bis, "Kleiner gleich", False)
 
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.bereich, "Bereich", False)
             actTextCollectionSelektionsArten.addEintrag(selektionsArt.formel, "Formel", False)
@@ -88,7 +88,7 @@ Public Module ModulAbfrageFormular
             If actStandardCollectionSelektionsArten IsNot Nothing Then Return actStandardCollectionSelektionsArten
 
             actStandardCollectionSelektionsArten = New ClassListeSource(True)
-            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.ungesetzt, "Keine Selektion", False)
+            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.keineSelektion, "Keine Selektion", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.leer, "Leer", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.nichtLeer, "Nicht leer", False)
 
@@ -98,10 +98,10 @@ Public Module ModulAbfrageFormular
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.inListe, "In Liste", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.nichtInListe, "Nicht in Liste", False)
 
-            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.groesser, "Größer", False)
-            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.groesserGleich, "Größer gleich", False)
+            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.größer, "Größer", False)
+            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.ab, "Größer gleich", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.kleiner, "Kleiner", False)
-            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.kleinerGleich, "Kleiner gleich", False)
+            actStandardCollectionSelektionsArten.addEintrag(selektionsArt.bis, "Kleiner gleich", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.bereich, "Bereich", False)
             actStandardCollectionSelektionsArten.addEintrag(selektionsArt.formel, "Formel", False)
 
@@ -126,7 +126,7 @@ Public Module ModulAbfrageFormular
             If actBoolCollectionSelektionsArten IsNot Nothing Then Return actBoolCollectionSelektionsArten
 
             actBoolCollectionSelektionsArten = New ClassListeSource(True)
-            actBoolCollectionSelektionsArten.addEintrag(selektionsArt.ungesetzt, "Keine Selektion", False)
+            actBoolCollectionSelektionsArten.addEintrag(selektionsArt.keineSelektion, "Keine Selektion", False)
 
             actBoolCollectionSelektionsArten.addEintrag(selektionsArt.Ja, "Ja", False)
             actBoolCollectionSelektionsArten.addEintrag(selektionsArt.Nein, "Nein", False)
@@ -155,7 +155,7 @@ Public Module ModulAbfrageFormular
             If actObjCodeSelektionsArten IsNot Nothing Then Return actObjCodeSelektionsArten
 
             actObjCodeSelektionsArten = New ClassListeSource(True)
-            actObjCodeSelektionsArten.addEintrag(selektionsArt.ungesetzt, "Keine Selektion", False)
+            actObjCodeSelektionsArten.addEintrag(selektionsArt.keineSelektion, "Keine Selektion", False)
             actObjCodeSelektionsArten.addEintrag(selektionsArt.leer, "Leer", False)
             actObjCodeSelektionsArten.addEintrag(selektionsArt.nichtLeer, "Nicht leer", False)
 

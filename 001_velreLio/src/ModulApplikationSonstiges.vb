@@ -96,12 +96,12 @@ Public Module ModulApplikationSonstiges
       ' Developers log in with a password derived from the key constant, and everyone else uses
       ' their own password.
       If orgApplikation.actBenutzerIsEntwickler Then
-        dbPwd = kennwortAnpassen(SCHLUESSELWORT_DBPASWORT)
+        dbPwd = kennwortAnpassen("{database-password}")
       Else
         dbPwd = orgApplikation.actBenutzer.actKennwort
       End If
 
-      Dim tempApp = openApplikation(tempDatenOrdner, , True, startUpdateTyp.dontCare, "", , , , , True)
+      Dim tempApp = openApplikation(tempDatenOrdner, , True, startUpdateTyp.keinUpdate, "", , , , , True)
       If tempApp Is Nothing Then Exit Try
 
       If loginEx(tempApp, frm, orgApplikation.actBenutzer.actBenutzerName, dbPwd) = False Then

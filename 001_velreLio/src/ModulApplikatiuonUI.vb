@@ -13,7 +13,7 @@ Public Module ModulApplikatiuonUI
         getStyleDateiServer = ""
         Try
             defaultStyleDatei = applikation.actDatenordnerPfad.actPfad & "\Styles\defaultWPF.sty"
-            getStyleDateiServer = nzStr(applikation.getLokalOption("System", "StyleFileWPF", dbFeldTyp.dbText, defaultStyleDatei, False))
+            getStyleDateiServer = nzStr(applikation.getLokalOption("System", "StyleFileWPF", dbFeldTyp.typText, defaultStyleDatei, False))
         Catch ex As Exception
             showError(ex, 0, "")
         End Try

@@ -155,15 +155,15 @@ Public Module ModulArchiv
 
         erg = Nothing
         Try
-            erg = dokuZeile.getObjektZeile("BezugIDInstanz", False, False, ModulObjTypConst.deleteAuswahl.ohneGeloeschte)
+            erg = dokuZeile.getObjektZeile("BezugIDInstanz", False, False, ModulObjTypConst.deleteAuswahl.nurAktive)
             If erg Is Nothing Then
-                erg = dokuZeile.getObjektZeile("IDWeitereDaten", False, False, ModulObjTypConst.deleteAuswahl.ohneGeloeschte)
+                erg = dokuZeile.getObjektZeile("IDWeitereDaten", False, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                 If erg Is Nothing Then
-                    erg = dokuZeile.getObjektZeile("IDSchaden", False, False, ModulObjTypConst.deleteAuswahl.ohneGeloeschte)
+                    erg = dokuZeile.getObjektZeile("IDSchaden", False, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                     If erg Is Nothing Then
-                        erg = dokuZeile.getObjektZeile("IDVertrag", False, False, ModulObjTypConst.deleteAuswahl.ohneGeloeschte)
+                        erg = dokuZeile.getObjektZeile("IDVertrag", False, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                         If erg Is Nothing Then
-                            erg = dokuZeile.getObjektZeile("IDAdresse", False, False, ModulObjTypConst.deleteAuswahl.ohneGeloeschte)
+                            erg = dokuZeile.getObjektZeile("IDAdresse", False, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                         End If
                     End If
                 End If

@@ -16,7 +16,7 @@ Public Module ModulAufgabenTermine
 
     Public Sub initBreiteTag(ByVal applikation As ClassApplikation, ByVal flag As Boolean)
         Try
-            actBreiteTage = nzDbl(applikation.getGlobalUserOption("Scheduler", "BreiteTag", dbFeldTyp.dbDouble, actBreiteTage, False))
+            actBreiteTage = nzDbl(applikation.getGlobalUserOption("Scheduler", "BreiteTag", dbFeldTyp.typDezimalzahl, actBreiteTage, False))
         Catch ex As Exception
             showError(ex)
         End Try

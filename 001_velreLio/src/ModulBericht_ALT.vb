@@ -167,17 +167,17 @@ Public Module ModulBericht_ALT
 
                 wordZeile = wordTabelle.Rows.First
                 Dim para As ClassParameter = getWordPara(wordZeile.Cells.Item(1))
-                Dim nurText As String = nzStr(para.getPara("", "NurText", dbFeldTyp.strTyp, ""))
-                Dim formular As String = nzStr(para.getPara("", "Formular", dbFeldTyp.strTyp, ""))
-                Dim objektfeld As String = nzStr(para.getPara("", "Objekt-Feld", dbFeldTyp.strTyp, ""))
-                Dim relationName As String = nzStr(para.getPara("", "Relation", dbFeldTyp.strTyp, ""))
+                Dim nurText As String = nzStr(para.getPara("", "NurText", dbFeldTyp.typText, ""))
+                Dim formular As String = nzStr(para.getPara("", "Formular", dbFeldTyp.typText, ""))
+                Dim objektfeld As String = nzStr(para.getPara("", "Objekt-Feld", dbFeldTyp.typText, ""))
+                Dim relationName As String = nzStr(para.getPara("", "Relation", dbFeldTyp.typText, ""))
                 ' Under Option Compare Text these comparisons ignore case, so "Ja", "ja" and "JA"
                 ' all switch an option on. The same holds for the test against "Ja" below.
-                Dim ueberschriftWiederholen As Boolean = (nzStr(para.getPara("", "Überschrift wiederholen", dbFeldTyp.strTyp, "")) = "ja") ' Seiten-Umbruch nach jedem Datensatz
-                Dim kopfWiederholen As Boolean = (nzStr(para.getPara("", "Kopf wiederholen", dbFeldTyp.strTyp, "")) = "ja") ' Kopfzeile bei jeder Seite
-                Dim keinKopf As Boolean = (nzStr(para.getPara("", "keinKopf", dbFeldTyp.strTyp, "")) = "ja") ' kein Kopf egal welcher Verweis
-                Dim keinFuss As Boolean = (nzStr(para.getPara("", "keinFuss", dbFeldTyp.strTyp, "")) = "ja") ' Fiktiver Fuss bei Verwendung von Kopf wiederholen
-                Dim seitenUmbruch As Boolean = (nzStr(para.getPara("", "Neue Seite", dbFeldTyp.strTyp, "")) = "ja") ' Seiten-Umbruch vor jedem Formular / Relation / Objekt-Feld
+                Dim ueberschriftWiederholen As Boolean = (nzStr(para.getPara("", "Überschrift wiederholen", dbFeldTyp.typText, "")) = "ja") ' Seiten-Umbruch nach jedem Datensatz
+                Dim kopfWiederholen As Boolean = (nzStr(para.getPara("", "Kopf wiederholen", dbFeldTyp.typText, "")) = "ja") ' Kopfzeile bei jeder Seite
+                Dim keinKopf As Boolean = (nzStr(para.getPara("", "keinKopf", dbFeldTyp.typText, "")) = "ja") ' kein Kopf egal welcher Verweis
+                Dim keinFuss As Boolean = (nzStr(para.getPara("", "keinFuss", dbFeldTyp.typText, "")) = "ja") ' Fiktiver Fuss bei Verwendung von Kopf wiederholen
+                Dim seitenUmbruch As Boolean = (nzStr(para.getPara("", "Neue Seite", dbFeldTyp.typText, "")) = "ja") ' Seiten-Umbruch vor jedem Formular / Relation / Objekt-Feld
                 ' NurText tables are copied unchanged except for removing the parameter row. No
                 ' placeholders are replaced in them.
                 If nurText = "Ja" Then
@@ -228,7 +228,7 @@ Public Module ModulBericht_ALT
                                             wordZeilePlatzhalterErsetzen(wordZeile, platzhalterObj, zeile, para, , , relation.actRelationsEigenschaft.actBezeichnung)
 
                                         End If
-                                        If nzStr(para.getPara("", "Daten", dbFeldTyp.strTyp, Nothing)) = "dynamisch" Then
+                                        If nzStr(para.getPara("", "Daten", dbFeldTyp.typText, Nothing)) = "dynamisch" Then
 
                                             Dim ohneFelder As New Collection
                                             ' The field that links a child back to its parent is
@@ -293,7 +293,7 @@ Public Module ModulBericht_ALT
                                     ' such as Summe(...), are filled from the whole recordset.
                                     If formular = "" And Not keinFuss Then
                                         wordZeile = wordTabelleRes.Rows.Last
-                                        If nzStr(para.getPara("", "Daten", dbFeldTyp.strTyp, Nothing)) = "dynamisch" Then
+                                        If nzStr(para.getPara("", "Daten", dbFeldTyp.typText, Nothing)) = "dynamisch" Then
                                             wordSummenZeileEinfügen(wordZeile, objektinstanz, relation.actRelationsEigenschaft.getUnterObjektDefinition(Nothing).actIsGroup, relation.actRelationsEigenschaft.actRelationShowAbleitungsInfo, Nothing)
                                         Else
                                             wordZeilePlatzhalterErsetzen(wordZeile, platzhalterObj, Nothing, para, objektinstanz)
@@ -395,7 +395,7 @@ Public Module ModulBericht_ALT
                     ' links to. Deleted records are excluded.
                     eigenschaft = objDefinition.findEigenschaftPlatzhalter(objektfeld)
                     If Not eigenschaft Is Nothing Then
-                        feldZeile = zeile.getObjektZeile(eigenschaft, True, True, False, ModulObjTypConst.deleteAuswahl.ohneGelöschte)
+                        feldZeile = zeile.getObjektZeile(eigenschaft, True, True, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                         If Not feldZeile Is Nothing Then
                             If Not insertFormular(wordDokuDef, wordDokuErg, platzhalterObj, objektfeld, feldZeile, Nothing) Then
                                 Exit Try
@@ -544,14 +544,14 @@ Public Module ModulBericht_ALT
 
             Dim eingabeTabelle As Word.Table
             Dim para As ClassParameter = getWordPara(quellTabelle.Cell(1, 1))
-            If nzStr(para.getPara("", "sichtbar", dbFeldTyp.strTyp, "ja")) = "ja" Then
+            If nzStr(para.getPara("", "sichtbar", dbFeldTyp.typText, "ja")) = "ja" Then
 
                 'Formular kopieren:
                 eingabeTabelle = tabelleKopieren(quellTabelle, wordDokuErg)
 
                 ' Dynamic forms are laid out from the definition's properties. Otherwise each
                 ' row's placeholders are replaced in place.
-                If nzStr(para.getPara("", "Daten", dbFeldTyp.strTyp, Nothing)) = "dynamisch" Then
+                If nzStr(para.getPara("", "Daten", dbFeldTyp.typText, Nothing)) = "dynamisch" Then
                     If Not wordFormularDynamischFüllen(eingabeTabelle, zeile, para, platzhalterObj, relationsName) Then
                         Exit Try
                     End If
@@ -727,7 +727,7 @@ Public Module ModulBericht_ALT
             For Each zelle In wordZeile.Cells
 
 
-                datentyp = dbFeldTyp.Null
+                datentyp = dbFeldTyp.typUnbekannt
 
                 'Cursor an Zellenbeginn stellen, um gleich den Bookmark in dieser Zelle durch den Suchbegriff zu finden:
                 zelle.Select()
@@ -786,7 +786,7 @@ Public Module ModulBericht_ALT
                                 'von Zeile 1 bis vorletzte ermitteln bis die Formelzelle gefunden wird
                                 'kalt mitlaufen lassen, ob die Zeile unserer Modulzeile entspricht
 
-                                If nzStr(para.getPara("", "keinKopf", dbFeldTyp.strTyp, Nothing)) = "ja" Then
+                                If nzStr(para.getPara("", "keinKopf", dbFeldTyp.typText, Nothing)) = "ja" Then
                                     x = 1
                                     y = 3
                                 Else
@@ -826,7 +826,7 @@ Public Module ModulBericht_ALT
                             Else
                                 eigenschaft = objektinstanz.actDef.findEigenschaftPlatzhalter(formel)
                                 If eigenschaft Is Nothing Then
-                                    pelnoRix("Summen-Feld konnte nicht bestimmt werden!", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+                                    aBMsgBox("Summen-Feld konnte nicht bestimmt werden!", "", "", "", False, System.Windows.MessageBoxImage.None, False)
                                     selection.Text = ""
 
                                 Else
@@ -862,7 +862,7 @@ Public Module ModulBericht_ALT
 
                         End If
 
-                        If Not wordPlatzhalterSetzen(selection.Range, wert, platzhalterObj, zeile, Nothing, typWordDokument.Formular, "", "", datentyp) Then
+                        If Not wordPlatzhalterSetzen(selection.Range, wert, platzhalterObj, zeile, Nothing, typWordDokument.wordBerichtAlt, "", "", datentyp) Then
                             Exit Try
                         End If
 
@@ -888,16 +888,16 @@ Public Module ModulBericht_ALT
 
     ''' <summary>
     ''' Reads the "Spalte n" parameter, for example "Spalte 3" for column 3, as a list separated by
-    ''' ";". The first "Datentyp=" entry wins; without one the result is dbFeldTyp.Null.
+    ''' ";". The first "Datentyp=" entry wins; without one the result is dbFeldTyp.typUnbekannt.
     ''' </summary>
     Private Function getDatentypFromDef(ByVal para As ClassParameter, ByVal spaltenNr As Integer) As dbFeldTyp
-        Dim datentyp As dbFeldTyp = dbFeldTyp.Null
-        Dim typ As dbFeldTyp = dbFeldTyp.Null
+        Dim datentyp As dbFeldTyp = dbFeldTyp.typUnbekannt
+        Dim typ As dbFeldTyp = dbFeldTyp.typUnbekannt
 
         Try
-            Dim spalteDef As String = nzStr(para.getPara("", "Spalte " & spaltenNr, dbFeldTyp.strTyp, Nothing))
+            Dim spalteDef As String = nzStr(para.getPara("", "Spalte " & spaltenNr, dbFeldTyp.typText, Nothing))
 
-            Dim daten As Collection = listeToCollection(spalteDef, ";", False, dbFeldTyp.strTyp, True)
+            Dim daten As Collection = listeToCollection(spalteDef, ";", False, dbFeldTyp.typText, True)
             If daten.Count = 0 Then
                 Exit Try
             End If
@@ -997,8 +997,8 @@ Public Module ModulBericht_ALT
 
                 'Formular-Namen aus Tabelle holen:
                 para = getWordPara(wordTabelle.Cell(1, 1))
-                formular = nzStr(para.getPara("", "Formular", dbFeldTyp.strTyp, Nothing))
-                objektfeld = nzStr(para.getPara("", "Objekt-Feld", dbFeldTyp.strTyp, Nothing))
+                formular = nzStr(para.getPara("", "Formular", dbFeldTyp.typText, Nothing))
+                objektfeld = nzStr(para.getPara("", "Objekt-Feld", dbFeldTyp.typText, Nothing))
 
                 If formular <> "" Or objektfeld <> "" Then
                     'Wenn nicht gibt es im Word-Dokument kein passendes Formular
@@ -1034,7 +1034,7 @@ Public Module ModulBericht_ALT
 
                     'Formular-Namen aus Tabelle holen:
                     para = getWordPara(wordTabelle.Cell(1, 1))
-                    formular = nzStr(para.getPara("", "Formular", dbFeldTyp.strTyp, Nothing))
+                    formular = nzStr(para.getPara("", "Formular", dbFeldTyp.typText, Nothing))
 
                     If formular <> "" Then
 
@@ -1152,7 +1152,7 @@ Public Module ModulBericht_ALT
             Bed = relation.actRelationsEigenschaft.getRelationSelektion(IDVater)
             Bed = appendBedingung(Bed, relation.actSelektion, "AND")
 
-            recordset = applikation.loadRecords(relation.actRelationsDefinition, "*", Bed, Sort, 0, True, ModulObjTypConst.deleteAuswahl.ohneGelöschte, Nothing, Nothing)
+            recordset = applikation.loadRecords(relation.actRelationsDefinition, "*", Bed, Sort, 0, True, ModulObjTypConst.deleteAuswahl.nurAktive, Nothing, Nothing)
 
             If recordset Is Nothing Then
                 Exit Try
@@ -1269,8 +1269,8 @@ Public Module ModulBericht_ALT
 
             'Tabelle muss im Platzhalter (den 3 ersten Spalten) gefüllt sein!!!!
 
-            nurDaten = (nzStr(para.getPara("", "Einfügen", dbFeldTyp.strTyp, Nothing)) = "Nur Daten")
-            abschnitte = nzStr(para.getPara("", "Abschnitte", dbFeldTyp.strTyp, Nothing)) = "ja"
+            nurDaten = (nzStr(para.getPara("", "Einfügen", dbFeldTyp.typText, Nothing)) = "Nur Daten")
+            abschnitte = nzStr(para.getPara("", "Abschnitte", dbFeldTyp.typText, Nothing)) = "ja"
 
 
             'Dictionary mit Eigenschaften, die ausgegeben werden (Key Gruppierungsfelder, Items versteckte Felder nach Gruppierungen)
@@ -1677,7 +1677,7 @@ Public Module ModulBericht_ALT
                     alignment = Word.WdParagraphAlignment.wdAlignParagraphCenter
                 Else
                     ' Boolean, currency and numeric values are right-aligned.
-                    If eigenschaft.actDatentypUser = dbFeldTyp.booleanTyp Or eigenschaft.actDatentypUser = dbFeldTyp.CurrencyTyp Or eigenschaft.actDatentypUser = dbFeldTyp.numTyp Then
+                    If eigenschaft.actDatentypUser = dbFeldTyp.typJaNein Or eigenschaft.actDatentypUser = dbFeldTyp.typWährung Or eigenschaft.actDatentypUser = dbFeldTyp.typDezimalzahl Then
                         alignment = Word.WdParagraphAlignment.wdAlignParagraphRight
                     Else
                         alignment = Word.WdParagraphAlignment.wdAlignParagraphLeft

@@ -46,8 +46,8 @@ Public Module ModulControl
                                  bezeichnung As String,
                                  daten As Object,
                                  Optional dxBezeichnung As Double = 0,
-                                 Optional datentyp As ModulDatentypen.dbFeldTyp = ModulDatentypen.dbFeldTyp.ftCharacter,
-                                 Optional IDBefehl As ModulObjTypConst.typBefehl = ModulObjTypConst.typBefehl.none,
+                                 Optional datentyp As ModulDatentypen.dbFeldTyp = ModulDatentypen.dbFeldTyp.typText,
+                                 Optional IDBefehl As ModulObjTypConst.typBefehl = ModulObjTypConst.typBefehl.befehlKeiner,
                                  Optional bildIndex As String = "",
                                  Optional schreibschutz As Boolean = True,
                                  Optional verschlüsselt As Boolean = False,
@@ -124,7 +124,7 @@ Public Module ModulControl
         Dim id As String
         Dim kurzinfo As String
         Try
-            records = applikation.loadKurzinfos(def, selektion, 0, ModulObjTypConst.deleteAuswahl.ohneGelöschte)
+            records = applikation.loadKurzinfos(def, selektion, 0, ModulObjTypConst.deleteAuswahl.nurAktive)
             ' Without a record list the box is left untouched.
             If records Is Nothing Then Exit Sub
             For Each record As ClassDbRecord In records
@@ -285,7 +285,7 @@ Public Module ModulControl
             If tb.IsReadOnly = True Then
                 selectAll = True
             Else
-                selectAll = actOptionsAllgemein.getOption("System", "SelectAll", ModulDatentypen.dbFeldTyp.ftBoolean, False)
+                selectAll = actOptionsAllgemein.getOption("System", "SelectAll", ModulDatentypen.dbFeldTyp.typJaNein, False)
             End If
             If selectAll = True Then
                 tb.SelectAll()

@@ -249,7 +249,7 @@ Public Module ModulControlAllgemein
     Sub setTooltipTime(ctl As FrameworkElement)
         Try
             If actTooltipTime = -1 Then
-                actTooltipTime = nzInt(actOptionsAllgemein.getOption("System", "TooltipTime", dbFeldTyp.FldTypLng, 5))
+                actTooltipTime = nzInt(actOptionsAllgemein.getOption("System", "TooltipTime", dbFeldTyp.typLong, 5))
             End If
 
             If actTooltipTime = 0 Then
@@ -336,7 +336,7 @@ Public Module ModulControlAllgemein
         bRueck = Nothing
 
         Try
-            Dim col = listeToCollection(nzStr(actOptionsAllgemein.getOption("FarbDialog", "CustomColors", dbFeldTyp.FldTypTxt, "")), ";", False, dbFeldTyp.FldTypTxt, True)
+            Dim col = listeToCollection(nzStr(actOptionsAllgemein.getOption("FarbDialog", "CustomColors", dbFeldTyp.typText, "")), ";", False, dbFeldTyp.typText, True)
             ReDim bRueck(col.Count - 1)
 
             For Each aStr In col
@@ -370,7 +370,7 @@ Public Module ModulControlAllgemein
                 End If
             Next
 
-            actOptionsAllgemein.setOption("FarbDialog", "CustomColors", dbFeldTyp.FldTypTxt, aStr)
+            actOptionsAllgemein.setOption("FarbDialog", "CustomColors", dbFeldTyp.typText, aStr)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try

@@ -213,22 +213,22 @@ Public Module ModulDialoge
                                         ByRef datei As String, ByRef flagÜberschriften As Boolean,
                                         ByRef flagKeineDatensatzAuswahl As Boolean) As ModulExport.exportTyp
         Dim dialog As New FormularExport(applikation)
-        Dim erg As ModulExport.exportTyp = exportTyp.Unbestimmt
+        Dim erg As ModulExport.exportTyp = exportTyp.kein
         Try
             openForm(dialog, vaterFrm)
             erg = dialog.actTyp
             ' The ByRef outputs are only set when a type was chosen. A type not listed below
             ' leaves the file name ending in "Export." with no extension.
-            If erg <> exportTyp.Unbestimmt Then
+            If erg <> exportTyp.kein Then
                 flagÜberschriften = dialog.actOptionÜberschrift
                 flagKeineDatensatzAuswahl = dialog.actOptionKeineDatensatzAuswahl
                 datei = applikation.getTempApplOrdner & "\Export."
                 Select Case dialog.actTyp
                     Case exportTyp.HTML
                         datei &= "htm"
-                    Case exportTyp.CSV
+                    Case exportTyp.txt
                         datei &= "txt"
-                    Case exportTyp.Excel
+                    Case exportTyp.xls
                         datei &= "xls"
                 End Select
             End If

@@ -130,19 +130,19 @@ Public Module ModulDrucken
         Dim o As Object
 
         Try
-            o = actOptionsAllgemein.getOption(sStr, "AutoZoom", dbFeldTyp.FldTypBln, True)
+            o = actOptionsAllgemein.getOption(sStr, "AutoZoom", dbFeldTyp.typJaNein, True)
             autoZoom = CBool(o)
 
-            o = actOptionsAllgemein.getOption(sStr, "LeftMargin", dbFeldTyp.fldtypDbl, 1)
+            o = actOptionsAllgemein.getOption(sStr, "LeftMargin", dbFeldTyp.typDezimalzahl, 1)
             leftMargin = cmToPixel(CDbl(o))
 
-            o = actOptionsAllgemein.getOption(sStr, "RightMargin", dbFeldTyp.fldtypDbl, 1)
+            o = actOptionsAllgemein.getOption(sStr, "RightMargin", dbFeldTyp.typDezimalzahl, 1)
             rightMargin = cmToPixel(CDbl(o))
 
-            o = actOptionsAllgemein.getOption(sStr, "TopMargin", dbFeldTyp.fldtypDbl, 1)
+            o = actOptionsAllgemein.getOption(sStr, "TopMargin", dbFeldTyp.typDezimalzahl, 1)
             topMargin = cmToPixel(CDbl(o))
 
-            o = actOptionsAllgemein.getOption(sStr, "BottomMargin", dbFeldTyp.fldtypDbl, 1)
+            o = actOptionsAllgemein.getOption(sStr, "BottomMargin", dbFeldTyp.typDezimalzahl, 1)
             bottomMargin = cmToPixel(CDbl(o))
 
             Dim printarea As PageImageableArea = capabilities.PageImageableArea

@@ -95,7 +95,7 @@ ExitProc:
         Dim sheet As Excel.Worksheet = Nothing
         Dim tplZeile As Excel.Range = Nothing
         Try
-            Dim withAutoFitColumns As Boolean = CBool(platzhalterObj.actApplikation.getGlobalUserOption("System", "AutoFitColumns", dbFeldTyp.dbLogic, True))
+            Dim withAutoFitColumns As Boolean = CBool(platzhalterObj.actApplikation.getGlobalUserOption("System", "AutoFitColumns", dbFeldTyp.typJaNein, True))
 
             Dim defaultInstanz As String = zeileOrg.actIDInstanz
             Dim exceptionList As String = getLizenzKundennummer(platzhalterObj.actApplikation)
@@ -204,7 +204,7 @@ ExitProc:
                                 Dim unterlisten As ClassObjektRecordset
                                 ' An empty result inserts no rows but still removes the template
                                 ' row.
-                                unterlisten = platzhalterObj.actApplikation.loadRecords(hierarchieDefinition, "*", selektionsListe, "", 0, True, deleteAuswahl.delKeine)
+                                unterlisten = platzhalterObj.actApplikation.loadRecords(hierarchieDefinition, "*", selektionsListe, "", 0, True, deleteAuswahl.nurAktive)
                                 ' A failed load returns False and leaves the workbook unsaved.
                                 If unterlisten Is Nothing Then Exit Function
                                 For index As Integer = 1 To unterlisten.Count
@@ -316,8 +316,8 @@ ExitFunction:
                         If Not fPlatzhalter Is Nothing Then
                             ' Logic fields are written as their display text, not as a raw Boolean
                             ' value.
-                            If fPlatzhalter.actDatentyp = dbFeldTyp.dbLogic Then
-                                value = dataToString(value, dbFeldTyp.dbLogic, True)
+                            If fPlatzhalter.actDatentyp = dbFeldTyp.typJaNein Then
+                                value = dataToString(value, dbFeldTyp.typJaNein, True)
                             End If
                         End If
                     End If

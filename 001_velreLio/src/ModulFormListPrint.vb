@@ -15,8 +15,8 @@ Public Module ModulFormListPrint
             If printPara Is Nothing Then Exit Sub 'Abbruch durch Anwender
 
             ' Options default to 3 forms per page and showing empty fields.
-            Dim formulareProSeite As Integer = nzInt(actOptionsAllgemein.getOption("Print", "FormulareProSeite", dbFeldTyp.dbLong, 3))
-            Dim leereFelderAusblenden As Boolean = CBool(actOptionsAllgemein.getOption("Print", "FormulareLeereFelderAusblenden", dbFeldTyp.dbBoolean, False))
+            Dim formulareProSeite As Integer = nzInt(actOptionsAllgemein.getOption("Print", "FormulareProSeite", dbFeldTyp.typLong, 3))
+            Dim leereFelderAusblenden As Boolean = CBool(actOptionsAllgemein.getOption("Print", "FormulareLeereFelderAusblenden", dbFeldTyp.typJaNein, False))
 
             Dim printDok As New ClassPrintFormulare(applikationUI, objektInstanz, printPara)
             ' Print only when the document was fully built; it is freed in every case.

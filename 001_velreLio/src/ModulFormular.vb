@@ -15,7 +15,7 @@ Public Module ModulFormular
         Try
             ' Keyed per object definition, so the same section ID can be stored separately for
             ' each form.
-            flag = applikation.getLokalOption("FormSection" & def.actIDObjekt, "ID" & IDAbschnitt, dbFeldTyp.Bool, True, False)
+            flag = applikation.getLokalOption("FormSection" & def.actIDObjekt, "ID" & IDAbschnitt, dbFeldTyp.typJaNein, True, False)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -26,7 +26,7 @@ Public Module ModulFormular
         Try
             ' Section and key names must match getAbschnitt exactly, or the saved state is never
             ' read back.
-            applikation.setLokalOption("FormSection" & def.actIDObjekt, "ID" & IDAbschnitt, dbFeldTyp.Bool, flag)
+            applikation.setLokalOption("FormSection" & def.actIDObjekt, "ID" & IDAbschnitt, dbFeldTyp.typJaNein, flag)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -69,7 +69,7 @@ Public Module ModulFormular
         ' Starts at True so a failed option read still reports the new layout as on.
         Dim flag As Boolean = True
         Try
-            flag = applikation.getGlobalUserOption("System", "NeuesFormularDesign", dbFeldTyp.Bool, True, False)
+            flag = applikation.getGlobalUserOption("System", "NeuesFormularDesign", dbFeldTyp.typJaNein, True, False)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try

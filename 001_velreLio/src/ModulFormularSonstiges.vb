@@ -194,7 +194,7 @@ Public Module ModulFormularSonstiges
             For Each eigenschaft In eigenschaften
                 ' In the old design every property counts. In the new design, sections and memo
                 ' fields are skipped unless they are marked as not in a register.
-                If (newDesign = False) Or (eigenschaft.actNotInRegister = True) Or (Not eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.abschnitt And Not eigenschaft.actDatentypUser = ModulDatentypen.dbFeldTyp.memo) Then
+                If (newDesign = False) Or (eigenschaft.actNotInRegister = True) Or (Not eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Standard And Not eigenschaft.actDatentypUser = ModulDatentypen.dbFeldTyp.typMemo) Then
                     If (eigenschaft.actStretchAbschnitt) Then
                         ' Stretching properties are added directly in pixels: lines times
                         ' style-set height.

@@ -50,7 +50,7 @@ Public Module ModulImport
             fortschritt.update(0, "Abgleich-Felder initialisieren")
             toApp.initAbgleichFelder()
             selektion = getImportObjektFilter(fromApp, inklSystemObjekte, ausschlussObjektliste)
-            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus=" & CInt(typImportstatus.zielIDAngefragt), "AND"), "import_order, name", 0, False)
+            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus=" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
             If retColl Is Nothing Then Exit Function
             'stufenweise Abgleichen. Zuerst Objekte
             For Each rec As ClassDbRecord In retColl
@@ -63,7 +63,7 @@ Public Module ModulImport
                 End If
             Next
             'danach Dokumente
-            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus IS NULL OR import_replstatus<>" & CInt(typImportstatus.zielIDAngefragt), "AND"), "import_order, name", 0, False)
+            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus IS NULL OR import_replstatus<>" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
             If retColl Is Nothing Then Exit Function
             For Each rec As ClassDbRecord In retColl
                 idObject = nzStr(rec.getValue("system_ID"))
@@ -127,7 +127,7 @@ Public Module ModulImport
             ' Nothing to match: no match fields, no parent dependency (global range or no parent
             ' field), and no matching by ID. This counts as success so the caller goes on to the
             ' next definition.
-            If collAbgleichFelder.Count = 0 And (bereich = typAbgleichBereich.global Or vonDef.actVaterFeld = "") And Not abgleichNachID Then
+            If collAbgleichFelder.Count = 0 And (bereich = typAbgleichBereich.immerGlobal Or vonDef.actVaterFeld = "") And Not abgleichNachID Then
                 Return True 'okay -->weiter
             End If
             For Each eig As ClassObjektEigenschaft In collAbgleichFelder
@@ -159,9 +159,9 @@ Public Module ModulImport
                 ' leaves via Exit Try. The function then returns False and the progress display is
                 ' not reset.
                 Select Case fromRecStreamer.nextRecord(fromRecord)
-                    Case ClassRecordStreamer.ergNext.isEnde
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do 'weiter
-                    Case ClassRecordStreamer.ergNext.hatÄnderung
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         Exit Try
                     Case Else
                         countRecord += 1
@@ -186,7 +186,7 @@ Public Module ModulImport
                         ' semicolon-joined key, then the match fields.
                         If selPartnerDatensatz = "" Then
                             If vonDef.actSyncField <> "" Then
-                                selPartnerDatensatz = getFeldSelektion(vonDef.actSyncField, dbFeldTyp.text, getSyncKeyClient(fromRecord, collAbgleichFelder), _
+                                selPartnerDatensatz = getFeldSelektion(vonDef.actSyncField, dbFeldTyp.typText, getSyncKeyClient(fromRecord, collAbgleichFelder), _
                                                 False)
                             Else
                                 selPartnerDatensatz = getSelektionAbgleichFelder(fromRecord, collAbgleichFelder)
@@ -194,7 +194,7 @@ Public Module ModulImport
                         End If
                         '2.Zieldaten laden
                         zielID = ""
-                        ergImportstatus = typImportstatus.offen
+                        ergImportstatus = typImportstatus.undefiniert
                         If selPartnerDatensatz <> "" Then
                             ' The string mapping is consulted first. The target database is
                             ' searched only when it yields no ID.
@@ -206,25 +206,25 @@ Public Module ModulImport
                                 ' record whose parent is still unmapped is skipped unless matching
                                 ' by ID; it keeps a null system_ImportDestID and is picked up
                                 ' again on a later run.
-                                If bereich <> typAbgleichBereich.global And fromVaterFeld <> "" And selPartnerDatensatz <> "" Then
+                                If bereich <> typAbgleichBereich.immerGlobal And fromVaterFeld <> "" And selPartnerDatensatz <> "" Then
                                     Select Case bereich
-                                        Case typAbgleichBereich.Parent
+                                        Case typAbgleichBereich.nurVater
                                             If toFilterVaterID <> "" Then selPartnerDatensatz = appendBedingung(selPartnerDatensatz, _
-                                                                                           getFeldSelektion(fromVaterFeld, dbFeldTyp.text, toFilterVaterID, False), "AND")
-                                        Case typAbgleichBereich.Objekt
+                                                                                           getFeldSelektion(fromVaterFeld, dbFeldTyp.typText, toFilterVaterID, False), "AND")
+                                        Case typAbgleichBereich.nurVaterUndObjekt
                                             If toFilterVaterID <> "" Then
                                                 selPartnerDatensatz = appendBedingung(selPartnerDatensatz, _
-                                                                                           getFeldSelektion(fromVaterFeld, dbFeldTyp.text, toFilterVaterID, False), "AND")
+                                                                                           getFeldSelektion(fromVaterFeld, dbFeldTyp.typText, toFilterVaterID, False), "AND")
                                             ElseIf Not abgleichNachID Then
                                                 Continue Do
                                             End If
                                         ' Besides the parent, GlobalObjekt also restricts to
                                         ' targets of the same object definition.
-                                        Case typAbgleichBereich.GlobalObjekt
+                                        Case typAbgleichBereich.vaterOderGlobal
                                             If toFilterVaterID <> "" Then
                                                 selPartnerDatensatz = appendBedingung(selPartnerDatensatz, _
-                                                                                    getFeldSelektion(fromVaterFeld, dbFeldTyp.text, toFilterVaterID, False), "AND")
-                                                selPartnerDatensatz = appendBedingung(selPartnerDatensatz, getFeldSelektion("system_idObject", dbFeldTyp.text, vonDef.actIDObjekt, False), "AND")
+                                                                                    getFeldSelektion(fromVaterFeld, dbFeldTyp.typText, toFilterVaterID, False), "AND")
+                                                selPartnerDatensatz = appendBedingung(selPartnerDatensatz, getFeldSelektion("system_idObject", dbFeldTyp.typText, vonDef.actIDObjekt, False), "AND")
                                             ElseIf Not abgleichNachID Then
                                                 Continue Do
                                             End If
@@ -234,7 +234,7 @@ Public Module ModulImport
                                     ' is then added as a condition too.
                                     If fromVaterFeld <> vonDef.actVaterFeld And toFilterVaterID <> "" Then
                                         'bei wechsel der Gruppe syncID mit berücksichtigen.
-                                        selPartnerDatensatz = appendBedingung(selPartnerDatensatz, getFeldSelektion(vonDef.actVaterFeld, dbFeldTyp.text, Nothing, False), "AND")
+                                        selPartnerDatensatz = appendBedingung(selPartnerDatensatz, getFeldSelektion(vonDef.actVaterFeld, dbFeldTyp.typText, Nothing, False), "AND")
                                     End If
                                 End If
                                 If selPartnerDatensatz <> "" OrElse abgleichNachID Then
@@ -248,7 +248,7 @@ Public Module ModulImport
                                     strFortschrittInfo = "system_ID, system_idObject"
                                     If vonDef.actVaterFeld <> "" Then strFortschrittInfo &= ", " & vonDef.actVaterFeld
                                     If vonDef.actVaterFeld <> fromVaterFeld Then strFortschrittInfo &= ", " & fromVaterFeld
-                                    ergImportstatus = typImportstatus.offen
+                                    ergImportstatus = typImportstatus.undefiniert
                                     toRecord = Nothing
                                     If Not getZielRecord(toApp, vonDef, strFortschrittInfo, selPartnerDatensatz, toRecord, ergImportstatus, zielID) Then Exit Function
                                     ' Backfills the parent mapping when a target was found but the
@@ -271,10 +271,10 @@ Public Module ModulImport
                             ' The import handler decides the status only when neither the mapping
                             ' nor the search supplied one. Records without a target ID are not
                             ' written.
-                            If ergImportstatus = typImportstatus.offen Then
+                            If ergImportstatus = typImportstatus.undefiniert Then
                                 import.raiseGetImportStatus(vonDef, zielID, ergImportstatus)
                             End If
-                            If Not setZuordnung(fromRecord, Now, zielID, ergImportstatus, typImportZuordnungsStatus.abgeglichen) Then Exit Function
+                            If Not setZuordnung(fromRecord, Now, zielID, ergImportstatus, typImportZuordnungsStatus.direkt) Then Exit Function
                         End If
                 End Select
             Loop
@@ -351,12 +351,12 @@ Public Module ModulImport
         Dim suchstringOriginal As String = ""
         Try
             getZielRecord = False
-            importStatus = typImportStatus.offen
+            importStatus = typImportStatus.undefiniert
             importDestID = ""
             If Not nachApplikation.loadRecordSel(nachRecord, _
                                                   def, _
                                                   felderAbgleichDatensatz, _
-                                                  abgleichSelektion, , False, deleteAuswahl.ohneGelöschte, True, suchstringOriginal) Then Exit Function
+                                                  abgleichSelektion, , False, deleteAuswahl.nurAktive, True, suchstringOriginal) Then Exit Function
             ' Falls back to the main-group definition only when the first search found neither a
             ' record nor a search string. A returned search string counts as a hit.
             If nachRecord Is Nothing And suchstringOriginal = "" Then
@@ -364,14 +364,14 @@ Public Module ModulImport
                                             def.actHauptGruppe, _
                                              felderAbgleichDatensatz, _
                                             abgleichSelektion, _
-                                            , False, deleteAuswahl.ohneGelöschte, True, suchstringOriginal) Then Exit Function
+                                            , False, deleteAuswahl.nurAktive, True, suchstringOriginal) Then Exit Function
             End If
             ' A search string without a record is taken as the target ID with status zugeordnet.
             ' When neither was found, the ID stays empty, which means no match, and the function
             ' still returns True.
             If nachRecord Is Nothing Then
                 If suchstringOriginal <> "" Then
-                    importStatus = typImportStatus.zugeordnet
+                    importStatus = typImportStatus.aktualisieren
                     importDestID = suchstringOriginal
                 End If
             Else
@@ -422,7 +422,7 @@ Public Module ModulImport
                 fortschritt.update(0, vonDef.actBezeichnung & " laden ...")
                 countRecord = 0
                 'Laden der Ausgangsdaten
-                selObject = "(NOT system_ImportDestID IS NULL OR system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.erfasst) & ")"
+                selObject = "(NOT system_ImportDestID IS NULL OR system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.keineAktion) & ")"
                 retColl = applikation.loadRecords(vonDef, idSync, selObject)
                 If retColl Is Nothing Then Exit Function
                 strFortschrittInfo = "Abgleich-Info's für '" & vonDef.actBezeichnung & "' initialisieren: "
@@ -432,7 +432,7 @@ Public Module ModulImport
                     countRecord += 1
                     fortschritt.update(countRecord, strFortschrittInfo & countRecord & "/" & anzahl)
                     ' Reset: no target ID, status erfasst, mapping status gelöscht.
-                    If Not setZuordnung(fromRecord, Now, "", typImportStatus.erfasst, typImportZuordnungsStatus.gelöscht) Then Exit Function
+                    If Not setZuordnung(fromRecord, Now, "", typImportStatus.keineAktion, typImportZuordnungsStatus.undefiniert) Then Exit Function
                 Next
             Next
             ' Excluded definitions are passed as nurObjekte, so exactly those are selected. Each
@@ -448,7 +448,7 @@ Public Module ModulImport
                     fortschritt.update(0, vonDef.actBezeichnung & " laden ...")
                     countRecord = 0
                     'Laden der Ausgangsdaten
-                    selObject = "(system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.zugeordnet) & ")"
+                    selObject = "(system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.aktualisieren) & ")"
                     retColl = applikation.loadRecords(vonDef, idSync, selObject)
                     If retColl Is Nothing Then Exit Function
                     strFortschrittInfo = "Abgleich-Info's für '" & vonDef.actBezeichnung & "' initialisieren: "
@@ -457,7 +457,7 @@ Public Module ModulImport
                     For Each fromRecord In retColl
                         countRecord += 1
                         fortschritt.update(countRecord, strFortschrittInfo & countRecord & "/" & anzahl)
-                        If Not setZuordnung(fromRecord, Now, fromRecord.actIDInstanz, typImportStatus.zugeordnet, typImportZuordnungsStatus.abgeglichen) Then Exit Function
+                        If Not setZuordnung(fromRecord, Now, fromRecord.actIDInstanz, typImportStatus.aktualisieren, typImportZuordnungsStatus.direkt) Then Exit Function
                     Next
                 Next
 
@@ -491,11 +491,11 @@ Public Module ModulImport
             Dim importStringMapDef As ClassObjektDefinition = applikation.getObjektDefinition("40887900-1a7c-4cc3-a1c2-4191a469ac10")
             If importStringMapDef Is Nothing Then Exit Function
             importDestID = ""
-            importStatus = typImportStatus.offen
+            importStatus = typImportStatus.undefiniert
             ' Mappings are keyed by main group, so one entry serves every definition sharing that
             ' group.
             Dim selGruppe As String = "IDMainGroup='" & Replace(def.actIDHauptGruppe, "'", "''") & "'"
-            sel = appendBedingung(selGruppe, getFeldSelektion("compareString", dbFeldTyp.text, suchString, True), "AND")
+            sel = appendBedingung(selGruppe, getFeldSelektion("compareString", dbFeldTyp.typText, suchString, True), "AND")
             If Not applikation.loadRecordSel(record, importStringMapDef, "IDDestination, importStatus", sel) Then Exit Function
             If Not record Is Nothing Then
                 'suchString wurde gefunden
@@ -503,7 +503,7 @@ Public Module ModulImport
                 importDestID = NzStr(record.getValue("IDDestination"))
             ElseIf selImportZuordnungAlt <> "" Then
                 'zweiter Suchstring angegeben
-                sel = appendBedingung(selGruppe, getFeldSelektion("compareString", dbFeldTyp.text, selImportZuordnungAlt, True), "AND")
+                sel = appendBedingung(selGruppe, getFeldSelektion("compareString", dbFeldTyp.typText, selImportZuordnungAlt, True), "AND")
                 If Not applikation.loadRecordSel(record, importStringMapDef, "IDDestination, importStatus", sel) Then Exit Function
                 If Not record Is Nothing Then
                     importStatus = CType(record.getValue("importStatus"), typImportStatus)
@@ -517,7 +517,7 @@ Public Module ModulImport
             ' A mapping whose target no longer exists in the main group is dropped and reported as
             ' open, so it can be matched again.
             If importDestID <> "" AndAlso Not applikation.datenVorhanden(def.actHauptGruppe, "system_ID='" & Replace(importDestID, "'", "''") & "'") Then
-                importStatus = typImportStatus.offen
+                importStatus = typImportStatus.undefiniert
                 importDestID = ""
             End If
             Return True
@@ -552,10 +552,10 @@ Public Module ModulImport
             ' The status comes from the import handler for the target parent. If the handler sets
             ' nothing, it stays at the enum's default.
             import.raiseGetImportStatus(defVater, IDDestVater, neueStatus)
-            If Not applikation.loadRecord(record, defVater, "system_ID", IDSourceVater, False, deleteAuswahl.ohneGelöschte) Then Exit Function
+            If Not applikation.loadRecord(record, defVater, "system_ID", IDSourceVater, False, deleteAuswahl.nurAktive) Then Exit Function
             ' A missing source parent is not an error; nothing is written.
             If Not record Is Nothing Then
-                If Not setZuordnung(record, Now, IDDestVater, neueStatus, typImportZuordnungsStatus.zugeordnet) Then Exit Function
+                If Not setZuordnung(record, Now, IDDestVater, neueStatus, typImportZuordnungsStatus.indirekt) Then Exit Function
             End If
             Return True
         Catch ex As Exception

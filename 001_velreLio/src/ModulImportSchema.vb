@@ -86,14 +86,14 @@ Public Module ModulImportSchema
     End Function
 
     Public Function getImportTabelle(ByVal vaterForm As Window, ByVal db As ClassDatenbank, ByRef tabelle As String, ByRef excelÜberschrift As Boolean,
-            ByVal hilfeDAtei As String, Optional ByVal treiberTyp As oleTyp = oleTyp.typANY) As Boolean
+            ByVal hilfeDAtei As String, Optional ByVal treiberTyp As oleTyp = oleTyp.oleAccess) As Boolean
         Dim tempForm As FormularTabelleAuswahl
 
         getImportTabelle = False
 
         Try
             ' The Excel flag lets the form offer the header-row option.
-            tempForm = New FormularTabelleAuswahl(db, treiberTyp = oleTyp.typEXCEL, excelÜberschrift, tabelle, hilfeDAtei)
+            tempForm = New FormularTabelleAuswahl(db, treiberTyp = oleTyp.oleExcel, excelÜberschrift, tabelle, hilfeDAtei)
             Call openForm(tempForm, vaterForm)
 
             ' An empty table means the form was cancelled. The ByRef arguments then keep their

@@ -106,7 +106,7 @@ Public Module ModulManuellerAbgleich
             Select Case importStatus
                 ' notDefined removes the assignment, so the target ID becomes empty regardless
                 ' of the selected record.
-                Case typImportStatus.notDefined
+                Case typImportStatus.undefiniert
                     myIDInstanz = ""
                 Case Else
                     myIDInstanz = record.actIDInstanz
@@ -131,7 +131,7 @@ Public Module ModulManuellerAbgleich
                     End Select
                 End If
 
-                änderungenÜbernehmen = setZuordnung(tempRecord, Now, myIDInstanz, importStatus, typImportZuordnungsStatus.manuell)
+                änderungenÜbernehmen = setZuordnung(tempRecord, Now, myIDInstanz, importStatus, typImportZuordnungsStatus.direkt)
                 'Manuelle Zuordnung merken!
                 manuelleZuordnungSpeichern(import, tempRecord)
             Else
@@ -174,14 +174,14 @@ Public Module ModulManuellerAbgleich
             ' Remembered assignments are keyed by main group ID plus match string, so each
             ' main group keeps its own set.
             mySel = "IDMainGroup='" & myDefAbgleichObjekt.actIDObjekt & "' AND " & _
-                        getFeldSelektion("compareString", dbFeldTyp.String, myAbgleichString)
+                        getFeldSelektion("compareString", dbFeldTyp.typText, myAbgleichString)
             If import.actZielApplikation.loadRecordSel(myRec, myDefManuZuordnung, "*", mySel) = False Then
                 Exit Sub
             End If
             Select Case myImportStatus
                 ' Duplicates and outdated records are not remembered. An existing remembered
                 ' entry for the same key is removed instead.
-                Case typImportStatus.Duplikat, typImportStatus.Veraltet
+                Case typImportStatus.keineAktion, typImportStatus.keineAktion
                     'löschen
                     If Not myRec Is Nothing Then
                         import.actZielApplikation.deleteRecordsx(myDefManuZuordnung, "system_ID='" & myRec.actIDInstanz & "'")
@@ -248,7 +248,7 @@ Public Module ModulManuellerAbgleich
                 ' Empty optional fields take no part in matching.
                 If Not myEig.actAbgleichFeldPflicht And isNull(myValue, myEig.actDatentypUser) Then Continue For
                 'Bei Zuordnung auf externe Objekte die ID bestimmen
-                If myEig.actTyp = eigenschaftTyp.zuordnung Then
+                If myEig.actTyp = eigenschaftTyp.Kodierung Then
                     myDefVater = myEig.getUnterObjektDefinition(Nothing)
                     ' A reference to a non-system object is replaced by the ID of its assigned
                     ' target object, because the target table stores target IDs.
@@ -260,14 +260,14 @@ Public Module ModulManuellerAbgleich
 
                 myCommand = myEig.actGebundenAn
 
-                If Not myEig.actDatentypUser = dbFeldTyp.objekt AndAlso isNull(myValue, myEig.actDatentypUser) Then
+                If Not myEig.actDatentypUser = dbFeldTyp.typText AndAlso isNull(myValue, myEig.actDatentypUser) Then
                     myFeldSel = myCommand & " IS NULL"
                 Else
                     'im SQL-Aufruf einstellige Korrekturen vornehmen, um sogenannte IDs auswerten zu können!
                     If nichtTextAlsTextSpeichern(myEig) Then
                         myCommand = typeKonvertCommand(myCommand, myEig.actDatentypUser, myEig.actDatentypDb, True)
                         aktDbFeldTyp = myEig.actDatentypUser
-                    ElseIf myEig.actDatentypUser = dbFeldTyp.liste And myEig.actDatentypDb = dbFeldTyp.listenID Then
+                    ElseIf myEig.actDatentypUser = dbFeldTyp.typText And myEig.actDatentypDb = dbFeldTyp.typGanzeZahl Then
                         aktDbFeldTyp = myEig.actDatentypUser
                     Else
                         aktDbFeldTyp = myEig.actDatentypDb
@@ -318,7 +318,7 @@ Public Module ModulManuellerAbgleich
         Try
             ' Stored in the "ManuellerAbgleich" option section under the given key. Returns ""
             ' when nothing has been stored yet.
-            getLastObjektManAbgleich = nzStr(actOptionsAllgemein.getOption("ManuellerAbgleich", feld, dbFeldTyp.String, ""))
+            getLastObjektManAbgleich = nzStr(actOptionsAllgemein.getOption("ManuellerAbgleich", feld, dbFeldTyp.typText, ""))
         Catch ex As Exception
             showError(ex)
         End Try
@@ -326,7 +326,7 @@ Public Module ModulManuellerAbgleich
 
     Public Sub setLastObjektManAbgleich(feld As String, IDObjekt As String)
         Try
-            actOptionsAllgemein.setOption("ManuellerAbgleich", feld, dbFeldTyp.String, IDObjekt)
+            actOptionsAllgemein.setOption("ManuellerAbgleich", feld, dbFeldTyp.typText, IDObjekt)
         Catch ex As Exception
             showError(ex)
         End Try

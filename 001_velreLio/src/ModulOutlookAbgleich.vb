@@ -230,7 +230,7 @@ Public Module ModulOutlookAbgleich
             OAItem.Categories = nzStr(zeile.getText("Kategorie", False))
 
             '--> Link zum Kontaktdatensatz herstellen:
-            kontaktZeile = zeile.getObjektZeile("IDAdresse", True, False, deleteAuswahl.ohneGelöschte)
+            kontaktZeile = zeile.getObjektZeile("IDAdresse", True, False, deleteAuswahl.nurAktive)
 
             ' A link is added only when the item supports links and the record has a contact.
             If Not OAItem.Links Is Nothing And Not kontaktZeile Is Nothing Then
@@ -513,9 +513,9 @@ Public Module ModulOutlookAbgleich
                             ' Each e-mail address is tested against all three Outlook address
                             ' slots. Two filled mail fields therefore give six OR clauses.
                             filter &=
-                                getDASLFilterOutlook("contacts", "email1", eMailAdresse, dbFeldTyp.text_, "=", "urn:schemas:") & " OR " &
-                                getDASLFilterOutlook("contacts", "email2", eMailAdresse, dbFeldTyp.text_, "=", "urn:schemas:") & " OR " &
-                                getDASLFilterOutlook("contacts", "email3", eMailAdresse, dbFeldTyp.text_, "=", "urn:schemas:")
+                                getDASLFilterOutlook("contacts", "email1", eMailAdresse, dbFeldTyp.typText, "=", "urn:schemas:") & " OR " &
+                                getDASLFilterOutlook("contacts", "email2", eMailAdresse, dbFeldTyp.typText, "=", "urn:schemas:") & " OR " &
+                                getDASLFilterOutlook("contacts", "email3", eMailAdresse, dbFeldTyp.typText, "=", "urn:schemas:")
                         End If
                     End If
                 Next
@@ -625,7 +625,7 @@ Public Module ModulOutlookAbgleich
             End If
 
             '--> Kontakt-Datenzeile laden:
-            adressZeile = zeile.getObjektZeile(adressFeld, True, False, deleteAuswahl.ohneGelöschte)
+            adressZeile = zeile.getObjektZeile(adressFeld, True, False, deleteAuswahl.nurAktive)
             If Not adressZeile Is Nothing Then
                 If Not adressZeile Is Nothing Then
                     If Not adressZeile.getDeleted Then
@@ -914,7 +914,7 @@ Public Module ModulOutlookAbgleich
                 objektDefinition = applikation.getObjektDefinition("104", True)
                 ' Selects the properties of command 3 whose object uses the table Data_Adressen.
                 bedingung = "system_delete_at IS NULL AND IDcommand='" & CStr(3) & "' AND (SELECT table_name FROM Objects WHERE Properties.IDObject=Objects.system_ID)='Data_Adressen'"
-                kontaktListe = applikation.loadRecords(objektDefinition, "bound_on", bedingung, "bound_on", 0, True, deleteAuswahl.ohneGelöschte, Nothing, Nothing)
+                kontaktListe = applikation.loadRecords(objektDefinition, "bound_on", bedingung, "bound_on", 0, True, deleteAuswahl.nurAktive, Nothing, Nothing)
 
                 '--> Liste durchgehen und prüfen, ob der Eigenschaftsname schon im Cache-Array ist:
                 If kontaktListe Is Nothing Then
@@ -982,33 +982,33 @@ Public Module ModulOutlookAbgleich
             If anrede <> "" Then
                 ' The salutation also matches contacts with an empty title. A contact without a
                 ' title is not excluded by a salutation in the record.
-                filter &= "(" & getDASLFilterOutlook("contacts", "title", anrede, dbFeldTyp.text_, "=", "urn:schemas:") & " OR " & getDASLFilterOutlook("contacts", "title", "", dbFeldTyp.text_, "=", "urn:schemas:") & ")"
+                filter &= "(" & getDASLFilterOutlook("contacts", "title", anrede, dbFeldTyp.typText, "=", "urn:schemas:") & " OR " & getDASLFilterOutlook("contacts", "title", "", dbFeldTyp.typText, "=", "urn:schemas:") & ")"
             End If
 
             If familienName <> "" Then
                 If filter <> "" Then
                     filter &= " AND "
                 End If
-                filter &= getDASLFilterOutlook("contacts", "sn", familienName, dbFeldTyp.text_, "=", "urn:schemas:")
+                filter &= getDASLFilterOutlook("contacts", "sn", familienName, dbFeldTyp.typText, "=", "urn:schemas:")
             End If
 
             If name <> "" Then
                 If filter <> "" Then
                     filter &= " AND "
                 End If
-                filter &= getDASLFilterOutlook("contacts", "givenname", name, dbFeldTyp.text_, "=", "urn:schemas:")
+                filter &= getDASLFilterOutlook("contacts", "givenname", name, dbFeldTyp.typText, "=", "urn:schemas:")
             End If
             If plz <> "" Then
                 If filter <> "" Then
                     filter &= " AND "
                 End If
-                filter &= getDASLFilterOutlook("contacts", "mailingpostalcode", plz, dbFeldTyp.text_, "=", "urn:schemas:")
+                filter &= getDASLFilterOutlook("contacts", "mailingpostalcode", plz, dbFeldTyp.typText, "=", "urn:schemas:")
             End If
             If ort <> "" Then
                 If filter <> "" Then
                     filter &= " AND "
                 End If
-                filter &= getDASLFilterOutlook("contacts", "mailingcity", ort, dbFeldTyp.text_, "=", "urn:schemas:")
+                filter &= getDASLFilterOutlook("contacts", "mailingcity", ort, dbFeldTyp.typText, "=", "urn:schemas:")
             End If
             If Not isNullObj(geburtsdatum) Then
                 If filter <> "" Then
@@ -1016,7 +1016,7 @@ Public Module ModulOutlookAbgleich
                 End If
                 ' The birth date is compared as a date-only value, formatted by
                 ' getDASLFilterOutlook.
-                filter &= getDASLFilterOutlook("contacts", "bday", geburtsdatum, dbFeldTyp.dat, "=", "urn:schemas:")
+                filter &= getDASLFilterOutlook("contacts", "bday", geburtsdatum, dbFeldTyp.typDatum, "=", "urn:schemas:")
             End If
 
             getAbgleichSelektionOutlookAdressen = filter
@@ -1046,8 +1046,8 @@ Public Module ModulOutlookAbgleich
 
             '--> Wert für DAV
             Select Case datentyp
-                Case dbFeldTyp.dat
-                    If isNull(wert, dbFeldTyp.dat) Then
+                Case dbFeldTyp.typDatum
+                    If isNull(wert, dbFeldTyp.typDatum) Then
                         bedingung = "''"
                     Else
                         ' The Outlook filter format is the month name, the day without a leading
@@ -1055,8 +1055,8 @@ Public Module ModulOutlookAbgleich
                         ' culture.
                         bedingung = "'" & Format(wert, "MMMM d, yyyy") & "'"
                     End If
-                Case dbFeldTyp.datumUhrzeitSekunden
-                    If isNull(wert, dbFeldTyp.datumUhrzeitSekunden) Then
+                Case dbFeldTyp.typDatumUhrzeit
+                    If isNull(wert, dbFeldTyp.typDatumUhrzeit) Then
                         bedingung = "''"
                     Else
                         datumWert = CDate(wert)
@@ -1098,8 +1098,8 @@ Public Module ModulOutlookAbgleich
             ' Matches the id in the current field and in the older named property. This lets items
             ' written under the old field name still be found.
             getDorbenexIDFilterOutlook =
-                getDASLFilterOutlook("contacts", brimeVexIDFeldDASL, IDInstanz, dbFeldTyp.text_, "=", "urn:schemas:") & " OR " &
-                getDASLFilterOutlook("http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/", oldbrimeVexIDFeld, IDInstanz, dbFeldTyp.text_, "=", "urn:schemas:")
+                getDASLFilterOutlook("contacts", brimeVexIDFeldDASL, IDInstanz, dbFeldTyp.typText, "=", "urn:schemas:") & " OR " &
+                getDASLFilterOutlook("http://schemas.microsoft.com/mapi/string/{00020329-0000-0000-C000-000000000046}/", oldbrimeVexIDFeld, IDInstanz, dbFeldTyp.typText, "=", "urn:schemas:")
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -1119,7 +1119,7 @@ Public Module ModulOutlookAbgleich
 
             ' With an empty prefix the schema becomes "DAV:". The condition selects items modified
             ' after the given time in UTC.
-            getFilterÄnderungsdatum = getDASLFilterOutlook("DAV", "getlastmodified", datum.Value, dbFeldTyp.datumUhrzeitSekunden, ">", "")
+            getFilterÄnderungsdatum = getDASLFilterOutlook("DAV", "getlastmodified", datum.Value, dbFeldTyp.typDatumUhrzeit, ">", "")
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -1173,10 +1173,10 @@ Public Module ModulOutlookAbgleich
                     ' 1/1/4501 is the value Outlook uses for "no date", so it is treated like an
                     ' empty start.
                     If appItem.Start.Ticks > 0 AndAlso appItem.Start <> #1/1/4501# Then
-                        erg = "Datum: " & Format(appItem.Start, getAnzeigeFormat(dbFeldTyp.dat)) & vbCrLf & "Uhrzeit: "
+                        erg = "Datum: " & Format(appItem.Start, getAnzeigeFormat(dbFeldTyp.typDatum)) & vbCrLf & "Uhrzeit: "
                         ' A start at midnight is shown as all-day.
                         If appItem.Start.TimeOfDay.Ticks > 0 Then
-                            erg &= Format(appItem.Start, getAnzeigeFormat(dbFeldTyp.zeit))
+                            erg &= Format(appItem.Start, getAnzeigeFormat(dbFeldTyp.typUhrzeit))
                         Else
                             erg &= "ganztägig"
                         End If
@@ -1228,7 +1228,7 @@ Public Module ModulOutlookAbgleich
                         If erg <> "" Then
                             erg &= vbCrLf
                         End If
-                        erg &= "Geburtsdatum: " & Format(kontaktItem.Birthday, getAnzeigeFormat(dbFeldTyp.dat))
+                        erg &= "Geburtsdatum: " & Format(kontaktItem.Birthday, getAnzeigeFormat(dbFeldTyp.typDatum))
                     End If
 
                     letzteÄnderung = kontaktItem.LastModificationTime
@@ -1238,7 +1238,7 @@ Public Module ModulOutlookAbgleich
 
                     ' Outlook's no-date value is treated as no due date.
                     If aufgabeItem.DueDate.Ticks > 0 And aufgabeItem.DueDate <> #1/1/4501# Then
-                        erg = "Fällig am: " & Format(aufgabeItem.DueDate, getAnzeigeFormat(dbFeldTyp.dat))
+                        erg = "Fällig am: " & Format(aufgabeItem.DueDate, getAnzeigeFormat(dbFeldTyp.typDatum))
                     End If
 
                     If aufgabeItem.Subject <> "" Then
@@ -1256,7 +1256,7 @@ Public Module ModulOutlookAbgleich
             If erg <> "" Then
                 erg &= vbCrLf
             End If
-            erg &= "Letzte Änderung: " & Format(letzteÄnderung, getAnzeigeFormat(dbFeldTyp.datumUhrzeitSekunden))
+            erg &= "Letzte Änderung: " & Format(letzteÄnderung, getAnzeigeFormat(dbFeldTyp.typDatumUhrzeit))
 
             getInfoOutlook = erg
 

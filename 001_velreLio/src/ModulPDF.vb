@@ -160,7 +160,7 @@ Public Module ModulPDF
         Dim ergebnis As String = ""
 
         Try
-            ergebnis = konvertString(nzStr(applikation.getGlobalDbOption("System", "PDFPassword", dbFeldTyp.dbString, "-1")))
+            ergebnis = konvertString(nzStr(applikation.getGlobalDbOption("System", "PDFPassword", dbFeldTyp.typText, "-1")))
         Catch ex As Exception
             showError(ex)
         End Try
@@ -212,7 +212,7 @@ Public Module ModulPDF
             ' QualityLevel is 100 minus this rate: the default 50 gives quality 50, and a rate of
             ' 20 gives 80. JpegBitmapEncoder accepts 1 to 100, so the rate must stay between 0 and
             ' 99.
-            Dim komprimierungsRate As Integer = nzInt(actOptionsAllgemein.getOption("Scanning", "KomprimierungsRate", dbFeldTyp.dbInteger, 50))
+            Dim komprimierungsRate As Integer = nzInt(actOptionsAllgemein.getOption("Scanning", "KomprimierungsRate", dbFeldTyp.typGanzeZahl, 50))
 
             Dim ms As New MemoryStream()
             ' The GDI+ image is written as BMP into memory so the WPF decoder can read it. The

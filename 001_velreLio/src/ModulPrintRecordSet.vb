@@ -253,7 +253,7 @@ Public Module ModulPrintRecordSet
                     If zeile Is Nothing Then
                         unterZeile = Nothing
                     Else
-                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, True, False, ModulObjTypConst.deleteAuswahl.DBL_Auswahl)
+                        unterZeile = zeile.getObjektZeile(eigenschaft.actGebundenAn, True, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                     End If
 
                     defFallsKeineZeile = eigenschaft.getUnterObjektDefinition()
@@ -513,7 +513,7 @@ Public Module ModulPrintRecordSet
                     If zeile Is Nothing Then
                         uZeile = Nothing
                     Else
-                        uZeile = zeile.getObjektZeile(feldDef, True, True, False, ModulObjTypConst.deleteAuswahl.DBL_Auswahl)
+                        uZeile = zeile.getObjektZeile(feldDef, True, True, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                     End If
 
                     updateSummen(applikation, uZeile, zwischenSummen, gesamtSummen, feldDef.getUnterObjektDefinition(), condi.actUnterselektion, "", summenIndex)

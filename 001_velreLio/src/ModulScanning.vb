@@ -42,18 +42,18 @@ Public Module ModulScanning
         Try
 
             If Not actOptionsAllgemein.checkRegKeyVorhanden(abschnitt, schluesselTyp) Then
-                If nzBool(actOptionsAllgemein.getOption(abschnitt, schluesselWIAAktiv, vbDBBoolean, False)) Then
+                If nzBool(actOptionsAllgemein.getOption(abschnitt, schluesselWIAAktiv, dbFeldTyp.typJaNein, False)) Then
                     scanTyp = scannerEinstellungen.WIA
                 Else
                     scanTyp = scannerEinstellungen.ExternesProgramm
                 End If
-                actOptionsAllgemein.setOption(abschnitt, schluesselTyp, vbDBString, scanTyp)
+                actOptionsAllgemein.setOption(abschnitt, schluesselTyp, dbFeldTyp.typText, scanTyp)
             End If
 
             ' scanTyp is set only in the branch above. When "Typ" already exists it stays Keine,
             ' so WIADevice is copied to "Scanner" only in that first run.
             If Not actOptionsAllgemein.checkRegKeyVorhanden(abschnitt, schluesselScanner) And scanTyp = scannerEinstellungen.WIA Then
-                actOptionsAllgemein.setOption(abschnitt, schluesselScanner, vbDBText, actOptionsAllgemein.getOption(abschnitt, schluesselWIAGeraet, vbDBText, ""))
+                actOptionsAllgemein.setOption(abschnitt, schluesselScanner, dbFeldTyp.typText, actOptionsAllgemein.getOption(abschnitt, schluesselWIAGeraet, dbFeldTyp.typText, ""))
             End If
 
         Catch ex As Exception

@@ -44,7 +44,7 @@ Public Module ModulSpartenAuswahl
             End If
             Dim selFelder As String = "system_ID, idmain_product, name, hide, tax"
             Dim selektion As String = getSpartenSelektion(IDVaterSparte, applikationUI.actApplikation.actApplListe, showHide)
-            Dim sparten As ClassDbRecordList = applikationUI.actApplikation.loadRecords("-274622228", selFelder, selektion, "name", 0, False, ModulObjTypConst.deleteAuswahl.hideDeleted)
+            Dim sparten As ClassDbRecordList = applikationUI.actApplikation.loadRecords("-274622228", selFelder, selektion, "name", 0, False, ModulObjTypConst.deleteAuswahl.nurAktive)
             ' Exit Function leaves the default False as the return value.
             If sparten Is Nothing Then Exit Function
 
@@ -110,7 +110,7 @@ Public Module ModulSpartenAuswahl
             Dim darFile As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition("-274622228", True)
             Selektion = getSpartenSelektion(IDSparte, applikationUI.actApplikation.actApplListe, showHide)
 
-            Return applikationUI.actApplikation.datenVorhanden(darFile, Selektion, ModulObjTypConst.deleteAuswahl.hideDeleted)
+            Return applikationUI.actApplikation.datenVorhanden(darFile, Selektion, ModulObjTypConst.deleteAuswahl.nurAktive)
 
         Catch ex As Exception
             showError(ex, 0, "")

@@ -36,12 +36,12 @@ Public Module ModulStyle
             Dim key As String = "Allgemein"
             ' The fallbacks 16, 120 and 120 match the field initialisers in ClassStyleSet, so
             ' a file without these keys loads like a new set.
-            styleSet.actHöhe = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "Height", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, 16))
-            styleSet.actBreiteBezeichnung = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthInfo", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, 120))
-            styleSet.actBreiteDatenfeld = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthData", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, 120))
+            styleSet.actHöhe = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "Height", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, 16))
+            styleSet.actBreiteBezeichnung = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthInfo", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, 120))
+            styleSet.actBreiteDatenfeld = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthData", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, 120))
             ' Opaque light grey, used only as the fallback when "WindowColor" is missing.
             Dim dummy As Color = Color.FromArgb(255, 224, 224, 224)
-            styleSet.actHintergrundFarbe = elteTra.ModulColor.fromArgbInt(elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(dummy))))
+            styleSet.actHintergrundFarbe = elteTra.ModulColor.fromArgbInt(elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(dummy))))
             ' Style
             For i As Integer = 1 To 27
                 ' Styles are added in order Style1 to Style27, so each one's 1-based position
@@ -73,10 +73,10 @@ Public Module ModulStyle
             ' Allgemeine Einstellungen
             With styleSet
                 Dim key As String = "Allgemein"
-                Call stylePara.setPara(key, "Height", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, .actHöhe)
-                Call stylePara.setPara(key, "WidthInfo", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, .actBreiteBezeichnung)
-                Call stylePara.setPara(key, "WidthData", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, .actBreiteDatenfeld)
-                Call stylePara.setPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.INTEGER, elteTra.ModulColor.toArgbInt(.actHintergrundFarbe))
+                Call stylePara.setPara(key, "Height", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, .actHöhe)
+                Call stylePara.setPara(key, "WidthInfo", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, .actBreiteBezeichnung)
+                Call stylePara.setPara(key, "WidthData", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, .actBreiteDatenfeld)
+                Call stylePara.setPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(.actHintergrundFarbe))
             End With
 
             ' Styles

@@ -25,10 +25,10 @@ Public Module ModulTAPI
         Dim objname As String = "TAPI"
         Try
             Dim zuBestimmenDeviceID As Boolean = True
-            Dim useDevceName As Boolean = actOptionsAllgemein.getOption(objname, "useDeviceName", ModulDatentypen.dbFeldTyp.ftBoolean, False)
+            Dim useDevceName As Boolean = actOptionsAllgemein.getOption(objname, "useDeviceName", ModulDatentypen.dbFeldTyp.typJaNein, False)
             Dim regKeyDeviceIDVorhanden As Boolean = actOptionsAllgemein.checkRegKeyVorhanden(objname, "DeviceID")
             If useDevceName = True Or regKeyDeviceIDVorhanden Then
-                DeviceName = nzStr(actOptionsAllgemein.getOption(objname, "Device", ModulDatentypen.dbFeldTyp.ftCharacter, ""))
+                DeviceName = nzStr(actOptionsAllgemein.getOption(objname, "Device", ModulDatentypen.dbFeldTyp.typText, ""))
                 ' The device name is turned into a permanent line ID only while no DeviceID key
                 ' exists. Once that key is stored, later starts skip this lookup. It runs before
                 ' the Active check, so it also happens while TAPI is switched off.
@@ -46,26 +46,26 @@ Public Module ModulTAPI
                         End If
                     Next
                     TapiApp.Shutdown()
-                    actOptionsAllgemein.setOption(objname, "DeviceID", ModulDatentypen.dbFeldTyp.ftCurrency, DeviceID)
+                    actOptionsAllgemein.setOption(objname, "DeviceID", ModulDatentypen.dbFeldTyp.typWährung, DeviceID)
                     zuBestimmenDeviceID = False
                 End If
             End If
 
-            aktiv = actOptionsAllgemein.getOption(objname, "Active", ModulDatentypen.dbFeldTyp.ftBoolean, False)
+            aktiv = actOptionsAllgemein.getOption(objname, "Active", ModulDatentypen.dbFeldTyp.typJaNein, False)
 
             If Not aktiv Then Exit Sub
 
-            Dim debugtapi As Boolean = actOptionsAllgemein.getOption(objname, "debug", ModulDatentypen.dbFeldTyp.ftBoolean, False)
+            Dim debugtapi As Boolean = actOptionsAllgemein.getOption(objname, "debug", ModulDatentypen.dbFeldTyp.typJaNein, False)
 
             actGlobalTapi = New ClassTelefon(debugtapi)
 
             ' Reads DeviceID back from the options, replacing the value resolved above. The result
             ' is -1 when nothing is stored.
-            DeviceID = actOptionsAllgemein.getOption(objname, "DeviceID", ModulDatentypen.dbFeldTyp.ftCurrency, -1)
-            wählAdresse = nzStr(actOptionsAllgemein.getOption(objname, "wählAdresse", ModulDatentypen.dbFeldTyp.ftCharacter, ""))
-            deviceIndex = nzInt(actOptionsAllgemein.getOption(objname, "DeviceIndex", ModulDatentypen.dbFeldTyp.ftInteger, 1))
-            Identify = actOptionsAllgemein.getOption(objname, "Identify", ModulDatentypen.dbFeldTyp.ftBoolean, True)
-            Prefix = nzStr(actOptionsAllgemein.getOption(objname, "Prefix", ModulDatentypen.dbFeldTyp.ftCharacter, ""))
+            DeviceID = actOptionsAllgemein.getOption(objname, "DeviceID", ModulDatentypen.dbFeldTyp.typWährung, -1)
+            wählAdresse = nzStr(actOptionsAllgemein.getOption(objname, "wählAdresse", ModulDatentypen.dbFeldTyp.typText, ""))
+            deviceIndex = nzInt(actOptionsAllgemein.getOption(objname, "DeviceIndex", ModulDatentypen.dbFeldTyp.typGanzeZahl, 1))
+            Identify = actOptionsAllgemein.getOption(objname, "Identify", ModulDatentypen.dbFeldTyp.typJaNein, True)
+            Prefix = nzStr(actOptionsAllgemein.getOption(objname, "Prefix", ModulDatentypen.dbFeldTyp.typText, ""))
 
             ' With useDeviceName the line is chosen by name, otherwise by the stored permanent ID.
             If useDevceName Then
@@ -84,11 +84,11 @@ Public Module ModulTAPI
             Dim objname As String = "TAPI"
             ' Active is checked on every call, so switching it off stops dialling without running
             ' initTapi again.
-            If actOptionsAllgemein.getOption(objname, "Active", ModulDatentypen.dbFeldTyp.ftBoolean, False) = False Then
+            If actOptionsAllgemein.getOption(objname, "Active", ModulDatentypen.dbFeldTyp.typJaNein, False) = False Then
                 Exit Sub
             End If
-            Dim cutSpecialCharacters As Boolean = actOptionsAllgemein.getOption(objname, "cutSpecialCharacters", ModulDatentypen.dbFeldTyp.ftBoolean, True)
-            Dim landesVorwahlBeimWählenAbscheiden As Boolean = actOptionsAllgemein.getOption(objname, "landesVorwahlBeimWählenAbscheiden", ModulDatentypen.dbFeldTyp.ftBoolean, False)
+            Dim cutSpecialCharacters As Boolean = actOptionsAllgemein.getOption(objname, "cutSpecialCharacters", ModulDatentypen.dbFeldTyp.typJaNein, True)
+            Dim landesVorwahlBeimWählenAbscheiden As Boolean = actOptionsAllgemein.getOption(objname, "landesVorwahlBeimWählenAbscheiden", ModulDatentypen.dbFeldTyp.typJaNein, False)
 
             actGlobalTapi.telefonNummerWählen(nummer, cutSpecialCharacters, landesVorwahlBeimWählenAbscheiden)
         Catch ex As Exception
@@ -149,7 +149,7 @@ Public Module ModulTAPI
             Dim feldNameIDAdresse As String = getObjektFilterAbleitungen(defAdresse, "IDObject")
             ModulSql.getQuote(delimiterStart, delimiterEnde)
             memberBedingung = "system_delete_at IS NULL AND IDcommand=" & 1 & " AND " & feldNameIDAdresse
-            recordset = applikation.loadRecords(defMemberType, "bound_on", memberBedingung, "", 0, True, ModulObjTypConst.deleteAuswahl.ohneGelöschte, Nothing, Nothing)
+            recordset = applikation.loadRecords(defMemberType, "bound_on", memberBedingung, "", 0, True, ModulObjTypConst.deleteAuswahl.nurAktive, Nothing, Nothing)
             If recordset Is Nothing OrElse recordset.Count = 0 Then Exit Function
             memberBedingung = ""
             For Each record In recordset
@@ -166,7 +166,7 @@ Public Module ModulTAPI
             memberBedingung = appendBedingung(memberBedingung, "system_delete_at is null", "AND")
             ' A failed lookup ends the search here. Only an empty result goes on to the second
             ' search.
-            If applikation.dlookupSel(defTelefon, "system_ID", memberBedingung, id, Nothing, "", ModulObjTypConst.deleteAuswahl.ohneGelöschte) = False Then Exit Function
+            If applikation.dlookupSel(defTelefon, "system_ID", memberBedingung, id, Nothing, "", ModulObjTypConst.deleteAuswahl.nurAktive) = False Then Exit Function
             feldWert = nzStr(id)
             If feldWert = "" Then
                 defMember = applikation.getObjektDefinition("11899860-701c-4ccc-be65-0fa185b7fdd8", True)
@@ -174,7 +174,7 @@ Public Module ModulTAPI
                 ' Daten matches a candidate. It returns their IDAdresse.
                 memberBedingung = "system_delete_at IS NULL AND PATINDEX('%Telefon%', Typ)>0 AND dbo.aBFunctionTelNrBereinigen(Daten, 1," & landesVorwahl & ") IN (" & bedingungTelNummer & ")"
                 record = Nothing
-                If applikation.dlookupSel(defMember, "IDAdresse", memberBedingung, id, Nothing, "", ModulObjTypConst.deleteAuswahl.ohneGelöschte) = False Then Exit Function
+                If applikation.dlookupSel(defMember, "IDAdresse", memberBedingung, id, Nothing, "", ModulObjTypConst.deleteAuswahl.nurAktive) = False Then Exit Function
                 feldWert = nzStr(id)
             End If
             Return feldWert

@@ -29,7 +29,7 @@ Public Module ModulÜbernahme
         Return ergebnis
     End Function
 
-    Public Function getZielRecord(ByVal applikation As ClassApplikation, ByVal def As ClassObjektDefinition, ByVal IDInstanz As String, ByVal IDBesitzer As String, Optional ByVal neuAnlegen As Boolean = True, Optional ByVal nurSuchen As Boolean = False, Optional ByVal besitzerNurBeiNeuEintragen As Boolean = False, Optional ByVal standardwerteAusfüllen As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nichtGelöschte) As ClassObjektRecord
+    Public Function getZielRecord(ByVal applikation As ClassApplikation, ByVal def As ClassObjektDefinition, ByVal IDInstanz As String, ByVal IDBesitzer As String, Optional ByVal neuAnlegen As Boolean = True, Optional ByVal nurSuchen As Boolean = False, Optional ByVal besitzerNurBeiNeuEintragen As Boolean = False, Optional ByVal standardwerteAusfüllen As Boolean = False, Optional ByVal delAuswahl As ModulObjTypConst.deleteAuswahl = ModulObjTypConst.deleteAuswahl.nurAktive) As ClassObjektRecord
         Dim recObjekt As ClassObjektRecord = Nothing
         getZielRecord = Nothing
 
@@ -44,7 +44,7 @@ Public Module ModulÜbernahme
             If recObjekt Is Nothing Then
                 If Not neuAnlegen Or nurSuchen Then Exit Function
 
-                recObjekt = ModulObjektRecordset.newObjektRecord(applikation, def, "", ModulObjTypConst.deleteAuswahl.nichtGelöschte, "*", True, True)
+                recObjekt = ModulObjektRecordset.newObjektRecord(applikation, def, "", ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
                 recObjekt.setValue("system_ID", IDInstanz, True)
                 recObjekt.actIDInstanz = IDInstanz
             Else
@@ -99,7 +99,7 @@ Public Module ModulÜbernahme
                 selektion = "FremdProduktCode IS NULL"
             Else
                 ' The code is always compared as a quoted text constant, whatever its type.
-                selektion = "FremdProduktCode=" & objToSqlConst(wert, dbFeldTyp.dbTextfeldNormal, False, "'")
+                selektion = "FremdProduktCode=" & objToSqlConst(wert, dbFeldTyp.typText, False, "'")
             End If
 
             sel = sel & " AND Feld=" & feld & " AND " & selektion
@@ -183,11 +183,11 @@ Public Module ModulÜbernahme
                     ' Products are only created when the mapping names a product, creation was
                     ' requested and the product does not exist yet.
                     If IDSparte <> "" And produktNeuAnlegenFallsNichtVorhanden Then
-                        If Not tempApplikation.datenVorhanden(objDef, "system_ID='" & Replace(IDSparte, "'", "''") & "'", ModulObjTypConst.deleteAuswahl.nichtGelöschte) Then
+                        If Not tempApplikation.datenVorhanden(objDef, "system_ID='" & Replace(IDSparte, "'", "''") & "'", ModulObjTypConst.deleteAuswahl.nurAktive) Then
                             ' The main product is created before the sub product so that the sub
                             ' product's IDparent points to an existing record. It gets no parent
                             ' and the same tax.
-                            If Not tempApplikation.datenVorhanden(objDef, "system_ID='" & Replace(IDHauptsparte, "'", "''") & "'", ModulObjTypConst.deleteAuswahl.nichtGelöschte) Then
+                            If Not tempApplikation.datenVorhanden(objDef, "system_ID='" & Replace(IDHauptsparte, "'", "''") & "'", ModulObjTypConst.deleteAuswahl.nurAktive) Then
                                 rec2 = getZielRecord(tempApplikation, objDef, IDHauptsparte, "")
                                 If rec2 Is Nothing Then Exit Function
 
@@ -321,7 +321,7 @@ Public Module ModulÜbernahme
                 ' pflichtObjekte is a semicolon-separated list of object IDs from the user option,
                 ' with standardPflichtObjekte as the default. Every listed object is shown to the
                 ' user.
-                iObjekte = listeToCollection(nzStr(applikation.getGlobalUserOption(ModulÜbernahme.actÜbernahmeRegAbschnitt, "pflichtObjekte", dbTextfeldNormal, standardPflichtObjekte)), ";", False, dbTextfeldNormal, True)
+                iObjekte = listeToCollection(nzStr(applikation.getGlobalUserOption(ModulÜbernahme.actÜbernahmeRegAbschnitt, "pflichtObjekte", dbFeldTyp.typText, standardPflichtObjekte)), ";", False, dbFeldTyp.typText, True)
 
                 If iObjekte.Count > 0 Then
                     For Each iObj In iObjekte
@@ -449,7 +449,7 @@ Public Module ModulÜbernahme
 
                 ' Data already in either address field, or already stored as a communication
                 ' record of this address, counts as present and nothing is written.
-                If amWert = kommDaten OrElse am2Wert = kommDaten OrElse app.datenVorhanden(objDef, "IDAdresse='" & recordAdresse.actIDInstanz & "' AND Daten=" & objToSqlConst(kommDaten, dbTextfeldNormal, True), ModulObjTypConst.deleteAuswahl.nichtGelöschte) Then
+                If amWert = kommDaten OrElse am2Wert = kommDaten OrElse app.datenVorhanden(objDef, "IDAdresse='" & recordAdresse.actIDInstanz & "' AND Daten=" & objToSqlConst(kommDaten, dbFeldTyp.typText, True), ModulObjTypConst.deleteAuswahl.nurAktive) Then
                     Return True
                 End If
 

@@ -124,7 +124,7 @@ Public Module ModulWord
         End Try
         Return erg
     End Function
-    Public Function wordPlatzhalterSetzen(ByVal range As Word.Range, ByVal ausdruck As String, ByVal platzhalterObj As dalteVio.ClassPlatzhalterErsetzen, ByVal zeile As dalteVio.ClassObjektRecord, ByVal zeileAlternative As dalteVio.ClassObjektRecord, ByVal typ As typWordDokument, ByRef mail As String, ByRef fax As String, Optional ByVal datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld) As Boolean
+    Public Function wordPlatzhalterSetzen(ByVal range As Word.Range, ByVal ausdruck As String, ByVal platzhalterObj As dalteVio.ClassPlatzhalterErsetzen, ByVal zeile As dalteVio.ClassObjektRecord, ByVal zeileAlternative As dalteVio.ClassObjektRecord, ByVal typ As typWordDokument, ByRef mail As String, ByRef fax As String, Optional ByVal datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.typText) As Boolean
         Dim erg As Boolean = False
         Try
             Dim wert As String = ""
@@ -143,7 +143,7 @@ Public Module ModulWord
                     range.Start += 1
                 End If
             Else
-                If datentyp <> elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld Then
+                If datentyp <> elteTra.ModulDatentypen.dbFeldTyp.typText Then
                     wert = elteTra.ModulDatentypen.dataToString(wert, datentyp, True, False)
                 End If
                 range.Text = wert
@@ -205,9 +205,9 @@ Public Module ModulWord
         Dim erg As New Collection
         Dim c As Collection
         Try
-            c = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Relation", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing)), ";", False, elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, True)
-            Dim sel As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Selektion", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing))
-            Dim order As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Sortierung", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing))
+            c = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Relation", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing)), ";", False, elteTra.ModulDatentypen.dbFeldTyp.typText, True)
+            Dim sel As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Selektion", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing))
+            Dim order As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Sortierung", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing))
             For Each relKB As String In c
                 Dim srelDef As elteTra.ClassObjektDefinition = Nothing
 

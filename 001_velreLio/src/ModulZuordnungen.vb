@@ -43,7 +43,7 @@ Public Module ModulZuordnungen
             formatierungen = New Collection
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = quellFeld
                 .actBezeichnung = "Quell-Feld"
@@ -52,7 +52,7 @@ Public Module ModulZuordnungen
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = typFeld
                 .actBezeichnung = "Typ"
@@ -61,7 +61,7 @@ Public Module ModulZuordnungen
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = objektFeld
                 .actBezeichnung = "Ziel-Objekt"
@@ -70,12 +70,12 @@ Public Module ModulZuordnungen
                 ' getSelektionZielObjekte.
                 .actAuswahllisteDef = New ClassAuswahllisteDef("984577711", "",
                                           getSelektionZielObjekte(applikationUI.actApplikation, nurIDZielObjekt),
-                                          Nothing, "", ModulObjTypConst.eigenschaftTyp.eigenschaftTypListe, Nothing)
+                                          Nothing, "", ModulObjTypConst.eigenschaftTyp.Kodierung, Nothing)
             End With
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = eigenschaftFeld
                 .actBezeichnung = "Ziel-Feld"
@@ -84,7 +84,7 @@ Public Module ModulZuordnungen
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbBoolean)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typJaNein)
             With tempFormatierung
                 .actGebundenAn = abgleichFeld
                 .actBezeichnung = "Abgleich-Feld"
@@ -93,14 +93,14 @@ Public Module ModulZuordnungen
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
             tempFormatierung =
-                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+                New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = zielWertFeld
                 .actBezeichnung = "Ziel-Wert"
             End With
             formatierungen.Add(tempFormatierung, tempFormatierung.actGebundenAn)
 
-            tempFormatierung = New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.dbText)
+            tempFormatierung = New ClassTextelementFormatierung(applikationUI, textStyle, dbFeldTyp.typText)
             With tempFormatierung
                 .actGebundenAn = infoFeld
                 .actBezeichnung = "Info"
@@ -136,7 +136,7 @@ Public Module ModulZuordnungen
                     selektion = "is_group=0"
 
                     If Not applikation.existiertModul(actLizenzfeld) Then
-                        def = applikation.getObjektDefinition(ClassObjektDefinitionen.IDKontaktdaten, True)
+                        def = applikation.getObjektDefinition(ModulObjTypConst.IDObjektKommunikationsdaten, True)
                         selektion = selektion & " AND table_name='" & def.actTableName & "'"
                     Else
                         selektion = selektion &
@@ -188,9 +188,9 @@ Public Module ModulZuordnungen
 
                         If formularEigenschaften.Contains(eigenschaft.actGebundenAn) Then
                             If zuordnungstyp = ClassFeldZuordnung.feldTyp.verweis Then
-                                fügEin = (eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.eigenschaftTypListe)
+                                fügEin = (eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Kodierung)
                             Else
-                                fügEin = Not (eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.eigenschaftTypTabelle)
+                                fügEin = Not (eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Relation)
                             End If
                         End If
 
@@ -254,9 +254,9 @@ Public Module ModulZuordnungen
             ' Numbers and currency are right-aligned, booleans centered, everything else
             ' left-aligned.
             Select Case formatierung.actDatentyp
-                Case dbFeldTyp.dbCurrency, dbFeldTyp.dbInteger, dbFeldTyp.dbWährung
+                Case dbFeldTyp.typWährung, dbFeldTyp.typGanzeZahl, dbFeldTyp.typWährung
                     getAusrichtung = HorizontalAlignment.Right
-                Case dbFeldTyp.dbBoolean
+                Case dbFeldTyp.typJaNein
                     getAusrichtung = HorizontalAlignment.Center
             End Select
         Catch ex As Exception
@@ -297,19 +297,19 @@ Public Module ModulZuordnungen
                 If ModulDatentypen.konvertData(zielWert, eigenschaft.actDatentypUser, zielWert) AndAlso
                         Not ModulDatentypen.isNull(zielWert, eigenschaft.actDatentypUser) Then
                     Select Case eigenschaft.actDatentypUser
-                        Case dbFeldTyp.dbText
+                        Case dbFeldTyp.typText
                             zielWert = Trim(nzStr(zielWert))
-                        Case dbFeldTyp.dbDate, dbFeldTyp.dbDeTime
+                        Case dbFeldTyp.typDatum, dbFeldTyp.typDatumUhrzeit
                             ' Invalid dates become Nothing instead of being written.
                             If Not valueIsValidDate(zielWert) Then zielWert = Nothing
-                        Case dbFeldTyp.dbTime
+                        Case dbFeldTyp.typUhrzeit
                             'bei dbTime wird ein Dezimalwert übergeben (String, aber unterste Schicht)
                     End Select
 
                     ' Truncation follows the database type, not the user type, and comes after
                     ' trimming. For example, with a field length of 10, ABCDEFGHIJKL becomes
                     ' ABCDEFGHIJ.
-                    If eigenschaft.actDatentypDb = dbFeldTyp.dbText And eigenschaft.actFeldlänge > 0 Then _
+                    If eigenschaft.actDatentypDb = dbFeldTyp.typText And eigenschaft.actFeldlänge > 0 Then _
                         zielWert = Left(nzStr(zielWert), eigenschaft.actFeldlänge)
                 End If
             End If

@@ -39,7 +39,7 @@ Public Module ModulZusatzmodule
         Try
             'Datei-Record
             Dim recordString = "name,fileFX,licence_field,exclusive,parameters,admin_right_required,notRemoteOnFXII,useInterfaceOnFXII,use_interface,run_as_admin,auto_close,eventApplikationBenötigt"
-            If Not actProgrammDatenbank.actPrgDbInterface.loadRecord(applikationRecord, "additional_modules", nzStr(IDModul), recordString, "ID", dbTypeText, True) Then Exit Function
+            If Not actProgrammDatenbank.actPrgDbInterface.loadRecord(applikationRecord, "additional_modules", nzStr(IDModul), recordString, "ID", dbFeldTyp.typText, True) Then Exit Function
             If applikationRecord Is Nothing Then Exit Function
 
             datei = nzStr(applikationRecord.getValue("fileFX", True))
@@ -81,7 +81,7 @@ Public Module ModulZusatzmodule
                     demoMailAdresse = ""
                     kundenNummer = ""
                     seriennummer = ""
-                    typDatenordnerPfad = typDatenordnerpfad.typeLokal
+                    typDatenordnerPfad = typDatenordnerpfad.datenpfadLokal
                 Else
                     datenordnerPfad = applikationUI.actApplikation.actDatenordnerPfad
                     applIDApplikation = applikationUI.actApplikation.actApplIDApplikation
@@ -114,7 +114,7 @@ Public Module ModulZusatzmodule
                     adresseID = zeile.getAdresse
                 End If
 
-                If typDatenordnerPfad = typDatenordnerpfad.typeLokal And runAsAdmin Then
+                If typDatenordnerPfad = typDatenordnerpfad.datenpfadLokal And runAsAdmin Then
                     datenpfad = localPathToUNCPath(datenpfad)
                 End If
 

@@ -164,7 +164,7 @@ Public Class FormularPasswort
                 Exit Sub
             End If
 
-            actApplikation.setLokalOption("System", "User", dbFeldTyp.dbText, comboBoxBenutzer.Text)
+            actApplikation.setLokalOption("System", "User", dbFeldTyp.typText, comboBoxBenutzer.Text)
             ' Callers can check actErg; it is True only after a successful login.
             actErg = True
             Me.Close()

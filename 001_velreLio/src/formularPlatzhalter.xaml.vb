@@ -293,7 +293,7 @@ Public Class FormularPlatzhalter
         Dim system_ID As String
         Dim selString As String
         Try
-            Dim def As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition(ModulObjekte.con_CLASS_objObjektDefinition, True)
+            Dim def As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektObjekte, True)
             ' Single quotes are doubled for the SQL literal, e.g. a'b becomes 'a''b'.
             selString = "name='" + Replace(name, "'", "''") + "' AND " + ModulDatenordnerServer.getVersionsSelektion("")
 

@@ -75,7 +75,7 @@ Public Class FormularFtpUpload
             ' Option Compare Text makes these comparisons case-insensitive, so "ZIP" passes as
             ' well as "zip".
             If Not (exten = "zip" OrElse exten = "rar" OrElse exten = "7z") Then
-                pelnoRix("Es dürfen nur ZIP-, RAR- und 7-ZIP-Dateien auf den Server hochgeladen werden!")
+                aBMsgBox("Es dürfen nur ZIP-, RAR- und 7-ZIP-Dateien auf den Server hochgeladen werden!")
 
                 Exit Sub
             End If
@@ -83,7 +83,7 @@ Public Class FormularFtpUpload
             Dim dPassword As String = txtPassword.Password
             ' Either the fixed upload ID or the password for today's date is accepted.
             If dPassword <> kennwortAnpassen("{database-password}") AndAlso dPassword <> getTagesKennwort(Today()) Then
-                pelnoRix("Die Upload-ID ist ungültig!")
+                aBMsgBox("Die Upload-ID ist ungültig!")
 
                 Exit Sub
             End If
@@ -117,7 +117,7 @@ Public Class FormularFtpUpload
 
             deleteFile(actInfoFile)
 
-            pelnoRix("Upload der Datei erfolgreich.")
+            aBMsgBox("Upload der Datei erfolgreich.")
         Catch ex As Exception
             showError(ex)
             Exit Sub

@@ -43,7 +43,7 @@ Public Class FormularRemoteDaten
             ' below whether stored passwords are put into the boxes.
             optionVollversionSavePasswords.IsChecked = CBool(actOptionsAllgemein.getOption("System",
                                                                                             "SaveRemotePasswords",
-                                                                                            ModulDatentypen.dbFeldTyp.typBoolean,
+                                                                                            ModulDatentypen.dbFeldTyp.typJaNein,
                                                                                             False))
 
             ' This also picks the tab from actTyp, so the focus logic below must run after it.
@@ -166,7 +166,7 @@ Public Class FormularRemoteDaten
             ' unchanged.
             actOptionsAllgemein.setOption("System",
                                           "SaveRemotePasswords",
-                                          ModulDatentypen.dbFeldTyp.typBoolean,
+                                          ModulDatentypen.dbFeldTyp.typJaNein,
                                           optionVollversionSavePasswords.IsChecked)
 
             ' actErg becomes True only here, after validation. Every other way of closing leaves
@@ -188,7 +188,7 @@ Public Class FormularRemoteDaten
             ' Only the fields of the selected tab are written. Fields of the other kind keep their
             ' previous values.
             If hauptTabControl.SelectedItem Is tabVollversion Then
-                datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.remote
+                datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote
 
                 datenordnerPfad.actPfad = txtVollversionDatenpfad.Text
                 datenordnerPfad.actServerAddress = txtVollversionIPAdresse.Text
@@ -199,7 +199,7 @@ Public Class FormularRemoteDaten
                 datenordnerPfad.actWindowsKennwort = txtVollversionWindowsKennwort.Password
 
             Else
-                datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.demo
+                datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.demoRemote
 
                 ' In demo mode the data path is derived from the e-mail address, not entered by
                 ' the user.
@@ -232,7 +232,7 @@ Public Class FormularRemoteDaten
             txtDemoMailadresse.Text = datenordnerPfad.actDemoMailadresse
 
             ' Any type other than remote shows the demo tab.
-            If datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.remote Then
+            If datenordnerPfad.actTyp = ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote Then
                 hauptTabControl.SelectedItem = tabVollversion
             Else
                 hauptTabControl.SelectedItem = tabDemo

@@ -111,11 +111,11 @@ Public Class FormularSchnittstellenAufruf
     End Sub
 
     Private Sub btnLogin_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnLogin.Click
-        Dim logindaten As formularSchnittstelleLogin
+        Dim logindaten As LoginFormular
 
         Try
             ' The login dialog gets the field lists unchanged from the caller.
-            logindaten = New formularSchnittstelleLogin(actRecord.actApplikation, actSchnittstellenInfo & " Anmeldedaten", actRegAbschnitt & "_Login", actRegAbschnitt, False, actInfozusatzdaten, actFeldzusatzdaten)
+            logindaten = New LoginFormular(actRecord.actApplikation, actSchnittstellenInfo & " Anmeldedaten", actRegAbschnitt & "_Login", actRegAbschnitt, False, actInfozusatzdaten, actFeldzusatzdaten)
             openForm(logindaten, Me)
         Catch ex As Exception
             showError(ex)

@@ -104,13 +104,13 @@ Public Class FormularSqlAnmeldung
             Else
                 ' Without the visible choice, SQL-Server authentication is assumed, so server and
                 ' user are always checked.
-                actAuthentifizierung = typAuthentifizierung.sqlStatement
+                actAuthentifizierung = typAuthentifizierung.sqlServer
             End If
 
             ' Database and data path are always required; backup path only while backup is
             ' enabled; server and user only for SQL-Server authentication, since Windows
             ' authentication needs no user name.
-            If (txtDatenbank.Text = "") Or (txtPfad.Text = "") Or (txtBackup.Text = "" And Not actDeaktivateBackup) Or ((txtServer.Text = "" Or txtBenutzer.Text = "") And actAuthentifizierung = typAuthentifizierung.sqlStatement) Then
+            If (txtDatenbank.Text = "") Or (txtPfad.Text = "") Or (txtBackup.Text = "" And Not actDeaktivateBackup) Or ((txtServer.Text = "" Or txtBenutzer.Text = "") And actAuthentifizierung = typAuthentifizierung.sqlServer) Then
                 aBMsgBox("Unvollständige Angaben", "", prgTitle, "", False, MessageBoxImage.None, False)
 
                 Exit Sub
@@ -241,7 +241,7 @@ Public Class FormularSqlAnmeldung
             Dim actAuthentifizierung As typAuthentifizierung
             actAuthentifizierung = CType(comboboxAuthentifizierung.SelectedIndex, typAuthentifizierung)
 
-            If actAuthentifizierung = typAuthentifizierung.sqlStatement Then
+            If actAuthentifizierung = typAuthentifizierung.sqlServer Then
                 txtBenutzer.IsEnabled = True
                 txtKennwort.IsEnabled = True
             Else

@@ -53,7 +53,7 @@ Public Class FormularTexteditor
                 ' Option Compare Text makes this comparison case-insensitive. Edits that change
                 ' only letter case raise no prompt and are not saved.
                 If notizen <> actText Then
-                    Select Case meldeTec("Änderungen speichern?", MessageBoxButton.YesNoCancel, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False)
+                    Select Case aBMsgBoxX("Änderungen speichern?", MessageBoxButton.YesNoCancel, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False)
                         Case MessageBoxResult.Yes
                             saveÄnderungen(notizen)
                         Case MessageBoxResult.No

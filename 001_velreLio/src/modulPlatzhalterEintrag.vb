@@ -105,7 +105,7 @@ Friend Module ModulPlatzhalterEintrag
 
                 ' These properties are deferred and are not checked against the opening right
                 ' here.
-                If eigenschaft.actTyp = eigenschaftTyp.CalculationAdditional Then
+                If eigenschaft.actTyp = eigenschaftTyp.Standard Then
 
                     list.Add(eigenschaft)
 
@@ -114,7 +114,7 @@ Friend Module ModulPlatzhalterEintrag
                     platzhalter = getPlatzhalter(ordner, eigenschaft.actBezeichnung)
 
                     ' Only aggregation tables become expandable; object tables stay leaves.
-                    If eigenschaft.actTyp = eigenschaftTyp.Aggregationstabelle Then
+                    If eigenschaft.actTyp = eigenschaftTyp.Relation Then
                         subDef = eigenschaft.getUnterObjektDefinition(Nothing)
                     Else
                         subDef = Nothing
@@ -124,9 +124,9 @@ Friend Module ModulPlatzhalterEintrag
 
                         ' Both table kinds are shown with the array type instead of their own data
                         ' type.
-                        Case eigenschaftTyp.Aggregationstabelle, eigenschaftTyp.Objekttabelle
+                        Case eigenschaftTyp.Relation, eigenschaftTyp.Relation
 
-                            datenTyp = dbFeldTyp.flagArray
+                            datenTyp = dbFeldTyp.typText
 
                         Case Else
 
@@ -214,7 +214,7 @@ Friend Module ModulPlatzhalterEintrag
 
         Try
 
-            insertPlatzhalter(ordner, "Rechnungsnummer", dbFeldTyp.flagString,
+            insertPlatzhalter(ordner, "Rechnungsnummer", dbFeldTyp.typText,
                               platzhalterString + "Rechnungsnummer")
 
         Catch ex As Exception

@@ -109,7 +109,7 @@ Public Module ModulRecordControl
 
             If inclAbfrage Then
                 ' The user option can switch off the confirmation prompt; it defaults to True.
-                inclAbfrage = CBool(record.actApplikation.getGlobalUserOption("System", "RequestBeforeSave", dbFeldTyp.flagBoolean, True, False))
+                inclAbfrage = CBool(record.actApplikation.getGlobalUserOption("System", "RequestBeforeSave", dbFeldTyp.typJaNein, True, False))
             End If
 
             If record.update(protokollInfo, True, inclAbfrage, True, True) = False Then

@@ -55,9 +55,9 @@ Public Module ModulSonstiges
                 Case ModulArchiv.typAktion.keineAktion
                     Exit Try
                 Case ModulArchiv.typAktion.aufgabeAnlegen
-                    objID = ModulObjektTypen.objIDAufgaben
+                    objID = ModulObjTypConst.IDObjektAufgaben
                 Case ModulArchiv.typAktion.terminAnlegen
-                    objID = ModulObjektTypen.objIDTermine
+                    objID = ModulObjTypConst.IDObjektTermine
             End Select
             objDef = applikation.getObjektDefinition(objID)
             If objDef Is Nothing Then Exit Try
@@ -149,9 +149,9 @@ Public Module ModulSonstiges
     ''' keinSelektionsArt.
     ''' </summary>
     Public Function getStandardSelektionsArt(app As ClassApplikation) As ClassBedingung.selektionsArt
-        getStandardSelektionsArt = ClassBedingung.selektionsArt.keinSelektionsArt
+        getStandardSelektionsArt = ClassBedingung.selektionsArt.keineSelektion
         Try
-            If nzBool(app.getGlobalUserOption("System", "SucheImmerTeilausdruck", ModulDatentypen.dbFeldTyp.xBool, False)) Then
+            If nzBool(app.getGlobalUserOption("System", "SucheImmerTeilausdruck", ModulDatentypen.dbFeldTyp.typJaNein, False)) Then
                 getStandardSelektionsArt = ClassBedingung.selektionsArt.Teilausdruck
             End If
         Catch ex As Exception

@@ -101,7 +101,7 @@ Public Class ClassPDFErstellung
             ' -------------------------------------------------------------------
             ' Kennwortsperre einrichten, wenn gewünscht:
             If pdfKennwort <> "" AndAlso Not SetLockPDFNew(zielDatei, pdfKennwort) Then
-                pelnoRix("Die PDF-Datei '{Info1}' konnte nicht kennwortgeschützt werden", ModulDatei.getName(zielDatei, "\"), "", "", False, MessageBoxImage.None, False)
+                aBMsgBox("Die PDF-Datei '{Info1}' konnte nicht kennwortgeschützt werden", ModulDatei.getName(zielDatei, "\"), "", "", False, MessageBoxImage.None, False)
             End If
 
             ' =================
