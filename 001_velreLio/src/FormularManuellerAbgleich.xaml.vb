@@ -65,7 +65,7 @@ Public Class FormularManuellerAbgleich
             actFeldLastIDObjekt = feldLastIDObjekt
 
 
-            checkWindowSize(Me, "ManuellerAbgleich")
+            checkWindowSize(Me, "ManuellerAbgleich", True)
 
             actImport = import
             actTempApplikationUI = New ClassApplikationUI(import.actQuellApplikation, Me)
@@ -260,7 +260,7 @@ Public Class FormularManuellerAbgleich
             ' The record is switched to the target application before the form opens, so saving
             ' goes to the target.
             tempDaten.actApplikation = actImport.actZielApplikation
-            formular = New ClassFormular(actZielApplikationUI, tempDaten, False)
+            formular = New ClassFormular(actZielApplikationUI, tempDaten, False, Nothing)
 
             openForm(New FormularControl("ManuellerAbgleich_ManuellerImport", actZielApplikationUI, "", formular, tempDaten.actDefinition.actBildIndex, False, "Datensatz manuell importieren"), Me, True)
             ' A record still marked new after the modal form closes was not stored in the target,
@@ -1022,7 +1022,7 @@ Public Class FormularManuellerAbgleich
 
             If selKrits IsNot Nothing Then
 
-                bedingungen = New ClassBedingungen()
+                bedingungen = New ClassBedingungen(Nothing)
                 For Each selKrit In selKrits
                     With bedingungen.addBedingung(selKrit.actBoundOn)
                         .actVon = selKrit.actVon

@@ -20,7 +20,7 @@ Public Class FormularObjektauswahl
             Me.InitializeComponent()
 
 
-            checkWindowSize(Me, "Objects")
+            checkWindowSize(Me, "Objects", True)
 
             Me.Title = dialogTitle
 

@@ -49,7 +49,7 @@ Partial Public Class FormularSuche
         Try
             InitializeComponent()
 
-            checkWindowSize(Me, "Search")
+            checkWindowSize(Me, "Search", True)
 
             If nurAbleitung Then
                 Title = "Suchen in '" & def.actBezeichnung & "'-Liste"

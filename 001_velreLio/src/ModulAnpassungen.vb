@@ -191,7 +191,7 @@ Public Module ModulAnpassungen
             End If
 
             ' An existing greeting is kept; one is only built when the field is missing or null.
-            If briefanredeAnpassen And (Not datensatz.existFeld("Briefanrede") OrElse isNull(datensatz.getValue("Briefanrede"))) Then
+            If briefanredeAnpassen And (Not datensatz.existFeld("Briefanrede") OrElse isNull(datensatz.getValue("Briefanrede"), dbFeldTyp.typText)) Then
                 briefanrede = getBriefanrede(titel, anrede, name, vorname)
                 datensatz.setValue("Briefanrede", briefanrede)
             End If

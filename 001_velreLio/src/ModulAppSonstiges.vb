@@ -68,7 +68,7 @@ Public Module ModulAppSonstiges
             If Not (applikationUI.actApplikation.actDatenordnerPfad.isRemote) Then
                 ergOrdner = getFolder(vaterFrm, title, verzeichnis)
             Else
-                Dim frm As New FormularDateiauswahl(applikationUI, title, "", "", 0, verzeichnis, False, True)
+                Dim frm As New FormularDateiauswahl(applikationUI, title, "", "", 0, verzeichnis, False, True, "")
 
                 openForm(frm, vaterFrm)
 

@@ -194,7 +194,7 @@ Public Module ModulControl
             ersetzen = New ClassPlatzhalterErsetzen(zeile.actApplikation)
             For Each eintrag In liste
                 text = eintrag.info
-                ersetzen.platzhalterErsetzenText(text, text, zeile)
+                ersetzen.platzhalterErsetzenText(text, text, zeile, Nothing)
                 ' The replaced text serves as both display and value, so the entry's original
                 ' value is not carried over.
                 eintrag = New ClassListeEintrag(text, text)

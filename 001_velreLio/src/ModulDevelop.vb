@@ -174,7 +174,7 @@ Public Module ModulDevelop
             If ((benutzerName = "" Or kennwort = "") Or benutzerVorhanden) And Not passwortClient Then
 
                 If benutzerName = "" Then
-                    benutzerName = CStr(applikation.getLokalOption("System", "User"))
+                    benutzerName = CStr(applikation.getLokalOption("System", "User", dbFeldTyp.typText, ""))
                 End If
 
                 'Abfrage Passwortformular: Cancel, dann Anwendung beenden

@@ -66,7 +66,7 @@ Public Module ModulDialoge
                 rahmen.Background = Brushes.White
             End If
 
-            rahmen.setZoom(0)
+            setZoom(rahmen, 0)
             ''Popup
             popupFenster = New FormularPopup(rahmen, applikationUI.actWindow, x, y, 100, applikationUI.actStyleset.actHöhe, maxBreite, maxHöhe)
             popupFenster.Show()
@@ -189,7 +189,7 @@ Public Module ModulDialoge
             rahmen.Margin = New Thickness(0, 0, 15, 15)
 
             rahmen.Child = inhalt
-            rahmen.setZoom(0)
+            setZoom(rahmen, 0)
             neuesPopup.Child = rahmen
 
             ''Ort

@@ -11,7 +11,7 @@ Public Module ModulFormListPrint
             ' An empty record set ends here, before the print dialog is shown.
             If objektInstanz.Count = 0 Then Exit Sub
 
-            Dim printPara As ClassPrintPara = getPrintPara()
+            Dim printPara As ClassPrintPara = getPrintPara(0)
             If printPara Is Nothing Then Exit Sub 'Abbruch durch Anwender
 
             ' Options default to 3 forms per page and showing empty fields.

@@ -249,7 +249,7 @@ Public Module ModulFormularSonstiges
         Try
 
             If bezeichnung = "" Then
-                name = def.actBezeichnung()
+                name = def.actBezeichnung
             Else
                 name = bezeichnung
             End If

@@ -632,7 +632,7 @@ Public Module ModulImport
         Try
             If def Is Nothing Then Return ""
             ' Returns "" when the lookup fails. An unmatched record yields "" as well.
-            If Not applikation.dlookup(def, "system_ImportDestID", ID, colValues) Then Return ""
+            If Not applikation.dlookup(def, "system_ImportDestID", ID, colValues, Nothing) Then Return ""
             Return NzStr(colValues)
         Catch ex As Exception
             ModulMeldung.showError(ex)

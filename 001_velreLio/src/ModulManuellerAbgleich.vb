@@ -191,7 +191,7 @@ Public Module ModulManuellerAbgleich
                 ' empty destination ID.
                 Case Else
                     If myRec Is Nothing Then
-                        myRec = newObjektRecord(import.actZielApplikation, myDefManuZuordnung)
+                        myRec = newObjektRecord(import.actZielApplikation, myDefManuZuordnung, "")
                         myRec.setValue("IDMainGroup", myDefAbgleichObjekt.actIDObjekt)
                         myRec.setValue("compareString", myAbgleichString)
                     End If
@@ -358,11 +358,11 @@ Public Module ModulManuellerAbgleich
 
             For Each myEig In myEigCollRel
                 myDefRel = myEig.getUnterObjektDefinition(Nothing)
-                ' Relations are matched again only if their match range is "alle" or
-                ' "nurAbgleichHauptgruppeAnzeigen". All others are skipped.
+                ' Relations are matched again only if their match range is vaterOderGlobal or
+                ' nurVaterUndObjekt. All others are skipped.
                 Select Case myDefRel.actAbgleichBereich
-                    Case ModulObjTypConst.typAbgleichBereich.alle, ModulObjTypConst.typAbgleichBereich.nurAbgleichHauptgruppeAnzeigen
-                        doAbgleich(import, myDefRel, , , myWait.actFortschritt, myEig.actBezeichnung, myEig.actRelationSelektion)
+                    Case ModulObjTypConst.typAbgleichBereich.vaterOderGlobal, ModulObjTypConst.typAbgleichBereich.nurVaterUndObjekt
+                        doAbgleich(import, myDefRel, False, True, myWait.actFortschritt, myEig.actBezeichnung, myEig.actRelationSelektion)
                 End Select
             Next
             Exit Function

@@ -164,7 +164,7 @@ During:
                 Call appAktivieren(Process.GetCurrentProcess.Id)
                 outlookApp = getRunningOutlookApplication()
                 If outlookApp Is Nothing Then
-                    Threading.Thread.Sleep(1000)
+                    System.Threading.Thread.Sleep(1000)
                     i += 1
                     If i <= 15 Then GoTo During
                 End If

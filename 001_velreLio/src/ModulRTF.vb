@@ -88,7 +88,7 @@ Public Module ModulRTF
                 ersetzterText = ""
                 ' Multi-line values come back with "\par" as the line break so they stay valid
                 ' RTF.
-                If Not platzhalterObj.getPlatzhalterStr(einfuegenStart, ersetzterText, zeileOrg, zeileAlternative, , True, zeilenumbruch) Then Exit Try
+                If Not platzhalterObj.getPlatzhalterStr(einfuegenStart, ersetzterText, zeileOrg, zeileAlternative, Nothing, True, zeilenumbruch) Then Exit Try
 
                 ' Value without paragraph marks, used for the fax and mail outputs.
                 Dim ersetzterTextText As String = textErsetzen(ersetzterText, zeilenumbruch, "")

@@ -68,7 +68,7 @@ Public Module ModulStyle
         Try
             ' The caller's reference is always replaced by a new list, so earlier contents are
             ' never merged in. On failure the caller still receives the partly filled list.
-            stylePara = New elteTra.ClassParameter
+            stylePara = New elteTra.ClassParameter("")
 
             ' Allgemeine Einstellungen
             With styleSet
@@ -104,7 +104,7 @@ Public Module ModulStyle
             ' Nothing is returned in three cases: a missing file (message shown), empty file
             ' text (no message) or a failed parse (error already shown by loadDesignx).
             If elteTra.ModulDatei.existDatei(datei) = False Then
-                Call elteTra.ModulMeldung.aBMsgBoxX("Design-Datei {Info1} nicht gefunden", , , , datei)
+                Call elteTra.ModulMeldung.aBMsgBoxX("Design-Datei {Info1} nicht gefunden", MessageBoxButton.OK, MessageBoxResult.OK, , datei)
                 Exit Try
             End If
             Dim para As String = elteTra.ModulDatei.loadText(datei)

@@ -1,7 +1,7 @@
 Option Compare Text
 
-Imports velreLio.elteTra
-Imports velreLio.dalteVio
+Imports elteTra
+Imports dalteVio
 Imports System.Windows
 
 Public Module ModulÜbernahme
@@ -71,7 +71,7 @@ Public Module ModulÜbernahme
             ' set.
             If recObjekt.isNew Or Not besitzerNurBeiNeuEintragen Then recObjekt.setValue("system_IDUserGroupOwner", IDBesitzer, True)
 
-            If recObjekt.isNew And standardwerteAusfüllen Then recObjekt.setStandardwerte()
+            If recObjekt.isNew And standardwerteAusfüllen Then recObjekt.setStandardwerte(Nothing)
 
             getZielRecord = recObjekt
         Catch ex As Exception
@@ -105,7 +105,7 @@ Public Module ModulÜbernahme
             sel = sel & " AND Feld=" & feld & " AND " & selektion
 
             ' If the lookup call fails, the unchanged input value is returned.
-            If Not dbZuordnungen.dLookupSel("FeldKodierungen", "brimeVexWert", sel, result) Then Exit Function
+            If Not dbZuordnungen.dLookupSel("FeldKodierungen", "brimeVexWert", sel, result, wert) Then Exit Function
             convertFeld = result
         Catch ex As Exception
             Call ModulMeldung.showError(ex)
@@ -175,7 +175,7 @@ Public Module ModulÜbernahme
                     ' A tax of 0 in the mapping means the tax is read from the existing product
                     ' record in the temporary database.
                     If steuer = 0 Then
-                        If Not tempApplikation.dlookup(objDef, "tax", IDSparte, steuerResult) Then Exit Function
+                        If Not tempApplikation.dlookup(objDef, "tax", IDSparte, steuerResult, Nothing) Then Exit Function
                         steuer = nzDbl(steuerResult)
                     End If
 
@@ -236,7 +236,7 @@ Public Module ModulÜbernahme
 
             getQuote(qz1, qz2)
 
-            sel = getFeldSelektion(IDFeld, IDFelddatentyp, IDInstanz, False, dbNull, qz1, qz2)
+            sel = getFeldSelektion(IDFeld, IDFelddatentyp, IDInstanz, False, DBNull.Value, qz1, qz2)
 
             getDbWert = getDbWert(db, tabelle, sel, ergFeld, sortierung)
 
@@ -648,7 +648,7 @@ Public Module ModulÜbernahme
         getEloKeyWert = Nothing
 
         Try
-            If Not eloDb.dLookupSel("objkeys", "okeydata", "parentid=" & IDParent & " AND okeyname='" & Replace(keyName, "'", "''") & "'", ergebnis) Then Exit Function
+            If Not eloDb.dLookupSel("objkeys", "okeydata", "parentid=" & IDParent & " AND okeyname='" & Replace(keyName, "'", "''") & "'", ergebnis, Nothing) Then Exit Function
             getEloKeyWert = ergebnis
 
         Catch ex As Exception

@@ -19,6 +19,33 @@ Public Module ModulWord
         End Try
         Return wordObj
     End Function
+    ''' <summary>
+    ''' Opens datei in the running Word (or a new one, then neuGestartet is True). Twin of ModulExcel.openExcelDokument.
+    ''' </summary>
+    Public Function openWordDokument(ByRef wordApp As Word.Application, ByVal datei As String, Optional ByVal wordVisible As Boolean = True, Optional ByVal flagReadOnly As Boolean = False, Optional ByRef neuGestartet As Boolean = False) As Word.Document
+        Dim wordDoku As Word.Document = Nothing
+        Try
+            If wordApp Is Nothing Then
+                wordApp = getRunningWordApplication()
+                If wordApp Is Nothing OrElse wordApp.Visible <> wordVisible Then
+                    wordApp = New Word.Application
+                    neuGestartet = True
+                End If
+            End If
+            wordDoku = CType(wordApp.Documents.Open(datei, [ReadOnly]:=flagReadOnly), Word.Document)
+            If wordVisible Then
+                wordApp.Visible = True
+                wordApp.WindowState = Word.WdWindowState.wdWindowStateMaximize
+                wordDoku.Activate()
+            Else
+                wordApp.Visible = False
+            End If
+        Catch ex As Exception
+            elteTra.ModulMeldung.showError(ex, 0, "")
+            If neuGestartet AndAlso wordApp IsNot Nothing Then wordApp.Quit()
+        End Try
+        Return wordDoku
+    End Function
     Friend Function showWordEnvelope(ByVal wordObj As Word.Application, ByVal mailAddress As String) As Boolean
         Try
             wordObj.ActiveWindow.EnvelopeVisible = True

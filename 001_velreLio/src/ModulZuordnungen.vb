@@ -232,7 +232,7 @@ Public Module ModulZuordnungen
                 zielDef = zuordnung.actZielDefinition
 
                 If Not zielDef Is Nothing AndAlso zielDef.istAbleitung(basisDef) AndAlso
-                        liste.findEintrag(zielDef.actIDObjekt) Is Nothing Then _
+                        liste.findEintrag(zielDef.actIDObjekt, zielDef.actBezeichnung) Is Nothing Then _
                     liste.addEintrag(New ClassListeEintrag(zielDef.actBezeichnung, zielDef.actIDObjekt))
             Next
 

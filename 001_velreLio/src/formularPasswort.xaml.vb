@@ -27,7 +27,7 @@ Public Class FormularPasswort
         Try
 
             InitializeComponent()
-            checkWindowSize(Me, "Login")
+            checkWindowSize(Me, "Login", True)
 
             actApplikation = applikation
             Dim dbBenutzerListe As ClassDbRecordList = applikation.getBenutzerListe()

@@ -224,9 +224,9 @@ Public Class FormularPlatzhalter
             ' The table's settings are read from its first cell.
             Dim para As ClassParameter = ModulWord.getWordPara(Sel.Tables.Item(1).Cell(1, 1))
 
-            Dim objektDefName As String = nzStr(para.getPara("", "Formular"))
-            Dim feldRelationsName As String = nzStr(para.getPara("", "Objekt-Feld"))
-            Dim feldRelationsPlatzhalter As String = nzStr(para.getPara("", "Relation"))
+            Dim objektDefName As String = nzStr(para.getPara("", "Formular", dbFeldTyp.typText, Nothing))
+            Dim feldRelationsName As String = nzStr(para.getPara("", "Objekt-Feld", dbFeldTyp.typText, Nothing))
+            Dim feldRelationsPlatzhalter As String = nzStr(para.getPara("", "Relation", dbFeldTyp.typText, Nothing))
 
             ' Precedence is Formular, then Objekt-Feld, then Relation. The first non-empty one
             ' decides the definition.
@@ -247,7 +247,7 @@ Public Class FormularPlatzhalter
                     If pos = 0 Then
                         unterPlatzhalter = feldRelationsPlatzhalter
                     Else
-                        unterPlatzhalter = Left(feldRelationsPlatzhalter, pos - 1)
+                        unterPlatzhalter = Strings.Left(feldRelationsPlatzhalter, pos - 1)
                     End If
                     def = findObjektDefinitionName(actApplikationUI, unterPlatzhalter)
                 End If

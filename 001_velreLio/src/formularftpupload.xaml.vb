@@ -13,7 +13,7 @@ Public Class FormularFtpUpload
             ' Dieser Aufruf ist für den Designer erforderlich.
             InitializeComponent()
             ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
-            checkWindowSize(Me, "FTP-Upload")
+            checkWindowSize(Me, "FTP-Upload", True)
 
             actHilfeDatei = hilfeDatei
 

@@ -277,11 +277,10 @@ Public Class FormularRemoteDaten
             filterStr = "Zugangsdaten|*.abr"
 
             pfad = DateiAuswahl(flagSave:=True,
-                                titel:="Zugangsdaten exportieren als",
-                                initialDir:="",
-                                Standarddatei:="*.abr",
-                                Filter:=filterStr,
-                                flagMehrfachauswahl:=False,
+                                title:="Zugangsdaten exportieren als",
+                                verzeichnis:="",
+                                dateiName:="*.abr",
+                                DialogFilter:=filterStr,
                                 filterIndex:=0)
 
             ' An empty path means the file dialog was cancelled.
@@ -289,10 +288,10 @@ Public Class FormularRemoteDaten
                 Exit Sub
             End If
 
-            datenordnerPfad.saveDatenordnerPfad(fileName:=pfad)
+            datenordnerPfad.saveDatenordnerPfad(datei:=pfad)
 
         Catch ex As Exception
-            showError(e:=ex)
+            showError(ex:=ex)
         End Try
     End Sub
     Private Sub btnImport_Click(sender As Object,
@@ -305,11 +304,10 @@ Public Class FormularRemoteDaten
             filterStr = "Zugangsdaten|*.abr"
 
             pfad = DateiAuswahl(flagSave:=False,
-                                titel:="Zugangsdaten laden",
-                                initialDir:="",
-                                Standarddatei:="*.abr",
-                                Filter:=filterStr,
-                                flagMehrfachauswahl:=False,
+                                title:="Zugangsdaten laden",
+                                verzeichnis:="",
+                                dateiName:="*.abr",
+                                DialogFilter:=filterStr,
                                 filterIndex:=0)
 
             If pfad = "" Then
@@ -327,7 +325,7 @@ Public Class FormularRemoteDaten
                                 flagPasswords:=True)
 
         Catch ex As Exception
-            showError(e:=ex)
+            showError(ex:=ex)
         End Try
     End Sub
 End Class

@@ -46,7 +46,7 @@ Public Class FormularSchnittstellenAufruf
 
             ' Überschrift bauen
             Me.Title = "Schnittstelle zu " & schnittstellenInfo
-            If actRecord.actApplikation.checkFreigeschaltet = False Then Me.Title = Me.Title & " (Demo)"
+            If actRecord.actApplikation.actLizenzOriginal() = False Then Me.Title = Me.Title & " (Demo)"
             Me.Title = Me.Title & " - " & actRecord.actApplikation.actDatenordnerPfad.getInfo
 
             ' Bild einlesen

@@ -64,7 +64,7 @@ Public Class FormularZuordnungen
 
             ' The same registry section is used when restoring here and storing in the Closed
             ' handler. For vorsatzRegAbschnitt "Adr" it is "Adr_Scheme".
-            checkWindowSize(Me, getRegAbschnitt)
+            checkWindowSize(Me, getRegAbschnitt, True)
 
             ' Labels are listed one per line. The panel stays collapsed when the list is empty or
             ' every label is empty.

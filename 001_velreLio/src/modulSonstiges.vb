@@ -64,8 +64,8 @@ Public Module ModulSonstiges
             record = newObjektRecord(applikation, objDef, "")
             recordBezug = ModulArchiv.getDokumentBezug(dokumentZeile)
             If recordBezug IsNot Nothing Then record.setValue("IDAdresse", recordBezug.getAdresse)
-            bezugBefüllen(record, recordBezug)
-            record.setStandardwerte()
+            bezugBefüllen(record, recordBezug, False)
+            record.setStandardwerte(Nothing)
             record.recalcFormeln()
             ' Runs after the defaults and formulas, so the current employee is set only when they
             ' left the field empty.
@@ -118,7 +118,7 @@ Public Module ModulSonstiges
             Dim Security As PdfSharp.Pdf.Security.PdfSecuritySettings = doc.SecuritySettings
 
             'Permitting FullQualityPrint also implicitly permits printing.
-            Security.PermitAccessibilityExtractContent = False
+            Security.PermitExtractContent = False
             Security.PermitAnnotations = False
             Security.PermitAssembleDocument = False
             Security.PermitExtractContent = False

@@ -136,7 +136,7 @@ Public Module ModulStrictOFF
                 End If
             End If
             If dorbenexID <> "" Then
-                If applikation.dlookup(def, "system_ID", dorbenexID, wertAbgleich) = False Then
+                If applikation.dlookup(def, "system_ID", dorbenexID, wertAbgleich, Nothing) = False Then
                     Exit Function
                 End If
                 ' The lookup worked but found no record, so the stored ID is blanked, the item is
