@@ -321,7 +321,7 @@ Public Class FormularSerienbriefErstellung
             ' preview apply to the working copy for the run, not to the template on the server.
             Cancel = True
             Me.actOutlookMail.SaveAs(Me.actTempEditDatei)
-            Me.actOutlookMail.Close(Outlook.OlInspectorClose.olDiscard)
+            CType(Me.actOutlookMail, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
             Me.actOutlookMail = Nothing
 
         Catch ex As Exception
@@ -346,7 +346,7 @@ Public Class FormularSerienbriefErstellung
 
         Try
             Cancel = True
-            Me.actOutlookMailVorschau.Close(Outlook.OlInspectorClose.olDiscard)
+            CType(Me.actOutlookMailVorschau, Outlook._MailItem).Close(Outlook.OlInspectorClose.olDiscard)
             Me.actOutlookMailVorschau = Nothing
 
         Catch ex As Exception
@@ -597,7 +597,7 @@ Public Class FormularSerienbriefErstellung
                                 End If
                                 druckDokumente += 1
                             End If
-                            wordDatei.Close(False)
+                            CType(wordDatei, Word._Document).Close(False)
                             wordDatei = Nothing
                         End If
 
@@ -860,7 +860,7 @@ Public Class FormularSerienbriefErstellung
                                             aBMsgBox("PDF-Export wird von Ihrer Office-Version nicht unterstützt. Sie benötigen mindestens Office 2010 oder 2007 mit PDF-Plugin.", "", "", "", False, MessageBoxImage.None, False)
                                             Exit Function
                                         End If
-                                        wordDatei.Close(False)
+                                        CType(wordDatei, Word._Document).Close(False)
                                         wordDatei = Nothing
                                     Case "xls", "xlsx", "xlsm"
                                         anhangName = anhangName & ".pdf"

@@ -214,7 +214,7 @@ During:
 
                 Case Outlook.OlEditorType.olEditorWord
                     worddoc = inspector.WordEditor
-                    If Not wordPlatzhalterErsetzen(platzhalterObj, zeileOrg, zeileAlternative, worddoc) Then Exit Try
+                    If Not wordPlatzhalterErsetzen(platzhalterObj, zeileOrg, zeileAlternative, worddoc, Nothing, typWordDokument.wordEMail, "", "") Then Exit Try
                     worddoc = Nothing
 
                 Case Outlook.OlEditorType.olEditorText
