@@ -22,6 +22,19 @@ Namespace ActiproSoftware.Windows
 
 End Namespace
 
+Namespace ActiproSoftware.Windows.Controls
+
+    ''' <summary>The same arguments under the Controls namespace, where ClassRibbonDropDownButton finds them.</summary>
+    Public Class CancelRoutedEventArgs
+        Inherits ActiproSoftware.Windows.CancelRoutedEventArgs
+
+        Public Sub New(routedEvent As RoutedEvent, source As Object)
+            MyBase.New(routedEvent, source)
+        End Sub
+    End Class
+
+End Namespace
+
 Namespace ActiproSoftware.Windows.Themes
 
     Public NotInheritable Class ThemeManager
@@ -335,7 +348,7 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
         Private actKeyTip As String = ""
         Private actBildGross As ImageSource
 
-        Public Event PopupOpening As EventHandler(Of ActiproSoftware.Windows.CancelRoutedEventArgs)
+        Public Event PopupOpening As EventHandler(Of ActiproSoftware.Windows.Controls.CancelRoutedEventArgs)
         Public Event PopupOpened As RoutedEventHandler
 
         Public Sub New()
@@ -396,7 +409,7 @@ Namespace ActiproSoftware.Windows.Controls.Ribbon.Controls
         Protected Sub öffnePopup()
             If popupRahmen.Child Is Nothing Then Return
             If AutoDisableWhenPopupContentIsDisabled AndAlso Not popupRahmen.Child.IsEnabled Then Return
-            Dim e As New ActiproSoftware.Windows.CancelRoutedEventArgs(ButtonBase.ClickEvent, Me)
+            Dim e As New ActiproSoftware.Windows.Controls.CancelRoutedEventArgs(ButtonBase.ClickEvent, Me)
             RaiseEvent PopupOpening(Me, e)
             If e.Cancel Then Return
             popup.IsOpen = True
