@@ -236,7 +236,7 @@ Public Module ModulÜbernahme
 
             getQuote(qz1, qz2)
 
-            sel = getFeldSelektion(IDFeld, IDFelddatentyp, IDInstanz, False, DBNull.Value, qz1, qz2)
+            sel = getFeldSelektion(IDFeld, IDFelddatentyp, IDInstanz, False, dbFeldTyp.typUnbekannt, qz1, qz2)
 
             getDbWert = getDbWert(db, tabelle, sel, ergFeld, sortierung)
 
