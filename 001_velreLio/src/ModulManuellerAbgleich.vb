@@ -181,7 +181,7 @@ Public Module ModulManuellerAbgleich
             Select Case myImportStatus
                 ' Duplicates and outdated records are not remembered. An existing remembered
                 ' entry for the same key is removed instead.
-                Case typImportStatus.keineAktion, typImportStatus.keineAktion
+                Case typImportStatus.Duplikat, typImportStatus.Veraltet
                     'löschen
                     If Not myRec Is Nothing Then
                         import.actZielApplikation.deleteRecordsx(myDefManuZuordnung, "system_ID='" & myRec.actIDInstanz & "'")

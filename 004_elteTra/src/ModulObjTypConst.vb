@@ -144,6 +144,8 @@ Public Module ModulObjTypConst
         neuEinfügen = 1
         aktualisieren = 2
         keineAktion = 3
+        Duplikat = 4
+        Veraltet = 5
     End Enum
 
     Public Enum typImportZuordnungsStatus As Integer
