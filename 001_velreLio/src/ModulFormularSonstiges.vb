@@ -192,9 +192,9 @@ Public Module ModulFormularSonstiges
             defaultFormularHeightStretch = 0
 
             For Each eigenschaft In eigenschaften
-                ' In the old design every property counts. In the new design, sections and memo
+                ' In the old design every property counts. In the new design, photo and memo
                 ' fields are skipped unless they are marked as not in a register.
-                If (newDesign = False) Or (eigenschaft.actNotInRegister = True) Or (Not eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Standard And Not eigenschaft.actDatentypUser = ModulDatentypen.dbFeldTyp.typMemo) Then
+                If (newDesign = False) Or (eigenschaft.actNotInRegister = True) Or (Not eigenschaft.actTyp = ModulObjTypConst.eigenschaftTyp.Bild And Not eigenschaft.actDatentypUser = ModulDatentypen.dbFeldTyp.typMemo) Then
                     If (eigenschaft.actStretchAbschnitt) Then
                         ' Stretching properties are added directly in pixels: lines times
                         ' style-set height.

@@ -105,7 +105,7 @@ Friend Module ModulPlatzhalterEintrag
 
                 ' These properties are deferred and are not checked against the opening right
                 ' here.
-                If eigenschaft.actTyp = eigenschaftTyp.Standard Then
+                If eigenschaft.actTyp = eigenschaftTyp.Objekt Then
 
                     list.Add(eigenschaft)
 
