@@ -260,7 +260,7 @@ Public Module ModulManuellerAbgleich
 
                 myCommand = myEig.actGebundenAn
 
-                If Not myEig.actDatentypUser = dbFeldTyp.typText AndAlso isNull(myValue, myEig.actDatentypUser) Then
+                If Not myEig.actTyp = eigenschaftTyp.Objekt AndAlso isNull(myValue, myEig.actDatentypUser) Then
                     myFeldSel = myCommand & " IS NULL"
                 Else
                     'im SQL-Aufruf einstellige Korrekturen vornehmen, um sogenannte IDs auswerten zu können!
