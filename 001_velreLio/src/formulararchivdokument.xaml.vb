@@ -2,11 +2,11 @@ Option Compare Text
 
 Imports System.Windows
 Imports System.Windows.Input
-Imports velreLio.elteTra
-Imports velreLio.elteTra.ModulDatentypen
-Imports velreLio.elteTra.ModulObjektTypen
-Imports velreLio.dalteVio
-Imports velreLio.dalteVio.ModulWindow
+Imports elteTra
+Imports elteTra.ModulDatentypen
+Imports elteTra.ModulObjTypConst
+Imports dalteVio
+Imports dalteVio.ModulWindow
 
 ''' <summary>
 ''' Formular zur Bearbeitung der Angaben eines Archivdokuments.
@@ -75,7 +75,7 @@ Public Class FormularArchivDokument
             End If
 
             ' Falls back to the "info" binding when the user has no StandardEingabefeld option.
-            actFocusFeld = nzStr(actApplikationUI.actApplikation.getGlobalUserOption("DokumentenVerwaltung", "StandardEingabefeld", dbFeldTyp.Text, "info", False))
+            actFocusFeld = nzStr(actApplikationUI.actApplikation.getGlobalUserOption("DokumentenVerwaltung", "StandardEingabefeld", dbFeldTyp.typText, "info", False))
         Catch exc As Exception
             showError(exc, 0, "")
         End Try

@@ -50,13 +50,13 @@ Public Module ModulBuchungen
                     ' Hints may have no contract. They then match by the accounting VU and the
                     ' contract number; given a contract ID, either form matches.
                     selAllgemein = "IDVertrag is null AND " &
-                                    getFeldSelektion("IDVU", dbFeldTyp.dbText, IDVUAbrechnung) & " AND " &
-                                    getFeldSelektion("Vertragsnummer", dbFeldTyp.dbText, Vertragsnummer)
+                                    getFeldSelektion("IDVU", dbFeldTyp.typText, IDVUAbrechnung) & " AND " &
+                                    getFeldSelektion("Vertragsnummer", dbFeldTyp.typText, Vertragsnummer)
 
                     If IDVertrag = "" Then
                         buchungSelektion = buchungSelektion & " AND " & selAllgemein
                     Else
-                        buchungSelektion = buchungSelektion & " AND (" & getFeldSelektion("IDVertrag", dbFeldTyp.dbText, IDVertrag) & " OR " & selAllgemein & ")"
+                        buchungSelektion = buchungSelektion & " AND (" & getFeldSelektion("IDVertrag", dbFeldTyp.typText, IDVertrag) & " OR " & selAllgemein & ")"
                     End If
 
                 Case Else
@@ -68,7 +68,7 @@ Public Module ModulBuchungen
                         aBMsgBox("Erwarte Vertrags-Zuordnung")
                     Else
                         buchungSelektion = buchungSelektion & " AND " &
-                                           getFeldSelektion("IDVertrag", dbFeldTyp.dbText, IDVertrag) &
+                                           getFeldSelektion("IDVertrag", dbFeldTyp.typText, IDVertrag) &
                                            " AND VonZeitraum=" & sqlDateKonst(von)
                     End If
 
@@ -1183,7 +1183,7 @@ Public Module ModulBuchungen
             agenturBuchungen = applikation.loadRecords(
                                         "c6603b4d-ee91-48fd-9c04-700c8a2b4151",
                                         "system_ID",
-                                        selAgenturBuchung)
+                                        selAgenturBuchung, "")
 
             '2) IDs der Agentur-Buchungen sammeln
             For Each agenturBuchung In agenturBuchungen
