@@ -87,7 +87,7 @@ Public Class FormularTAPITreiber
             TapiApp.Initialize(prgTitle)
             For Each lin As TapiLine In TapiApp.Lines
                 ' Bitmask test: only lines whose media modes include interactive voice are listed.
-                If (lin.AvailableMediaModes And TapiMediaMode.InteractiveVoice) = TapiMediaMode.InteractiveVoice Then 'TAPI3_ONLY nur analoge Treiber anzeigen
+                If (lin.AvailableMediaModes And MediaModes.InteractiveVoice) = MediaModes.InteractiveVoice Then 'TAPI3_ONLY nur analoge Treiber anzeigen
                     listDriver.Items.Add(lin.Name)
                 End If
             Next
