@@ -104,7 +104,7 @@ Public Module ModulManuellerAbgleich
         Try
             meldung = False
             Select Case importStatus
-                ' notDefined removes the assignment, so the target ID becomes empty regardless
+                ' undefiniert removes the assignment, so the target ID becomes empty regardless
                 ' of the selected record.
                 Case typImportStatus.undefiniert
                     myIDInstanz = ""
@@ -187,7 +187,7 @@ Public Module ModulManuellerAbgleich
                         import.actZielApplikation.deleteRecordsx(myDefManuZuordnung, "system_ID='" & myRec.actIDInstanz & "'")
                     End If
 
-                ' This also covers notDefined. An assignment removed by hand is stored with an
+                ' This also covers undefiniert. An assignment removed by hand is stored with an
                 ' empty destination ID.
                 Case Else
                     If myRec Is Nothing Then
