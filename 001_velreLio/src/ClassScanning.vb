@@ -96,14 +96,14 @@ Public Class ClassScanning
                 actFlagEntwurf = appl.getStandardEntwurfStatus()
             End If
 
-            actScanTyp = actOptionsAllgemein.getOption(actAbschnitt, "Typ", vbDBString, 0)
+            actScanTyp = actOptionsAllgemein.getOption(actAbschnitt, "Typ", dbFeldTyp.typText, 0)
 
             If actScanTyp = scannerEinstellungen.ExternesProgramm Then
                 actBwScanVorgang = New System.ComponentModel.BackgroundWorker
                 actBwScanVorgang.WorkerSupportsCancellation = False
 
-                actScanProgramm = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Program", vbDBText, getDefaultScanProgramm()))
-                actScanordner = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Path", vbDBText, getDefaultScanOrdner(appl.actApplBezeichnung)))
+                actScanProgramm = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Program", dbFeldTyp.typText, getDefaultScanProgramm()))
+                actScanordner = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Path", dbFeldTyp.typText, getDefaultScanOrdner(appl.actApplBezeichnung)))
 
                 If actScanProgramm = "" Or actScanordner = "" Then
                     aBMsgBox("Tragen Sie zunächst unter den Arbeitsplatz-Einstellungen die Scan-Einstellungen ein.")
@@ -129,7 +129,7 @@ Public Class ClassScanning
 
             erfolgreich = True
 
-        Catch ex As IO.IOException
+        Catch ex As System.IO.IOException
             showError(ex)
             aBMsgBox("Der Inhalt des Scan-Ordners kann nicht gelöscht werden")
         Catch ex As Exception
@@ -203,7 +203,7 @@ Public Class ClassScanning
 ' Later acquisitions skip the device dialog. The loop repeats until the user answers No, and then
 ' all collected pages are saved as one PDF.
 frageWeitereSeite:
-                    antwort = aBMsgBoxX(frage, MessageBoxButton.YesNo)
+                    antwort = aBMsgBoxX(frage, MessageBoxButton.YesNo, MessageBoxResult.No)
 
                     If antwort = MessageBoxResult.Yes Then
                         actTwain.ShowUI = False
@@ -269,7 +269,7 @@ frageWeitereSeite:
         Dim dateiInfo As FileInfo
         Try
 
-            antwort = aBMsgBoxX("Sollen die gescannten Dateien im Archiv abgelegt werden?", MessageBoxButton.YesNo)
+            antwort = aBMsgBoxX("Sollen die gescannten Dateien im Archiv abgelegt werden?", MessageBoxButton.YesNo, MessageBoxResult.Yes)
 
             If antwort = MessageBoxResult.Yes Then
 
@@ -448,7 +448,7 @@ frageWeitereSeite:
             standardScanner = False
 
 
-            zzScannerName = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Scanner", vbDBText, ""))
+            zzScannerName = nzStr(actOptionsAllgemein.getOption(actAbschnitt, "Scanner", dbFeldTyp.typText, ""))
 
             If zzScannerName <> "" Then
 
@@ -488,7 +488,7 @@ frageWeitereSeite:
                 End Try
                 ' The chosen device is stored so that the next scan opens it without the selection
                 ' dialog.
-                actOptionsAllgemein.setOption(actAbschnitt, "Scanner", vbDBText, actTwain.GetSourceProductName(actTwain.SourceIndex))
+                actOptionsAllgemein.setOption(actAbschnitt, "Scanner", dbFeldTyp.typText, actTwain.GetSourceProductName(actTwain.SourceIndex))
             End If
 
             geöffnet = actTwain.OpenDataSource()
