@@ -104,9 +104,9 @@ Public Module ModulManuellerAbgleich
         Try
             meldung = False
             Select Case importStatus
-                ' notDefined removes the assignment, so the target ID becomes empty regardless
+                ' undefiniert removes the assignment, so the target ID becomes empty regardless
                 ' of the selected record.
-                Case typImportStatus.notDefined
+                Case typImportStatus.undefiniert
                     myIDInstanz = ""
                 Case Else
                     myIDInstanz = record.actIDInstanz
@@ -131,7 +131,7 @@ Public Module ModulManuellerAbgleich
                     End Select
                 End If
 
-                änderungenÜbernehmen = setZuordnung(tempRecord, Now, myIDInstanz, importStatus, typImportZuordnungsStatus.manuell)
+                änderungenÜbernehmen = setZuordnung(tempRecord, Now, myIDInstanz, importStatus, typImportZuordnungsStatus.direkt)
                 'Manuelle Zuordnung merken!
                 manuelleZuordnungSpeichern(import, tempRecord)
             Else
@@ -174,7 +174,7 @@ Public Module ModulManuellerAbgleich
             ' Remembered assignments are keyed by main group ID plus match string, so each
             ' main group keeps its own set.
             mySel = "IDMainGroup='" & myDefAbgleichObjekt.actIDObjekt & "' AND " & _
-                        getFeldSelektion("compareString", dbFeldTyp.String, myAbgleichString)
+                        getFeldSelektion("compareString", dbFeldTyp.typText, myAbgleichString)
             If import.actZielApplikation.loadRecordSel(myRec, myDefManuZuordnung, "*", mySel) = False Then
                 Exit Sub
             End If
@@ -187,11 +187,11 @@ Public Module ModulManuellerAbgleich
                         import.actZielApplikation.deleteRecordsx(myDefManuZuordnung, "system_ID='" & myRec.actIDInstanz & "'")
                     End If
 
-                ' This also covers notDefined. An assignment removed by hand is stored with an
+                ' This also covers undefiniert. An assignment removed by hand is stored with an
                 ' empty destination ID.
                 Case Else
                     If myRec Is Nothing Then
-                        myRec = newObjektRecord(import.actZielApplikation, myDefManuZuordnung)
+                        myRec = newObjektRecord(import.actZielApplikation, myDefManuZuordnung, "")
                         myRec.setValue("IDMainGroup", myDefAbgleichObjekt.actIDObjekt)
                         myRec.setValue("compareString", myAbgleichString)
                     End If
@@ -248,7 +248,7 @@ Public Module ModulManuellerAbgleich
                 ' Empty optional fields take no part in matching.
                 If Not myEig.actAbgleichFeldPflicht And isNull(myValue, myEig.actDatentypUser) Then Continue For
                 'Bei Zuordnung auf externe Objekte die ID bestimmen
-                If myEig.actTyp = eigenschaftTyp.zuordnung Then
+                If myEig.actTyp = eigenschaftTyp.Kodierung Then
                     myDefVater = myEig.getUnterObjektDefinition(Nothing)
                     ' A reference to a non-system object is replaced by the ID of its assigned
                     ' target object, because the target table stores target IDs.
@@ -260,14 +260,14 @@ Public Module ModulManuellerAbgleich
 
                 myCommand = myEig.actGebundenAn
 
-                If Not myEig.actDatentypUser = dbFeldTyp.objekt AndAlso isNull(myValue, myEig.actDatentypUser) Then
+                If Not myEig.actTyp = eigenschaftTyp.Objekt AndAlso isNull(myValue, myEig.actDatentypUser) Then
                     myFeldSel = myCommand & " IS NULL"
                 Else
                     'im SQL-Aufruf einstellige Korrekturen vornehmen, um sogenannte IDs auswerten zu können!
                     If nichtTextAlsTextSpeichern(myEig) Then
                         myCommand = typeKonvertCommand(myCommand, myEig.actDatentypUser, myEig.actDatentypDb, True)
                         aktDbFeldTyp = myEig.actDatentypUser
-                    ElseIf myEig.actDatentypUser = dbFeldTyp.liste And myEig.actDatentypDb = dbFeldTyp.listenID Then
+                    ElseIf myEig.actDatentypUser = dbFeldTyp.typText And myEig.actDatentypDb = dbFeldTyp.typGanzeZahl Then
                         aktDbFeldTyp = myEig.actDatentypUser
                     Else
                         aktDbFeldTyp = myEig.actDatentypDb
@@ -318,7 +318,7 @@ Public Module ModulManuellerAbgleich
         Try
             ' Stored in the "ManuellerAbgleich" option section under the given key. Returns ""
             ' when nothing has been stored yet.
-            getLastObjektManAbgleich = nzStr(actOptionsAllgemein.getOption("ManuellerAbgleich", feld, dbFeldTyp.String, ""))
+            getLastObjektManAbgleich = nzStr(actOptionsAllgemein.getOption("ManuellerAbgleich", feld, dbFeldTyp.typText, ""))
         Catch ex As Exception
             showError(ex)
         End Try
@@ -326,7 +326,7 @@ Public Module ModulManuellerAbgleich
 
     Public Sub setLastObjektManAbgleich(feld As String, IDObjekt As String)
         Try
-            actOptionsAllgemein.setOption("ManuellerAbgleich", feld, dbFeldTyp.String, IDObjekt)
+            actOptionsAllgemein.setOption("ManuellerAbgleich", feld, dbFeldTyp.typText, IDObjekt)
         Catch ex As Exception
             showError(ex)
         End Try
@@ -358,11 +358,11 @@ Public Module ModulManuellerAbgleich
 
             For Each myEig In myEigCollRel
                 myDefRel = myEig.getUnterObjektDefinition(Nothing)
-                ' Relations are matched again only if their match range is "alle" or
-                ' "nurAbgleichHauptgruppeAnzeigen". All others are skipped.
+                ' Relations are matched again only if their match range is vaterOderGlobal or
+                ' nurVaterUndObjekt. All others are skipped.
                 Select Case myDefRel.actAbgleichBereich
-                    Case ModulObjTypConst.typAbgleichBereich.alle, ModulObjTypConst.typAbgleichBereich.nurAbgleichHauptgruppeAnzeigen
-                        doAbgleich(import, myDefRel, , , myWait.actFortschritt, myEig.actBezeichnung, myEig.actRelationSelektion)
+                    Case ModulObjTypConst.typAbgleichBereich.vaterOderGlobal, ModulObjTypConst.typAbgleichBereich.nurVaterUndObjekt
+                        doAbgleich(import, myDefRel, False, True, myWait.actFortschritt, myEig.actBezeichnung, myEig.actRelationSelektion)
                 End Select
             Next
             Exit Function
