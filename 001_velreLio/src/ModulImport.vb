@@ -371,7 +371,7 @@ Public Module ModulImport
             ' still returns True.
             If nachRecord Is Nothing Then
                 If suchstringOriginal <> "" Then
-                    importStatus = typImportStatus.aktualisieren
+                    importStatus = typImportStatus.keineAktion
                     importDestID = suchstringOriginal
                 End If
             Else
@@ -448,7 +448,7 @@ Public Module ModulImport
                     fortschritt.update(0, vonDef.actBezeichnung & " laden ...")
                     countRecord = 0
                     'Laden der Ausgangsdaten
-                    selObject = "(system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.aktualisieren) & ")"
+                    selObject = "(system_ImportStatus IS NULL OR system_ImportStatus<>" & CInt(typImportStatus.keineAktion) & ")"
                     retColl = applikation.loadRecords(vonDef, idSync, selObject)
                     If retColl Is Nothing Then Exit Function
                     strFortschrittInfo = "Abgleich-Info's für '" & vonDef.actBezeichnung & "' initialisieren: "
@@ -457,7 +457,7 @@ Public Module ModulImport
                     For Each fromRecord In retColl
                         countRecord += 1
                         fortschritt.update(countRecord, strFortschrittInfo & countRecord & "/" & anzahl)
-                        If Not setZuordnung(fromRecord, Now, fromRecord.actIDInstanz, typImportStatus.aktualisieren, typImportZuordnungsStatus.direkt) Then Exit Function
+                        If Not setZuordnung(fromRecord, Now, fromRecord.actIDInstanz, typImportStatus.keineAktion, typImportZuordnungsStatus.direkt) Then Exit Function
                     Next
                 Next
 
