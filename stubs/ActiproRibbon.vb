@@ -3,10 +3,6 @@
 ' with an application button (its menu is a ContextMenu) and a TabControl; a tab holds its groups in a
 ' horizontal StackPanel, a group is a GroupBox; buttons are Buttons with image and label; popup and split
 ' buttons show their PopupContent in a Popup. Key tips are WPF access keys. Only what velreLio uses.
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Controls.Primitives
-Imports System.Windows.Media
 
 Namespace ActiproSoftware.Windows
 

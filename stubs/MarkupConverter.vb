@@ -1,9 +1,6 @@
 ' Stand-in for the MarkupConverter library (WPF-based RTF <-> HTML conversion through XAML/FlowDocument), with the
 ' two members that elteTra's ModulFormatKonverter calls. RTF is read and written by WPF's TextRange; HTML is
 ' mapped to and from the FlowDocument's paragraphs, lists, tables, bold/italic/underline text and line breaks.
-Imports System.Windows
-Imports System.Windows.Documents
-
 Namespace MarkupConverter
 
     Public Class RtfToHtmlConverter
