@@ -164,7 +164,7 @@ During:
                 Call appAktivieren(Process.GetCurrentProcess.Id)
                 outlookApp = getRunningOutlookApplication()
                 If outlookApp Is Nothing Then
-                    Threading.Thread.Sleep(1000)
+                    System.Threading.Thread.Sleep(1000)
                     i += 1
                     If i <= 15 Then GoTo During
                 End If
@@ -214,7 +214,7 @@ During:
 
                 Case Outlook.OlEditorType.olEditorWord
                     worddoc = inspector.WordEditor
-                    If Not wordPlatzhalterErsetzen(platzhalterObj, zeileOrg, zeileAlternative, worddoc) Then Exit Try
+                    If Not wordPlatzhalterErsetzen(platzhalterObj, zeileOrg, zeileAlternative, worddoc, Nothing, typWordDokument.wordEMail, "", "") Then Exit Try
                     worddoc = Nothing
 
                 Case Outlook.OlEditorType.olEditorText
