@@ -42,9 +42,9 @@ Partial Public Class FormularMain
 
             ' Setting the index raises SelectionChanged at once, which sets the flag icon and
             ' enables or disables the install button.
-            Me.comboBoxSprache.SelectedIndex = nzInt(actOptionsAllgemein.getOption("System", "Language", dbFeldTyp._Long, 0)) 'Sprache sofort anpassen 
-            Me.optionVorlagenNichtKopieren.IsChecked = CBool(actOptionsAllgemein.getOption("System", "DontCopyTemplates", dbFeldTyp._Boolean, False))
-            Me.optionOpenBlog.IsChecked = CBool(actOptionsAllgemein.getOption("System", "showBlog", dbFeldTyp._Boolean, True))
+            Me.comboBoxSprache.SelectedIndex = nzInt(actOptionsAllgemein.getOption("System", "Language", dbFeldTyp.typLong, 0)) 'Sprache sofort anpassen 
+            Me.optionVorlagenNichtKopieren.IsChecked = CBool(actOptionsAllgemein.getOption("System", "DontCopyTemplates", dbFeldTyp.typJaNein, False))
+            Me.optionOpenBlog.IsChecked = CBool(actOptionsAllgemein.getOption("System", "showBlog", dbFeldTyp.typJaNein, True))
 
             'Standartpfade anzeigen:
             If isInternetDownload(Me.actSourceOrdner) Then
@@ -67,8 +67,8 @@ Partial Public Class FormularMain
 
         Try
             ' Checkbox options are saved on every close, including when setup was not run.
-            Call actOptionsAllgemein.setOption("System", "DontCopyTemplates", dbFeldTyp._Boolean, Me.optionVorlagenNichtKopieren.IsChecked)
-            Call actOptionsAllgemein.setOption("System", "showBlog", dbFeldTyp._Boolean, Me.optionOpenBlog.IsChecked)
+            Call actOptionsAllgemein.setOption("System", "DontCopyTemplates", dbFeldTyp.typJaNein, Me.optionVorlagenNichtKopieren.IsChecked)
+            Call actOptionsAllgemein.setOption("System", "showBlog", dbFeldTyp.typJaNein, Me.optionOpenBlog.IsChecked)
             Call ModulWindow.checkWindowSize(Me, "valraNorSetupFX", False, False, 0)
         Catch ex As Exception
             Call showError(ex, 0, "")
@@ -88,12 +88,12 @@ Partial Public Class FormularMain
 
             oneYear = Today.AddDays(28)
 
-            Call actOptionsAllgemein.setOption("System", "Language", dbFeldTyp._Long, Me.comboBoxSprache.SelectedIndex) 'Sprache auch allgemein für alle Setup-Programme speichern 
+            Call actOptionsAllgemein.setOption("System", "Language", dbFeldTyp.typLong, Me.comboBoxSprache.SelectedIndex) 'Sprache auch allgemein für alle Setup-Programme speichern 
 
             Dim section As String = "Setup"
             ' The program folder is remembered only after a new install.
             If typProgramm = ModulSetup.installTyp.installNew Then
-                Call actOptionsAllgemein.setOption(section, "Programm-Verzeichnis", dbFeldTyp._Text, programmOrdner)
+                Call actOptionsAllgemein.setOption(section, "Programm-Verzeichnis", dbFeldTyp.typText, programmOrdner)
             End If
 
             Dim rPath As String = ModulOptions.getOption(getCmdLine(), "setDataPath")
@@ -115,7 +115,7 @@ Partial Public Class FormularMain
             End If
 
             'Update-Tag bei Lizensierung und Update setzen, sodass das Update noch serhoben werden kann.
-            programmDatenbank = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner & "\aBProgram.mdb", "", "", kennwortAnpassen("{database-password}"), "", ModulDbVerbindungen.oleTyp.Access, False, False, "")
+            programmDatenbank = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner & "\aBProgram.mdb", "", "", kennwortAnpassen("{database-password}"), "", ModulDbVerbindungen.oleTyp.oleAccess, False, False, "")
             ' If the program database cannot be opened, the update date is skipped without a
             ' message.
             If programmDatenbank.open() = False Then Exit Try
@@ -277,8 +277,8 @@ Partial Public Class FormularMain
             If isInternetDownload(Me.actSourceOrdner) Or Me.actLizenz.actOnlyRemote Then
                 If actFortschritt.update(0, "Verbindung aufbauen ...", 0) = False Then Exit Try
                 pcDialog = New ClassServerInterfaceWebCallbacks
-                Dim err As Boolean = nzBool(actOptionsAllgemein.getOption("Setup", "Fehler-Ausgabe", dbFeldTyp._Boolean, False))
-                serverInterface = openRemoteClientTcp("login.example", 50002, "demo", "{demo-password}", "", pcDialog, channelFactoryClient, startUpdateTyp.aktuell, userPara, err)
+                Dim err As Boolean = nzBool(actOptionsAllgemein.getOption("Setup", "Fehler-Ausgabe", dbFeldTyp.typJaNein, False))
+                serverInterface = openRemoteClientTcp("login.example", 50002, "demo", "{demo-password}", "", pcDialog, channelFactoryClient, startUpdateTyp.keinUpdate, userPara, err)
                 ' Outside the online-demo case a failed connection does not stop setup;
                 ' serverInterface stays Nothing, and the update log call further down checks for
                 ' that.
@@ -395,7 +395,7 @@ Partial Public Class FormularMain
 
             ' If the licence data check fails, an update still saves the refreshed activation, as
             ' above, before leaving.
-            If Me.actLizenz.checkLizenzDaten(userPara, startUpdateTyp.aktuell, error1, isInternetDownload(Me.actSourceOrdner), True) = False Then
+            If Me.actLizenz.checkLizenzDaten(userPara, startUpdateTyp.keinUpdate, error1, isInternetDownload(Me.actSourceOrdner), True) = False Then
                 If error1 <> "" Then Call aBMsgBox(error1, "", "", "", False, MessageBoxImage.None, False)
                 If installTypProgramm = ModulSetup.installTyp.installUpdate Then
                     Call Me.actLizenz.updateAktivierung(notDownloadbehindert)
@@ -554,7 +554,7 @@ Partial Public Class FormularMain
                     ' sqlAnmeldung and sqlServer are set here because a database action implies
                     ' that one of the two checkSQLServer branches above succeeded.
                     If isConnectDatabase(sqlServer, sqlAnmeldung.actDatenbank) = False Then
-                        Dim autoCloseNeueDatenbanken As Boolean = CBool(actOptionsAllgemein.getOption("Entwicklung", "autoCloseNeueDatenbanken", dbFeldTyp._Boolean, False))
+                        Dim autoCloseNeueDatenbanken As Boolean = CBool(actOptionsAllgemein.getOption("Entwicklung", "autoCloseNeueDatenbanken", dbFeldTyp.typJaNein, False))
                         If connectDatabase(sqlServer, sqlAnmeldung.actDatenPfadServer, "aBDatabase", sqlAnmeldung.actDatenbank, autoCloseNeueDatenbanken, "", "") = False Then Exit Try
                     End If
 
@@ -589,7 +589,7 @@ Partial Public Class FormularMain
                     If installTypDatenbank = ModulSetup.installTyp.installNew Then
 
                         'Grundoptionen setzen:
-                        Call datenordnerZugriffServer.doSetOption("Bankverbindungen\IBAN_berechnet", dbFeldTyp._Boolean, True)
+                        Call datenordnerZugriffServer.doSetOption("Bankverbindungen\IBAN_berechnet", dbFeldTyp.typJaNein, True)
 
                         'Bestandsdaten laden
                         Dim demoImportOrdner As String = ""
@@ -708,12 +708,12 @@ Partial Public Class FormularMain
                     If isInternetDownload(Me.actSourceOrdner) AndAlso Process.GetProcessesByName("aBStartSetupFX").Count > 0 Then
                         'Nach einem Neustart startet die Update-Datei, sobald aBStartSetupFX sich angemeldet hat ...
                         Dim paras As New ClassParameter("", "")
-                        Call paras.setPara("Setup", "StartDatei", dbFeldTyp._Text, startDatei)
-                        If Me.optionOpenBlog.IsChecked = True Then Call paras.setPara("Setup", "BlogURL", dbFeldTyp._Text, "http://blog.example/topics/update")
+                        Call paras.setPara("Setup", "StartDatei", dbFeldTyp.typText, startDatei)
+                        If Me.optionOpenBlog.IsChecked = True Then Call paras.setPara("Setup", "BlogURL", dbFeldTyp.typText, "http://blog.example/topics/update")
                         Call saveText(InstallPfad(True) & "\Setup.ini", paras.getParaString, True)
 
                     Else
-                        Call Shell(startDatei, AppWinStyle.MinimizedFocus, False, -1)
+                        Call Interaction.Shell(startDatei, AppWinStyle.MinimizedFocus, False, -1)
                         If Me.optionOpenBlog.IsChecked = True Then openDokumentShell("http://blog.example/topics/update", AppWinStyle.NormalFocus, "")
                     End If
 
@@ -910,7 +910,7 @@ Partial Public Class FormularMain
             If actProgrammDatenbank.open() = False Then Exit Try
 
             Dim registerSortenDaten As New ClassDatenOrdnerPfad(demoImportOrdner)
-            actApplikation = openApplikation(registerSortenDaten, prgPfad, True, startUpdateTyp.aktuell, "", "", False, "", "", True, "")
+            actApplikation = openApplikation(registerSortenDaten, prgPfad, True, startUpdateTyp.keinUpdate, "", "", False, "", "", True, "")
             If actApplikation Is Nothing Then Exit Try
 
             'Sicherheitsfrage:
@@ -942,7 +942,7 @@ Partial Public Class FormularMain
             Call irInfo.setValue("IDMasterBestand", newIDMasterBestand, True)
 
             ' The Info row is written back keyed on its ID column.
-            If datenbank.update("Info", "ID", irInfo, dbFeldTyp._Text, False) = False Then Exit Try
+            If datenbank.update("Info", "ID", irInfo, dbFeldTyp.typText, False) = False Then Exit Try
 
             Call aBMsgBox("Die Demo-Daten wurden erfolgreich importiert.", "", "", "", False, MessageBoxImage.None, False)
 

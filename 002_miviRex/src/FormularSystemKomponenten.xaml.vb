@@ -314,7 +314,7 @@ Public Class FormularSystemKomponenten
     ''' <remarks></remarks>
     Private Sub btnHilfe_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnHilfe.Click
         Try
-            Call openHelp(InstallPfad(True) & "\" & actHilfedatei)
+            Call openHelp(InstallPfad(True) & "\" & actHilfedatei, "")
         Catch ex As Exception
             Call showError(ex, 0, "")
         End Try
@@ -344,7 +344,7 @@ Public Class FormularSystemKomponenten
             If Not downloadFile(internetOrdner, actProxy, name, tempOrdner, fortschritt) Then Exit Sub
 
             'Extrahieren der ZIP-Datei
-            If Not unzipAll(tempOrdner & "\" & name, tempProgramFiles14Ordner) Then Exit Sub
+            If Not unzipAll(tempOrdner & "\" & name, tempProgramFiles14Ordner, "") Then Exit Sub
 
             'Kopieren der Dateien
             If Not verzeichnisCopy(tempProgramFiles14Ordner & "\*.*", actInstallProgrammOrdner, True, True, True, fortschritt) Then Exit Sub

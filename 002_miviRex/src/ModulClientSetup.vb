@@ -14,11 +14,11 @@ Module ModulClientSetup
 
         Try
             If allUser Then
-                typeOrdnerStartMenu = typOrdner.AllUserStartMenu
-                typeOrdnerDesktopIcon = typOrdner.AllUserDesktop
+                typeOrdnerStartMenu = typOrdner.ordnerAllUsersProgramm
+                typeOrdnerDesktopIcon = typOrdner.ordnerAllUsersDesktop
             Else
-                typeOrdnerStartMenu = typOrdner.UserStartMenu
-                typeOrdnerDesktopIcon = typOrdner.UserDesktop
+                typeOrdnerStartMenu = typOrdner.ordnerCurrentUsersProgramm
+                typeOrdnerDesktopIcon = typOrdner.ordnerCurrentUsersDesktop
             End If
 
             exePath = programmPfad + "\aBMainFX.exe"
@@ -52,7 +52,7 @@ Module ModulClientSetup
         Dim result As Boolean = False
 
         Try
-            Shell("regsvr32.exe """ & programmPfad & "\wiaaut.dll"" /s", AppWinStyle.MinimizedFocus, False, -1)
+            Interaction.Shell("regsvr32.exe """ & programmPfad & "\wiaaut.dll"" /s", AppWinStyle.MinimizedFocus, False, -1)
             result = True
         Catch ex As Exception
             showError(ex, 0, "")

@@ -58,7 +58,7 @@ Public Module ModulDatenbankUpdate
                 record.setValue("IDMasterBestand", IDMasterBestand, True)
             End If
 
-            If dbInterface.update("Info", "ID", record, dbFeldTyp.Textfeld, False) = False Then
+            If dbInterface.update("Info", "ID", record, dbFeldTyp.typText, False) = False Then
                 Exit Function
             End If
             Return True
@@ -97,10 +97,10 @@ Public Module ModulDatenbankUpdate
                         ' Bank codes are listed without distinct selection, while the PLZ and Ort
                         ' passes below turn it on.
                         record.setValue("listsystem_distinctSelection", False, True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     ElseIf bisVersion < 17 Then
                         record.setValue("IDsub_object", "-356346435", True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     End If
                 Next
 
@@ -112,10 +112,10 @@ Public Module ModulDatenbankUpdate
                     If bisVersion = 0 OrElse bisVersion >= 17 Then
                         record.setValue("listsystem_table", "Postal_Codes_Switzerland_WPF", True)
                         record.setValue("listsystem_distinctSelection", True, True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     ElseIf bisVersion < 17 Then
                         record.setValue("IDsub_object", "-213458758", True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     End If
                 Next
 
@@ -127,10 +127,10 @@ Public Module ModulDatenbankUpdate
                     If bisVersion = 0 OrElse bisVersion >= 17 Then
                         record.setValue("listsystem_table", "Postal_Codes_Switzerland_WPF", True)
                         record.setValue("listsystem_distinctSelection", True, True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     ElseIf bisVersion < 17 Then
                         record.setValue("IDsub_object", "-213458759", True)
-                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterface.update("Properties", "system_ID", record, dbFeldTyp.typText, False) = False Then Exit Function
                     End If
                 Next
             End If
@@ -172,9 +172,9 @@ Public Module ModulDatenbankUpdate
         Try
             fortschritt.setCount(0)
             dbInterface = zugriffUser.actDbInterface
-            anmeldung = zugriffUser.actSqlAnmeldung()
-            applDef = zugriffUser.actApplDef()
-            datenOrdner = zugriffUser.actDatenOrdner()
+            anmeldung = zugriffUser.actSqlAnmeldung
+            applDef = zugriffUser.actApplDef
+            datenOrdner = zugriffUser.actDatenOrdner
             ' Captured before anything runs, so every version check in this run compares against
             ' the version the database had on entry.
             Dim aktObjektVersionOrg As DateTime = zugriffUser.actObjectVersion
@@ -183,11 +183,11 @@ Public Module ModulDatenbankUpdate
             ' The temporary master gets the user database's name plus "_Init"; the same name is
             ' dropped again in Finally.
             initDatenbank = anmeldung.actDatenbank & "_Init"
-            If connectNewTempDatabase(zugriffUser.actSqlAnmeldung(),
+            If connectNewTempDatabase(zugriffUser.actSqlAnmeldung,
             zugriffUser.actDatenOrdner,
             zugriffUser.actDbInterface,
-            zugriffUser.actApplDef().actIDApplikation,
-            zugriffUser.actIDData(),
+            zugriffUser.actApplDef.actIDApplikation,
+            zugriffUser.actIDData,
             initDatenbank, tempOrdner, True, True, fortschritt) = False Then Exit Function
 
             ' The master copy is opened on the same server with the same SQL login as the user
@@ -199,7 +199,7 @@ Public Module ModulDatenbankUpdate
             ' on the current table layout.
             If datenbankStrukturAnpassen(dbInterface, fortschritt) = False Then Exit Function
             If strukturUpdateOhneAnpassungDbVersion(dbInterface) = False Then Exit Function
-            If alterAssembly(dbMaster, dbInterface, datenOrdner, zugriffUser.actSqlAnmeldung().actDatenPfadServer, "aBSqlServer") = False Then Exit Function
+            If alterAssembly(dbMaster, dbInterface, datenOrdner, zugriffUser.actSqlAnmeldung.actDatenPfadServer, "aBSqlServer") = False Then Exit Function
 
             ' A missing or non-date object_version in the master makes CDate throw. The catch
             ' turns that into False before anything is copied.
@@ -235,14 +235,14 @@ Public Module ModulDatenbankUpdate
             ' Risk cleanup only applies with the GDV or OMDS module. It runs for databases older
             ' than the cutoff, or whenever the option Update\RisksMustBeDeleted is set.
             If lizenz.existiertModul("GDV", False) Or lizenz.existiertModul("OMDS", False) Then
-                removeUnuseableFields = CBool(zugriffUser.doGetOption("Update\RisksMustBeDeleted", dbFeldTyp.Ja_Nein, False))
+                removeUnuseableFields = CBool(zugriffUser.doGetOption("Update\RisksMustBeDeleted", dbFeldTyp.typJaNein, False))
                 If aktObjektVersionOrg < #8/22/2011# Or removeUnuseableFields Then
                     deleteRisks(zugriffUser, fortschritt)
                 End If
             End If
 
             ' The Tables table is copied on every run, whether or not the master is newer.
-            If copyTabelle("Tables", dbMaster, zugriffUser.actDbInterface, "Tables", "ID", dbFeldTyp.Textfeld, False, True, "", fortschritt, False, False) = False Then Exit Function
+            If copyTabelle("Tables", dbMaster, zugriffUser.actDbInterface, "Tables", "ID", dbFeldTyp.typText, False, True, "", fortschritt, False, False) = False Then Exit Function
             ' The version stamp is the last write. Any earlier False leaves the old version in
             ' place, so the next run repeats every date-keyed step.
             sqlString = "UPDATE Info SET object_version=" & sqlDateKonst(objektVersion, dbInterface.isSql())
@@ -377,7 +377,7 @@ Public Module ModulDatenbankUpdate
 
         updateVorlagen = False
         Try
-            Dim datenOrdner As String = zugriff.actDatenOrdner()
+            Dim datenOrdner As String = zugriff.actDatenOrdner
             '
             If objectVersion < #1/21/2011# Then
                 Call fortschritt.update(0, "Alte Brief-Vorlagen löschen ...", 0)
@@ -479,7 +479,7 @@ err_:
                 fortschritt.update(count, "Objekte aktualisieren: " & count & "/" & recordListOrg.Count & ", " & name, 0)
 
                 recordUser = Nothing
-                If dbInterfaceUser.loadRecord(recordUser, "Objects", IDObject, "*", "system_ID", dbFeldTyp.Textfeld, True) = False Then Exit Function
+                If dbInterfaceUser.loadRecord(recordUser, "Objects", IDObject, "*", "system_ID", dbFeldTyp.typText, True) = False Then Exit Function
                 If recordUser Is Nothing Then
                     recordEx = New ClassDbRecordEx(recordOrg)
                     recordEx.actRecord.actIstNeu = True
@@ -529,7 +529,7 @@ err_:
 
                 ' Only new rows, and rows where a copied value actually differed, are written.
                 If (recordEx.istNeu() Or recordEx.istChanged()) Then
-                    If (dbInterfaceUser.update("Objects", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (dbInterfaceUser.update("Objects", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.typText, False)) = False Then Exit Function
                 End If
 
                 '*** Properties aktualisieren
@@ -601,10 +601,10 @@ err_:
                     ' A version bound of 0 in the master is left out of the filter, so it matches
                     ' a user row with any value in that column.
                     If vonVersion <> 0 Then
-                        filter = filter & " AND vonVersion=" & objToSqlConst(vonVersion, dbFeldTyp.DoubleArt, True, "'")
+                        filter = filter & " AND vonVersion=" & objToSqlConst(vonVersion, dbFeldTyp.typDezimalzahl, True, "'")
                     End If
                     If bisVersion <> 0 Then
-                        filter = filter & " AND bisVersion=" & objToSqlConst(bisVersion, dbFeldTyp.DoubleArt, True, "'")
+                        filter = filter & " AND bisVersion=" & objToSqlConst(bisVersion, dbFeldTyp.typDezimalzahl, True, "'")
                     End If
                     If (dbInterfaceUser.loadRecordSel(recordUser, "Properties", filter, "*", True, "")) = False Then Exit Function
                     If recordUser Is Nothing Then
@@ -672,7 +672,7 @@ err_:
                         recordEx.copyValueFrom(recordOrg, "type")
                         ' IDlist is overwritten for list properties, or when the user row has
                         ' none. Other properties keep a list the user assigned.
-                        If typ = eigenschaftTyp.Liste Or nzStr(recordEx.getValue("IDlist", True)) = "" Then
+                        If typ = eigenschaftTyp.Kodierung Or nzStr(recordEx.getValue("IDlist", True)) = "" Then
                             recordEx.copyValueFrom(recordOrg, "IDlist")
                         End If
                         ' A formula that the master marks as changeable stays as the user set it.
@@ -686,7 +686,7 @@ err_:
 ' Reached from every branch that sets recordEx; the Continue For paths bypass it.
 continue_:
                 If (recordEx.istNeu() Or recordEx.istChanged()) Then
-                    If (dbInterfaceUser.update("Properties", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.Textfeld, False)) = False Then
+                    If (dbInterfaceUser.update("Properties", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.typText, False)) = False Then
                         Exit Function
                     End If
                 End If
@@ -731,7 +731,7 @@ continue_:
                 fortschritt.update(count, "Liste aktualisieren: " & count & "/" & recordListOrg.Count & ", " & name, 0)
 
                 recordUser = Nothing
-                If (dbInterfaceUser.loadRecord(recordUser, "Lists", IDList, "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                If (dbInterfaceUser.loadRecord(recordUser, "Lists", IDList, "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                 If recordUser Is Nothing Then
                     recordEx = New ClassDbRecordEx(recordOrg)
                     recordEx.actRecord.actIstNeu = True
@@ -743,7 +743,7 @@ continue_:
                 End If
 
                 If (recordEx.istNeu() Or recordEx.istChanged()) Then
-                    If dbInterfaceUser.update("Lists", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.Textfeld, False) = False Then Exit Function
+                    If dbInterfaceUser.update("Lists", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.typText, False) = False Then Exit Function
                 End If
 
                 '*** Listenwerte aktualisieren
@@ -779,7 +779,7 @@ continue_:
             For Each recordVorg In recordListVorg
                 IDListValue = nzStr(recordVorg.getValue("system_ID", True))
                 recordUser = Nothing
-                If (dbInterfaceUser.loadRecord(recordUser, "List_Values", IDListValue, "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                If (dbInterfaceUser.loadRecord(recordUser, "List_Values", IDListValue, "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                 recordEx = Nothing
                 If recordUser Is Nothing Then
                     filter = "IDList='" & IDList & "'"
@@ -804,7 +804,7 @@ continue_:
 
                 If (recordEx IsNot Nothing) Then
                     If (recordEx.istNeu() Or recordEx.istChanged()) Then
-                        If (dbInterfaceUser.update("List_Values", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (dbInterfaceUser.update("List_Values", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                 End If
             Next
@@ -849,7 +849,7 @@ continue_:
                 If fortschritt.update(count, "Formulare/Abfragen aktualisieren: " & count & "/" & recordListOrg.Count & ", " & info, 0) = False Then Exit Function
 
                 recordUser = Nothing
-                If (dbUser.loadRecord(recordUser, "Data_FormulareAbfragen", IDObjekt, "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                If (dbUser.loadRecord(recordUser, "Data_FormulareAbfragen", IDObjekt, "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                 If recordUser Is Nothing Then
                     recordEx = New ClassDbRecordEx(recordOrg)
                     recordEx.actRecord.actIstNeu = True
@@ -862,7 +862,7 @@ continue_:
                 End If
 
                 If recordEx.istNeu() Or recordEx.istChanged() Then
-                    If (dbUser.update("Data_FormulareAbfragen", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (dbUser.update("Data_FormulareAbfragen", "system_ID", recordEx.getUpdateRecord(""), dbFeldTyp.typText, False)) = False Then Exit Function
                 End If
             Next
             Return True
@@ -897,13 +897,13 @@ continue_:
             objektVersion = zugriffUser.actObjectVersion
 
             ' Older migrations run first, so the cutoffs below always see their results.
-            If objektSpezialAnpassungHistorisch(dbOrg, zugriffUser, objektVersion, zugriffUser.actApplDef(), zugriffUser.actDatenOrdner(), lizenz, sourceOrdner, zugriffUser.actMasterBestand, fortschritt) = False Then Exit Function
+            If objektSpezialAnpassungHistorisch(dbOrg, zugriffUser, objektVersion, zugriffUser.actApplDef, zugriffUser.actDatenOrdner, lizenz, sourceOrdner, zugriffUser.actMasterBestand, fortschritt) = False Then Exit Function
 
             If objektVersion < #1/8/2014# Then
                 If zugriffUser.actMasterBestand Then
                     fortschritt.update(0, "Provisions-Arten für Produkte einfügen ...", 0)
-                    If zugriffUser.actApplDef().actIDApplikation() = "15" Then
-                        Call provisionsArtenProdukteAnpassen(zugriffUser.actDbInterface, sourceOrdner, zugriffUser.actApplDef().actIDApplikation, fortschritt)
+                    If zugriffUser.actApplDef.actIDApplikation = "15" Then
+                        Call provisionsArtenProdukteAnpassen(zugriffUser.actDbInterface, sourceOrdner, zugriffUser.actApplDef.actIDApplikation, fortschritt)
                     End If
                 End If
             End If
@@ -917,7 +917,7 @@ continue_:
             End If
 
             If objektVersion < #3/20/2014# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "KFZ-Maske anpassen ...", 0)
                     pListe = checkCopyKFZFelderÖsterreich(zugriffUser.actDbInterface, "")
                     If pListe Is Nothing Then Exit Function
@@ -928,7 +928,7 @@ continue_:
             End If
 
             If objektVersion < #3/31/2014# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "OMDS-Masken anpassen ...", 0)
                     If insertFormField(zugriffUser.actDbInterface, "6754e55a-8658-4017-80b7-f6c36615132e", "Daten20", "Daten8", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
                     If insertFormField(zugriffUser.actDbInterface, "6754e55a-8658-4017-80b7-f6c36615132e", "Daten5", "Daten18", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
@@ -938,7 +938,7 @@ continue_:
 
             If objektVersion < #4/2/2014# Then
                 If zugriffUser.actMasterBestand Then
-                    If zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                    If zugriffUser.actApplDef.actIDApplikation = "16" Then
                         fortschritt.update(0, "Vertrags-Maske anpassen ...", 0)
                         If insertÖsterreichVertragsFelder(zugriffUser.actDbInterface) = False Then Exit Function
                     End If
@@ -950,7 +950,7 @@ continue_:
             End If
 
             If objektVersion < #4/8/2014# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Auswahllisten auf KFZ-Maske anpassen ...", 0)
                     sql = "UPDATE Properties SET IDList='5F1B64A9-80F1-4DB8-95F0-C0BC9859E0E3' WHERE system_ID='0F5DED7F-51DA-4D06-A747-88F85471623C'"
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
@@ -960,13 +960,13 @@ continue_:
             End If
 
             If objektVersion < #4/28/2014# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Auswahllisten auf KFZ-Maske anpassen ...", 0)
                     ' Pattern used below: load a list value by fixed system_ID and build it when
                     ' missing. Its name and change info are then always rewritten, so a repeated
                     ' run ends in the same state.
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "8D7F8521-57B2-4DE5-8F1B-378E99753B31", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "8D7F8521-57B2-4DE5-8F1B-378E99753B31", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "8D7F8521-57B2-4DE5-8F1B-378E99753B31", True)
@@ -977,10 +977,10 @@ continue_:
                     record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                     ' The change is logged under PROTOKOLL_INFO with no user set.
                     record.setValue("system_last_change_IDUser", Nothing, True)
-                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     '
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "8FD7C81D-6E12-411E-91E7-FB521E3016FF", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "8FD7C81D-6E12-411E-91E7-FB521E3016FF", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "8FD7C81D-6E12-411E-91E7-FB521E3016FF", True)
@@ -990,10 +990,10 @@ continue_:
                     record.setValue("name", "LKW über 3,5t", True)
                     record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                     record.setValue("system_last_change_IDUser", Nothing, True)
-                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     '
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "ab0ddbeb-8fa6-409b-8543-a40e7160415a", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "ab0ddbeb-8fa6-409b-8543-a40e7160415a", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "ab0ddbeb-8fa6-409b-8543-a40e7160415a", True)
@@ -1003,12 +1003,12 @@ continue_:
                     record.setValue("name", "Wohnwagen", True)
                     record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                     record.setValue("system_last_change_IDUser", Nothing, True)
-                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                 End If
             End If
 
             If objektVersion < #5/21/2014# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Spezielle Vertragsdaten KFZ anpassen ...", 0)
                     If insertFormField(zugriffUser.actDbInterface, "1000138", "Daten78", "Daten15", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
                     If insertFormField(zugriffUser.actDbInterface, "1000138", "Daten79", "Daten37", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
@@ -1018,7 +1018,7 @@ continue_:
                     '*** Quad
                     fortschritt.update(0, "Auswahllisten auf KFZ-Maske anpassen ...", 0)
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "579bba07-34b5-4731-ae53-accacdc34905", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "579bba07-34b5-4731-ae53-accacdc34905", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "579bba07-34b5-4731-ae53-accacdc34905", True)
@@ -1028,10 +1028,10 @@ continue_:
                     record.setValue("name", "Quad", True)
                     record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                     record.setValue("system_last_change_IDUser", Nothing, True)
-                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     '*** Microcar
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "d1c06875-947f-4b7b-9571-6a399ec463fb", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "d1c06875-947f-4b7b-9571-6a399ec463fb", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "d1c06875-947f-4b7b-9571-6a399ec463fb", True)
@@ -1041,7 +1041,7 @@ continue_:
                     record.setValue("name", "Microcar", True)
                     record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                     record.setValue("system_last_change_IDUser", Nothing, True)
-                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                 End If
             End If
 
@@ -1049,7 +1049,7 @@ continue_:
             If objektVersion < #6/23/2014# Then
                 ' anpassungModulRechte is only called for a master database, because AndAlso skips
                 ' the call otherwise.
-                If zugriffUser.actMasterBestand AndAlso anpassungModulRechte(zugriffUser.actDbInterface, lizenz.actKundennummer, zugriffUser.actApplDef().actApplListe, programmOrdner) = False Then Exit Function
+                If zugriffUser.actMasterBestand AndAlso anpassungModulRechte(zugriffUser.actDbInterface, lizenz.actKundennummer, zugriffUser.actApplDef.actApplListe, programmOrdner) = False Then Exit Function
             End If
 
             If objektVersion < #7/3/2014# Then
@@ -1069,7 +1069,7 @@ continue_:
             If objektVersion < #7/15/2014# Then
                 If zugriffUser.actMasterBestand Then
                     record = Nothing
-                    If (dbOrg.loadRecord(record, "Objects", "dcf12337-799c-4800-8053-b3bd58db451d", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (dbOrg.loadRecord(record, "Objects", "dcf12337-799c-4800-8053-b3bd58db451d", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record IsNot Nothing Then
                         ' Copies form_order for this object from the master copy, with quotes
                         ' doubled for SQL. If the master lacks the object, nothing changes.
@@ -1124,7 +1124,7 @@ continue_:
                         record.setValue("name", "Maklervertrag", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                         record.setValue("system_last_change_IDUser", Nothing, True)
-                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                     '
                     record = Nothing
@@ -1137,7 +1137,7 @@ continue_:
                         record.setValue("name", "Maklervollmacht", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                         record.setValue("system_last_change_IDUser", Nothing, True)
-                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                     '
                     record = Nothing
@@ -1150,7 +1150,7 @@ continue_:
                         record.setValue("name", "Scan", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                         record.setValue("system_last_change_IDUser", Nothing, True)
-                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                 End If
             End If
@@ -1161,7 +1161,7 @@ continue_:
             End If
 
             If objektVersion < #4/22/2015# Then
-                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                If zugriffUser.actMasterBestand AndAlso zugriffUser.actApplDef.actIDApplikation = "16" Then
                     record = Nothing
                     ' Only system_ID is read, because this is an existence check.
                     If (zugriffUser.actDbInterface.loadRecordSel(record, "List_Values", "system_ID='628c3706-9a28-4e4a-b51f-19457b946c63'", "system_ID", True, "")) = False Then Exit Function
@@ -1173,14 +1173,14 @@ continue_:
                         record.setValue("name", "selbstfahrende Arbeitsmaschine", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
                         record.setValue("system_last_change_IDUser", Nothing, True)
-                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                 End If
             End If
 
             If objektVersion < #5/20/2015# Then
                 If zugriffUser.actMasterBestand Then
-                    If zugriffUser.actApplDef().actIDApplikation() = "16" Then
+                    If zugriffUser.actApplDef.actIDApplikation = "16" Then
                         insertFormField(zugriffUser.actDbInterface, "1000138", "Daten81", Nothing, "Daten73", False, True, PROTOKOLL_INFO)
                         insertFormField(zugriffUser.actDbInterface, "1000138", "Daten82", Nothing, "Daten24", False, True, PROTOKOLL_INFO)
                         insertFormField(zugriffUser.actDbInterface, "1000138", "Daten83", Nothing, "Daten44", False, True, PROTOKOLL_INFO)
@@ -1215,8 +1215,8 @@ continue_:
 
             If objektVersion < #7/6/2015# Then
                 '*** altes Makro löschen
-                If existDatei(zugriffUser.actDatenOrdner() & "\Makros\523458883\WKW Suche.abm") Then
-                    deleteFile(zugriffUser.actDatenOrdner() & "\Makros\523458883\WKW Suche.abm", False, True)
+                If existDatei(zugriffUser.actDatenOrdner & "\Makros\523458883\WKW Suche.abm") Then
+                    deleteFile(zugriffUser.actDatenOrdner & "\Makros\523458883\WKW Suche.abm", False, True)
                 End If
 
                 If zugriffUser.actMasterBestand Then
@@ -1286,15 +1286,15 @@ continue_:
             ' filter, and the text is saved back.
             If objektVersion < #7/21/2016# Then
                 record = Nothing
-                If (zugriffUser.actDbInterface.loadRecord(record, "Users_Groups", "users", "*", "system_ID", dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                If (zugriffUser.actDbInterface.loadRecord(record, "Users_Groups", "users", "*", "system_ID", dbFeldTyp.typText, False)) = False Then Exit Function
                 p = New ClassParameter(nzStr(record.getValue("options", True)), "")
                 ' Opened only for this block; the Finally closes it on every exit.
                 dbPrg = New ClassProgrammDatenbank(programmOrdner)
                 If dbPrg.open() = False Then Exit Function
-                p.setPara("Module", "ModulListe", dbFeldTyp.Textfeld, collectionToListe(getModuleStandardVerboten("", zugriffUser.actApplDef.actApplListe, dbPrg.actPrgDbInterface), ",", dbFeldTyp.Textfeld))
-                p.setPara("Module", "ModulFilter", dbFeldTyp.Zahl, optionUserFilter.listAndForbidden)
+                p.setPara("Module", "ModulListe", dbFeldTyp.typText, collectionToListe(getModuleStandardVerboten("", zugriffUser.actApplDef.actApplListe, dbPrg.actPrgDbInterface), ",", dbFeldTyp.typText))
+                p.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.filter)
                 record.setValue("options", p.getParaString, True)
-                If (zugriffUser.actDbInterface.update("Users_Groups", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                If (zugriffUser.actDbInterface.update("Users_Groups", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
             End If
 
             Return True
@@ -1335,13 +1335,13 @@ continue_:
                 '
                 selectStr = "system_ID='" & IDProperty & "'"
                 recordUser = Nothing
-                If (dbInterfaceUser.loadRecord(recordUser, "Properties", IDProperty, selectFields, "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                If (dbInterfaceUser.loadRecord(recordUser, "Properties", IDProperty, selectFields, "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                 If recordUser IsNot Nothing Then
                     Dim nameUser As String = nzStr(recordUser.getValue("name", True))
                     formelUser = nzStr(recordUser.getValue("formula", True))
                     If nameUser = name And formelUser = "" Then
                         recordUser.setValue("formula", formel, True)
-                        If dbInterfaceUser.update("Properties", "system_ID", recordUser, dbFeldTyp.Textfeld, False) = False Then Exit Function
+                        If dbInterfaceUser.update("Properties", "system_ID", recordUser, dbFeldTyp.typText, False) = False Then Exit Function
                     End If
                 End If
             Next
@@ -1368,7 +1368,7 @@ continue_:
         updateGlobalOption = False
         Try
             ' The looked-up column is ID itself, so an empty result means no row with this ID.
-            If (dbInterfaceUser.dLookup("preferences", "ID", ID, tmp, "", "ID", dbFeldTyp.Textfeld)) = False Then Exit Function
+            If (dbInterfaceUser.dLookup("preferences", "ID", ID, tmp, "", "ID", dbFeldTyp.typText)) = False Then Exit Function
             If nzStr(tmp) <> "" Then
                 updateGlobalOption = True
                 Exit Function
@@ -1378,7 +1378,7 @@ continue_:
             record.setValue("ID", ID, True)
             record.setValue("value", wert, True)
             '    
-            updateGlobalOption = (dbInterfaceUser.update("preferences", "ID", record, dbFeldTyp.Textfeld, False))
+            updateGlobalOption = (dbInterfaceUser.update("preferences", "ID", record, dbFeldTyp.typText, False))
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -1398,7 +1398,7 @@ continue_:
             Dim recordObjekt As ClassDbRecordList = dbInterfaceUser.loadRecords("Objects", filter, "system_ID, form_order", "", 0)
             If recordObjekt Is Nothing Then Exit Function
             For Each recordObjektUser As ClassDbRecord In recordObjekt
-                Dim eigenschaftsListe As Collection = listeToCollection(nzStr(recordObjektUser.getValue("form_order", True)), ";", False, dbFeldTyp.Textfeld, True)
+                Dim eigenschaftsListe As Collection = listeToCollection(nzStr(recordObjektUser.getValue("form_order", True)), ";", False, dbFeldTyp.typText, True)
 
                 Dim eigenschaftNach As Object
                 Dim eigenschaftVor As Object = Nothing
@@ -1454,9 +1454,9 @@ continue_:
                 End If
                 '
                 If changed Then
-                    recordObjektUser.setValue("form_order", collectionToListe(eigenschaftsListe, ";", dbFeldTyp.Textfeld), True)
+                    recordObjektUser.setValue("form_order", collectionToListe(eigenschaftsListe, ";", dbFeldTyp.typText), True)
                     '
-                    dbInterfaceUser.update("Objects", "system_ID", recordObjektUser, dbFeldTyp.Textfeld, False)
+                    dbInterfaceUser.update("Objects", "system_ID", recordObjektUser, dbFeldTyp.typText, False)
                 End If
             Next
             '
@@ -1555,11 +1555,11 @@ continue_:
                 boundOn = nzStr(record.getValue("system_ID", True))
 
                 recordTmp = Nothing
-                If (dbInterfaceUser.loadRecord(recordTmp, "Properties", boundOn, "system_ID", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Sub
+                If (dbInterfaceUser.loadRecord(recordTmp, "Properties", boundOn, "system_ID", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Sub
                 If recordTmp Is Nothing Then
                     '*** nicht gefunden -> anlegen
                     record.actIstNeu = True
-                    If (dbInterfaceUser.update("Properties", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Sub
+                    If (dbInterfaceUser.update("Properties", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Sub
                 End If
             Next
         Catch ex As Exception
@@ -1657,7 +1657,7 @@ continue_:
                     If insertFormField(zugriffUser.actDbInterface, "523458883", "system_idObject", "system_last_change_info", Nothing, False, False, "") = False Then Exit Function
                 End If
 
-                If applDef.actIDApplikation() = "16" Then
+                If applDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Hierarchie bei Speziellen-Vertragsdaten entfernen ...", 0)
                     If isMasterBestand Then
                         ' Deletes the property only on objects of application '16'.
@@ -1681,7 +1681,7 @@ continue_:
             ' databases got the same steps in the block above, and the range keeps one run from
             ' doing them twice.
             If alteObjektversion >= #9/25/2008# And alteObjektversion < #10/8/2008# Then
-                If applDef.actIDApplikation() = "16" Then
+                If applDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Hierarchie bei Speziellen-Vertragsdaten entfernen ...", 0)
                     If isMasterBestand Then
                         sql = "delete properties where bound_on='idvaterrisiko' and (select idapplication from objects where objects.system_id=properties.idobject)='16'"
@@ -2110,7 +2110,7 @@ continue_:
             End If
 
             If alteObjektversion < #4/26/2012# Then
-                If isMasterBestand AndAlso applDef.actIDApplikation() = "16" Then
+                If isMasterBestand AndAlso applDef.actIDApplikation = "16" Then
                     fortschritt.update(0, "Spezielle Vertagsdaten-Masken anpassen ...", 0)
                     If (insertFormField(zugriffUser.actDbInterface, "1000350", "Daten71", "Daten5", Nothing, False, False, "")) = False Then Exit Function
                     ' After the field is inserted, empty formulas on the object are filled from
@@ -2243,14 +2243,14 @@ continue_:
                 If isMasterBestand Then
                     fortschritt.update(0, "Liste für Erhöhungsstatus anpassen ...", 0)
                     record = Nothing
-                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "bc1c85cf-5f01-495b-beee-adb59e0eb666", "system_ID,system_idObject,IDList,name", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "List_Values", "bc1c85cf-5f01-495b-beee-adb59e0eb666", "system_ID,system_idObject,IDList,name", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "bc1c85cf-5f01-495b-beee-adb59e0eb666", True)
                         record.setValue("system_idObject", "103", True)
                         record.setValue("IDList", "754756754756753", True)
                         record.setValue("name", "Dynamik", True)
-                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                 End If
             End If
@@ -2319,9 +2319,9 @@ continue_:
                     wert = Nothing
                     ' Reads the no_replication flag of the commission object; it is copied to the
                     ' listed properties below.
-                    If (zugriffUser.actDbInterface.dLookup("Objects", "no_replication", IDObjektAbschlussProvision, wert, True, "system_ID", dbFeldTyp.Textfeld)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.dLookup("Objects", "no_replication", IDObjektAbschlussProvision, wert, True, "system_ID", dbFeldTyp.typText)) = False Then Exit Function
                     listeProvProps = "'9314756a-b765-477e-9959-420679cfd1d8','f0c26231-4024-418a-801e-502202af0760','6c5090a9-ed3d-4132-a483-e3a3d96ed949','189c9bc3-5fb0-4138-8072-ff7c4c5d0bb0','02c4d804-fa5f-4515-9293-99a3a05407ca','8ef41f60-56ce-4d97-82ea-f3f4a0d608f7','a84f7c00-8d5b-4c4f-8b27-3aef334035be','14cc4ed5-e4c7-4482-9792-c1f2e4f358be'"
-                    sql = "UPDATE Properties SET no_replication=" & objToSqlConst(wert, dbFeldTyp.Ja_Nein, True, "'") & "," & getDefaultChangeInfo() & " WHERE system_ID IN (" & listeProvProps & ")"
+                    sql = "UPDATE Properties SET no_replication=" & objToSqlConst(wert, dbFeldTyp.typJaNein, True, "'") & "," & getDefaultChangeInfo() & " WHERE system_ID IN (" & listeProvProps & ")"
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
 
                     fortschritt.update(0, "Agentur-Buchungen laden ...", 0)
@@ -2342,7 +2342,7 @@ continue_:
                         ' ends up with the earlier date first.
                         record.setValue("VonZeitraum", bisZeitraum, True)
                         record.setValue("BisZeitraum", vonZeitraum, True)
-                        zugriffUser.actDbInterface.update("Data_Buchungen", "system_ID", record, dbFeldTyp.Textfeld, False)
+                        zugriffUser.actDbInterface.update("Data_Buchungen", "system_ID", record, dbFeldTyp.typText, False)
                     Next
                     fortschritt.reset()
                 End If
@@ -2378,7 +2378,7 @@ continue_:
                 End If
             End If
 
-            If alteObjektversion < #4/22/2013# And applDef.actIDApplikation() = "16" Then
+            If alteObjektversion < #4/22/2013# And applDef.actIDApplikation = "16" Then
                 If (isMasterBestand) Then
                     fortschritt.update(0, "Ablauf Alt einblenden ...", 0)
                     sql = "UPDATE properties SET hidden=0 WHERE system_ID='-735290966'"
@@ -2433,7 +2433,7 @@ continue_:
                     sql = "UPDATE Properties SET notInRegister=1, height_in_rows=3, hide_name=1," & getDefaultChangeInfo() & " WHERE system_ID='45888309'"
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
 
-                    If applDef.actIDApplikation() = "16" Then
+                    If applDef.actIDApplikation = "16" Then
                         fortschritt.update(0, "Objekte anpassen ...", 0)
                         sql = "UPDATE Objects SET hide_derivation=0, " & getDefaultChangeInfo() & " WHERE IDApplication='16' AND basicIDObject='-1441388921' AND NOT system_ID IN ('b23de884-89a4-4e8f-8e06-3a6ad43bc70d','3515a707-979e-455b-9512-9ddf2993e58e')"
                         If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
@@ -2475,13 +2475,13 @@ continue_:
                     record = Nothing
                     ' Creates the customer-number counter starting at 1, only when it is missing;
                     ' an existing counter keeps its next number.
-                    If (zugriffUser.actDbInterface.loadRecord(record, "auto_values", "kundennummer", "*", "system_ID", dbFeldTyp.Textfeld, True)) = False Then Exit Function
+                    If (zugriffUser.actDbInterface.loadRecord(record, "auto_values", "kundennummer", "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "kundennummer", True)
                         record.setValue("system_idObject", "-342432733", True)
                         record.setValue("next_number", 1, True)
-                        If (zugriffUser.actDbInterface.update("auto_values", "system_ID", record, dbFeldTyp.Textfeld, False)) = False Then Exit Function
+                        If (zugriffUser.actDbInterface.update("auto_values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
                 End If
             End If

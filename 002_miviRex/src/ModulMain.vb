@@ -81,7 +81,7 @@ Module ModulMain
             ' programmordner
             programmOrdner = getOption(Environment.CommandLine, "program_path")
             If programmOrdner = "" Then
-                programmOrdner = nzStr(actOptionsAllgemein.getOption("Setup", "Programm-Verzeichnis", dbFeldTyp.zahl))
+                programmOrdner = nzStr(actOptionsAllgemein.getOption("Setup", "Programm-Verzeichnis", dbFeldTyp.typText, ""))
             End If
 
             ' An online licence is used for internet sources, or when the install path has no
@@ -95,7 +95,7 @@ Module ModulMain
             If licence Is Nothing Then Exit Function
 
             ' datenordner
-            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, applIDAppliaktion) Then
+            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, applIDAppliaktion, Nothing, "ID") Then
 
                 Exit Function
             End If
@@ -313,7 +313,7 @@ Module ModulMain
 
         Try
 
-            If Not setupDatabase.dLookup("Applications", "demo_licence_file", demoIDApplikation, demoLizenzFile) Then Exit Try
+            If Not setupDatabase.dLookup("Applications", "demo_licence_file", demoIDApplikation, demoLizenzFile, Nothing, "ID") Then Exit Try
             ' The extension is replaced by a variant suffix, for example "demo.liz" becomes
             ' "demo_online.liz" or "demo_offline.liz".
             actLizenzFileName = cutExtension(nzStr(demoLizenzFile))

@@ -67,7 +67,7 @@ Module ModulSetup
     Public Enum installTyp
         installNew = 0
         installUpdate = 1
-        keineAktion = -1
+        keineAktion = 2
     End Enum
 
     Public Enum dateiTyp ' aus ClassMdbGenerator
@@ -87,6 +87,17 @@ Module ModulSetup
     Public Const ProgramZipOrdner = "ProgramZipFiles"
     Public Const DataZipOrdner = "DataZipFiles"
     Public Const DrittanbieterOrdner = "Drittanbieter-Komponenten"
+    Public Const gTriennung = "\"
+    Public Const gDemoAccessMDBFile = "Prov.mdb" ' Demo-Daten im Access-Format (siehe onlyDemoUpdate)
+
+    ''' <summary>
+    ''' Rückgabewerte von registerDemoUser
+    ''' </summary>
+    Public Enum serverAktionErgebnis
+        Fehler = 0
+        Bereits_vorhanden = 1
+        Erfolgreich = 2
+    End Enum
 
     Public Function loadLizenzvertrag(proxy As WebProxy, zipOrdner As String, fortschritt As ClassFortschritt) As String
         Dim licenceZip As String
@@ -118,13 +129,32 @@ Module ModulSetup
         getSetupDatabase = Nothing
         Try
             pwd = kennwortAnpassen("{database-password}")
-            setupDatabase = New ClassOleDbDatenbank(getTimeoutSec, ordner + "\aBSetupDatabase.mdb", "", "", pwd)
+            setupDatabase = New ClassOleDbDatenbank(getTimeoutSec, ordner + "\aBSetupDatabase.mdb", "", "", pwd, "")
             If Not setupDatabase.open() Then Exit Function
             getSetupDatabase = setupDatabase
         Catch ex As Exception
             showError(ex)
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' ermittelt den Proxy der System-Einstellungen für die URL (Nothing, wenn die URL ohne Proxy erreicht wird)
+    ''' </summary>
+    Public Function getHttpProxy(url As String, ByRef proxy As IWebProxy) As Boolean
+        getHttpProxy = False
+        Try
+            Dim systemProxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            systemProxy.Credentials = CredentialCache.DefaultCredentials
+            If systemProxy.IsBypassed(New Uri(url)) Then
+                proxy = Nothing
+            Else
+                proxy = systemProxy
+            End If
+            getHttpProxy = True
+        Catch ex As Exception
+            showError(ex)
+        End Try
     End Function
 
     Public Function getbrimeVex12DatenPfad() As String
@@ -192,7 +222,7 @@ Module ModulSetup
         getEingeloggteRechner = ""
         Try
             pwd = kennwortAnpassen("{database-password}")
-            pgmDb = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner + "\aBProgram.mdb", "", "", pwd)
+            pgmDb = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner + "\aBProgram.mdb", "", "", pwd, "")
             If Not pgmDb.open() Then Exit Function
 
             sSql = "SELECT DISTINCT computer_name FROM Logins WHERE NOT logged_in_at IS NULL ORDER BY computer_name"
@@ -219,7 +249,7 @@ Module ModulSetup
         resetLogins = False
         Try
             pwd = kennwortAnpassen("{database-password}")
-            pgmDb = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner + "\aBProgram.mdb", "", "", pwd)
+            pgmDb = New ClassOleDbDatenbank(getTimeoutSec, programmOrdner + "\aBProgram.mdb", "", "", pwd, "")
             If Not pgmDb.open() Then Exit Function
 
             sSql = "DELETE * FROM Logins"
@@ -321,7 +351,7 @@ Module ModulSetup
 
         fehltDateiOderGeändert = False
         Try
-            recl = dbInterface.loadRecords("Files", "IDArchive=" + CStr(IDArchiv))
+            recl = dbInterface.loadRecords("Files", "IDArchive=" + CStr(IDArchiv), "*")
             If recl Is Nothing Then Exit Function
             For Each rec In recl
                 fileName = nzStr(rec.getValue("file_name"))
@@ -379,7 +409,7 @@ Module ModulSetup
         databaseArch = Nothing
         Try
             databaseKennwort = kennwortAnpassen(databaseKennwort)
-            databaseArch = New ClassOleDbDatenbank(getTimeoutSec, datei, "", "", databaseKennwort)
+            databaseArch = New ClassOleDbDatenbank(getTimeoutSec, datei, "", "", databaseKennwort, "")
             If Not databaseArch.open Then Exit Function
             If Not databaseArch.loadRecordSel(recMdb, "Info", "", "*") Then Exit Function
 
@@ -438,7 +468,7 @@ Module ModulSetup
             End If
 
             pwd = kennwortAnpassen("{database-password}")
-            recl = setupDatabase.loadRecords("Archives", "mark")
+            recl = setupDatabase.loadRecords("Archives", "mark", "*")
 
             If recl Is Nothing Then Exit Function
 
@@ -641,7 +671,7 @@ Module ModulSetup
 
     Public Sub openMailSetupFehlgeschlagen(betreff As String, lizenz As ClassLizenz, Optional meldung As String = "")
         Dim mailEmpfänger As String, mailText As String = ""
-        Dim OSName As String = "", OSVersion As osLanguage = osLanguage.unknwon, osServicePack As String = "", is64Bit As Boolean = False
+        Dim OSName As String = "", OSVersion As osLanguage = osLanguage.undefiniert, osServicePack As String = "", is64Bit As Boolean = False
 
         Try
 
@@ -663,7 +693,7 @@ Module ModulSetup
             aBMsgBox(meldung, "", "")
 
             getOSInfos(OSName, OSVersion, is64Bit, osServicePack)
-            mailText = "Betriebssystem: " & OSName & "(" & OSVersion & ")" & vbNewLine & "Service Pack: " & osServicePack & vbNewLine & "64-Bit: " & elteTra.ModulDatentypen.dataToString(is64Bit, ClassDbFeld.typeBool) & vbNewLine & vbNewLine &
+            mailText = "Betriebssystem: " & OSName & "(" & OSVersion & ")" & vbNewLine & "Service Pack: " & osServicePack & vbNewLine & "64-Bit: " & elteTra.ModulDatentypen.dataToString(is64Bit, dbFeldTyp.typJaNein) & vbNewLine & vbNewLine &
             "Ansprechpartner:" & vbNewLine &
             "Telefon-Nummer:"
 
@@ -702,13 +732,13 @@ Module ModulSetup
     Public Sub checkFrameworkSqlServerProbleme(datenordner As String, lizenz As ClassLizenz)
         Try
 
-            If CBool(actOptionsAllgemein.getOption("System", "FrameworkProblemeGeprüft", typeBool, False)) Then Exit Sub
+            If CBool(actOptionsAllgemein.getOption("System", "FrameworkProblemeGeprüft", dbFeldTyp.typJaNein, False)) Then Exit Sub
             If getPcName <> getRechnerNameFromPfad(datenordner) Then Exit Sub 'Da Connection-Optionen vom Client geprüft werden
 
             If Not ModulSystemVoraussetzungen.isSqlServer2012Installed() Then Exit Sub
             If Not checkForWindowsUpdateInstalled("Microsoft .NET Framework 4 Client Profile\KB2840628") Then Exit Sub
 
-            actOptionsAllgemein.setOption("System", "FrameworkProblemeGeprüft", typeBool, True)
+            actOptionsAllgemein.setOption("System", "FrameworkProblemeGeprüft", dbFeldTyp.typJaNein, True)
             openMailSetupFehlgeschlagen("Microsoft .NET Framework 4 Patch (KB2840628) mit SQL-Server 2012", lizenz, "Über die Windows Update Funktion wurde auf Ihrem Rechner ein Patch für das Microsoft .NET Framework 4 installiert, der in Verbindung mit dem SQL-Server 2012 zu Problemen bei der Protokollierung im Programm führen kann." + vbNewLine + vbNewLine +
                                         "Damit wir prüfen können, ob Ihr Rechner von dem Problem betroffen ist, führen Sie bitte einen der folgenden Punkte durch:" + vbNewLine + vbNewLine +
                                          "Sollte ein E-Mail-Programm vorhanden sein, wird eine E-Mail generiert, in der Sie bitte die Felder 'Ansprechpartner' und 'Telefon-Nummer' ausfüllen." + vbNewLine +
@@ -745,7 +775,7 @@ Module ModulSetup
         Try
             files = FileIO.FileSystem.GetFiles(programmOrdner + "\WebApp", FileIO.SearchOption.SearchTopLevelOnly, "*.js")
             For Each jsFile In files
-                If getName(jsFile, "\") <> "aBStudio.js" Then
+                If ModulDatei.getName(jsFile, "\") <> "aBStudio.js" Then
                     deleteFile(jsFile, False, True)
                     bakFile = cutExtension(jsFile) + ".bak"
                     If existDatei(bakFile) Then

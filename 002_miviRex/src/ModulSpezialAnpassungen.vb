@@ -39,7 +39,7 @@ Public Module ModulSpezialAnpassungen
             For Each record As ClassDbRecord In sätzeList
                 ' The tie is removed by clearing order_by to null, not by renumbering.
                 record.setValue("order_by", Nothing, True)
-                If Not dbInterfaceUser.update("objects", "system_ID", record, dbFeldTyp.Text) Then Exit Try
+                If Not dbInterfaceUser.update("objects", "system_ID", record, dbFeldTyp.typText) Then Exit Try
             Next
 
             ergebnis = True
@@ -58,7 +58,7 @@ Public Module ModulSpezialAnpassungen
             ' Admin groups (is_admin<>0) are never loaded, so their rights stay as they are.
             Dim dsGroups As ClassDbRecordList = dbInterfaceUser.loadRecords("Users_Groups", "is_admin=0", "system_ID,system_idObject, options, IDparent_user_group", "", 0)
             If dsGroups Is Nothing Then Exit Try
-            prgDb = New ClassOleDbDatenbank(ModulDatenbank.getTimeoutSec, programmOrdner & "\aBProgram.mdb", "", "", kennwortAnpassen("{database-password}"))
+            prgDb = New ClassOleDbDatenbank(ModulDatenbank.getTimeoutSec, programmOrdner & "\aBProgram.mdb", "", "", kennwortAnpassen("{database-password}"), "")
             If Not prgDb.open Then Exit Try
             Dim standardVerboten As Collection = ModulModulRechte.getModuleStandardVerboten(kundennummer, applListe, prgDb)
 
@@ -69,26 +69,26 @@ Public Module ModulSpezialAnpassungen
                 ' Only a group that already has a Module section has its filter converted. Groups
                 ' whose filter is "alle" are left completely unwritten.
                 If options.existAbschnitt("Module") Then
-                    Dim optionFilter As optionUserFilter = CInt(options.getPara("Module", "ModulFilter", dbFeldTyp.Longinteger, 0))
+                    Dim optionFilter As optionUserFilter = CInt(options.getPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, 0))
                     Select Case optionFilter
-                        Case optionUserFilter.alle
+                        Case optionUserFilter.groupFilter
                             'nichts tun
                             Continue For
 
-                        Case optionUserFilter.Ausschlussliste
+                        Case optionUserFilter.noFilter
                             ' An exclude list becomes an include list, and its old content is
                             ' replaced by the default forbidden modules.
-                            If Not options.setPara("Module", "ModulFilter", dbFeldTyp.Longinteger, optionUserFilter.Einschlussliste) Then Exit Try
-                            If Not options.setPara("Module", "ModulListe", dbFeldTyp.Text, collectionToListe(standardVerboten, ",")) Then Exit Try
+                            If Not options.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.filter) Then Exit Try
+                            If Not options.setPara("Module", "ModulListe", dbFeldTyp.typText, collectionToListe(standardVerboten, ",")) Then Exit Try
 
-                        Case optionUserFilter.Einschlussliste
-                            Dim userList As Collection = listeToCollection(nzStr(options.getPara("Module", "ModulListe", dbFeldTyp.Text, "")), ",")
+                        Case optionUserFilter.filter
+                            Dim userList As Collection = listeToCollection(nzStr(options.getPara("Module", "ModulListe", dbFeldTyp.typText, "")), ",")
                             For Each entry As String In standardVerboten
                                 ' The Contains check is required because Collection.Add throws on
                                 ' a duplicate key.
                                 If Not userList.Contains(entry) Then userList.Add(entry, entry)
                             Next
-                            options.setPara("Module", "ModulListe", dbFeldTyp.Text, collectionToListe(userList, ","))
+                            options.setPara("Module", "ModulListe", dbFeldTyp.typText, collectionToListe(userList, ","))
 
                     End Select
 
@@ -96,14 +96,14 @@ Public Module ModulSpezialAnpassungen
                     ' A group without a Module section gets all modules if it has a parent group.
                     ' A top-level group gets the default forbidden modules as an include list.
                     If IDParent <> "" Then 'nur die Admingruppe soll volle Rechte bekommen
-                        If Not options.setPara("Module", "ModulFilter", dbFeldTyp.Longinteger, optionUserFilter.alle) Then Exit Try
+                        If Not options.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.groupFilter) Then Exit Try
                     Else
-                        If Not options.setPara("Module", "ModulFilter", dbFeldTyp.Longinteger, optionUserFilter.Einschlussliste) Then Exit Try
-                        If Not options.setPara("Module", "ModulListe", dbFeldTyp.Text, collectionToListe(standardVerboten, ",")) Then Exit Try
+                        If Not options.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.filter) Then Exit Try
+                        If Not options.setPara("Module", "ModulListe", dbFeldTyp.typText, collectionToListe(standardVerboten, ",")) Then Exit Try
                     End If
                 End If
                 record.setValue("options", options.getParaString)
-                If Not dbInterfaceUser.update("Users_Groups", "system_ID", record, dbFeldTyp.Text) Then Exit Try
+                If Not dbInterfaceUser.update("Users_Groups", "system_ID", record, dbFeldTyp.typText) Then Exit Try
             Next
             ergebnis = True
         Catch ex As Exception
@@ -292,7 +292,7 @@ Public Module ModulSpezialAnpassungen
             Dim getFromProp As Object = ""
             ' An empty formula means no calculation is done, and the program database is not
             ' opened.
-            If Not dbInterfaceUser.dLookup("Properties", "formula", "32BADC93-5DA2-4421-944F-6954D2773F25", getFromProp,, "system_ID") Then Exit Try
+            If Not dbInterfaceUser.dLookup("Properties", "formula", "32BADC93-5DA2-4421-944F-6954D2773F25", getFromProp, "", "system_ID") Then Exit Try
             Dim formel As String = nzStr(getFromProp)
             If formel <> "" Then
                 prgDb = New ClassProgrammDatenbank(programmOrdner) 'prgdb muss drinnen sein, weil nach Änderung des Programmordners im Setup die prgDb umgebogen wird.
@@ -319,12 +319,12 @@ Public Module ModulSpezialAnpassungen
                     ' Daten18 is not copied. Its new field Daten72 is filled from the formula
                     ' result instead.
                     Select Case feld
-                        Case "Daten26" : neueFelder = "Daten71" : felderTyp = dbFeldTyp.Text
-                        Case "Daten4" : neueFelder = "Daten73" : felderTyp = dbFeldTyp.Text
-                        Case "Daten7" : neueFelder = "Daten74" : felderTyp = dbFeldTyp.Double
-                        Case "Daten8" : neueFelder = "Daten75" : felderTyp = dbFeldTyp.Longinteger
-                        Case "Daten20" : neueFelder = "Daten76" : felderTyp = dbFeldTyp.Datum
-                        Case "Daten14" : neueFelder = "Daten77" : felderTyp = dbFeldTyp.Boolean
+                        Case "Daten26" : neueFelder = "Daten71" : felderTyp = dbFeldTyp.typText
+                        Case "Daten4" : neueFelder = "Daten73" : felderTyp = dbFeldTyp.typText
+                        Case "Daten7" : neueFelder = "Daten74" : felderTyp = dbFeldTyp.typDezimalzahl
+                        Case "Daten8" : neueFelder = "Daten75" : felderTyp = dbFeldTyp.typGanzeZahl
+                        Case "Daten20" : neueFelder = "Daten76" : felderTyp = dbFeldTyp.typDatum
+                        Case "Daten14" : neueFelder = "Daten77" : felderTyp = dbFeldTyp.typJaNein
                     End Select
                     If neueFelder <> "" Then
                         ' The value goes through its text form before konvertData converts it to
@@ -332,7 +332,7 @@ Public Module ModulSpezialAnpassungen
                         ' unchanged.
                         newValue = nzStr(record.getValue(feld))
                         If konvertData(newValue, felderTyp, newValue) Then
-                            If felderTyp = dbFeldTyp.Datum Or felderTyp = dbFeldTyp.DatumZeit Then
+                            If felderTyp = dbFeldTyp.typDatum Or felderTyp = dbFeldTyp.typDatumUhrzeit Then
                                 newValue = checkDate(newValue)
                             End If
                             record.setValue(neueFelder, newValue)
@@ -345,12 +345,12 @@ Public Module ModulSpezialAnpassungen
                     Dim ergebnisWert As String
                     ' Placeholders are replaced case-insensitively with values from getSQLConst
                     ' (sqlFormat False).
-                    ergebnisWert = Replace(formel, "{Daten71}", nzStr(getSQLConst(record, "Daten71", dbFeldTyp.Text, False)), , , vbTextCompare)
-                    ergebnisWert = Replace(ergebnisWert, "{Daten73}", nzStr(getSQLConst(record, "Daten73", dbFeldTyp.Text, False)), , , vbTextCompare)
-                    ergebnisWert = Replace(ergebnisWert, "{Daten74}", nzStr(getSQLConst(record, "Daten74", dbFeldTyp.Double, False)), , , vbTextCompare)
-                    ergebnisWert = Replace(ergebnisWert, "{Daten75}", nzStr(getSQLConst(record, "Daten75", dbFeldTyp.Longinteger, False)), , , vbTextCompare)
-                    ergebnisWert = Replace(ergebnisWert, "{Daten76}", nzStr(getSQLConst(record, "Daten76", dbFeldTyp.Datum, False)), , , vbTextCompare)
-                    ergebnisWert = Replace(ergebnisWert, "{Daten77}", nzStr(getSQLConst(record, "Daten77", dbFeldTyp.Boolean, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(formel, "{Daten71}", nzStr(getSQLConst(record, "Daten71", dbFeldTyp.typText, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(ergebnisWert, "{Daten73}", nzStr(getSQLConst(record, "Daten73", dbFeldTyp.typText, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(ergebnisWert, "{Daten74}", nzStr(getSQLConst(record, "Daten74", dbFeldTyp.typDezimalzahl, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(ergebnisWert, "{Daten75}", nzStr(getSQLConst(record, "Daten75", dbFeldTyp.typGanzeZahl, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(ergebnisWert, "{Daten76}", nzStr(getSQLConst(record, "Daten76", dbFeldTyp.typDatum, False)), , , vbTextCompare)
+                    ergebnisWert = Replace(ergebnisWert, "{Daten77}", nzStr(getSQLConst(record, "Daten77", dbFeldTyp.typJaNein, False)), , , vbTextCompare)
 
                     getFromProp = Nothing
                     Dim recordDummy As ClassDbRecord = Nothing
@@ -364,7 +364,7 @@ Public Module ModulSpezialAnpassungen
                     End If
                     If recordDummy IsNot Nothing Then
                         ' The result is stored in Daten72 as percentage text.
-                        record.setValue("Daten72", dataToString(recordDummy.getValue("Ergebnis"), dbFeldTyp.Prozent, True))
+                        record.setValue("Daten72", dataToString(recordDummy.getValue("Ergebnis"), dbFeldTyp.typDezimalzahl, True))
                     End If
                 End If
                 record.setValue("system_last_change_info", "Online-Update")
@@ -524,7 +524,7 @@ Public Module ModulSpezialAnpassungen
             ' The flag is set before the user is asked. It stays True after a decline, a cancel or
             ' any failure, and is only cleared once both passes have finished, so it signals that
             ' work is still pending.
-            zugriffUser.doSetOption("Update\RisksMustBeDeleted", dbFeldTyp.Boolean, True)
+            zugriffUser.doSetOption("Update\RisksMustBeDeleted", dbFeldTyp.typJaNein, True)
 
             If aBMsgBoxX("Durch ein Problem bei der Löschweitergabe im GDV-/OMDS-Import wurden evtl. Risiko-Datensätze nicht korrekt in den Papierkorb verschoben. Dieses Problem wurde beseitigt und die betroffenen Datensätze werden nun nachträglich gelöscht! Dieser Vorgang kann einige Minuten dauern. Beachten Sie auch, dass ein evtl. späterer Datenabgleich länger dauern kann als üblich. Fortfahren?", MessageBoxButton.YesNo, MessageBoxResult.Yes) = MessageBoxResult.No Then Exit Try
 
@@ -540,7 +540,7 @@ Public Module ModulSpezialAnpassungen
             Do
                 record = Nothing
                 Select Case stream.nextRecord(record)
-                    Case ClassRecordStreamer.ergNext
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Risiko-Datensatz aus Datenbank löschen: " & count & "/" & anzahl) Then Exit Try
                         IDRisiko = nzStr(record.getValue("system_ID"))
@@ -548,10 +548,10 @@ Public Module ModulSpezialAnpassungen
                         If Not zugriffUser.actDbInterface.execute(sql) Then Exit Try
 
 
-                    Case ClassRecordStreamer.ergError
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Try
 
-                    Case ClassRecordStreamer.ergFalse
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
 
                 End Select
@@ -568,7 +568,7 @@ Public Module ModulSpezialAnpassungen
             Do
                 record = Nothing
                 Select Case stream.nextRecord(record)
-                    Case ClassRecordStreamer.ergNext
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Risiko-Datensatz in Papierkorb legen: " & count & "/" & anzahl) Then Exit Try
                         ' CDate cannot see a null here, because the filter only admits rows whose
@@ -578,15 +578,15 @@ Public Module ModulSpezialAnpassungen
                         If Not zugriffUser.actDbInterface.update("Data_VerträgeSparten", "system_ID", record) Then Exit Try
 
 
-                    Case ClassRecordStreamer.ergError
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Try
 
-                    Case ClassRecordStreamer.ergFalse
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
 
                 End Select
             Loop
-            zugriffUser.doSetOption("Update\RisksMustBeDeleted", dbFeldTyp.Boolean, False)
+            zugriffUser.doSetOption("Update\RisksMustBeDeleted", dbFeldTyp.typJaNein, False)
 
         Catch ex As Exception
             showError(ex)
@@ -598,7 +598,7 @@ Public Module ModulSpezialAnpassungen
         Dim getPropLand As String
 
         Try
-            getPropLand = nzStr(zugriffUser.doGetOption("Scheduler\showHolidaysFrom", dbFeldTyp.Text))
+            getPropLand = nzStr(zugriffUser.doGetOption("Scheduler\showHolidaysFrom", dbFeldTyp.typText, ""))
             ' Stored values that match no case, including ones already converted, are written back
             ' unchanged, so a rerun is harmless. German states map to two list numbers, the two
             ' other countries to one.
@@ -626,7 +626,7 @@ Public Module ModulSpezialAnpassungen
                     Case "http://www.ecoline-kalender.de/ics/schweiz.ics" : getPropLand = "18"
                 End Select
 
-                zugriffUser.doSetOption("Scheduler\showHolidaysFrom", dbFeldTyp.Text, getPropLand)
+                zugriffUser.doSetOption("Scheduler\showHolidaysFrom", dbFeldTyp.typText, getPropLand)
             End If
             ergebnis = True
 
@@ -711,20 +711,20 @@ Public Module ModulSpezialAnpassungen
             ' "Aufsichtsfreier Vertrag", "Änderungsgrund 1", "Mehrzweckfeld"), so the order of
             ' these calls must be kept. A failure stops the run, and fields already inserted
             ' remain.
-            If Not insertFormField(dbInterfaceUser, "-5", "AktionVom", "Beginn",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsdatum", "NettoJahresbeitragAlt",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 1", "Policendatum",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 2", "Inkassoart",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 3", "Versandart",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Aufsichtsfreier Vertrag", "Stornogrund",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Versicherungssteuer frei", "Aufsichtsfreier Vertrag",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Aufteilung Versicherungssteuer", "Versicherungssteuer frei",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "importBeitrag", "BeitragInclSt",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Vermittlers", "IDVermittlerNr",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Versicherers", "Änderungsgrund 1",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Mehrzweckfeld", "GesVersSumme",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Referenz-Versicherungsschein-Nr", "Vertragsstatus",, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Spezifikation der Referenz-Nr", "Mehrzweckfeld",, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "AktionVom", "Beginn", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsdatum", "NettoJahresbeitragAlt", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 1", "Policendatum", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 2", "Inkassoart", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 3", "Versandart", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Aufsichtsfreier Vertrag", "Stornogrund", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Versicherungssteuer frei", "Aufsichtsfreier Vertrag", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Aufteilung Versicherungssteuer", "Versicherungssteuer frei", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "importBeitrag", "BeitragInclSt", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Vermittlers", "IDVermittlerNr", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Versicherers", "Änderungsgrund 1", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Mehrzweckfeld", "GesVersSumme", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Referenz-Versicherungsschein-Nr", "Vertragsstatus", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, "-5", "Spezifikation der Referenz-Nr", "Mehrzweckfeld", Nothing, False, True) Then Exit Try
 
             ergebnis = True
 
@@ -837,7 +837,7 @@ Public Module ModulSpezialAnpassungen
             Dim valueNetto, valueSteuer, valueBrutto As Double
             Do
                 Select Case streamer.nextRecord(record)
-                    Case ClassRecordStreamer.ergNext
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Jahresbruttobeitrag anpassen: " & count & "/" & anzahl) Then Exit Try
                         recordEx = New ClassDbRecordEx(CType(record, ClassDbRecord))
@@ -858,10 +858,10 @@ Public Module ModulSpezialAnpassungen
                         recordEx.setValue("system_last_change_IDUser", Nothing)
                         If Not db.update("Data_Verträge", "system_ID", recordEx.getUpdateRecord("Online-Update")) Then Exit Try
 
-                    Case ClassRecordStreamer.ergError
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Try
 
-                    Case ClassRecordStreamer.ergFalse
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
 
                 End Select
@@ -895,7 +895,7 @@ Public Module ModulSpezialAnpassungen
             fortschritt.setCount(anzahl)
             Do
                 Select Case streamer.nextRecord(record)
-                    Case ClassRecordStreamer.ergNext
+                    Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Dokumente anpassen: " & count & "/" & anzahl) Then Exit Try
                         recordEx = New ClassDbRecordEx(CType(record, ClassDbRecord))
@@ -903,10 +903,10 @@ Public Module ModulSpezialAnpassungen
                         recordEx.setValue("system_last_change_IDUser", Nothing)
                         If Not db.update("Data_Dokumente", "system_ID", recordEx.getUpdateRecord("Online-Update")) Then Exit Try
 
-                    Case ClassRecordStreamer.ergError
+                    Case ClassRecordStreamer.ergNext.ergError
                         Exit Try
 
-                    Case ClassRecordStreamer.ergFalse
+                    Case ClassRecordStreamer.ergNext.ergEof
                         Exit Do
 
                 End Select
@@ -938,7 +938,7 @@ Public Module ModulSpezialAnpassungen
         Dim filter As String
         Dim benutzerList As ClassDbRecordList
         Dim anzahl, count As Integer
-        Dim filterOption As optionUserFilter = optionUserFilter.Einschlussliste
+        Dim filterOption As optionUserFilter = optionUserFilter.filter
         Dim maListe As String = ""
         Dim showRecordsWithoutUser As Boolean = False
         Dim maListeGruppe As String
@@ -980,13 +980,13 @@ Public Module ModulSpezialAnpassungen
                         ' keinFilter is normalised as follows: a non-empty user list gives
                         ' Einschlussliste, no parent gives Ausschlussliste, and anything else
                         ' gives alle.
-                        If filterOption = optionUserFilter.keinFilter Then
+                        If filterOption = optionUserFilter.keineAngabe Then
                             If userList <> "" Then
-                                filterOption = optionUserFilter.Einschlussliste
+                                filterOption = optionUserFilter.filter
                             ElseIf IDGruppe = "" Then
-                                filterOption = optionUserFilter.Ausschlussliste
+                                filterOption = optionUserFilter.noFilter
                             Else
-                                filterOption = optionUserFilter.alle
+                                filterOption = optionUserFilter.groupFilter
                             End If
                         End If
 
@@ -998,7 +998,7 @@ Public Module ModulSpezialAnpassungen
                                 benutzerRecord.setValue("idparent_user_group", "admins")
                                 ' An admin in a custom group whose own filter is "alle" takes over
                                 ' the parent group's restrictions.
-                                If IDGruppe <> "" And filterOption = optionUserFilter.alle Then
+                                If IDGruppe <> "" And filterOption = optionUserFilter.groupFilter Then
                                     'dann Einschränkungen der Benutzer übernehmen
                                     benutzerRecord.setValue("user_list", maListeGruppe)
                                     benutzerRecord.setValue("optionFilter", filterOptionGruppe)
@@ -1035,12 +1035,12 @@ Public Module ModulSpezialAnpassungen
         Try
             ' No parent ID or a parent that is not found yields Ausschlussliste with an empty
             ' list. With no parent ID, showRecordsWithoutUserGruppe keeps the caller's value.
-            maListeGruppe = "" : filterOptionGruppe = optionUserFilter.Ausschlussliste
+            maListeGruppe = "" : filterOptionGruppe = optionUserFilter.noFilter
             If IDGruppe = "" Then ergebnis = True : Exit Try
 
             If Not db.loadRecord(parentGruppeRecord, "users_groups", IDGruppe, "user_list,optionFilter,showRecordsWithoutUser") Then Exit Try
             If parentGruppeRecord Is Nothing Then
-                filterOptionGruppe = optionUserFilter.Ausschlussliste
+                filterOptionGruppe = optionUserFilter.noFilter
                 maListeGruppe = ""
                 showRecordsWithoutUserGruppe = False
             Else
@@ -1049,11 +1049,11 @@ Public Module ModulSpezialAnpassungen
                 showRecordsWithoutUserGruppe = nzBool(parentGruppeRecord.getValue("showRecordsWithoutUser"))
                 ' A parent with keinFilter is treated as Einschlussliste if it has a list,
                 ' otherwise as Ausschlussliste.
-                If filterOptionGruppe = optionUserFilter.keinFilter Then
+                If filterOptionGruppe = optionUserFilter.keineAngabe Then
                     If maListeGruppe <> "" Then
-                        filterOptionGruppe = optionUserFilter.Einschlussliste
+                        filterOptionGruppe = optionUserFilter.filter
                     Else
-                        filterOptionGruppe = optionUserFilter.Ausschlussliste
+                        filterOptionGruppe = optionUserFilter.noFilter
                     End If
                 End If
             End If

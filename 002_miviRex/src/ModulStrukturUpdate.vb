@@ -435,7 +435,7 @@ Public Module ModulStrukturUpdate
             ' This date must stay equal to the one in the early-exit check and in the last version
             ' block.
             recInfo.setValue("database_version", #10/01/2015#, True)
-            If Not dbUser.update("Info", "ID", recInfo, dbFeldTyp.dbText, False) Then Exit Function
+            If Not dbUser.update("Info", "ID", recInfo, dbFeldTyp.typText, False) Then Exit Function
 
             ' Progress is reset only on success. After a failure, the last message stays visible
             ' next to the error.
@@ -1831,7 +1831,7 @@ Public Module ModulStrukturUpdate
                         ' The result of each row update is ignored, so one failing row does not
                         ' stop the copy. The change user is cleared and the info is set to
                         ' "Online-Update", the same stamp getDefaultChangeInfo produces.
-                        dbUser.update("Data_Verträge", "system_ID", rec, dbFeldTyp.dbText, False)
+                        dbUser.update("Data_Verträge", "system_ID", rec, dbFeldTyp.typText, False)
                     Next
                 End If
 

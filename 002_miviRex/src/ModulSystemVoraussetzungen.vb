@@ -140,7 +140,7 @@ Module ModulSystemVoraussetzungen
             If Not getSQLInstallDatei(proxy, sqlInstallation, sourceOrdner, setupOrdner, setupDatei, sprache, fortschritt) Then Exit Function
 
             'SQL-Server installieren
-            If sprache = osLanguage.englisch Then sqlServiceAccount = "NT AUTHORITY\SYSTEM" Else sqlServiceAccount = "NT-AUTORITÄT\SYSTEM"
+            If sprache = osLanguage.english Then sqlServiceAccount = "NT AUTHORITY\SYSTEM" Else sqlServiceAccount = "NT-AUTORITÄT\SYSTEM"
             If sqlInstallation = typSqlInstallation.sql2008 Or sqlInstallation = typSqlInstallation.sql2012 Then
 
                 If sqlInstallation = typSqlInstallation.sql2008 Then

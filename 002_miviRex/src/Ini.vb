@@ -1,0 +1,12 @@
+Option Compare Text
+''' <summary>
+''' Ergebnis einer Prüfung
+''' </summary>
+Public Module Ini
+
+    Public Enum IniErgebnis
+        iOK = 0
+        iError = 1
+    End Enum
+
+End Module
