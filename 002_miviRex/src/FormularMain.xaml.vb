@@ -102,12 +102,12 @@ Partial Public Class FormularMain
             If rPath = "" Or rPath = "1" Then
                 'Datenordner-Pfad bei Autostart und Setup aus dem Downloadordner nur automatisch eintragen, wenn es noch keine Ordner gibt. (Siehe auch ModulMain)
                 Select Case datenordnertyp
-                    Case ModulDatenordnerPfad.typDatenordnerpfad.Teilnehmer 'Teilnehmerlizenz mit Pfaden aus Ordner-Liste eintragen, wenn es noch keine Ordner gibt
-                    Case ModulDatenordnerPfad.typDatenordnerpfad.Eigentümerlizenz 'Eigentümerlizenz
+                    Case ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote 'Teilnehmerlizenz mit Pfaden aus Ordner-Liste eintragen, wenn es noch keine Ordner gibt
+                    Case ModulDatenordnerPfad.typDatenordnerpfad.datenpfadLokal 'Eigentümerlizenz
                         Dim pfad As New ClassDatenOrdnerPfad(datenOrdner)
                         Call setLastDatenordner(pfad)
                         Call loadVerzeichnisliste.insertAndSaveVerzeichnisListe(pfad)
-                    Case ModulDatenordnerPfad.typDatenordnerpfad.OnlineDemo 'Online-Demo
+                    Case ModulDatenordnerPfad.typDatenordnerpfad.demoRemote 'Online-Demo
                         Dim newD As New ClassDatenOrdnerPfad("Online-Demo", demoMailAdresse)
                         Call setLastDatenordner(newD)
                         Call loadVerzeichnisliste.insertAndSaveVerzeichnisListe(newD)
@@ -646,12 +646,12 @@ Partial Public Class FormularMain
             Dim datenordnertyp As ModulDatenordnerPfad.typDatenordnerpfad
             If Me.actLizenz.actOnlyRemote = True Then
                 If Me.actLizenz.actOriginal = True Then
-                    datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.Teilnehmer
+                    datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.vollversionRemote
                 Else
-                    datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.OnlineDemo
+                    datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.demoRemote
                 End If
             Else
-                datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.Eigentümerlizenz
+                datenordnertyp = ModulDatenordnerPfad.typDatenordnerpfad.datenpfadLokal
             End If
             Call saveOptions(prgPfad, installTypProgramm, installTypDatenbank, datenPfad, datenordnertyp, Me.actLizenz.acteMail)
 

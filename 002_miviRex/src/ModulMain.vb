@@ -214,7 +214,7 @@ Module ModulMain
                 originalEmail = getOption(Environment.CommandLine, "DemoMail")
                 demoDatenOrdner = CIntX(getOption(Environment.CommandLine, "DatenordnerTyp"))
                 ' A missing or zero DatenordnerTyp option falls back to remote.
-                If demoDatenOrdner = Nothing Then demoDatenOrdner = typDatenordnerpfad.remote
+                If demoDatenOrdner = Nothing Then demoDatenOrdner = typDatenordnerpfad.demoRemote
 
                 ' The existing licence in the program folder is consulted only when neither a
                 ' customer number nor a demo email came from the command line.
@@ -235,9 +235,9 @@ Module ModulMain
                             originalEmail = actLizenzProgrammOrdner.acteMail
                             If originalEmail.StartsWith("mustermann@mustermann") Then originalEmail = ""
                             If actLizenzProgrammOrdner.actOnlyRemote Then
-                                demoDatenOrdner = typDatenordnerpfad.remote
+                                demoDatenOrdner = typDatenordnerpfad.demoRemote
                             Else
-                                demoDatenOrdner = typDatenordnerpfad.lokal
+                                demoDatenOrdner = typDatenordnerpfad.datenpfadLokal
                             End If
                         End If
                         demoIDApplikation = actLizenzProgrammOrdner.actIDApplikation
@@ -258,7 +258,7 @@ Module ModulMain
                 actLizenzDialog = downloadLizenz(proxy,
                                                  sourceOrdner,
                                                  demoIDApplikation,
-                                                 demoDatenOrdner = typDatenordnerpfad.remote,
+                                                 demoDatenOrdner = typDatenordnerpfad.demoRemote,
                                                  setupDatabase,
                                                  isInternetLizenz,
                                                  originalKundennummer,
@@ -276,7 +276,7 @@ Module ModulMain
                                                          demoIDApplikation,
                                                          isInternetLizenz,
                                                          originalEmail,
-                                                         demoDatenOrdner = typDatenordnerpfad.remote)
+                                                         demoDatenOrdner = typDatenordnerpfad.demoRemote)
                 openForm(formularLizenz)
 
                 ' If the dialog is closed without a licence, this is Nothing, and Main then stops.

@@ -144,7 +144,7 @@ Module ModulSetup
     Public Function getHttpProxy(url As String, ByRef proxy As IWebProxy) As Boolean
         getHttpProxy = False
         Try
-            Dim systemProxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            Dim systemProxy As IWebProxy = System.Net.WebRequest.GetSystemWebProxy()
             systemProxy.Credentials = CredentialCache.DefaultCredentials
             If systemProxy.IsBypassed(New Uri(url)) Then
                 proxy = Nothing

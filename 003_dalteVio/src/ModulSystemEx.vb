@@ -12,6 +12,7 @@ Public Module ModulSystemEx
     ''' </summary>
     ''' <remarks></remarks>
     Public Enum osLanguage
+        undefiniert = 0
         german = 1
         english = 2
         other = 3

@@ -1021,4 +1021,21 @@ Public Class ClassDatenordnerZugriffServer
         End Try
     End Function
 
+    ''' <summary>
+    ''' True, wenn im Vorlagen-Ordner des Datenordners noch Word-Vorlagen im alten Format (*.doc) liegen
+    ''' </summary>
+    Public Function hasOldTemplates() As Boolean
+        hasOldTemplates = False
+        Try
+            Dim vorlagenOrdner As String = actDatenOrdner & "\" & ModulObjTypConst.constVorlagenOrdner
+            If Not IO.Directory.Exists(vorlagenOrdner) Then Exit Function
+            For Each datei As String In IO.Directory.GetFiles(vorlagenOrdner, "*.doc", IO.SearchOption.AllDirectories)
+                ' "*.doc" findet unter Windows auch *.docx
+                If IO.Path.GetExtension(datei) = ".doc" Then Return True
+            Next
+        Catch ex As Exception
+            ModulMeldung.showError(ex, 0, "")
+        End Try
+    End Function
+
 End Class

@@ -64,6 +64,7 @@ Public Class ClassLizenz
     Public actIDApplikation As String
     Public actIsSQL As Boolean
     Public actMasterBestand As Boolean
+    Public actValraNor As Boolean               'kein Eintrag der Lizenzdatei
     Public actTypKundenportal As ModulObjTypConst.typKundenportal
     '-----------------------------------------------------------
     'Module

@@ -10,6 +10,8 @@ Public Module ModulDatenordnerPfad
         datenpfadLokal = 1
         vollversionRemote = 2
         demoRemote = 3
+        lokalerAnLokalenOrdner = 4
+        lokalerOrdnerChangeTimeConvert = 5
     End Enum
 #End Region
 #Region "Besorgen der Demoversionsordner"

@@ -11,6 +11,7 @@ Public Module ModulMeldung
         ok = 0
         fehler = 1
         warnung = 2
+        unknown = 3
     End Enum
     Public actErrorCode As errorCode
 

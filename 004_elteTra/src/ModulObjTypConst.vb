@@ -190,6 +190,7 @@ Public Module ModulObjTypConst
         ''' Starts at 1. As the note says the values are stored, existing numbers must keep their
         ''' meaning.
         ''' </summary>
+        keineAngabe = 0
         groupFilter = 1
         noFilter = 2
         filter = 3

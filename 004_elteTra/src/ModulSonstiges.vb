@@ -309,6 +309,13 @@ Public Module ModulSonstiges
     End Function
 #End Region
 
+    ''' <summary>
+    ''' wartet die angegebene Anzahl Sekunden
+    ''' </summary>
+    Public Sub sleep(ByVal sekunden As Integer)
+        Threading.Thread.Sleep(sekunden * 1000)
+    End Sub
+
 End Module
 
 Public Class ClassOpenFileDialog
