@@ -311,6 +311,8 @@ Module ModulSetup
                 Select Case fileType
                     Case dateiTyp.dateiProgramm 'Programm
                         Select Case typProgramm
+                            Case installTyp.keineAktion
+                                fileUpdate = False
                             Case installTyp.installNew
                                 fileUpdate = True
                             Case installTyp.installUpdate
