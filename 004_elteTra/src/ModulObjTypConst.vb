@@ -186,11 +186,11 @@ Public Module ModulObjTypConst
     ' irgendwo im System abgespeichert!
     ' auch überall löschen ...
     Public Enum optionUserFilter
+        keineAngabe = 0
         ''' <summary>
         ''' Starts at 1. As the note says the values are stored, existing numbers must keep their
         ''' meaning.
         ''' </summary>
-        keineAngabe = 0
         groupFilter = 1
         noFilter = 2
         filter = 3
