@@ -35,7 +35,7 @@ Public Class ClassUnterseiteFormular
 
         ' Header text is the definition name plus ":", and the info text comes from
         ' getFormularListeInfo; updateInfo rebuilds both the same way.
-        MyBase.New(formularSeite, typUnterseite.formular, zeile.actDefinition, HorizontalAlignment.Right, getDefName(zeile.actDefinition, bezeichnung) & ":", getFormularListeInfo(zeile), Nothing)
+        MyBase.New(formularSeite, typUnterseite.formular, zeile.actDefinition, HorizontalAlignment.Right, getDefName(zeile.actDefinition, bezeichnung) & ":", getFormularListeInfo(zeile, ""), Nothing)
         actZeile = zeile
         actBezeichnung = bezeichnung 'Bezeichnung=Name der Formular-Definition
 
@@ -273,10 +273,10 @@ Public Class ClassUnterseiteFormular
 
             'wenn dieses Unterseite gelöscht wird, dann kann updateInfo trotzdem noch ausgelöst werden und wirft einen Fehler
             'das Rauslöschen der Unterseite erfolgt jedoch asynchron, deshalb ist hier ein Exception-Handing nötig -> Diese Unterseite ist bereits gelöscht
-            If actTyp = typUnterseite.vorige Then Exit Sub
+            If actTyp = typUnterseite.leer Then Exit Sub
 
             setBezeichnung(getDefName(actZeile.actDefinition, actBezeichnung) & ":")
-            setInfo(getFormularListeInfo(actZeile))
+            setInfo(getFormularListeInfo(actZeile, ""))
             updateEditStatus()
 
         Catch ex As Exception
@@ -347,7 +347,7 @@ Public Class ClassUnterseiteFormular
                     actEditImage.Width = styleset.actHöhe
                     setTooltipTime(actEditImage)
                     Windows.Controls.DockPanel.SetDock(actEditImage, Windows.Controls.Dock.Left) 'damit das Image vor dem Text kommt!
-                    If actZeile.getEditStatus = typEditStatus.editbarSonstwer Then
+                    If actZeile.getEditStatus = typEditStatus.locked Then
                         actEditImage.ToolTip = actZeile.actLockInfo
                     End If
                     ' Index 0 with Dock.Left places the icon at the far left, before the header

@@ -87,7 +87,7 @@ Public Class ClassClientSitzung
                     ' instead of asking again.
                     actIDSitzung = ""
                     If aBMsgBoxX("Die Verbindung wurde unterbrochen! Verbindung wird neu aufgebaut.", MessageBoxButton.OKCancel, MessageBoxResult.Cancel, "", "", "", "", False, MessageBoxImage.None, False) = MessageBoxResult.Cancel Then Exit Function
-                Loop Until actVerbindung.open(startUpdateTyp.ohne, "", True) _
+                Loop Until actVerbindung.open(startUpdateTyp.keinUpdate, "", True) _
                         AndAlso Me.login _
                         AndAlso Me.loginBenutzer(getProgrammInstallID("", ""), actBenutzerName, actKennwort, actKundennummer, actSeriennummer, actLizenzReadOnly, actSpezialOption)
                 reOpen = True
@@ -151,6 +151,46 @@ Public Class ClassClientSitzung
         Do
             Try
                 getApplikationInfo = actServerInterface.getApplikationInfo(actIDSitzung)
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
+    Public Function getDbOption(ByVal key As String, ByVal typ As ModulDatentypen.dbFeldTyp, ByVal standard As Object) As Object
+        getDbOption = standard
+        Do
+            Try
+                getDbOption = actServerInterface.getDbOption(actIDSitzung, key, CInt(typ), standard)
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
+    Public Function setDbOption(ByVal key As String, ByVal typ As ModulDatentypen.dbFeldTyp, ByVal daten As Object) As Boolean
+        setDbOption = False
+        Do
+            Try
+                setDbOption = actServerInterface.setDbOption(actIDSitzung, key, CInt(typ), daten)
+                Exit Do
+            Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
+            End Try
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' The server sends the field rights as records; col gets them as ClassEigenschaftRecht keyed
+    ''' by field. False when the server returns no list.
+    ''' </summary>
+    Public Function getEigenschaftenRechte(ByVal IDBenutzerGruppe As String, ByVal IDObjekt As String, ByRef col As Collection) As Boolean
+        getEigenschaftenRechte = False
+        Do
+            Try
+                Dim liste As ClassDbRecordList = actServerInterface.getEigenschaftenRechte(actIDSitzung, IDBenutzerGruppe, IDObjekt)
+                If liste Is Nothing Then Exit Do
+                col = eigenschaftRechteRecordsToListe(liste)
+                getEigenschaftenRechte = True
                 Exit Do
             Catch ex As Exception : If Not reOpen(ex.Message) Then Exit Do
             End Try
@@ -233,7 +273,7 @@ Public Class ClassClientSitzung
         getAbleitungen = listeToCollection(liste, _
                                            ";", _
                                            False, _
-                                           dbFeldTyp.textTyp, _
+                                           dbFeldTyp.typText, _
                                            True)
     End Function
 
@@ -243,7 +283,7 @@ Public Class ClassClientSitzung
                                         ByVal sortierung As String, _
                                         Optional ByVal maxRecords As Integer = 0, _
                                         Optional ByVal inclKlartext As Boolean = False, _
-                                        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.ohneGeloeschte) As ClassDbRecordList
+                                        Optional ByVal delAuswahl As deleteAuswahl = deleteAuswahl.nurAktive) As ClassDbRecordList
         loadRecordsKurzinfo = Nothing
         Do
             Try

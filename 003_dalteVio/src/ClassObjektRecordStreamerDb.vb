@@ -18,7 +18,7 @@ Public Class ClassObjektRecordStreamerDb
     Private actPaketIndex As Integer
     Public actGesamtIndex As Integer
     ''' <summary>
-    ''' Holds the result of the last nextRecord call. Once it is ERG_ENDE, no further server queries
+    ''' Holds the result of the last nextRecord call. Once it is ergEof, no further server queries
     ''' are made.
     ''' </summary>
     Private actErgStatus As elteTra.ClassRecordStreamer.ergNext
@@ -28,7 +28,7 @@ Public Class ClassObjektRecordStreamerDb
     Private actCount As Integer = 0
     Private actRecord As elteTra.ClassDbRecord
 
-    Public Sub New(ByVal applikation As ClassApplikation, ByVal def As elteTra.ClassObjektDefinition, ByVal sel As String, ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.dNurAktive)
+    Public Sub New(ByVal applikation As ClassApplikation, ByVal def As elteTra.ClassObjektDefinition, ByVal sel As String, ByVal felder As String, Optional ByVal paketGroesse As Integer = 500, Optional ByVal delAuswahl As elteTra.ModulObjTypConst.deleteAuswahl = elteTra.ModulObjTypConst.deleteAuswahl.nurAktive)
         Try
             Me.actApplikation = applikation
             Me.actDef = def
@@ -61,10 +61,10 @@ Public Class ClassObjektRecordStreamerDb
     End Function
 
     Public Function nextRecord(ByRef datensatz As elteTra.ClassDbRecord) As elteTra.ClassRecordStreamer.ergNext
-        Dim functionReturnValue As elteTra.ClassRecordStreamer.ergNext = elteTra.ClassRecordStreamer.ergNext.ERG_ERROR
+        Dim functionReturnValue As elteTra.ClassRecordStreamer.ergNext = elteTra.ClassRecordStreamer.ergNext.ergError
         Try
-            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE Then
-                functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE
+            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ergEof Then
+                functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergEof
                 Exit Try
             End If
 
@@ -79,7 +79,7 @@ Public Class ClassObjektRecordStreamerDb
                 End If
 
                 ' Example with batch size 500 and 1200 records: the loads return 500, 500 and 200
-                ' records, and a fourth, empty load gives ERG_ENDE.
+                ' records, and a fourth, empty load gives ergEof.
                 Me.actPaket = actApplikation.loadRecords(Me.actDef.actIDObjekt, Me.actFelder, sel, "system_ID", Me.actPaketGroesse, False, Me.actDelAuswahl)
                 If actPaket Is Nothing Then
                     ' A failed load leaves the result at ERG_ERROR. The next call tries the same
@@ -88,7 +88,7 @@ Public Class ClassObjektRecordStreamerDb
                 End If
 
                 If actPaket.Count = 0 Then
-                    functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE
+                    functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergEof
                     Exit Try
                 End If
 
@@ -98,7 +98,7 @@ Public Class ClassObjektRecordStreamerDb
             actPaketIndex += 1
             actGesamtIndex += 1
             datensatz = actRecord
-            functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ERG_OK
+            functionReturnValue = elteTra.ClassRecordStreamer.ergNext.ergDatensatz
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         Finally
@@ -113,7 +113,7 @@ Public Class ClassObjektRecordStreamerDb
         Dim functionReturnValue As elteTra.ClassDbRecord = Nothing
         Try
             ' After the end, this returns Nothing rather than the last record.
-            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ERG_ENDE Then
+            If Me.actErgStatus = elteTra.ClassRecordStreamer.ergNext.ergEof Then
                 Exit Try
             End If
             functionReturnValue = actRecord

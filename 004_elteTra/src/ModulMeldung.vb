@@ -13,6 +13,10 @@ Public Module ModulMeldung
         warnung = 2
         unknown = 3
     End Enum
+    ' Fehlernummer, die ModulString an showError übergibt (0: keine Nummer in der Meldung)
+    Public Enum ModulError
+        showError = 0
+    End Enum
     Public actErrorCode As errorCode
 
     ''' <summary>
