@@ -19,6 +19,33 @@ Public Module ModulWord
         End Try
         Return wordObj
     End Function
+    ''' <summary>
+    ''' Opens datei in the running Word (or a new one, then neuGestartet is True). Twin of ModulExcel.openExcelDokument.
+    ''' </summary>
+    Public Function openWordDokument(ByRef wordApp As Word.Application, ByVal datei As String, Optional ByVal wordVisible As Boolean = True, Optional ByVal flagReadOnly As Boolean = False, Optional ByRef neuGestartet As Boolean = False) As Word.Document
+        Dim wordDoku As Word.Document = Nothing
+        Try
+            If wordApp Is Nothing Then
+                wordApp = getRunningWordApplication()
+                If wordApp Is Nothing OrElse wordApp.Visible <> wordVisible Then
+                    wordApp = New Word.Application
+                    neuGestartet = True
+                End If
+            End If
+            wordDoku = CType(wordApp.Documents.Open(datei, [ReadOnly]:=flagReadOnly), Word.Document)
+            If wordVisible Then
+                wordApp.Visible = True
+                wordApp.WindowState = Word.WdWindowState.wdWindowStateMaximize
+                wordDoku.Activate()
+            Else
+                wordApp.Visible = False
+            End If
+        Catch ex As Exception
+            elteTra.ModulMeldung.showError(ex, 0, "")
+            If neuGestartet AndAlso wordApp IsNot Nothing Then wordApp.Quit()
+        End Try
+        Return wordDoku
+    End Function
     Friend Function showWordEnvelope(ByVal wordObj As Word.Application, ByVal mailAddress As String) As Boolean
         Try
             wordObj.ActiveWindow.EnvelopeVisible = True
@@ -124,7 +151,7 @@ Public Module ModulWord
         End Try
         Return erg
     End Function
-    Public Function wordPlatzhalterSetzen(ByVal range As Word.Range, ByVal ausdruck As String, ByVal platzhalterObj As dalteVio.ClassPlatzhalterErsetzen, ByVal zeile As dalteVio.ClassObjektRecord, ByVal zeileAlternative As dalteVio.ClassObjektRecord, ByVal typ As typWordDokument, ByRef mail As String, ByRef fax As String, Optional ByVal datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld) As Boolean
+    Public Function wordPlatzhalterSetzen(ByVal range As Word.Range, ByVal ausdruck As String, ByVal platzhalterObj As dalteVio.ClassPlatzhalterErsetzen, ByVal zeile As dalteVio.ClassObjektRecord, ByVal zeileAlternative As dalteVio.ClassObjektRecord, ByVal typ As typWordDokument, ByRef mail As String, ByRef fax As String, Optional ByVal datentyp As elteTra.ModulDatentypen.dbFeldTyp = elteTra.ModulDatentypen.dbFeldTyp.typText) As Boolean
         Dim erg As Boolean = False
         Try
             Dim wert As String = ""
@@ -143,7 +170,7 @@ Public Module ModulWord
                     range.Start += 1
                 End If
             Else
-                If datentyp <> elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld Then
+                If datentyp <> elteTra.ModulDatentypen.dbFeldTyp.typText Then
                     wert = elteTra.ModulDatentypen.dataToString(wert, datentyp, True, False)
                 End If
                 range.Text = wert
@@ -205,9 +232,9 @@ Public Module ModulWord
         Dim erg As New Collection
         Dim c As Collection
         Try
-            c = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Relation", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing)), ";", False, elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, True)
-            Dim sel As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Selektion", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing))
-            Dim order As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Sortierung", elteTra.ModulDatentypen.dbFeldTyp.dbTextfeld, Nothing))
+            c = elteTra.ModulSonstiges.listeToCollection(elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Relation", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing)), ";", False, elteTra.ModulDatentypen.dbFeldTyp.typText, True)
+            Dim sel As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Selektion", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing))
+            Dim order As String = elteTra.ModulDatentypenSystem.nzStr(para.getPara("", "Sortierung", elteTra.ModulDatentypen.dbFeldTyp.typText, Nothing))
             For Each relKB As String In c
                 Dim srelDef As elteTra.ClassObjektDefinition = Nothing
 

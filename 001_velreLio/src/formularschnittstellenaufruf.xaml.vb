@@ -46,7 +46,7 @@ Public Class FormularSchnittstellenAufruf
 
             ' Überschrift bauen
             Me.Title = "Schnittstelle zu " & schnittstellenInfo
-            If actRecord.actApplikation.checkFreigeschaltet = False Then Me.Title = Me.Title & " (Demo)"
+            If actRecord.actApplikation.actLizenzOriginal() = False Then Me.Title = Me.Title & " (Demo)"
             Me.Title = Me.Title & " - " & actRecord.actApplikation.actDatenordnerPfad.getInfo
 
             ' Bild einlesen
@@ -111,11 +111,11 @@ Public Class FormularSchnittstellenAufruf
     End Sub
 
     Private Sub btnLogin_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnLogin.Click
-        Dim logindaten As formularSchnittstelleLogin
+        Dim logindaten As LoginFormular
 
         Try
             ' The login dialog gets the field lists unchanged from the caller.
-            logindaten = New formularSchnittstelleLogin(actRecord.actApplikation, actSchnittstellenInfo & " Anmeldedaten", actRegAbschnitt & "_Login", actRegAbschnitt, False, actInfozusatzdaten, actFeldzusatzdaten)
+            logindaten = New LoginFormular(actRecord.actApplikation, actSchnittstellenInfo & " Anmeldedaten", actRegAbschnitt & "_Login", actRegAbschnitt, False, actInfozusatzdaten, actFeldzusatzdaten)
             openForm(logindaten, Me)
         Catch ex As Exception
             showError(ex)

@@ -55,17 +55,17 @@ Public Module ModulSonstiges
                 Case ModulArchiv.typAktion.keineAktion
                     Exit Try
                 Case ModulArchiv.typAktion.aufgabeAnlegen
-                    objID = ModulObjektTypen.objIDAufgaben
+                    objID = ModulObjTypConst.IDObjektAufgaben
                 Case ModulArchiv.typAktion.terminAnlegen
-                    objID = ModulObjektTypen.objIDTermine
+                    objID = ModulObjTypConst.IDObjektTermine
             End Select
             objDef = applikation.getObjektDefinition(objID)
             If objDef Is Nothing Then Exit Try
             record = newObjektRecord(applikation, objDef, "")
             recordBezug = ModulArchiv.getDokumentBezug(dokumentZeile)
             If recordBezug IsNot Nothing Then record.setValue("IDAdresse", recordBezug.getAdresse)
-            bezugBefüllen(record, recordBezug)
-            record.setStandardwerte()
+            bezugBefüllen(record, recordBezug, False)
+            record.setStandardwerte(Nothing)
             record.recalcFormeln()
             ' Runs after the defaults and formulas, so the current employee is set only when they
             ' left the field empty.
@@ -118,7 +118,7 @@ Public Module ModulSonstiges
             Dim Security As PdfSharp.Pdf.Security.PdfSecuritySettings = doc.SecuritySettings
 
             'Permitting FullQualityPrint also implicitly permits printing.
-            Security.PermitAccessibilityExtractContent = False
+            Security.PermitExtractContent = False
             Security.PermitAnnotations = False
             Security.PermitAssembleDocument = False
             Security.PermitExtractContent = False
@@ -149,9 +149,9 @@ Public Module ModulSonstiges
     ''' keinSelektionsArt.
     ''' </summary>
     Public Function getStandardSelektionsArt(app As ClassApplikation) As ClassBedingung.selektionsArt
-        getStandardSelektionsArt = ClassBedingung.selektionsArt.keinSelektionsArt
+        getStandardSelektionsArt = ClassBedingung.selektionsArt.keineSelektion
         Try
-            If nzBool(app.getGlobalUserOption("System", "SucheImmerTeilausdruck", ModulDatentypen.dbFeldTyp.xBool, False)) Then
+            If nzBool(app.getGlobalUserOption("System", "SucheImmerTeilausdruck", ModulDatentypen.dbFeldTyp.typJaNein, False)) Then
                 getStandardSelektionsArt = ClassBedingung.selektionsArt.Teilausdruck
             End If
         Catch ex As Exception
