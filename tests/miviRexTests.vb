@@ -30,11 +30,12 @@ Public Class miviRexTests
         End Function
     End Class
 
-    ' Strukturabgleich/CLR-Anpassung: Spaltentyp aus system_type_id und Länge
+    ' CLR-Anpassung und Strukturabgleich: Typname aus system_type_id und Länge; die Codes von
+    ' GlobalsE (Parameter der CLR-Funktionen) sind dieselben
     <Fact>
     Public Sub getSQLTypName_liefertSpaltentyp()
-        Assert.Equal("nvarchar(50)", miviRex.ModulStrukturFunktionen.getSQLTypName(231, 50))
-        Assert.Equal("nvarchar(max)", miviRex.ModulStrukturFunktionen.getSQLTypName(231, -1))
+        Assert.Equal("nvarchar(50)", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypNVarchar, 50))
+        Assert.Equal("nvarchar(max)", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypNVarchar, -1))
         Assert.Equal("datetime", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypDatetime, 0))
         Assert.Equal("bit", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypBit, 0))
         Assert.Equal("", miviRex.ModulStrukturFunktionen.getSQLTypName(35, 16))
