@@ -81,7 +81,7 @@ Module ModulMain
             ' programmordner
             programmOrdner = getOption(Environment.CommandLine, "program_path")
             If programmOrdner = "" Then
-                programmOrdner = nzStr(actOptionsAllgemein.getOption("Setup", "Programm-Verzeichnis", dbFeldTyp.zahl))
+                programmOrdner = nzStr(actOptionsAllgemein.getOption("Setup", "Programm-Verzeichnis", dbFeldTyp.typText, ""))
             End If
 
             ' An online licence is used for internet sources, or when the install path has no
@@ -95,7 +95,7 @@ Module ModulMain
             If licence Is Nothing Then Exit Function
 
             ' datenordner
-            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, applIDAppliaktion) Then
+            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, applIDAppliaktion, Nothing, "ID") Then
 
                 Exit Function
             End If
@@ -214,7 +214,7 @@ Module ModulMain
                 originalEmail = getOption(Environment.CommandLine, "DemoMail")
                 demoDatenOrdner = CIntX(getOption(Environment.CommandLine, "DatenordnerTyp"))
                 ' A missing or zero DatenordnerTyp option falls back to remote.
-                If demoDatenOrdner = Nothing Then demoDatenOrdner = typDatenordnerpfad.remote
+                If demoDatenOrdner = Nothing Then demoDatenOrdner = typDatenordnerpfad.demoRemote
 
                 ' The existing licence in the program folder is consulted only when neither a
                 ' customer number nor a demo email came from the command line.
@@ -235,9 +235,9 @@ Module ModulMain
                             originalEmail = actLizenzProgrammOrdner.acteMail
                             If originalEmail.StartsWith("mustermann@mustermann") Then originalEmail = ""
                             If actLizenzProgrammOrdner.actOnlyRemote Then
-                                demoDatenOrdner = typDatenordnerpfad.remote
+                                demoDatenOrdner = typDatenordnerpfad.demoRemote
                             Else
-                                demoDatenOrdner = typDatenordnerpfad.lokal
+                                demoDatenOrdner = typDatenordnerpfad.datenpfadLokal
                             End If
                         End If
                         demoIDApplikation = actLizenzProgrammOrdner.actIDApplikation
@@ -258,7 +258,7 @@ Module ModulMain
                 actLizenzDialog = downloadLizenz(proxy,
                                                  sourceOrdner,
                                                  demoIDApplikation,
-                                                 demoDatenOrdner = typDatenordnerpfad.remote,
+                                                 demoDatenOrdner = typDatenordnerpfad.demoRemote,
                                                  setupDatabase,
                                                  isInternetLizenz,
                                                  originalKundennummer,
@@ -276,7 +276,7 @@ Module ModulMain
                                                          demoIDApplikation,
                                                          isInternetLizenz,
                                                          originalEmail,
-                                                         demoDatenOrdner = typDatenordnerpfad.remote)
+                                                         demoDatenOrdner = typDatenordnerpfad.demoRemote)
                 openForm(formularLizenz)
 
                 ' If the dialog is closed without a licence, this is Nothing, and Main then stops.
@@ -313,7 +313,7 @@ Module ModulMain
 
         Try
 
-            If Not setupDatabase.dLookup("Applications", "demo_licence_file", demoIDApplikation, demoLizenzFile) Then Exit Try
+            If Not setupDatabase.dLookup("Applications", "demo_licence_file", demoIDApplikation, demoLizenzFile, Nothing, "ID") Then Exit Try
             ' The extension is replaced by a variant suffix, for example "demo.liz" becomes
             ' "demo_online.liz" or "demo_offline.liz".
             actLizenzFileName = cutExtension(nzStr(demoLizenzFile))
