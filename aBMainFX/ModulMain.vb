@@ -13,42 +13,48 @@ Public Module ModulMain
 
     <STAThread>
     Sub Main()
-        Dim app As New System.Windows.Application()
+        Try
+            'Anmeldefenster vor dem Hauptfenster: erst das Hauptfenster beendet die Anwendung
+            Dim app As New System.Windows.Application With {.ShutdownMode = ShutdownMode.OnExplicitShutdown}
 
-        actApplikation = initModul(0, True)
-        If actApplikation Is Nothing Then Exit Sub
+            actApplikation = initModul(0, True)
+            If actApplikation Is Nothing Then Exit Sub
 
-        actFenster = New Window With {.Title = actApplikation.actApplBezeichnung & " - " & actApplikation.actDatenordnerPfad.getInfo}
-        actApplikationUI = New ClassApplikationUI(actApplikation, actFenster)
-        actApplikationUI.actSupportDatensatzAnzeigen = True
-        actApplikationUI.actSupportAufgabeTerminAnlegen = True
-        AddHandler actApplikationUI.datensatzAnzeigen, Sub(bezeichnung, zeile) datensatzÖffnen(zeile)
-        AddHandler actApplikationUI.aufgabeTerminAnlegen, AddressOf aufgabeTerminAnlegen
-        AddHandler actApplikationUI.recordReload, Sub(record, inklRelationen) actFormularListe.actListe.updateListe(Nothing, actFormularListe.actListe.actFilterAktiviert, False)
+            actFenster = New Window With {.Title = actApplikation.actApplBezeichnung & " - " & actApplikation.actDatenordnerPfad.getInfo}
+            actApplikationUI = New ClassApplikationUI(actApplikation, actFenster)
+            actApplikationUI.actSupportDatensatzAnzeigen = True
+            actApplikationUI.actSupportAufgabeTerminAnlegen = True
+            AddHandler actApplikationUI.datensatzAnzeigen, Sub(bezeichnung, zeile) datensatzÖffnen(zeile)
+            AddHandler actApplikationUI.aufgabeTerminAnlegen, AddressOf aufgabeTerminAnlegen
+            AddHandler actApplikationUI.recordReload, Sub(record, inklRelationen) actFormularListe.actListe.updateListe(Nothing, actFormularListe.actListe.actFilterAktiviert, False)
 
-        'Inhalt: Abfrage-Liste der Adressen
-        Dim def = actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektStandardAdressen, True)
-        Dim abfrage = actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurListe)
-        actFormularListe = New ClassFormularListe(actApplikationUI, Nothing, abfrage)
-        Dim register As New ClassTabControl()
-        register.Items.Add(New ClassTabItem(actApplikationUI.actStyleset, abfrage.getInfo(), def.actBildIndex, actFormularListe))
+            'Inhalt: Abfrage-Liste der Adressen
+            Dim def = actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektStandardAdressen, True)
+            Dim abfrage = actApplikation.newAbfrage(def, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.NurListe)
+            actFormularListe = New ClassFormularListe(actApplikationUI, Nothing, abfrage)
+            Dim register As New ClassTabControl()
+            register.Items.Add(New ClassTabItem(actApplikationUI.actStyleset, abfrage.getInfo(), def.actBildIndex, actFormularListe))
 
-        Dim panel As New DockPanel()
-        Dim ribbon = createRibbon()
-        DockPanel.SetDock(ribbon, Dock.Top)
-        panel.Children.Add(ribbon)
-        panel.Children.Add(register)
-        actFenster.Content = panel
+            Dim panel As New DockPanel()
+            Dim ribbon = createRibbon()
+            DockPanel.SetDock(ribbon, Dock.Top)
+            panel.Children.Add(ribbon)
+            panel.Children.Add(register)
+            actFenster.Content = panel
 
-        actErinnerungen = New ClassErinnerungen(actApplikationUI)
-        AddHandler actErinnerungen.datensatzAnzeigen, AddressOf datensatzÖffnen
+            actErinnerungen = New ClassErinnerungen(actApplikationUI)
+            AddHandler actErinnerungen.datensatzAnzeigen, AddressOf datensatzÖffnen
 
-        AddHandler actFenster.Closing, Sub(s, e) e.Cancel = Not actApplikationUI.checkClose() OrElse checkActiveModul(actApplikation)
-        AddHandler actFenster.Closed, Sub(s, e)
-                                          actApplikationUI.close()
-                                          endModul(actApplikation)
-                                      End Sub
-        app.Run(actFenster)
+            AddHandler actFenster.Closing, Sub(s, e) e.Cancel = Not actApplikationUI.checkClose() OrElse checkActiveModul(actApplikation)
+            AddHandler actFenster.Closed, Sub(s, e)
+                                              actApplikationUI.close()
+                                              endModul(actApplikation)
+                                          End Sub
+            app.ShutdownMode = ShutdownMode.OnMainWindowClose
+            app.Run(actFenster)
+        Catch ex As Exception
+            showError(ex)
+        End Try
     End Sub
 
     ''' <summary>Ribbon: je Zeile Registerkarte, Gruppe, Beschriftung, Symbol und Aufgabe.</summary>
