@@ -1,5 +1,4 @@
 Option Compare Text
-Imports elteTra
 ''' <summary>
 ''' Ein Feld (Spalte) einer neu anzulegenden Tabelle.
 ''' </summary>
