@@ -44,6 +44,8 @@ Public Module ModulMain
 
             actErinnerungen = New ClassErinnerungen(actApplikationUI)
             AddHandler actErinnerungen.datensatzAnzeigen, AddressOf datensatzÖffnen
+            If CBool(actApplikation.getGlobalUserOption("Scheduler", "ShowOnProgramStart", dbFeldTyp.typJaNein, True)) Then actErinnerungen.erinnerungenBestimmen()
+            If actGlobalTapi IsNot Nothing Then AddHandler actGlobalTapi.nummerAnzeigen, Sub(telNummer) actFenster.Dispatcher.BeginInvoke(New Action(Sub() anrufAnzeigen(telNummer)))
 
             AddHandler actFenster.Closing, Sub(s, e) e.Cancel = Not actApplikationUI.checkClose() OrElse checkActiveModul(actApplikation)
             AddHandler actFenster.Closed, Sub(s, e)
@@ -64,9 +66,12 @@ Public Module ModulMain
 
         Dim start As New ClassRibbonTab(rib, "Start", "S")
         Dim gStart As New ClassRibbonGroup(start, "Datensätze")
+        knopf(gStart, "Neu", "data_add.ico", AddressOf datensatzNeu)
+        knopf(gStart, "Löschen", "data_delete.ico", AddressOf datensatzLöschen)
         knopf(gStart, "Favoriten", "user1_preferences.ico", AddressOf favoritenÖffnen)
         knopf(gStart, "Kategorien", "funnel_preferences.ico", Sub() openForm(New FormularKategorien(actApplikationUI), actFenster, True))
         knopf(gStart, "Statistik", "table_add.ico", AddressOf statistikAnzeigen)
+        knopf(gStart, "Statistik exportieren", "export1.ico", AddressOf statistikExportieren)
         knopf(gStart, "Einstellungen", "gear_delete.ico", Sub() openForm(New FormularEinstellungen(actApplikationUI), actFenster, True))
 
         Dim dokumente As New ClassRibbonTab(rib, "Dokumente", "D")
@@ -111,6 +116,21 @@ Public Module ModulMain
         If zeile IsNot Nothing Then Call New ClassFormularListeFenster(actFenster, actApplikationUI, zeile, Nothing).show(False)
     End Sub
 
+    Private Sub datensatzNeu()
+        datensatzÖffnen(actApplikationUI.getNewZeile(actFenster, actFormularListe.actListe.actDef, actFormularListe.actListe.actAbfrage))
+    End Sub
+
+    Private Sub datensatzLöschen()
+        Dim zeile = aktZeile()
+        If zeile IsNot Nothing AndAlso zeile.deleteRestoreDatensatz(zeile.getDeleted(), True, "", Nothing) Then actApplikationUI.raiseRecordReload(zeile, False)
+    End Sub
+
+    ''' <summary>Eingehender Anruf: die Adresse zur übertragenen Nummer im Datensatz-Fenster öffnen.</summary>
+    Private Sub anrufAnzeigen(telNummer As String)
+        Dim IDAdresse = findTelNummer(actApplikation, telNummer)
+        If IDAdresse <> "" Then datensatzÖffnen(newObjektRecord(actApplikation, actApplikation.getObjektDefinition("523458883", True), IDAdresse))
+    End Sub
+
     Private Sub aufgabeTerminAnlegen(aktion As velreLio.ModulArchiv.typAktion, dokuZeile As ClassObjektRecord)
         Dim record = terminAufgabeZuDokumentEinfügen(actApplikation, aktion, dokuZeile)
         If record IsNot Nothing Then openAufgabeTermin(actApplikationUI, actFenster, record)
@@ -127,6 +147,14 @@ Public Module ModulMain
         If statistik Is Nothing Then Exit Sub
         AddHandler statistik.openEintrag, Sub(abfrage) Call New ClassFormularListeFenster(actFenster, actApplikationUI, Nothing, abfrage).show(False)
         showBaum(actFenster, statistik, "Statistik", "", actApplikationUI, "", True)
+    End Sub
+
+    Private Sub statistikExportieren()
+        Dim statistik = createStatistik(actFenster, actApplikationUI, actFormularListe.actListe.actAbfrage)
+        If statistik Is Nothing Then Exit Sub
+        Dim datei As String = "", flagÜberschriften, flagKeineDatensatzAuswahl As Boolean
+        Dim typ = dialogExport(actFenster, actApplikation, datei, flagÜberschriften, flagKeineDatensatzAuswahl)
+        If typ <> ModulExport.exportTyp.kein Then statistik.exportStatistik(typ, datei, flagÜberschriften, False, True)
     End Sub
 
     Private Sub briefAusVorlage()
@@ -193,12 +221,21 @@ Public Module ModulMain
     Private Sub datenÜbernahme()
         Dim tempApplikation As ClassApplikation = Nothing
         Dim getauscht As Boolean
+        Dim import As ClassImport = Nothing
         Dim frm = openWait(actFenster, actÜbernahmeProtokollInfo, 0)
         If loadTempApplikation(tempApplikation, actFenster, actApplikation, actÜbernahmeUnterordner, frm.actFortschritt) Then
-            Dim import = getClassImport(actFenster, actApplikation, tempApplikation, actÜbernahmeUnterordner, "", frm.actFortschritt, getauscht)
+            import = getClassImport(actFenster, actApplikation, tempApplikation, actÜbernahmeUnterordner, "", frm.actFortschritt, getauscht)
             If import IsNot Nothing AndAlso import.importDatenordner(frm.actFortschritt, False, actÜbernahmeProtokollInfo) Then import.importDokumente(frm.actFortschritt, actÜbernahmeProtokollInfo)
         End If
         frm.closeWait()
+        If getauscht Then
+            'Der Tausch hat beide Anwendungen geschlossen und neu geöffnet: die neuen je einmal schließen, dann Programm beenden
+            closeTempApplikation(import.actQuellApplikation)
+            actApplikation = import.actZielApplikation
+            aBMsgBox("Die Datenbank wurde ersetzt. Bitte starten Sie das Programm neu!")
+            actFenster.Close()
+            Exit Sub
+        End If
         closeTempApplikation(tempApplikation)
         actApplikationUI.raiseRecordReload(Nothing, False)
     End Sub
@@ -211,6 +248,10 @@ Public Module ModulMain
         Dim abfrage = actFormularListe.actListe.actAbfrage
         If Not getModulBefehl(InstallPfad(False), IDModul, actApplikationUI, zeile, False, info, exclusiv, datei, para, nurAdmin, flagInterface, flagNotRemote, automatischSchließen, eventApplikationBenötigt) Then Exit Sub
         If nurAdmin AndAlso Not checkAdmin(actApplikation) Then Exit Sub
+        If flagNotRemote AndAlso actApplikation.actDatenordnerPfad.isRemote Then
+            aBMsgBox("Dieses Modul darf nicht bei Remote-Zugriff geöffnet werden!",,,, False)
+            Exit Sub
+        End If
         If Not flagInterface Then
             Process.Start(datei, para)
         ElseIf zeile Is Nothing Then

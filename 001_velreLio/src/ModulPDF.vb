@@ -160,7 +160,7 @@ Public Module ModulPDF
         Dim ergebnis As String = ""
 
         Try
-            ergebnis = konvertString(nzStr(applikation.getGlobalDbOption("System", "PDFPassword", dbFeldTyp.typText, "-1")))
+            ergebnis = nzStr(applikation.getGlobalDbOption("System", "PDFPassword", dbFeldTyp.typText, "-1"))
         Catch ex As Exception
             showError(ex)
         End Try
