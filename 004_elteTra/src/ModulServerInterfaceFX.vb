@@ -112,9 +112,10 @@ Class CorsEnabledServiceHost
     Public Sub New(serviceType As Type, baseAddresses() As Uri, binding As WebHttpBinding)
         MyBase.New(serviceType, baseAddresses)
         Dim vertrag As Type = Nothing
-        ' Bei mehreren Verträgen (z.B. ClassServerInterfaceWebEx) gilt der mit CORS-Operationen
+        ' Bei mehreren Verträgen (z.B. ClassServerInterfaceWebEx) gilt der mit CORS-Operationen, den WebHttpBinding tragen kann (ohne Callback, Session nicht Pflicht)
         For Each i In serviceType.GetInterfaces()
-            If i.IsDefined(GetType(ServiceContractAttribute), False) AndAlso (vertrag Is Nothing OrElse i.GetMethods().Any(Function(m) m.IsDefined(GetType(CorsEnabledAttribute), False))) Then vertrag = i
+            Dim vertragAttribut = CType(Attribute.GetCustomAttribute(i, GetType(ServiceContractAttribute), False), ServiceContractAttribute)
+            If vertragAttribut IsNot Nothing AndAlso vertragAttribut.CallbackContract Is Nothing AndAlso vertragAttribut.SessionMode <> SessionMode.Required AndAlso (vertrag Is Nothing OrElse i.GetMethods().Any(Function(m) m.IsDefined(GetType(CorsEnabledAttribute), False))) Then vertrag = i
         Next
         ' Der Endpunkt entsteht schon hier, damit openKanal ihn vor dem Öffnen einstellen kann
         Dim endpoint = AddServiceEndpoint(vertrag, If(binding, New WebHttpBinding()), "")
