@@ -112,9 +112,8 @@ Public Class ClassAbfrageFormular
 
             ' Eigenschaften
             eigenschaften = def.getFormularEigenschaften
-            ' With no form fields the constructor ends here, before the formula box is built.
-            ' actZusatzSelektion then stays Nothing, and save clears the extra condition.
-            If eigenschaften Is Nothing Then Exit Sub
+            ' With no form fields the loop below adds no rows, and the formula box is still built.
+            If eigenschaften Is Nothing Then eigenschaften = New Collection
             For Each eigenschaft In eigenschaften
                 If applikationUI.actApplikation.getEigenschaftRecht(def, eigenschaft).getRechtÖffnen Then
                     ' Zugriffsrecht auf das Feld vorhanden
@@ -342,33 +341,32 @@ Public Class ClassAbfrageFormular
 
         Try
             eigenschaften = actDef.getFormularEigenschaften
-            ' Walks the conditions and the form fields side by side. ezi is not reset, so each
-            ' condition's field must come after the previous one's. For each condition, fields are
-            ' skipped until that condition's field is reached. If the new condition's field turns
-            ' up first, it is inserted at index i; if it never does, 0 is passed. This only works
-            ' if every condition is bound to a form field and they are in form order, as the
-            ' constructor arranges.
-            For i = 1 To actSelektion.actBedingungen.Count
-                fb = CType(actSelektion.actBedingungen.Item(i), ClassBedingung)
-                Do While True
-                    eigenschaft = CType(eigenschaften.Item(ezi), elteTra.ClassObjektEigenschaft)
-                    ezi = ezi + 1
-                    If eigenschaft.actGebundenAn <> fb.actGebundenAn Then
-                        If eigenschaft.actGebundenAn = bedingung.actGebundenAn Then
-                            actSelektion.addBedingung(bedingung, i)
-                            Exit Sub
-                        End If
-                    Else
-                        Exit Do
+            ' The new condition is inserted at index i, before the first condition whose field
+            ' comes later in the form. Conditions on fields that are not form fields are skipped.
+            ' If the new field is not a form field or no later condition exists, 0 is passed.
+            ezi = findEigenschaftIndex(eigenschaften, bedingung.actGebundenAn)
+            If ezi > 0 Then
+                For i = 1 To actSelektion.actBedingungen.Count
+                    fb = CType(actSelektion.actBedingungen.Item(i), ClassBedingung)
+                    If findEigenschaftIndex(eigenschaften, fb.actGebundenAn) > ezi Then
+                        actSelektion.addBedingung(bedingung, i)
+                        Exit Sub
                     End If
-                Loop
-            Next
+                Next
+            End If
             actSelektion.addBedingung(bedingung, 0)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try
 
     End Sub
+    Private Function findEigenschaftIndex(ByVal eigenschaften As Collection, ByVal gebundenAn As String) As Integer
+        If eigenschaften Is Nothing Then Return 0
+        For k As Integer = 1 To eigenschaften.Count
+            If CType(eigenschaften.Item(k), elteTra.ClassObjektEigenschaft).actGebundenAn = gebundenAn Then Return k
+        Next
+        Return 0
+    End Function
     ''' <summary>
     ''' Double-clicking the display header clears every display flag if any is set, and otherwise
     ''' sets all of them.
