@@ -537,11 +537,15 @@ Public Class ClassDatensatzTV
         actDrag = True
 
         dokument = ModulFormularSonstiges.getDokument(actRecord)
-        If dokument Is Nothing Then Exit Sub
+        If dokument Is Nothing Then
+          actDrag = False
+          Exit Sub
+        End If
         ModulArchiv.dragDokument(Me, dokument)
         actDrag = False
       End If
     Catch ex As Exception
+      actDrag = False
       ModulMeldung.showError(ex, 0, "")
     End Try
   End Sub
