@@ -136,6 +136,8 @@ Public Class ClassDock
 
             actIsDocked = flag
             If actIsDocked Then
+                actTa = Nothing
+                actWindowRahmen.BeginAnimation(MarginProperty, Nothing)
                 showControls(typDarstellung.docked)
             Else
                 showControls(typDarstellung.sichtbarUndock)
@@ -279,12 +281,10 @@ Public Class ClassDock
     WithEvents actTimer As Timers.Timer
     ''' <summary>
     ''' System.Timers.Timer raises Elapsed on a worker thread, so the WPF elements may only be
-    ''' touched through the Dispatcher. Stopping it here makes the delay fire once.
+    ''' touched through the Dispatcher. Stopping it in handleElapsed makes the delay fire once.
     ''' </summary>
     Private Sub actTimer_TimerElapsed() Handles actTimer.Elapsed
         Try
-            actTimer.Stop()
-            actTimer = Nothing
             Dispatcher.Invoke(New Action(AddressOf handleElapsed), New Object() {})
 
         Catch ex As Exception
@@ -293,6 +293,9 @@ Public Class ClassDock
     End Sub
     Private Sub handleElapsed()
         Try
+            If actTimer Is Nothing Then Exit Sub
+            actTimer.Stop()
+            actTimer = Nothing
             showWindow(True)
             animateWindow(True)
         Catch ex As Exception
