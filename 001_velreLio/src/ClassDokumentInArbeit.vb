@@ -278,6 +278,7 @@ Public Class ClassDokumentInArbeit
                     If isAcrobatInstalled() Then
 
                         pdfDokument = openPDFDokument(actEditDatei)
+                        If pdfDokument Is Nothing Then Exit Sub
                         pdfDokument.BringToFront()
 
                     Else
