@@ -22,9 +22,11 @@ Public Class ClassDokumentenBearbeitung
     Public actEditDokumente As New Collection
     ''' <summary>
     ''' The timer fires every 2000 ms. The Elapsed handler stops it before it works through the
-    ''' list, so ticks never overlap. insertDokument restarts it.
+    ''' list, and a tick that starts while another still runs returns at once, so ticks never
+    ''' overlap. insertDokument restarts it.
     ''' </summary>
     Private WithEvents actTimer As New Timers.Timer(2000)
+    Private ReadOnly actTimerSperre As New Object
 
     Public Sub New(ByVal applikationUI As ClassApplikationUI)
         Try
@@ -84,11 +86,13 @@ Public Class ClassDokumentenBearbeitung
 
     Public Sub editArchivDokument(ByVal dokument As ClassDokument)
         Dim archivDatei As String = ""
+        Dim editObj As ClassObjektRecord = Nothing
+        Dim sperreFreigeben As Boolean = False
         Try
             If dokument Is Nothing Then Exit Sub
             archivDatei = dokument.getDatei(Nothing)
             If archivDatei = "" Then Exit Sub
-            Dim editObj As ClassObjektRecord = dokument.actDokuZeile
+            editObj = dokument.actDokuZeile
             ' Only drafts that can be locked by beginEdit are copied for editing. AndAlso makes
             ' sure no lock is taken for documents that are not drafts. All other documents are
             ' opened straight from the archive.
@@ -96,6 +100,7 @@ Public Class ClassDokumentenBearbeitung
                 ' Keeps the lock while the copy is open. The timer clears this flag again before
                 ' it calls endEdit.
                 editObj.actIgnoreEndEdit = True
+                sperreFreigeben = True
                 ' The folder depends on the instance ID, so files with the same name from
                 ' different records do not overwrite each other, e.g. "...\42Edit".
                 Dim tempOrdner As String = actApplikationUI.actApplikation.getTempApplOrdner & "\" & editObj.actIDInstanz & "Edit"
@@ -105,6 +110,7 @@ Public Class ClassDokumentenBearbeitung
                 ' again would overwrite changes that are not saved back yet.
                 Dim dokumentInArbeit = findDokument(editDatei)
                 If dokumentInArbeit IsNot Nothing Then
+                    sperreFreigeben = False
                     System.Diagnostics.Process.Start(editDatei)
                     Exit Sub
                 End If
@@ -115,12 +121,18 @@ Public Class ClassDokumentenBearbeitung
                 setSchreibschutz(editDatei, False)
                 dokumentInArbeit = New ClassDokumentInArbeit(Me, dokument, editDatei)
                 dokumentInArbeit.openDokumentInArbeit()
+                sperreFreigeben = False
                 insertDokument(dokumentInArbeit)
             Else
                 openDokument(archivDatei)
             End If
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            If sperreFreigeben Then
+                editObj.actIgnoreEndEdit = False
+                editObj.endEdit()
+            End If
         End Try
     End Sub
 
@@ -129,8 +141,10 @@ Public Class ClassDokumentenBearbeitung
         Try
             If editDatei = "" Then Exit Function
             ' Checking first avoids the exception that Item throws for a key that does not exist.
-            If actEditDokumente.Contains(editDatei) = False Then Exit Function
-            findDokument = CType(actEditDokumente.Item(editDatei), ClassDokumentInArbeit)
+            SyncLock actEditDokumente
+                If actEditDokumente.Contains(editDatei) = False Then Exit Function
+                findDokument = CType(actEditDokumente.Item(editDatei), ClassDokumentInArbeit)
+            End SyncLock
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -139,10 +153,12 @@ Public Class ClassDokumentenBearbeitung
     Public Sub removeDokument(ByVal index As Integer)
         Try
             ' The index starts at 1.
-            Dim dokument As ClassDokumentInArbeit = CType(actEditDokumente.Item(index), ClassDokumentInArbeit)
-            If dokument Is Nothing Then Exit Sub
-            actEditDokumente.Remove(index)
-            dokument.free()
+            SyncLock actEditDokumente
+                Dim dokument As ClassDokumentInArbeit = CType(actEditDokumente.Item(index), ClassDokumentInArbeit)
+                If dokument Is Nothing Then Exit Sub
+                actEditDokumente.Remove(index)
+                dokument.free()
+            End SyncLock
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -151,7 +167,9 @@ Public Class ClassDokumentenBearbeitung
     Public Sub removeDokument(ByVal doku As ClassDokumentInArbeit)
         Try
             If doku.actEditDatei = "" Then Exit Sub
-            actEditDokumente.Remove(doku.actEditDatei)
+            SyncLock actEditDokumente
+                actEditDokumente.Remove(doku.actEditDatei)
+            End SyncLock
             doku.free()
         Catch ex As Exception
             showError(ex, 0, "")
@@ -164,7 +182,9 @@ Public Class ClassDokumentenBearbeitung
                 aBMsgBox("Erwarte Dokumenten-Pfad", "", "", "", False, MessageBoxImage.None, False)
                 Exit Sub
             End If
-            actEditDokumente.Add(dokument, dokument.actEditDatei)
+            SyncLock actEditDokumente
+                actEditDokumente.Add(dokument, dokument.actEditDatei)
+            End SyncLock
             ' Calling Start again on a timer that is already running does no harm.
             actTimer.Start()
         Catch ex As Exception
@@ -179,12 +199,14 @@ Public Class ClassDokumentenBearbeitung
     Public Function getOpenDocuments() As String
         getOpenDocuments = ""
         Try
-            For Each obj As ClassDokumentInArbeit In actEditDokumente
-                If obj.getBenutzung = ClassDokumentInArbeit.typInBenutzung.benutzungJa Then
-                    If getOpenDocuments <> "" Then getOpenDocuments = getOpenDocuments & vbCrLf
-                    getOpenDocuments = getOpenDocuments & getName(obj.actEditDatei, "\")
-                End If
-            Next
+            SyncLock actEditDokumente
+                For Each obj As ClassDokumentInArbeit In actEditDokumente
+                    If obj.getBenutzung = ClassDokumentInArbeit.typInBenutzung.benutzungJa Then
+                        If getOpenDocuments <> "" Then getOpenDocuments = getOpenDocuments & vbCrLf
+                        getOpenDocuments = getOpenDocuments & getName(obj.actEditDatei, "\")
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -203,13 +225,25 @@ Public Class ClassDokumentenBearbeitung
         ' because removing an entry shifts the ones after it down.
         Dim pos As Integer = 1
         Dim dokument As ClassDokumentInArbeit
+        Dim benutzung As ClassDokumentInArbeit.typInBenutzung
+        ' A tick that starts while another one still runs returns at once. The list is locked only
+        ' while it is read or changed, not while save waits for the dispatcher thread.
+        If Not System.Threading.Monitor.TryEnter(actTimerSperre) Then Exit Sub
         Try
             actTimer.Stop()
             If actEditDokumente.Count > 0 Then
-                While pos <= actEditDokumente.Count
-                    dokument = CType(actEditDokumente.Item(pos), ClassDokumentInArbeit)
-                    Select Case dokument.getBenutzung
+                While True
+                    SyncLock actEditDokumente
+                        If pos > actEditDokumente.Count Then Exit While
+                        dokument = CType(actEditDokumente.Item(pos), ClassDokumentInArbeit)
+                        benutzung = dokument.getBenutzung
+                    End SyncLock
+                    Select Case benutzung
                         Case ClassDokumentInArbeit.typInBenutzung.benutzungGelöscht
+                            If dokument.actDokument IsNot Nothing Then
+                                dokument.actDokument.actDokuZeile.actIgnoreEndEdit = False
+                                dokument.actDokument.actDokuZeile.endEdit()
+                            End If
                             removeDokument(pos)
                         Case ClassDokumentInArbeit.typInBenutzung.benutzungNein
                             ' A closed document is taken off the list only after it has been
@@ -237,9 +271,13 @@ Public Class ClassDokumentenBearbeitung
                 End While
             End If
             ' The timer stays stopped once the list is empty.
-            If actEditDokumente.Count > 0 Then actTimer.Start()
+            SyncLock actEditDokumente
+                If actEditDokumente.Count > 0 Then actTimer.Start()
+            End SyncLock
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            System.Threading.Monitor.Exit(actTimerSperre)
         End Try
     End Sub
 
