@@ -25,12 +25,10 @@ Public Class ClassEingabeFeld
             If applikationUI.actSupportDatensatzAnzeigen = True Then
                 If datenFormatierung.actAuswahllisteDef Is Nothing = False AndAlso datenFormatierung.actAuswahllisteDef.actIDObjekt <> "" Then
                     Dim objDef As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition(datenFormatierung.actAuswahllisteDef.actIDObjekt)
-                    ' An unknown object definition returns before any child is created, so the
-                    ' panel has no label and no data field.
-                    If objDef Is Nothing = True Then Exit Sub
+                    ' An unknown object definition offers no opening by double-click.
                     ' Opening by double-click is offered only for selection lists on non-system
                     ' objects.
-                    actShowDatensatzAnzeigen = objDef.actIsSystemObjekt = False
+                    actShowDatensatzAnzeigen = objDef Is Nothing = False AndAlso objDef.actIsSystemObjekt = False
                 Else
                     actShowDatensatzAnzeigen = False
                 End If
