@@ -123,8 +123,8 @@ Public Class ClassExpander
             Else
                 'Stander-Kopfteil
                 If bildIndex <> "" Then
-                    ' The header icon is 16 by 16 and animates on hover.
-                    actInfoImage = New ClassImage(bildIndex, 16, 16, True)
+                    ' The header icon is 16 by 16 and animates on hover when animate is True.
+                    actInfoImage = New ClassImage(bildIndex, 16, 16, animate)
                     actInfoImage.Margin = New Thickness(2, 0, 2, 0)
                     DockPanel.SetDock(actInfoImage, Dock.Left)
                     actKopfPanel.Children.Add(actInfoImage)
