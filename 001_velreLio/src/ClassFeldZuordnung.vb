@@ -295,7 +295,9 @@ initkodierungenexit:
                 quelle = Left(kodierungStr, pos - 1)
                 ziel = Mid(kodierungStr, pos + 1)
                 If ziel <> "" Then
-                    If Not konvertData(ziel, actZielEigenschaft.actDatentypUser, zielWert) Then
+                    If actZielEigenschaft Is Nothing Then
+                        zielWert = ziel
+                    ElseIf Not konvertData(ziel, actZielEigenschaft.actDatentypUser, zielWert) Then
                         aBMsgBox("Konvertierung der Kodierung für '{Info1}' in den Zieldatentyp ist nicht möglich!", nzStr(quelle), "", "", False, System.Windows.MessageBoxImage.None, False)
                         Exit While
                     End If
@@ -382,6 +384,7 @@ initkodierungenexit:
         Try
             result.actImportSchema = neuesImportschema
             result.actFeld = actFeld
+            result.actQuellDatentyp = actQuellDatentyp
             result.actZielDefinition = actZielDefinition
             result.actZielEigenschaft = actZielEigenschaft
             result.actAbgleichFeld = actAbgleichFeld
