@@ -323,8 +323,10 @@ Public Class ClassFixedDokument
             ' Prints straight to the configured queue without showing the dialog; info becomes
             ' the job description.
             druckDialog.PrintTicket = actPrintPara.actDruckTicket
-            druckDialog.PrintQueue = New Printing.PrintQueue(actPrintPara.actHostingPrintServer, actPrintPara.actPrintQueueName)
-            druckDialog.PrintDocument(actDoku.DocumentPaginator, info)
+            Using druckQueue As New Printing.PrintQueue(actPrintPara.actHostingPrintServer, actPrintPara.actPrintQueueName)
+                druckDialog.PrintQueue = druckQueue
+                druckDialog.PrintDocument(actDoku.DocumentPaginator, info)
+            End Using
 
         Catch ex As Exception
             showError(ex)
@@ -342,11 +344,11 @@ Public Class ClassFixedDokument
         Dim erg As Double = 0
         Try
             ' This is the usable height between the top margin and the footer strip, less one
-            ' info line when actInfo is set. Example: actYMax 1020, top margin 50 and line
-            ' height 20 give 950. If an error occurs, 0 is returned.
+            ' info line (scaled by the zoom) when actInfo is set. Example: actYMax 1020, top
+            ' margin 50 and scaled line height 20 give 950. If an error occurs, 0 is returned.
             erg = actYMax - actPrintPara.actTopMargin
             If actInfo <> "" Then
-                erg -= actStyleSet.actHöhe
+                erg -= actStyleSet.actHöhe * actZoom
             End If
 
         Catch ex As Exception
