@@ -81,6 +81,7 @@ Public Class ClassFormular
                 ' have been found. Only then does the loop stop.
                 For Each bedingung As ClassBedingung In bedingungen.actBedingungen
                     Dim eig As ClassObjektEigenschaft = ModulObjektDefinitionEx.getBedingungEigenschaft(actDefinition, bedingung)
+                    If eig Is Nothing Then Continue For
                     If eig.actDatentypUser = dbFeldTyp.typMemo And Not eig.actNotInRegister Then
                         actNotizenEigenschaft = eig
                     End If
@@ -140,9 +141,9 @@ Public Class ClassFormular
                 actKontextMenu = New ClassContextMenuFormular(Me)
                 Me.ContextMenu = actKontextMenu
             End If
-            ' The change log is loaded only when a threshold is given. Fields changed since then
-            ' get a light green background.
-            If actMarkiereÄnderungenAb IsNot Nothing Then
+            ' The change log is loaded only when a threshold and a record are given. Fields changed
+            ' since then get a light green background.
+            If actMarkiereÄnderungenAb IsNot Nothing AndAlso zeile IsNot Nothing Then
                 actProtokoll = actApplikationUI.actApplikation.loadProtokoll(zeile.actDefinition.actIDObjekt, zeile.actIDInstanz, 1, "")
             End If
             If flagShowFormular Then
@@ -173,13 +174,13 @@ Public Class ClassFormular
         Try
             If actReg.SelectedItem Is actPageNotizen Then
                 If actNotizenFormularfeld IsNot Nothing Then Exit Sub
-                Dim fmtKommentar As ClassTextelementFormatierung = getFormularFeldFormatierung(actApplikationUI, actDefinition, actNotizenEigenschaft, actSchreibschutz, actKontextMenu)
+                Dim fmtKommentar As ClassTextelementFormatierung = getFormularFeldFormatierung(actApplikationUI, actDefinition, actNotizenEigenschaft, actSchreibschutz Or Not actApplikationUI.actApplikation.getRechtÄndern(actDefinition), actKontextMenu)
                 fmtKommentar.actHöheInZeilen = -1 'Max
                 actNotizenFormularfeld = New ClassFormularFeld(Me, actNotizenEigenschaft, fmtKommentar, actRecord)
                 actPageNotizen.Content = actNotizenFormularfeld
             ElseIf actReg.SelectedItem Is actPageFoto Then
                 If actFotoFormularfeld IsNot Nothing Then Exit Sub
-                Dim fmtKommentar As ClassTextelementFormatierung = getFormularFeldFormatierung(actApplikationUI, actDefinition, actFotoEigenschaft, actSchreibschutz, actKontextMenu)
+                Dim fmtKommentar As ClassTextelementFormatierung = getFormularFeldFormatierung(actApplikationUI, actDefinition, actFotoEigenschaft, actSchreibschutz Or Not actApplikationUI.actApplikation.getRechtÄndern(actDefinition), actKontextMenu)
                 fmtKommentar.actHöheInZeilen = -1 'Max
                 actFotoFormularfeld = New ClassFormularFeld(Me, actFotoEigenschaft, fmtKommentar, actRecord)
                 actPageFoto.Content = actFotoFormularfeld
@@ -618,7 +619,7 @@ Public Class ClassFormular
 
     Private Sub actReloadTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles actReloadTimer.Elapsed
         Try
-            Call handleReloadTimer()
+            Me.Dispatcher.Invoke(New System.Action(AddressOf handleReloadTimer))
         Catch ex As Exception
             Call showError(ex, 0, "")
         End Try
