@@ -58,6 +58,7 @@ Public Class ClassGruppeTV : Inherits ClassEintragTV
     End Sub
     Private Sub actBwExpand_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles actBwExpand.DoWork
         Try
+            actRecords = Nothing
             Dim relation As ClassRelationTV = actVaterTV
             If relation Is Nothing Then Exit Sub
             Dim rel As ClassObjektDefinition = relation.actEigenschaft.getUnterObjektDefinition
@@ -83,6 +84,7 @@ Public Class ClassGruppeTV : Inherits ClassEintragTV
     ''' </summary>
     Private Sub actBwExpand_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles actBwExpand.RunWorkerCompleted
         Try
+            If actRecords Is Nothing Then Exit Try
             Call insertEinträge(actRecords)
         Catch ex As Exception
             Call showError(ex)
