@@ -122,6 +122,7 @@ Public Class ClassImport
             Dim vaterFeld As String
             Dim objDefImport As ClassObjektDefinition
             Dim destObjDef As ClassObjektDefinition
+            Dim typDestObjDef As ClassObjektDefinition
             Dim tempValue As Object
             Dim eigenschaft As ClassObjektEigenschaft
             Dim eigenschaftzuweisung As ClassObjektEigenschaft
@@ -138,6 +139,7 @@ Public Class ClassImport
             End If
             destObjDef = actZielApplikation.getObjektDefinition(suchDefVonId, True)
             If destObjDef Is Nothing Then Exit Function
+            typDestObjDef = destObjDef
             ' Without insert right the type is skipped but still counts as success, so the caller
             ' goes on with the next type.
             If Not actZielApplikation.getRechtEinfügen(destObjDef) Then
@@ -169,6 +171,7 @@ Public Class ClassImport
                         Exit Function
                     Case Else
                         zaehler = zaehler + 1
+                        destObjDef = typDestObjDef
                         ' A False return from the progress update means cancel. Records already
                         ' written are kept.
                         If Not fortschritt.update(zaehler, destObjDef.actBezeichnung & ": " & zaehler & "/" & anzahl, 0) Then
@@ -409,7 +412,7 @@ Public Class ClassImport
                     If actZielApplikation.existDateiServer(dokZielServerpfad) And backupFallsVorhanden Then
                         'letzte backupdatei ersetzen
 
-                        actZielApplikation.renameFileServer(dokZielServerpfad, cutExtension(dokZielServerpfad) & ".bak", True)
+                        actZielApplikation.renameFileServer(dokZielServerpfad, If(getExtension(dokZielServerpfad) = "", dokZielServerpfad, cutExtension(dokZielServerpfad)) & ".bak", True)
 
                     End If
 
