@@ -30,8 +30,8 @@ Public Class ClassImportZiel
 
             For Each feldZuordnung In actFelder
                 ' Only fields flagged for matching count, keyed by field name; a name already in
-                ' the public list is skipped.
-                If feldZuordnung.actAbgleichFeld And Not actAbgleichFelder.Contains(feldZuordnung.actFeld) Then
+                ' the internal list is skipped.
+                If feldZuordnung.actAbgleichFeld And Not actAbgleichFelderIntern.Contains(feldZuordnung.actFeld) Then
                     ' Reference fields go only into the internal list.
                     If feldZuordnung.actTyp <> ClassFeldZuordnung.feldTyp.verweis Then
                         actAbgleichFelder.Add(feldZuordnung, feldZuordnung.actFeld)
