@@ -93,7 +93,10 @@ Public Class ClassOutlookMailVersenden
             Next
             CType(actOutlookMail, Outlook._MailItem).Send()
             erg = True
-        Catch
+        Catch ex As Exception
+            actOutlookSentItems = Nothing
+            actOutlookMailAblage = Nothing
+            elteTra.ModulMeldung.showError(ex, 0, "")
         End Try
         Return erg
     End Function
