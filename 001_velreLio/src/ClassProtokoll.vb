@@ -112,6 +112,7 @@ Public Class ClassProtokoll12
         '--- neue Spalten einfügen -----------------------------
         insertColumn("Datum", proDatumDx)
         insertColumn("Mitarbeiter", proMADx)
+        insertColumn("Bereich", proBereichDx)
         insertColumn("Art", proArtDx)
         insertColumn("Änderungen", proÄnderungenDx)
 
@@ -347,9 +348,11 @@ Public Class ClassProtokollZeile12
             addZelle(zelle, Nothing, 1, Nothing)
             zelle = New ClassTabellenZelle(Me, 2, formatierung, Nothing, actMa, "")
             addZelle(zelle, Nothing, 1, Nothing)
-            zelle = New ClassTabellenZelle(Me, 3, formatierung, Nothing, art, "")
+            zelle = New ClassTabellenZelle(Me, 3, formatierung, Nothing, actBereich, "")
             addZelle(zelle, Nothing, 1, Nothing)
-            zelle = New ClassTabellenZelle(Me, 4, formatierung, Nothing, actEintrag, "")
+            zelle = New ClassTabellenZelle(Me, 4, formatierung, Nothing, art, "")
+            addZelle(zelle, Nothing, 1, Nothing)
+            zelle = New ClassTabellenZelle(Me, 5, formatierung, Nothing, actEintrag, "")
             addZelle(zelle, Nothing, 1, Nothing)
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
