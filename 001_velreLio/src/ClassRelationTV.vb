@@ -294,7 +294,7 @@ Public Class ClassRelationTV
                 actRecords = actApplikationUI.actApplikation.loadRecords(objektDefinition, felder, selektion, , 0, True, delAuswahl)
             End If
         Catch ex As Exception
-            ModulMeldung.showError(ex)
+            Throw
         End Try
     End Sub
 
@@ -303,6 +303,13 @@ Public Class ClassRelationTV
     ''' </summary>
     Private Sub actBwExpand_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles actBwExpand.RunWorkerCompleted
         Try
+            If e.Error IsNot Nothing Then
+                ModulMeldung.showError(e.Error)
+                actSelRecord = Nothing
+                actBwExpand = Nothing
+                Exit Sub
+            End If
+
             If actTyp = ClassEintragTV.typFormularDaten.listenEintrag Then
                 Exit Sub
             End If
@@ -443,7 +450,7 @@ Public Class ClassRelationTV
             '---- reale Listen aufbauen....inklusive einfügen der Records
             anzahlRecords = gruppenListe.Count - 1
             For i = 0 To anzahlRecords Step 1
-                gruppenWert = gruppenListe.Values(i)
+                gruppenWert = gruppenListe.GetByIndex(i)
 
                 gruppenTV = New ClassGruppeTV(Me, gruppenWert)
                 ' The selected record is handed to the group whose value matches its group value
