@@ -170,6 +170,7 @@ Public Class ClassRichTextBox
 
         Catch ex As Exception
             Call showError(ex)
+            ret = False
         End Try
 
         Return ret
