@@ -247,8 +247,9 @@ frageWeitereSeite:
 
         Try
 
-            Dim scanProzess As Process = Process.Start(actScanProgramm)
-            scanProzess.WaitForExit()
+            Using scanProzess As Process = Process.Start(actScanProgramm)
+                scanProzess.WaitForExit()
+            End Using
         Catch ex As Exception
             showError(ex)
 
@@ -415,9 +416,9 @@ frageWeitereSeite:
                 Exit Sub
             End If
 
-            actTwain.Dispose()
             actTwain.CloseDataSource()
             actTwain.CloseDSM()
+            actTwain.Dispose()
             actTwain = Nothing
         Catch ex As Exception
             showError(ex)
