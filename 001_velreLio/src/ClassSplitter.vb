@@ -91,7 +91,8 @@ Public Class ClassSplitter
             Else
                 If actMaxSize > 0 AndAlso actCtl.Width > actMaxSize Then actCtl.Width = actMaxSize
             End If
-            Dim size As Double
+            Dim size As Double = If(actHorizontal, actCtl.Height, actCtl.Width)
+            If Double.IsNaN(size) Then size = If(actHorizontal, actCtl.ActualHeight, actCtl.ActualWidth)
             RaiseEvent sized(size)
         Catch ex As Exception
             showError(ex, 0, "")
