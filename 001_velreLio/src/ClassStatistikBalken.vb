@@ -67,7 +67,10 @@ Public Class ClassStatistikBalken
                     Case Else
                         selektionsBedingung = Me.actAbfrage.actSelektion.actBedingungen.addBedingung(Me.actStatistik.actAbfrage.actStatistikFeld, 0)
                         ' If no condition could be added, nothing is opened.
-                        If IsNothing(selektionsBedingung) Then Exit Sub
+                        If IsNothing(selektionsBedingung) Then
+                            Me.actAbfrage = Nothing
+                            Exit Sub
+                        End If
                         selektionsBedingung.actArt = selektionsArt.gleich
                         selektionsBedingung.actVon = Me.actWert
                 End Select
