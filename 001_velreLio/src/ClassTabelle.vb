@@ -35,6 +35,7 @@ Public Class ClassTabelle
     Public actDefaultMarke As Boolean
     Public actZeileDy As Double
     Private actInitZeilenGrid As Boolean = True
+    Private actStyleHöhe As Double
     Public actDummyCol As Boolean = False
     Public actTabellenZeile As ClassTabellenZeile = Nothing
     Public WithEvents actZelle As ClassTabellenZelle = Nothing
@@ -55,6 +56,7 @@ Public Sub New(info As String, applikationUI As ClassApplikationUI, createZeilen
         ' Zero means "use the style set's row height". The same applies to markeDx, with
         ' nummerWidth as the fallback.
         If zeileDy = 0 Then zeileDy = applikationUI.actStyleset.actHöhe
+        actStyleHöhe = applikationUI.actStyleset.actHöhe
         actZeileDy = zeileDy
         actInfo = info
         actCreateZeilenAsGroup = createZeilenAsGroup
@@ -143,6 +145,7 @@ End Sub
 
         Try
         If zeileDy = 0 Then zeileDy = styleSet.actHöhe
+        actStyleHöhe = styleSet.actHöhe
         actZeileDy = zeileDy
         actInfo = info
         actCreateZeilenAsGroup = createZeilenAsGroup
@@ -541,12 +544,12 @@ End Sub
         ' This assumes every shown row is actStyleset.actHöhe high. With a height of 20 and Y =
         ' -400 this gives 20, and after the buffer 5. The Double result is rounded when it is
         ' stored in the Integer.
-        anfangsZeile = -ptTopLeft.Y / actApplikationUI.actStyleset.actHöhe
+        anfangsZeile = -ptTopLeft.Y / actStyleHöhe
         anfangsZeile -= dyPuffer
         If anfangsZeile < 1 Then anfangsZeile = 1
         ' With Y = -400, a viewport of 300 and height 20: (400 + 300) / 20 + 1 = 36, then 51 after
         ' the buffer, capped at the row count.
-        endZeile = (-ptTopLeft.Y + actZeilenCtl.ActualHeight) / actApplikationUI.actStyleset.actHöhe + 1
+        endZeile = (-ptTopLeft.Y + actZeilenCtl.ActualHeight) / actStyleHöhe + 1
         endZeile += dyPufferNachUnten
         If endZeile > anzZeilen Then endZeile = anzZeilen
 
