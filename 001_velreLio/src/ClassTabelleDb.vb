@@ -209,6 +209,7 @@ Public Class ClassTabelleDb
 			' actTempRstDaten, and RunWorkerCompleted reads them later. The lock makes the load of
 			' an earlier worker and a newer one write these fields one at a time.
 			SyncLock Me
+				actTempRstDaten = Nothing
 				actTempGruppe = actAbfrage.actGruppe
 				actTempDef = actDef
 				' Gruppen-Eigenschaft laden
@@ -485,8 +486,7 @@ Public Class ClassTabelleDb
 
 			For Each tabellenZeile In actZeilen
 				If tabellenZeile.actTyp = ClassTabellenZeileBasis.typZeile.zeile Then
-					' The counter counts every data row, marked or not. With a limit of 100, marks
-					' that lie only beyond the first 100 rows give an empty result. A limit of -1
+					' The counter counts only the rows taken into the result. A limit of -1
 					' means no limit.
 					If exportLimit <> -1 AndAlso counter >= exportLimit Then
 						Exit For
@@ -494,9 +494,11 @@ Public Class ClassTabelleDb
 						row = CType(tabellenZeile, ClassTabellenZeileDb)
 						' With checkboxes hidden, every row is taken; with them shown, only marked
 						' rows. alleZeilen takes every row regardless.
-						If (Not actShowCheckboxes OrElse row.actMarke) Or alleZeilen Then getObjektInstanz.Add(row.actZeile)
+						If (Not actShowCheckboxes OrElse row.actMarke) Or alleZeilen Then
+							getObjektInstanz.Add(row.actZeile)
+							counter += 1
+						End If
 					End If
-					counter += 1
 				End If
 			Next
 
@@ -1128,8 +1130,8 @@ Public Class ClassTabelleDb
 					vorgänger = getLastZeile(1)
 				End If
 			Else
-				wert = zeile.getValue(actDef.actGruppeFeld)
-				titel = zeile.getText(actDef.actGruppeFeld, False)
+				wert = zeile.getValue(actAbfrage.actGruppe)
+				titel = zeile.getText(actAbfrage.actGruppe, False)
 				gruppe = findGruppe(wert)
 				If Not gruppe Is Nothing Then
 					' Es ist schon ein Objekt aus dieser Gruppe geladen
@@ -1174,7 +1176,7 @@ Public Class ClassTabelleDb
 
 		findGruppe = Nothing
 		Try
-			If actDef.actGruppeFeld = "" Then Exit Function
+			If actAbfrage.actGruppe = "" Then Exit Function
 
 			For Each tabellenZeile As ClassTabellenZeileBasis In actZeilen
 				If tabellenZeile.actTyp = ClassTabellenZeileBasis.typZeile.gruppe Then
