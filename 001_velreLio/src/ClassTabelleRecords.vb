@@ -111,6 +111,7 @@ Public Class ClassTabelleRecords
             insertZeilen()
             ' Also raised after every re-sort, because setSortierung calls init.
             RaiseEvent dataLoaded()
+            init = True
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
