@@ -199,7 +199,7 @@ Public Class ClassTabellenZeile
             'Focus authorization
             '2014.02 tabitem
             If ctrlFocus.IsMeasureValid Then
-                ctrlFocus.Focus()
+                ret = ctrlFocus.Focus()
             Else
                 ctrlFocus.BringIntoView()
                 actFocusOnLayoutUpdated = ctrlFocus
@@ -441,6 +441,8 @@ Public Class ClassTabellenZeile
 
     Public Sub setUserSchreibschutz(ByVal schreibschutz As Boolean)
         Try
+
+            If actZellenx Is Nothing Then Exit Sub
 
             Dim zelle As ClassTabellenZelle = Nothing
             For Each zelle In actZellenx
