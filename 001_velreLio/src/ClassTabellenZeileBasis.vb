@@ -201,14 +201,16 @@ Public Class ClassTabellenZeileBasis
         Try
             Dim z As ClassTabellenZelle
 
-            ' Expects actZellenx to have been allocated by createZellen.
-            For x As Integer = 1 To actZellenx.Count
-                z = getZelle(x)
-                If z IsNot Nothing Then
-                    actTabelle.actZeilenCtl.actGrid.Children.Remove(z)
-                    setZelle(x, Nothing)
-                End If
-            Next
+            ' actZellenx stays Nothing until createZellen allocates it.
+            If actZellenx IsNot Nothing Then
+                For x As Integer = 1 To actZellenx.Count
+                    z = getZelle(x)
+                    If z IsNot Nothing Then
+                        actTabelle.actZeilenCtl.actGrid.Children.Remove(z)
+                        setZelle(x, Nothing)
+                    End If
+                Next
+            End If
 
             actCtlAngelegt = False
         Catch ex As Exception
