@@ -320,7 +320,9 @@ Public Class ClassTabellenZeileZuordnung
             ' use the new object. The list is also refreshed before the property cell gets its new
             ' value.
             actFeldzuordnung.setValue(tabelle.actApplikationUI.actApplikation, "IDDestObject", newID)
-            updateAuswahllisteZielEigenschaften(actZelleZielEigenschaft.actFormatierung, newID)
+            If Not actZelleZielEigenschaft Is Nothing Then
+                updateAuswahllisteZielEigenschaften(actZelleZielEigenschaft.actFormatierung, newID)
+            End If
             newZielEigenschaftGebundenAn = ""
             If newID <> "" Then
                 ' Preselects the property of the new object that is the placeholder for this
@@ -332,8 +334,10 @@ Public Class ClassTabellenZeileZuordnung
 
             End If
             zelle = actZelleZielEigenschaft
-            zelle.setValueX(newZielEigenschaftGebundenAn)
-            If actFeldzuordnung.actTyp = ClassFeldZuordnung.feldTyp.standard Then
+            If Not zelle Is Nothing Then
+                zelle.setValueX(newZielEigenschaftGebundenAn)
+            End If
+            If actFeldzuordnung.actTyp = ClassFeldZuordnung.feldTyp.standard AndAlso tabelle.spalteAnzeigen("type") = True Then
                 getZelle("type").setValueX(actFeldzuordnung.getTextTyp)
             End If
             tabelle.raiseZeileChanged()
@@ -544,14 +548,21 @@ Public Class ClassTabellenZeileZuordnung
     ''' </summary>
     Public Sub kodierungBearbeiten(vaterFrm As Window, ByRef changed As Boolean, vorsatzRegAbschnitt As String)
         Dim formular As FormularKodierungen
+        Dim zelle As ClassTextelement
         Try
             actFeldzuordnung.initKodierungen()
             formular = New FormularKodierungen(actTabelle.actApplikationUI, actFeldzuordnung, vorsatzRegAbschnitt)
             ' After a confirmed edit the type text is refreshed and the info text is cleared.
             If openForm(formular, vaterFrm, True) = True Then
                 changed = True
-                getZelle("type").setValueX(actFeldzuordnung.getTextTyp())
-                getZelle("info").setValueX("")
+                zelle = getZelle("type")
+                If Not zelle Is Nothing Then
+                    zelle.setValueX(actFeldzuordnung.getTextTyp())
+                End If
+                zelle = getZelle("info")
+                If Not zelle Is Nothing Then
+                    zelle.setValueX("")
+                End If
             End If
             actTabelle.initSpalten(False)
         Catch ex As Exception
