@@ -140,9 +140,10 @@ Public Class ClassTabellenzeileFilterKriterium
             End If
             '-----------------
             actVon.setValueX(Nothing)
-            ' This comes after the comparison is set, so the value cells end cleared and locked
-            ' even if that set raises the comparison's change handler.
-            actVon.setUserSchreibschutz(True)
+            ' This comes after the comparison is set, so the value cells end cleared, and the
+            ' from-value locked only without a field, even if that set raises the comparison's
+            ' change handler.
+            actVon.setUserSchreibschutz(db_Feld = "")
             actBis.setValueX(Nothing)
             actBis.setUserSchreibschutz(True)
             '-----------------
@@ -161,7 +162,9 @@ Public Class ClassTabellenzeileFilterKriterium
         '-----------------------------------------------------------------
         Try
             '-----------------
+            Dim altSelTyp As ClassAbfrageZeile.vonTyp = actSelTyp
             updateSelFeld(actVon)
+            actSelTyp = altSelTyp
             updateSelFeld(actBis)
             '-----------------
             actVon.setUserSchreibschutz(False)
