@@ -355,7 +355,9 @@ Public Class ClassTextelement
             If actFormatierung.actIsImage Then
             ElseIf actFormatierung.actDatentyp = dbFeldTyp.typMemo And actFormatierung.actIsRtfMemo Then
                 CType(Me.Content, ClassRichTextBox).IsReadOnly = schreibschutz
-            ElseIf actFormatierung.actAuswahllisteDef IsNot Nothing AndAlso actFormatierung.actAuswahllisteDef.actIDObjekt <> "" Then
+            ElseIf actFormatierung.actAuswahllisteDef IsNot Nothing _
+                 AndAlso ((actFormatierung.actAuswahllisteDef.actIDObjekt <> "") _
+                          OrElse ((actFormatierung.actAuswahllisteDef.actObjektFeld <> ""))) Then
                 CType(Me.Content, ClassObjektComboBox).schreibschutz = schreibschutz
             ElseIf actFormatierung.actBefehl IsNot Nothing _
                AndAlso actFormatierung.actBefehl.actID = typBefehl.befehlFarbeAuswählen Then
@@ -769,7 +771,7 @@ Public Class ClassTextelement
                     Case Key.C
                         ' Ctrl+C on a read-only field copies here, because beginEdit below fails
                         ' and marks the key handled.
-                        If actFormatierung.actSchreibschutz = True AndAlso (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control Then
+                        If getSchreibschutz() = True AndAlso (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control Then
                             copy()
                         End If
 
