@@ -233,6 +233,7 @@ Public Class ClassTextelementFormatierung
             Me.actGebundenAn = formatierung.actGebundenAn
             Me.actBezeichnung = formatierung.actBezeichnung
             Me.actAuswahllisteDef = formatierung.actAuswahllisteDef
+            Me.actAuswahllisteAutofilter = formatierung.actAuswahllisteAutofilter
 
             Me.actMenu = formatierung.actMenu
             Me.actIsImage = formatierung.actIsImage
