@@ -247,6 +247,13 @@ Public Class ClassTreeViewItem
 
     Public Sub clear()
         Try
+            ' If one of the removed children is the tree's selected item, the selection is cleared
+            ' so the tree does not keep a removed item.
+            If actTreeView IsNot Nothing Then
+                For Each item As ClassTreeViewItem In actChildren.Children
+                    If actTreeView.actSelectedItem Is item Then actTreeView.actSelectedItem = Nothing
+                Next
+            End If
             actChildren.Children.Clear()
         Catch ex As Exception
             showError(ex, 0, "")
