@@ -88,6 +88,7 @@ Public Class ClassTreeview
 
     Public Sub clear()
         Try
+            actSelectedItem = Nothing
             actChildren.Children.Clear()
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
