@@ -107,6 +107,10 @@ Public Class ClassUnterseiteFormular
 
             Dim istNeu As Boolean = actZeile.isNew
 
+            If actFormular IsNot Nothing Then
+                actFormular.free()
+            End If
+
             ' A new record always shows all fields so they can be filled in; hiding empty fields
             ' applies only to existing records.
             actFormular = New ClassFormular(actFormularSeite.actApplikationUI, actZeile, Not istNeu And Me.actHideLeereFelder, _
@@ -191,6 +195,9 @@ Public Class ClassUnterseiteFormular
             If actExpander.IsExpanded Then
                 showFormular()
             Else
+                If actFormular IsNot Nothing Then
+                    showFormular()
+                End If
                 actExpander.IsExpanded = True
             End If
 
