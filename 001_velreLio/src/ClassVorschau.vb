@@ -151,7 +151,7 @@ Public Class ClassVorschau
             If getRelPfad(doku.actDokuZeile) = "" Then
                 Dim html As String
                 html = Trim(nzStr(doku.actDokuZeile.getValue("Daten")))
-                If html.StartsWith("<html") Or html.StartsWith("<!DOCTYPE HTML") Then
+                If html.StartsWith("<html", StringComparison.OrdinalIgnoreCase) Or html.StartsWith("<!DOCTYPE HTML", StringComparison.OrdinalIgnoreCase) Then
                     doShowHtml(html)
                 Else
                     doShowRtfText(html, 0)
@@ -269,6 +269,7 @@ Public Class ClassVorschau
             ' PDF updates wait 500 ms on a timer. All other types are reloaded at once.
             If getExtension(actDokumentDatei) = "pdf" Then
                 actTimerUpdatePDF = New System.Timers.Timer(500)
+                actTimerUpdatePDF.AutoReset = False
                 actTimerUpdatePDF.Start()
             Else
                 loadAndShow()
@@ -279,15 +280,18 @@ Public Class ClassVorschau
     End Sub
 
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so the display goes through
-    ''' Dispatcher.Invoke in loadAndShow.
+    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so the handler moves its work
+    ''' to the UI thread through Dispatcher.Invoke.
     ''' </summary>
     Private Sub actTimerUpdatePDF_RunWorkerCompleted(ByVal sender As Object, ByVal e As ElapsedEventArgs) Handles actTimerUpdatePDF.Elapsed
         Try
             ' The field is cleared before loading, so clear() no longer finds this timer to stop
             ' it.
-            actTimerUpdatePDF = Nothing
-            loadAndShow()
+            Dispatcher.Invoke(Sub()
+                                  If sender IsNot actTimerUpdatePDF Then Exit Sub
+                                  actTimerUpdatePDF = Nothing
+                                  loadAndShow()
+                              End Sub)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -330,7 +334,7 @@ Public Class ClassVorschau
         Try
             ' The browser is navigated away before the reference is dropped, so the old page
             ' leaves the display.
-            If actWebCtl IsNot Nothing Then actWebCtl.Navigate("about:blank") : actWebCtl = Nothing 'Die Navigation führt zu einer leeren Anzeige
+            If actWebCtl IsNot Nothing Then actWebCtl.Navigate("about:blank") : actWebCtl.Dispose() : actWebCtl = Nothing 'Die Navigation führt zu einer leeren Anzeige
             actBildCtl = Nothing
             actMediaElement = Nothing
             actRtf = Nothing
@@ -380,7 +384,7 @@ Public Class ClassVorschau
                 ' Word and Excel files only arrive here when the conversion to HTML failed,
                 ' because only then does the preview copy keep its original extension. A
                 ' successful conversion ends in "html" and is shown by the browser.
-                Case "txt", "rtf", "doc", "docx", "xls", "xlsx"
+                Case "txt", "rtf", "doc", "docx", "docm", "xls", "xlsx", "xlsm"
                     actThread = New Thread(AddressOf createRtf)
                     ' The clipboard and Office automation need an STA thread. IsBackground keeps a
                     ' hanging Office call from blocking application shutdown.
