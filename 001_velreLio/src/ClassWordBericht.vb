@@ -739,17 +739,20 @@ Public Class ClassWordBericht
   Private Sub insertSpaltenÜberschrift(ByVal tabelle As Word.Table)
     Dim zelle As Word.Cell
     Dim spaltenDef As ClassBerichtsSpalte
+    Dim überschriftZeile As Int32
     Try
+      ' Ohne Kopf stehen die Spaltenüberschriften in der ersten Zeile
+      If actKopf = "" Then überschriftZeile = 1 Else überschriftZeile = 2
       '' zuerst die Spaltenüberschriften hinzufügen ''
       If actOhneNummerierung = False Then
         ' Nr.-Spalte
-        zelle = tabelle.Cell(2, 1)
+        zelle = tabelle.Cell(überschriftZeile, 1)
         setZellFormat(zelle, Word.WdParagraphAlignment.wdAlignParagraphCenter, True)
         zelle.Range.Text = "Nr."
       End If
       ' Spaltenüberschrift muss jetzt über die Zellerzeugung erfolgen
       For Each spaltenDef In actSpalten
-        zelle = tabelle.Cell(2, spaltenDef.actSpaltenNr)
+        zelle = tabelle.Cell(überschriftZeile, spaltenDef.actSpaltenNr)
         zelle.Range.Text = spaltenDef.actBezeichnung
         setZellFormat(zelle, Word.WdParagraphAlignment.wdAlignParagraphCenter, True)
       Next
@@ -1036,7 +1039,7 @@ Public Class ClassWordBericht
         bildPfad = getBildDateiPfad(platzhalter.actApplikation, nzStr(spaltenPlatzhalter.getValue))
         ' If no file path is found, the cell stays empty.
         If bildPfad <> "" Then
-          bild = datenZelle.Range.Application.ActiveDocument.InlineShapes.AddPicture(bildPfad, False, True, datenZelle.Range)
+          bild = datenZelle.Range.Document.InlineShapes.AddPicture(bildPfad, False, True, datenZelle.Range)
           If bildBreite > 0 Then
             ' ggf. auf Bildbreite skalieren
             bildRatio = bildBreite / bild.Width
