@@ -174,14 +174,14 @@ Class FormularAdressAuswahl
     Private Sub insertUnterDatensätze(ByVal zeile As dalteVio.ClassObjektRecord)
 
         Try
-            ' With no record, no list is added, so the data area holds only the group box.
-            If zeile Is Nothing Then Exit Sub
-
             ' Only one list exists at a time. The old one is freed before it is replaced.
             If Not Me.actFormularListe Is Nothing Then
                 Me.actFormularListe.free()
                 Me.actFormularListe = Nothing
             End If
+
+            ' With no record, no list is added, so the data area holds only the group box.
+            If zeile Is Nothing Then Exit Sub
 
             Me.actFormularListe = New ClassFormularListe(Me.actApplikationUI, Nothing, Nothing, False, Nothing, True, 0, 0, True, 0, False, False)
             Me.actFormularListe.actRecordNavigation.actDefRelationsFilter = zeile.actDefinition
