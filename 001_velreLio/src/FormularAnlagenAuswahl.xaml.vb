@@ -247,7 +247,7 @@ Public Class FormularAnlagenAuswahl
                             '//Prüfung:
                             If checkPDF(datei) Then
                                 '//Kennwortschutz:
-                                If Not SetLockPDF(pdfDatei, txtPDFKennwort.Password) Then
+                                If Not SetLockPDF(datei, txtPDFKennwort.Password) Then
                                     aBMsgBox("Die PDF-Datei '{Info1}' konnte nicht " _
                                                  & "kennwortgeschützt werden", getName(datei, "\"))
                                 End If
