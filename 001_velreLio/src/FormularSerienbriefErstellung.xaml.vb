@@ -244,7 +244,7 @@ Public Class FormularSerienbriefErstellung
                     entwurf = Me.actApplikationUI.actApplikation.getStandardEntwurfStatus()
                     info = "Serienbrief: "
                 End If
-                If nzStr(Me.actArchivMasterRecord.getValue("Typ")) <> "" Then
+                If nzStr(Me.actArchivMasterRecord.getValue("Typ")) = "" Then
                     Me.actArchivMasterRecord.setValue("Typ", typ, True)
                 End If
                 Me.actArchivMasterRecord.setValue("Info", info & cutExtension(fileName), True)
@@ -617,16 +617,15 @@ Public Class FormularSerienbriefErstellung
                         Else
                             If Not Me.optionNurDatensatzAblegen.IsChecked Then
                                 ' For Excel the first workbook opens the printer setup dialog
-                                ' instead, and a cancel (False) ends the run. Later workbooks go
-                                ' straight to PrintOut.
-                                If printMaster Then
-                                    excelDatei.PrintOut(Collate:=True)
-                                Else
+                                ' instead, and a cancel (False) ends the run. Every workbook is
+                                ' then printed with PrintOut.
+                                If Not printMaster Then
                                     dialogPrintExcel = excelApp.Dialogs(Excel.XlBuiltInDialog.xlDialogPrinterSetup)
                                     If dialogPrintExcel.Show() = False Then Exit Function
                                     dialogPrintExcel = Nothing
                                     printMaster = True
                                 End If
+                                excelDatei.PrintOut(Collate:=True)
                                 druckDokumente += 1
                             End If
                             excelDatei.Close(False)
@@ -677,7 +676,7 @@ Public Class FormularSerienbriefErstellung
                         Else
                             ' A failed send counts toward errorCount. Answering No ends the run,
                             ' while Yes goes on with the next record.
-                            Dim mailVersenden As ClassOutlookMailVersenden = New ClassOutlookMailVersenden(actApp, vorlagenDatei, actRecord, Me.actArchivMasterRecord, mail, "Mailing")
+                            Dim mailVersenden As ClassOutlookMailVersenden = New ClassOutlookMailVersenden(actApp, vorlagenDatei, actRecord, If(CBool(Me.optionImArchivAblegen.IsChecked), Me.actArchivMasterRecord, Nothing), mail, "Mailing")
                             If mailVersenden.mailVersenden() Then
                                 druckDokumente += 1
                             Else
@@ -701,6 +700,7 @@ Public Class FormularSerienbriefErstellung
                 ' successful one deletes the working copy.
                 If vorschauRecord Is Nothing _
                     AndAlso Not Me.actArchivMasterRecord Is Nothing _
+                    AndAlso CBool(Me.optionImArchivAblegen.IsChecked) _
                     AndAlso vorlageExtension <> "msg" _
                     AndAlso vorlageExtension <> "oft" Then
 
@@ -800,6 +800,9 @@ Public Class FormularSerienbriefErstellung
     Private Function getMailAnhängeAusArchiv(ByVal bezugRecord As dalteVio.ClassObjektRecord) As Collection
         getMailAnhängeAusArchiv = Nothing
 
+        Dim wordApp As Word.Application = Nothing
+        Dim excelApp As Excel.Application = Nothing
+
         Try
             Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition("-8", True)
             If defDokumente Is Nothing Then Exit Function
@@ -816,9 +819,6 @@ Public Class FormularSerienbriefErstellung
             Dim wordDatei As Word.Document
             Dim excelDatei As Excel.Workbook
 
-            Dim wordApp As Word.Application = Nothing
-            Dim excelApp As Excel.Application = Nothing
-
             Dim extension As String
 
             Dim feld As String
@@ -826,6 +826,7 @@ Public Class FormularSerienbriefErstellung
             Dim quoteS As String = ""
             Dim platzhalterErsetzen As dalteVio.ClassPlatzhalterErsetzen = New dalteVio.ClassPlatzhalterErsetzen(Me.actApplikationUI.actApplikation, Me)
 
+            If Me.actArchivDokumenteBedingungen Is Nothing Then Return anhaenge
             For Each bedingung In Me.actArchivDokumenteBedingungen
                 feldDef = defDokumente.findEigenschaft(bedingung.actGebundenAn, True)
                 getQuote(quoteO, quoteS)
@@ -891,15 +892,15 @@ Public Class FormularSerienbriefErstellung
                 End If
             Next
 
-            ' One Word and one Excel instance serve all conversions and are quit only after the
-            ' loop.
-            If Not wordApp Is Nothing Then wordApp.Quit(False)
-            If Not excelApp Is Nothing Then excelApp.Quit()
-
             getMailAnhängeAusArchiv = anhaenge
 
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            ' One Word and one Excel instance serve all conversions and are quit when the
+            ' function ends.
+            If Not wordApp Is Nothing Then wordApp.Quit(False)
+            If Not excelApp Is Nothing Then excelApp.Quit()
         End Try
     End Function
 
