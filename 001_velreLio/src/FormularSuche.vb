@@ -257,7 +257,7 @@ Partial Public Class FormularSuche
                 ' If the main group is unchanged, saving is off and the mode is unchanged, the
                 ' existing form and its text elements are kept. The entered values then carry over
                 ' to the new definition.
-                If akt_group <> neue_group Or actSuchKriterienSpeichern Or suchmodusChanged Then
+                If actDefinition Is Nothing Or akt_group <> neue_group Or actSuchKriterienSpeichern Or suchmodusChanged Then
                     ' actSelektionTextElemente and actFocusTextelement are passed ByRef and
                     ' replaced by the new form's elements. The search then always reads the
                     ' elements that are on screen.
@@ -269,6 +269,7 @@ Partial Public Class FormularSuche
 
             ' Results are removed on every definition or mode change, because they belong to the
             ' previous criteria.
+            Clear()
             actBaumResult.Children.Clear()
             enableMenue()
         Catch ex As Exception
