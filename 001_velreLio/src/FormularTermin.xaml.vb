@@ -620,7 +620,7 @@ Public Class FormularTermin
                     End If
 
                     termindatumEnde = actRecord.getValue("end_date")
-                    If termindatumEnde Is Nothing Then termindatumEnde = termindatum
+                    If termindatumEnde Is Nothing Then termindatumEnde = actRecord.getValue("Datum")
 
                     uhrzeitEnde = CDateX(nzStr(actRecord.getValue("end_time")))
                     ' A missing end time falls back to the start time.
