@@ -170,9 +170,9 @@ Public Class FormularZeilenAuswahl
 					If tabellenZeileBasis.actTyp = ClassTabellenZeileBasis.typZeile.zeile Then
 						Dim tabellenzeileDb As ClassTabellenZeileDb = tabellenZeileBasis
 						Dim recbRecord As ClassObjektRecord = tabellenzeileDb.actZeile
-						' A row without a record ends the whole pass, and every later row
-						' keeps its default mark.
-						If recbRecord Is Nothing Then Exit Sub
+						' A row without a record is skipped, and the pass goes on with the
+						' next row.
+						If recbRecord Is Nothing Then Continue For
 
 						If CBool(recbRecord.getValue("SerienbriefAusschluß")) Then tabellenzeileDb.setMarke(False)
 					End If
