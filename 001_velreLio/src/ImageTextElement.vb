@@ -261,6 +261,10 @@ Public Class ClassComboBox : Inherits ComboBox
                     Return nameValue.EndsWith(Text.Replace("*", "").ToLower)
                 ElseIf Text.EndsWith("*") Then
                     Return nameValue.StartsWith(Text.Replace("*", "").ToLower)
+                Else
+                    Dim teile() As String = Text.ToLower.Split("*"c)
+                    Return nameValue.Length >= teile(0).Length + teile(teile.Length - 1).Length AndAlso
+                        nameValue.StartsWith(teile(0)) AndAlso nameValue.EndsWith(teile(teile.Length - 1))
                 End If
             Else
                 ' String.StartsWith is not affected by Option Compare Text, so both sides are
@@ -508,7 +512,9 @@ Public Class ClassImageTextElement : Inherits Label
                 ' during it start no second drag.
                 If actDrag Then Exit Sub
                 actDrag = True
+                actIsDrag = True
                 dragDokument(actImage, actDokument)
+                actIsDrag = False
                 actDrag = False
             End If
         Catch ex As Exception
