@@ -18,7 +18,7 @@ Public Module ModulAnpassungen
             ' Writable access to HKLM needs sufficient rights, otherwise a SecurityException is
             ' thrown. A 32-bit process on 64-bit Windows is redirected to Wow6432Node. A missing
             ' key ends the sub silently.
-            Dim aKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Jet\4.0\Engines\Excel", True)
+            Using aKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Jet\4.0\Engines\Excel", True)
             If aKey Is Nothing Then Exit Sub
 
             If backToOrg Then
@@ -34,6 +34,7 @@ Public Module ModulAnpassungen
                     aKey.SetValue("TypeGuessRows", 0)
                 End If
             End If
+            End Using
         Catch exS As SecurityException
             'auf manchen Rechnern tritt dieser Fehler auf
             aBMsgBox("Der Registrierungs-Schlüssel 'HKLM\SOFTWARE\Microsoft\Jet\4.0\Engines\Excel' bzw. 'HKLM\SOFTWARE\Wow6432Node\Microsoft\Jet\4.0\Engines\Excel' kann nicht geöffnet oder bearbeitet werden.")
@@ -247,6 +248,13 @@ Public Module ModulAnpassungen
                 datensatz = Nothing
                 Exit Sub
             End If
+            ' Values from the IBAN only fill fields that are empty; existing values are kept.
+            If BLZ = "" And IBAN <> "" Then
+                BLZ = getBLZFromIBAN(IBAN)
+            End If
+            If Kontonummer = "" And IBAN <> "" Then
+                Kontonummer = getKontoFromIBAN(IBAN)
+            End If
             Dim suchKriterien As String
             ' A BIC takes precedence over the bank code. Single quotes are doubled for the SQL
             ' literal, and "1=0" matches no row.
@@ -257,20 +265,12 @@ Public Module ModulAnpassungen
             Else
                 suchKriterien = "1=0"
             End If
-            ' If the bank table lookup fails, the sub ends before the IBAN-derived values or any
-            ' bank fields are written.
-            If Not CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).loadRecordSel(rec, BLZTabelle, suchKriterien, "bank,BIC") Then Exit Sub
-            kreditinstitut = nzStr(rec.getValue("bank", True))
+            ' If the bank table lookup fails, no bank name or BIC is taken from it.
+            Dim gefunden As Boolean = CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).loadRecordSel(rec, BLZTabelle, suchKriterien, "bank,BIC")
+            If gefunden Then kreditinstitut = nzStr(rec.getValue("bank", True))
             If kreditinstitut <> "" Then datensatz.setValue("Kreditinstitut", kreditinstitut)
 
-            ' Values from the IBAN only fill fields that are empty; existing values are kept.
-            If BLZ = "" And IBAN <> "" Then
-                BLZ = getBLZFromIBAN(IBAN)
-            End If
-            If Kontonummer = "" And IBAN <> "" Then
-                Kontonummer = getKontoFromIBAN(IBAN)
-            End If
-            If BIC = "" Then
+            If BIC = "" AndAlso gefunden Then
                 BIC = nzStr(rec.getValue("BIC", True))
             End If
 
@@ -287,9 +287,8 @@ Public Module ModulAnpassungen
         ' Erledigter Schaden = ja ohne Datum -> ErledigtAm = heute, Erledigter Schaden = nein mit Datum -> Erledigter Schaden = ja
         Try
             Dim erledigterSchaden As String = nzStr(datensatz.getValue("Erledigter Schaden"))
-            ' The date is read from Bearbeitungsdatum, but a computed date is written to
-            ' ErledigtAm.
-            Dim erledigtAm As Nullable(Of Date) = CType(datensatz.getValue("Bearbeitungsdatum"), Nullable(Of Date))
+            ' The date is read from and written to ErledigtAm.
+            Dim erledigtAm As Nullable(Of Date) = CType(datensatz.getValue("ErledigtAm"), Nullable(Of Date))
             If erledigterSchaden = "ja" And Not erledigtAm.HasValue Then
                 erledigtAm = Today
                 datensatz.setValue("ErledigtAm", erledigtAm)
