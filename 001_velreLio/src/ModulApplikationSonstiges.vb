@@ -53,6 +53,7 @@ Public Module ModulApplikationSonstiges
       ' Opening alone is not enough, because the copy must also pass the object version comparison
       ' with the running application.
       If objektVersionenVergleichen(orgApplikation, tempApplikation) = False Then
+        closeTempApplikation(tempApplikation)
         If meldung = "" Then
           meldung = "Temporäre Datenbank kann nicht geöffnet werden. Führen Sie bitte Schritt 1 erneut aus."
         End If
@@ -180,7 +181,7 @@ Public Module ModulApplikationSonstiges
         Try
           ' This request only probes whether the service is reachable, and any WebException aborts
           ' before the browser is opened.
-          request.GetResponse()
+          request.GetResponse().Close()
         Catch ex As Net.WebException
           aBMsgBox("Die Verbindung mit brimeVex touch kann nicht aufgebaut werden! Stellen Sie sicher dass der Zugriff für brimeVex touch auf dem Service eingerichtet ist.", , , , False)
           Exit Sub
@@ -213,10 +214,10 @@ Public Module ModulApplikationSonstiges
       If autoLogin Then
         ' The reply is the session ID as a quoted string, and Trim removes the quotes, so "abc"
         ' becomes abc. A new device GUID is sent on each call.
-        user = webRequest(url & "ClassServerInterfaceWeb/loginUser?datenordnerName=" & HttpUtility.UrlPathEncode(pfad) & _
-                          "&benutzer=" & HttpUtility.UrlPathEncode(benutzer.actBenutzerName) & _
-                          "&kennwort=" & HttpUtility.UrlPathEncode(benutzer.actKennwort) & _
-                          "&modulKennwort=" & HttpUtility.UrlPathEncode(modPassword) & _
+        user = webRequest(url & "ClassServerInterfaceWeb/loginUser?datenordnerName=" & Uri.EscapeDataString(pfad) & _
+                          "&benutzer=" & Uri.EscapeDataString(benutzer.actBenutzerName) & _
+                          "&kennwort=" & Uri.EscapeDataString(benutzer.actKennwort) & _
+                          "&modulKennwort=" & Uri.EscapeDataString(modPassword) & _
                           "&IDDevice=" & elteTra.ModulSystem.newGUID() & _
                           "&emlAlsHtml=false", , , , True).Trim(ChrW(34))
         url &= "aBMain.html"
@@ -225,9 +226,9 @@ Public Module ModulApplikationSonstiges
         ' Both branches leave a query string in the URL, so the parameters below can always be
         ' joined with &.
         url &= "?schema=TouchServer"
-        url &= "&user=" & HttpUtility.UrlPathEncode(benutzer.actBenutzerName)
-        url &= "&data_path=" & HttpUtility.UrlPathEncode(pfad)
-        url &= "&modulePassword=" & modPassword
+        url &= "&user=" & Uri.EscapeDataString(benutzer.actBenutzerName)
+        url &= "&data_path=" & Uri.EscapeDataString(pfad)
+        url &= "&modulePassword=" & Uri.EscapeDataString(modPassword)
 
       End If
 
