@@ -197,8 +197,10 @@ Public Module ModulArchiv
             extension = getExtension(datei)
             If extension = "doc" Or extension = "docx" Or extension = "docm" Then
                 wordDoku = openWordDokument(wordApp, datei, True, False, False)
+                erg = wordDoku IsNot Nothing
             ElseIf extension = "xls" Or extension = "xlsx" Or extension = "xlsm" Then
                 excelWorkbook = openExcelDokument(excelApp, datei, True, False, False)
+                erg = excelWorkbook IsNot Nothing
             Else
                 erg = openDokumentShell(datei, AppWinStyle.NormalFocus, "")
             End If
