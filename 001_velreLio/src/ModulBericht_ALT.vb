@@ -181,7 +181,9 @@ Public Module ModulBericht_ALT
                 ' NurText tables are copied unchanged except for removing the parameter row. No
                 ' placeholders are replaced in them.
                 If nurText = "Ja" Then
-                    wordTabelleRes = tabelleKopieren(wordTabelle, wordDokuErg)
+                    If inklVater Then
+                        wordTabelleRes = tabelleKopieren(wordTabelle, wordDokuErg)
+                    End If
 
                 ElseIf relationName <> "" Then
 
@@ -235,7 +237,13 @@ Public Module ModulBericht_ALT
                                             ' left out of the generated columns.
                                             ohneFelder.Add(relation.actRelationsEigenschaft.actRelationNachFeld, relation.actRelationsEigenschaft.actRelationNachFeld)
 
+                                            If keinKopf Then
+                                                wordZeileEinfügen(wordTabelleRes, 1, False, False)
+                                            End If
                                             wordTabelleDynamischFüllen(wordTabelleRes, relation.actRelationsDefinition, relation.actRelationsEigenschaft.getUnterObjektDefinition(Nothing).actIsGroup, relation.actRelationsEigenschaft.actRelationShowAbleitungsInfo, ohneFelder)
+                                            If keinKopf Then
+                                                wordTabelleRes.Rows.Item(1).Delete()
+                                            End If
 
                                         End If
                                     Else
@@ -294,7 +302,9 @@ Public Module ModulBericht_ALT
                                     If formular = "" And Not keinFuss Then
                                         wordZeile = wordTabelleRes.Rows.Last
                                         If nzStr(para.getPara("", "Daten", dbFeldTyp.typText, Nothing)) = "dynamisch" Then
-                                            wordSummenZeileEinfügen(wordZeile, objektinstanz, relation.actRelationsEigenschaft.getUnterObjektDefinition(Nothing).actIsGroup, relation.actRelationsEigenschaft.actRelationShowAbleitungsInfo, Nothing)
+                                            Dim ohneFelder As New Collection
+                                            ohneFelder.Add(relation.actRelationsEigenschaft.actRelationNachFeld, relation.actRelationsEigenschaft.actRelationNachFeld)
+                                            wordSummenZeileEinfügen(wordZeile, objektinstanz, relation.actRelationsEigenschaft.getUnterObjektDefinition(Nothing).actIsGroup, relation.actRelationsEigenschaft.actRelationShowAbleitungsInfo, ohneFelder)
                                         Else
                                             wordZeilePlatzhalterErsetzen(wordZeile, platzhalterObj, Nothing, para, objektinstanz)
                                         End If
@@ -687,6 +697,7 @@ Public Module ModulBericht_ALT
 
         Dim blnOK As Boolean = False
         Dim zelle As Word.Cell
+        Dim summenZelle As Word.Cell
         Dim wordTabelle As Word.Table
         Dim wordZeileSumme As Word.Row
         Dim spalte As Integer
@@ -796,10 +807,10 @@ Public Module ModulBericht_ALT
                                 wordZeileSumme = wordTabelle.Rows.Item(x)
 
                                 For i = 1 To wordZeileSumme.Cells.Count
-                                    zelle = wordZeileSumme.Cells.Item(i)
+                                    summenZelle = wordZeileSumme.Cells.Item(i)
                                     ' StartsWith is used instead of equality because Range.Text of
                                     ' a cell ends with the end-of-cell marker.
-                                    If zelle.Range.Text.StartsWith(formel) Then
+                                    If summenZelle.Range.Text.StartsWith(formel) Then
                                         spalte = i
                                         Exit For
                                     End If
@@ -811,8 +822,8 @@ Public Module ModulBericht_ALT
                                     ' ignored rather than counted as zero.
                                     For j = y To wordTabelle.Rows.Count - 1
                                         wordZeileSumme = wordTabelle.Rows.Item(j)
-                                        zelle = wordZeileSumme.Cells.Item(spalte)
-                                        wert = ModulWordBericht.datenAnpassen(zelle.Range.Text)
+                                        summenZelle = wordZeileSumme.Cells.Item(spalte)
+                                        wert = ModulWordBericht.datenAnpassen(summenZelle.Range.Text)
                                         If IsNumeric(wert) Then
                                             wertDouble += nzDbl(wert)
                                         End If
