@@ -57,12 +57,12 @@ Public Module ModulDrucken
             Dim scaleProzent As Integer = 100
             ' Auto zoom only shrinks, and only when the element is larger than the printable area.
             ' An element relatively taller than the page is fitted by height, e.g. 500x1500 in a
-            ' 700x1000 area gives CInt(66.67) = 67.
+            ' 700x1000 area gives Math.Floor(66.67) = 66.
             If cntAutoZoom And (ctl.ActualWidth > cntDruckDx Or ctl.ActualHeight > cntDruckDy) Then
-                If sHVerh < sHVerhPapier Then
-                    scaleProzent = CInt(cntDruckDy / ctl.ActualHeight * 100)
+                If sHVerh < cntDruckDx / cntDruckDy Then
+                    scaleProzent = CInt(Math.Floor(cntDruckDy / ctl.ActualHeight * 100))
                 Else
-                    scaleProzent = CInt(cntDruckDx / ctl.ActualWidth * 100)
+                    scaleProzent = CInt(Math.Floor(cntDruckDx / ctl.ActualWidth * 100))
                 End If
 
                 ' Putting the scale in the ticket lets the dialog show the proposed value, so the
@@ -107,14 +107,16 @@ Public Module ModulDrucken
             ctl.UpdateLayout()
             Dim beschriftung = prgTitle & " - Ausdruck"
 
-            pd.PrintVisual(ctl, beschriftung)
-
-            ctl.Margin = aufrufMarginAlt
-            ctl.LayoutTransform = aufrufLayoutTransform
-            ctl.Width = aufrufWidth
-            ctl.Height = aufrufHeight
-            ctl.HorizontalAlignment = aufrufHorizontalAlignment
-            ctl.VerticalAlignment = aufrufVerticalAlignment
+            Try
+                pd.PrintVisual(ctl, beschriftung)
+            Finally
+                ctl.Margin = aufrufMarginAlt
+                ctl.LayoutTransform = aufrufLayoutTransform
+                ctl.Width = aufrufWidth
+                ctl.Height = aufrufHeight
+                ctl.HorizontalAlignment = aufrufHorizontalAlignment
+                ctl.VerticalAlignment = aufrufVerticalAlignment
+            End Try
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
