@@ -40,27 +40,21 @@ Public Module ModulExcel
             End If
 
             Try
-                ' A failed Open is rethrown only when no workbook is open at all; otherwise the
-                ' first open workbook is used.
-                excelApp.Workbooks.Open(Datei, [ReadOnly]:=flagReadOnly)
+                ' A failed Open is rethrown.
+                excelBook = excelApp.Workbooks.Open(Datei, [ReadOnly]:=flagReadOnly)
             Catch excEx As Exception
-                If excelApp.Workbooks.Count = 0 Then
-                    Throw excEx
-                End If
+                Throw excEx
             End Try
 
-            ' This takes the first workbook of the instance, which is the opened file only when no
-            ' other workbook was open.
-            excelBook = excelApp.Workbooks.Item(1)
             If excelBook Is Nothing Then
                 If isNewExcel Then excelApp.Quit()
                 GoTo ExitProc
             End If
             If excelVisible Then
-                excelApp.WindowState = CType(2, Excel.XlWindowState)
+                excelApp.WindowState = Excel.XlWindowState.xlMinimized
                 excelApp.Visible = True
                 excelApp.ActiveWindow.Activate()
-                excelApp.WindowState = CType(1, Excel.XlWindowState)
+                excelApp.WindowState = Excel.XlWindowState.xlMaximized
             Else
                 excelApp.Visible = False
             End If
@@ -184,9 +178,7 @@ ExitProc:
                                 End If
 
                                 Dim RowMax As Integer = row
-                                If bereichErsetzt = "" Then
-                                    bereichErsetzt = CStr(RowMax) & ":" & CStr(RowMax)
-                                End If
+                                bereichErsetzt = CStr(RowMax) & ":" & CStr(RowMax)
 
                                 Dim optionObjektAuswahlValue As New Collection
 
@@ -261,11 +253,14 @@ ExitProc:
 
                                 ' das war's auch schon, weiter mit der nächsten Zieldefinition
                                 bereich = sheet.Cells(row, 1)
+                                col = 0
                             Else
                                 If Not doExcelPlatzhalterErsetzenZellen(bereich, zeileOrg, zeileAlternative, platzhalterObj) Then Exit Function
                             End If
 
-                            bereich = sheet.UsedRange.Find("{", bereich)
+                            If col > 0 OrElse Not nzStr(bereich.Value).Contains("{") Then
+                                bereich = sheet.UsedRange.Find("{", bereich)
+                            End If
                         Loop While Not bereich Is Nothing AndAlso Not (bereich.Row < row Or bereich.Row = row And bereich.Column <= col)
                     End If
                     If withAutoFitColumns Then
@@ -275,7 +270,7 @@ ExitProc:
             Next
             ' The first sheet is selected before saving so the workbook opens on it.
             sheet = excelBook.Worksheets.Item(1)
-            sheet.Select()
+            If sheet.Visible = Excel.XlSheetVisibility.xlSheetVisible Then sheet.Select()
             excelBook.Save()
 
             excelPlatzhalterErsetzen = True
