@@ -20,10 +20,13 @@ Public Module ModulFormListPrint
 
             Dim printDok As New ClassPrintFormulare(applikationUI, objektInstanz, printPara)
             ' Print only when the document was fully built; it is freed in every case.
-            If printDok.createDokument(formulareProSeite, leereFelderAusblenden, fortschritt, applikationUI.actWindow, bedingungen) Then
-                printDok.print("Formular-Ausdruck")
-            End If
-            printDok.free()
+            Try
+                If printDok.createDokument(formulareProSeite, leereFelderAusblenden, fortschritt, applikationUI.actWindow, bedingungen) Then
+                    printDok.print("Formular-Ausdruck")
+                End If
+            Finally
+                printDok.free()
+            End Try
 
         Catch ex As Exception
             showError(ex)
