@@ -195,10 +195,12 @@ Public Module ModulImport
                         '2.Zieldaten laden
                         zielID = ""
                         ergImportstatus = typImportstatus.undefiniert
-                        If selPartnerDatensatz <> "" Then
+                        If selPartnerDatensatz <> "" OrElse abgleichNachID Then
                             ' The string mapping is consulted first. The target database is
                             ' searched only when it yields no ID.
-                            If Not getImportZuordnung(toApp, vonDef, selPartnerDatensatz, abgleichFelderRecord, zielID, ergImportstatus) Then Exit Function
+                            If selPartnerDatensatz <> "" Then
+                                If Not getImportZuordnung(toApp, vonDef, selPartnerDatensatz, abgleichFelderRecord, zielID, ergImportstatus) Then Exit Function
+                            End If
                             '3.anlegen oder Abgleich mit Partner
                             If zielID = "" Then
                                 ' Parent restriction is added only when no mapping entry was found
