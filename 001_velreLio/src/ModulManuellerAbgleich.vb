@@ -365,6 +365,7 @@ Public Module ModulManuellerAbgleich
                         doAbgleich(import, myDefRel, False, True, myWait.actFortschritt, myEig.actBezeichnung, myEig.actRelationSelektion)
                 End Select
             Next
+            abgleichRelationen = True
             Exit Function
         Catch ex As Exception
             showError(ex)
