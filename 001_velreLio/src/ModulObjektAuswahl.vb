@@ -141,9 +141,9 @@ Public Module ModulObjektAuswahl
             ' Every element is cast to ClassObjektAuswahl. Any other element type throws, the
             ' error is shown, and the result is Nothing.
             For Each knoten As ClassObjektAuswahl In items
-                ' Is compares references, so equal IDs held in different String instances do not
+                ' IDs are compared by value, so equal IDs held in different String instances
                 ' match here.
-                If knoten.actDef.actIDObjekt Is def.actIDObjekt Then
+                If knoten.actDef.actIDObjekt = def.actIDObjekt Then
                     erg = knoten
                     Exit Try
                 End If
