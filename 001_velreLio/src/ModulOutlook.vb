@@ -242,9 +242,11 @@ During:
             Dim regKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("Outlook.Application\CLSID")
             If regKey Is Nothing Then Exit Try
             Dim outlookClsId As String = nzStr(regKey.GetValue(""))
+            regKey.Close()
             regKey = Registry.ClassesRoot.OpenSubKey("CLSID\" & outlookClsId & "\LocalServer32")
             If regKey Is Nothing Then Exit Try
             Dim outlookPath As String = nzStr(regKey.GetValue(""))
+            regKey.Close()
             If Not existDatei(outlookPath) Then
                 ' A registered "C:\Program Files (x86)\...\OUTLOOK.EXE" is retried as "C:\Program
                 ' Files\...\OUTLOOK.EXE".
