@@ -282,6 +282,7 @@ Namespace Microsoft.Office.Interop.Outlook
         olApptNotRecurring = 0
     End Enum
     Public Enum OlSensitivity
+        olNormal = 0
         olPrivate = 2
     End Enum
 

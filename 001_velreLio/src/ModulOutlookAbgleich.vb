@@ -181,7 +181,11 @@ Public Module ModulOutlookAbgleich
             OAItem.AllDayEvent = allDayEvent
             OAItem.Start = startDatum
             If endeDatum.HasValue Then
-                OAItem.End = endeDatum
+                If allDayEvent Then
+                    OAItem.End = endeDatum.Value.Date.AddDays(1)
+                Else
+                    OAItem.End = endeDatum
+                End If
             End If
             ' Records of definition -674684325 always get a reminder, whatever reminder_activated
             ' holds.
@@ -224,6 +228,8 @@ Public Module ModulOutlookAbgleich
             If CBool(zeile.getValue("Privat")) Then
                 '--> ja
                 OAItem.Sensitivity = Outlook.OlSensitivity.olPrivate
+            Else
+                OAItem.Sensitivity = Outlook.OlSensitivity.olNormal
             End If
 
             '--> Kategorien setzen:
