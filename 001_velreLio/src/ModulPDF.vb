@@ -188,6 +188,7 @@ Public Module ModulPDF
 
             img.Dispose()
             xgr.Dispose()
+            File.Delete(datei)
 
         Catch ex As Exception
             showError(ex)
@@ -220,15 +221,16 @@ Public Module ModulPDF
             img.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
             ms.Flush()
             ms.Position = 0
-            Dim imgFile As New FileStream(zielDatei, FileMode.Create)
+            Using imgFile As New FileStream(zielDatei, FileMode.Create)
 
-            Dim enc As New JpegBitmapEncoder With {
-                .QualityLevel = 100 - komprimierungsRate
-            }
-            enc.Frames.Add(BitmapFrame.Create(ms))
-            enc.Save(imgFile)
-            imgFile.Flush()
-            imgFile.Close()
+                Dim enc As New JpegBitmapEncoder With {
+                    .QualityLevel = 100 - komprimierungsRate
+                }
+                enc.Frames.Add(BitmapFrame.Create(ms))
+                enc.Save(imgFile)
+                imgFile.Flush()
+                imgFile.Close()
+            End Using
             datei = zielDatei
 
         Catch ex As Exception
