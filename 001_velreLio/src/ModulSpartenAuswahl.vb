@@ -66,6 +66,7 @@ Public Module ModulSpartenAuswahl
                     knoten.add(item)
                 End If
             Next spa
+            Return True
 
         Catch ex As Exception
             showError(ex, 0, "")
