@@ -80,10 +80,14 @@ Public Module ModulStatistik
         Try
             statistik = New ClassStatistik(applikationUI, abfrage, datumTyp)
             Dim frm As FormularWait = openWait(vaterWindow, "Statistik berechnen", 0)
-            Dim berechnet As Boolean = statistik.calcWerte(frm.actFortschritt)
+            Dim berechnet As Boolean
             ' The wait form closes before the result is checked, so it also closes when the
-            ' calculation returns False. It does not close if calcWerte throws.
-            frm.closeWait()
+            ' calculation returns False. It also closes if calcWerte throws.
+            Try
+                berechnet = statistik.calcWerte(frm.actFortschritt)
+            Finally
+                frm.closeWait()
+            End Try
             If Not berechnet Then Exit Function
             statistik.createGrafik()
             createStatistik = statistik
