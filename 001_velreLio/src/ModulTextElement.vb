@@ -97,7 +97,8 @@ Public Module ModulTextElement
                 'TabControl?
             ElseIf ModulDatentypenSystem.isAbleitung(ctl.GetType, GetType(TabControl)) Then
                 ' Only the selected tab's content is searched.
-                child = DirectCast(DirectCast(DirectCast(ctl, TabControl).SelectedItem, TabItem).Content, FrameworkElement)
+                Dim selTab As TabItem = TryCast(DirectCast(ctl, TabControl).SelectedItem, TabItem)
+                If selTab IsNot Nothing Then child = TryCast(selTab.Content, FrameworkElement)
                 'Grid?
             ElseIf ModulDatentypenSystem.isAbleitung(ctl.GetType, GetType(Grid)) Then
                 collChilds = DirectCast(ctl, Grid).Children
