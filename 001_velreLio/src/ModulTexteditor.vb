@@ -52,9 +52,13 @@ Public Module ModulTexteditor
             '===> text laden
             Dim byteArray As Byte() = stringToBytes(text)
             memoryStream = New MemoryStream(byteArray)
-            ' Loads into the selection as RTF, replacing only the selected content and not the
-            ' whole document.
-            richtext.Selection.Load(memoryStream, DataFormats.Rtf)
+            ' Loads into the selection as RTF, or as plain text when the text does not start with
+            ' "{\rtf", replacing only the selected content and not the whole document.
+            If Left(text, 5) = "{\rtf" Then
+                richtext.Selection.Load(memoryStream, DataFormats.Rtf)
+            Else
+                richtext.Selection.Text = text
+            End If
 
             notizenLaden = True
 
