@@ -127,6 +127,7 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Interface Range
         ReadOnly Property Application As Application
+        ReadOnly Property Document As Document
         Property Text As String
         ReadOnly Property Font As Object
         ReadOnly Property ParagraphFormat As Object

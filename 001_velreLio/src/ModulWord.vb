@@ -66,8 +66,9 @@ Public Module ModulWord
     ''' </summary>
     Public Function wordPlatzhalterErsetzen(ByVal platzhalterObj As dalteVio.ClassPlatzhalterErsetzen, ByVal zeileOrg As dalteVio.ClassObjektRecord, ByVal zeileAlternative As dalteVio.ClassObjektRecord, ByVal wordDokuErg As Word.Document, ByVal wordDokuDef As Word.Document, ByVal typ As typWordDokument, ByRef mail As String, ByRef fax As String) As Boolean
         Dim erg As Boolean = False
+        Dim pt As Word.WdProtectionType = Word.WdProtectionType.wdNoProtection
         Try
-            Dim pt As Word.WdProtectionType = wordDokuErg.ProtectionType
+            pt = wordDokuErg.ProtectionType
             If pt <> Word.WdProtectionType.wdNoProtection Then
                 wordDokuErg.Unprotect()
                 wordDokuErg.Range(0, 0).Select()
@@ -100,14 +101,18 @@ Public Module ModulWord
                         End If
                 End Select
             Next
-            If pt <> Word.WdProtectionType.wdNoProtection Then wordDokuErg.Protect(pt, True)
-
             erg = True
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex, 0, "")
         Finally
             ' Runs on success and failure alike, so screen updating is never left off.
             wordDokuErg.Application.ScreenUpdating = True
+            Try
+                If pt <> Word.WdProtectionType.wdNoProtection AndAlso wordDokuErg.ProtectionType = Word.WdProtectionType.wdNoProtection Then wordDokuErg.Protect(pt, True)
+            Catch ex As Exception
+                elteTra.ModulMeldung.showError(ex, 0, "")
+                erg = False
+            End Try
         End Try
         Return erg
     End Function
@@ -166,7 +171,7 @@ Public Module ModulWord
 
                 If bildPfad <> "" Then
                     Dim o As Object = range
-                    range.Application.ActiveDocument.InlineShapes.AddPicture(bildPfad, False, True, o)
+                    range.Document.InlineShapes.AddPicture(bildPfad, False, True, o)
                     range.Start += 1
                 End If
             Else
