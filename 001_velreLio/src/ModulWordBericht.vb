@@ -84,7 +84,7 @@ Public Module ModulWordBericht
 
         Try
 
-            For n As Integer = 0 To tabelle.Columns.Count - 1
+            For n As Integer = 1 To tabelle.Columns.Count
                 spalte = CType(tabelle.Columns(n), Word.Column)
                 erg += spalte.Width
             Next
