@@ -88,9 +88,10 @@ Partial Public Class aBObjektComboBox
         End Get
         Set(value As Boolean)
             actTextBox.IsReadOnly = value
-            ' Only the dropdown toggle is disabled here. The search button stays hidden because
-            ' MouseEnter exits in read-only mode.
+            ' Both the dropdown toggle and the search button are disabled here, so they cannot be
+            ' used in read-only mode even when the buttons are always shown.
             actBtnPopup.IsEnabled = Not value
+            actBtnSuchenNeuEinfügen.IsEnabled = Not value
         End Set
     End Property
 
@@ -847,10 +848,10 @@ Partial Public Class aBObjektComboBox
                 Case Key.Down
                     loadAuswahlliste()
 
-                ' Delete always clears the committed value, whatever is selected.
+                ' Unless read-only, Delete clears the committed value, whatever is selected.
                 Case Key.Delete
                     e.Handled = True
-                    setValueX("", "")
+                    If Not schreibschutz Then setValueX("", "")
 
                 Case Key.Enter
                     ' The * wildcard is mapped to SQL %. No hits does nothing. Exactly one hit is
