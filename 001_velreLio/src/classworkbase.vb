@@ -413,6 +413,7 @@ ende:
 
         Me.actApplikationUI = Nothing
         Me.actTextelement = Nothing
+        Me.actEingabeFeld = Nothing
         Me.actRichTextBox = Nothing
         Me.actIsNew = False
         Me.actAbfrage = Nothing
