@@ -62,6 +62,10 @@ Public Class FormularPlatzhalter
     Private Sub FormularTabelleAuswählen_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         Try
             ModulWindow.checkWindowSize(Me, "LetterFields", False, True, 0)
+            actWord = Nothing
+            actWordDoku = Nothing
+            actExcelBook = Nothing
+            actOutlookMail = Nothing
         Catch ex As Exception
             showError(ex, 0)
         End Try
@@ -108,7 +112,7 @@ Public Class FormularPlatzhalter
         Try
             Dim def As ClassPlatzhalterEintrag = CType(actTw.SelectedItem, ClassPlatzhalterEintrag)
             ' Double-clicking a node that has children does not insert anything.
-            If def.itemsCount > 0 Then Exit Sub
+            If def Is Nothing OrElse def.itemsCount > 0 Then Exit Sub
 
             selekt()
 
