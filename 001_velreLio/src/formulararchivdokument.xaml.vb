@@ -225,6 +225,7 @@ Public Class FormularArchivDokument
                     Case Key.Enter, Key.Return
                         e.Handled = True
 
+                        If Not Me.btnOk.Focus() Then Return
                         If Not Me.save Then Return
                         Me.Close()
 
