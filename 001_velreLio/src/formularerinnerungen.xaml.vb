@@ -222,7 +222,7 @@ Public Class FormularErinnerungen
 
     Private Sub actTabelleTermine_dataLoaded() Handles actTabelleTermine.dataLoaded
         Try
-            If actSelektierterRecord Is Nothing OrElse actSelektierterRecord.actDefinition.actIDHauptGruppe <> "-674684323" Then
+            If actSelektierterRecord Is Nothing OrElse (optionAufgabenTermineTrennen.IsChecked AndAlso actSelektierterRecord.actDefinition.actIDHauptGruppe <> "-674684323") Then
                 Exit Sub
             End If
 
@@ -452,8 +452,9 @@ Public Class FormularErinnerungen
 
             Dim tabelle As ClassTabelleDb
 
-            ' With nothing passed in, the list to clear is taken from the selected tab.
-            If actTabTermine.IsSelected Then
+            ' With nothing passed in, the list to clear is the combined list, or in separated mode
+            ' the list of the selected tab.
+            If Not optionAufgabenTermineTrennen.IsChecked OrElse actTabTermine.IsSelected Then
                 tabelle = actTabelleTermine
             Else
                 tabelle = actTabelleAufgaben
