@@ -81,6 +81,8 @@ Public Class FormularSqlAnmeldung
             ' With a prefilled server, the user usually only needs to enter the password.
             If txtServer.Text = "" Then
                 txtServer.Focus()
+            ElseIf txtKennwortKlartext.Visibility = System.Windows.Visibility.Visible Then
+                txtKennwortKlartext.Focus()
             Else
                 txtKennwort.Focus()
             End If
@@ -244,9 +246,11 @@ Public Class FormularSqlAnmeldung
             If actAuthentifizierung = typAuthentifizierung.sqlServer Then
                 txtBenutzer.IsEnabled = True
                 txtKennwort.IsEnabled = True
+                txtKennwortKlartext.IsEnabled = True
             Else
                 txtBenutzer.IsEnabled = False
                 txtKennwort.IsEnabled = False
+                txtKennwortKlartext.IsEnabled = False
             End If
 
         Catch ex As Exception
