@@ -70,8 +70,10 @@ Public Class FormularTAPITreiber
     End Sub
     Private Sub selectItem()
         Try
-            ' Assigned even when no entry is selected, replacing the preselection.
-            actIDTapi = nzStr(listDriver.SelectedItem)
+            ' Assigned only when an entry is selected; otherwise the preselection is kept.
+            If listDriver.SelectedItem IsNot Nothing Then
+                actIDTapi = nzStr(listDriver.SelectedItem)
+            End If
             Close()
         Catch ex As Exception
             showError(ex)
