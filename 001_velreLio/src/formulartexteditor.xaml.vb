@@ -50,9 +50,8 @@ Public Class FormularTexteditor
         Try
             If Not (actSchreibschutz) And (actCheckClose) Then
                 Dim notizen As String = actTextEditor.getText
-                ' Option Compare Text makes this comparison case-insensitive. Edits that change
-                ' only letter case raise no prompt and are not saved.
-                If notizen <> actText Then
+                ' Binary comparison, so edits that change only letter case also raise the prompt.
+                If StrComp(notizen, actText, CompareMethod.Binary) <> 0 Then
                     Select Case aBMsgBoxX("Änderungen speichern?", MessageBoxButton.YesNoCancel, MessageBoxResult.Yes, "", "", "", "", False, MessageBoxImage.None, False)
                         Case MessageBoxResult.Yes
                             saveÄnderungen(notizen)
