@@ -386,8 +386,9 @@ Public Class FormularZuordnungen
         Try
             If actArbeitsImportSchema Is Nothing Then Exit Try
 
-            actArbeitsImportSchema.speichern(Me, actApplikationUI)
+            Dim gespeichert As Boolean = actArbeitsImportSchema.speichern(Me, actApplikationUI)
             setTitle()
+            If Not gespeichert Then Exit Try
             flagSaveChanges = False
             enableButtons()
         Catch ex As Exception
@@ -429,9 +430,10 @@ Public Class FormularZuordnungen
 
     Private Sub neu(sqlDb As Boolean)
         Try
+            Dim neuesSchema As ClassImportSchema = neuesImportSchemaAnlegen(Me, actApplikationUI.actApplikation, actNurAdressdaten, sqlDb, "", actNurIDZielObjekt, actNichtErlaubteEigenschaften)
+            If neuesSchema Is Nothing Then Exit Sub
             closeSchema(actArbeitsImportSchema)
-            actArbeitsImportSchema = neuesImportSchemaAnlegen(Me, actApplikationUI.actApplikation, actNurAdressdaten, sqlDb, "", actNurIDZielObjekt, actNichtErlaubteEigenschaften)
-            If actArbeitsImportSchema Is Nothing Then Exit Sub
+            actArbeitsImportSchema = neuesSchema
 
             ' A new schema is unsaved from the start, so Save is enabled and OK may prompt.
             flagSaveChanges = True
