@@ -189,6 +189,9 @@ Public Module ModulDragDrop
                     If extension = "msg" Or extension = "oft" Then
                         ' Unlike the Explorer branch, the result and flagInsert are not checked
                         ' here, so every msg/oft entry is inserted.
+                        info = ""
+                        obj = Nothing
+                        datum = Nothing
                         getDokuInfoMSG(datei, info, obj, datum, flagInsert)
                         If info = "" Then info = dateverweis
                         dokuZeile = insertDatei(applikationUI, datei, bezugZeile, info, obj, datum)
@@ -211,7 +214,7 @@ Public Module ModulDragDrop
                     extension = ModulDatei.getExtension(filetyp)
                     If extension = "msg" Or extension = "oft" Then
                         'per drag&drop größere Anlage bei Nachricht aus Outlook über Buffer nicht ausgewähhlt
-                        If getDokuInfoMSG(datei, info, obj, datum, flagInsert) = False Then Exit Try
+                        If getDokuInfoMSG(datei, info, obj, datum, flagInsert) = False Then Continue For
                         ' Items that are not mail, report or meeting items are skipped.
                         If flagInsert Then dokuZeile = insertDatei(applikationUI, datei, bezugZeile, info, obj, datum)
                     Else
@@ -236,15 +239,17 @@ Public Module ModulDragDrop
                 infoDatei.Close()
                 inhalt = ModulDatei.loadText(datei)
                 If inhalt <> "" Then
-                    ' Takes the text after the first "subject:" (case-insensitive) up to the next
-                    ' CRLF, trimmed and capped at 128 characters. For example, "Subject: Offer"
+                    ' Takes the text after the first "subject:" (case-insensitive) up to the end of
+                    ' the line, trimmed and capped at 128 characters. For example, "Subject: Offer"
                     ' followed by CRLF gives "Offer".
                     Dim i1 As Integer = InStr(inhalt, "subject:", CompareMethod.Text)
                     If i1 = 0 Then
                         info = ""
                     Else
                         inhalt = Trim(Mid(inhalt, i1 + 8))
-                        info = Left(Trim(Mid(inhalt, 1, InStr(inhalt, vbCrLf, CompareMethod.Text) - 1)), 128)
+                        Dim i2 As Integer = InStr(inhalt, vbLf, CompareMethod.Text)
+                        If i2 = 0 Then i2 = Len(inhalt) + 1
+                        info = Left(Trim(Mid(inhalt, 1, i2 - 1).TrimEnd(ControlChars.Cr)), 128)
                     End If
                 End If
                 ' Passing a boxed False marks the document as not a draft instead of using the
