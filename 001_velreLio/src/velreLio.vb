@@ -202,7 +202,7 @@ Public Module ModulStrictOFF
             If item Is Nothing Then Exit Sub
             item.SaveAs(datei, saveAsType)
         Catch ex As Exception
-
+            showError(ex)
         End Try
     End Sub
 
