@@ -94,8 +94,8 @@ Public Class ClassTabelleStrukturUpdate
                 End If
                 If check Then
                     spalte = New ClassSpalteStrukturUpdate(actDbVon, recordSpalte, checkNeu)
-                    ' Dictionary.Add throws on a second actName. The catch then ends init, and
-                    ' later indexes are not collected.
+                    ' Dictionary.Add throws on a second actName. The catch then ends init and
+                    ' clears both lists, so updateStruktur changes nothing.
                     actSpalten.Add(spalte.actName, spalte)
                 End If
 
@@ -124,8 +124,11 @@ Public Class ClassTabelleStrukturUpdate
                         ' index_id is only unique within a table, so object_id must be filtered as
                         ' well.
                         strWhere = "sys.index_columns.index_id=" & indexID & " AND sys.index_columns.object_id=" & actObjectID
-                        recordsIndexSpalte = actDbVon.loadRecords(strTable, strWhere, "sys.index_columns.is_descending_key, sys.columns.name", "name", 0)
-                        If recordsIndexSpalte Is Nothing Then Return
+                        recordsIndexSpalte = actDbVon.loadRecords(strTable, strWhere, "sys.index_columns.is_descending_key, sys.columns.name", "sys.index_columns.is_included_column, sys.index_columns.key_ordinal", 0)
+                        If recordsIndexSpalte Is Nothing Then
+                            actIndizes = Nothing
+                            Return
+                        End If
 
                         indexSpalten = New Collection
 
@@ -146,6 +149,8 @@ Public Class ClassTabelleStrukturUpdate
 
 
         Catch ex As Exception
+            actSpalten = Nothing
+            actIndizes = Nothing
             showError(ex, 0, "")
         End Try
     End Sub
@@ -214,6 +219,8 @@ Public Class ClassTabelleStrukturUpdate
         functionReturnValue = False
         Try
 
+            If actSpalten Is Nothing OrElse actIndizes Is Nothing Then Return False
+
             If actSpalten.Count > 0 Then
                 'Neue Spalten ermitteln
                 'Spalten hinzufügen
@@ -246,7 +253,7 @@ Public Class ClassTabelleStrukturUpdate
                 'Spalten updaten
                 For Each spalte In actSpalten.Values
                     If Not spalte.actNeuAnlegen Then
-                        strCreate = "ALTER TABLE " & actTabelle & " ALTER COLUMN " & spalte.getSqlString
+                        strCreate = "ALTER TABLE [" & actTabelle & "] ALTER COLUMN " & spalte.getSqlString
                         If Not actDbNach.execute(strCreate, True, "", True) Then Return False
                     End If
                 Next
@@ -272,7 +279,6 @@ Public Class ClassTabelleStrukturUpdate
         Dim record As ClassDbRecord = Nothing
         Dim constraintName As String
         Dim where As String
-        Dim valColName As Object = Nothing
 
         functionReturnValue = ""
         Try
@@ -289,14 +295,19 @@ Public Class ClassTabelleStrukturUpdate
                 ' name there.
                 where = "TABLE_NAME=OBJECT_NAME(" & nzStr(record.getValue("parent_object_id", True)) & ") AND CONSTRAINT_NAME='" & Replace(constraintName, "'", "''") & "'"
 
-                ' Only the single value from the lookup is used, so the generated key always has
-                ' one column.
-                If Not actDbVon.dLookupSel("INFORMATION_SCHEMA.CONSTRAINT_COLUMN_USAGE", "COLUMN_NAME", where, valColName, "", "") Then Return ""
+                ' All key columns are read in their key order.
+                Dim recordsPK As ClassDbRecordList = actDbVon.loadRecords("INFORMATION_SCHEMA.KEY_COLUMN_USAGE", where, "COLUMN_NAME", "ORDINAL_POSITION", 0)
+                If recordsPK Is Nothing Then Return ""
+                Dim pkSpalten As String = ""
+                For Each recordPK As ClassDbRecord In recordsPK
+                    If pkSpalten <> "" Then pkSpalten &= ", "
+                    pkSpalten &= "[" & nzStr(recordPK.getValue("COLUMN_NAME", True)) & "] ASC"
+                Next
 
-                If nzStr(valColName) = "" Then Return ""
+                If pkSpalten = "" Then Return ""
 
                 ' The key is always written as CLUSTERED and ASC, whatever the source key uses.
-                functionReturnValue = "CONSTRAINT [" & constraintName & "] PRIMARY KEY CLUSTERED ([" & nzStr(valColName) & "] ASC) " & _
+                functionReturnValue = "CONSTRAINT [" & constraintName & "] PRIMARY KEY CLUSTERED (" & pkSpalten & ") " & _
                                     "WITH (PAD_INDEX=OFF, STATISTICS_NORECOMPUTE=OFF, IGNORE_DUP_KEY=OFF, ALLOW_ROW_LOCKS=ON, ALLOW_PAGE_LOCKS=ON) " & _
                                     "ON [PRIMARY]"
 
