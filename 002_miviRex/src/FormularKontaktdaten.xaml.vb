@@ -9,10 +9,12 @@ Imports elteTra
 Public Class FormularKontaktdaten
 
     ''' <summary>
-    ''' Serves as the dialog's result. Only the cancel button sets it to Nothing, which tells the
+    ''' Serves as the dialog's result. Closing the dialog without OK sets it to Nothing, which tells the
     ''' caller to discard the record; after OK it holds the filled-in record.
     ''' </summary>
     Public actRecord As ClassDbRecord = Nothing
+
+    Private okBestaetigt As Boolean = False
 
     Public Sub New(record As ClassDbRecord)
 
@@ -39,6 +41,9 @@ Public Class FormularKontaktdaten
 
     Private Sub FormularKontaktdaten_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         Try
+
+            ' Abbruchkennzeichen, wenn das Fenster ohne OK geschlossen wurde
+            If Not okBestaetigt Then actRecord = Nothing
 
             ' Must use the same key as the call in the constructor.
             checkWindowSize(Me, "SetupKontaktdaten", False, True, 0)
@@ -102,6 +107,7 @@ Public Class FormularKontaktdaten
             ' False.
             actRecord.setValue("Newsletter", checkboxNewsletter.IsChecked, True)
 
+            okBestaetigt = True
             Me.Close()
 
         Catch ex As Exception
