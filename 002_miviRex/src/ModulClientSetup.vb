@@ -78,7 +78,7 @@ Module ModulClientSetup
             Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType. _
             AuthenticatedUserSid, Nothing).Translate(GetType( _
             System.Security.Principal.NTAccount))
-            AccessControl = New System.Security.AccessControl.RegistrySecurity
+            AccessControl = RegistryKey.GetAccessControl()
 
             AccessRule = New System.Security.AccessControl.RegistryAccessRule(NTAcct.ToString, System.Security. _
             AccessControl.RegistryRights.FullControl, System.Security.AccessControl.InheritanceFlags.ContainerInherit Or _
