@@ -30,7 +30,9 @@ Public Module ModulDrittanbieterKomponenten
 
             fortschritt.update(0D, "Installation des Adobe Reader wird durchgeführt (dies kann einige Minuten dauern) ...", 0)
             ' Prozeß starten und beenden abwarten
-            Process.Start(downloadOrdner + "\Setup.exe").WaitForExit()
+            Using adobeSetupProcess As Process = Process.Start(downloadOrdner + "\Setup.exe")
+                adobeSetupProcess.WaitForExit()
+            End Using
 
             result = True
         Catch ex As Exception
