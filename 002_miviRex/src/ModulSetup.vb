@@ -307,6 +307,7 @@ Module ModulSetup
                 fortschritt.update(count, "")
                 archivID = nzInt(rec.getValue("ID"))
                 fileType = nzInt(rec.getValue("file_type"))
+                fileUpdate = False
 
                 Select Case fileType
                     Case dateiTyp.dateiProgramm 'Programm
