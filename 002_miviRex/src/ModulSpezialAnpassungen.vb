@@ -564,6 +564,7 @@ Public Module ModulSpezialAnpassungen
             filter = filterBasis & " AND NOT (SELECT system_delete_at FROM Data_VerträgeSparten AS Väter WHERE Väter.system_ID=Data_VerträgeSparten.IDVaterRisiko) IS NULL"
             stream = New ClassRecordStreamer(zugriffUser.actDbInterface, "Data_VerträgeSparten", filter, sort, "system_ID")
             anzahl = stream.count
+            count = 0
             fortschritt.setCount(anzahl)
             Do
                 record = Nothing
@@ -749,7 +750,7 @@ Public Module ModulSpezialAnpassungen
                 Dim record1 As ClassDbRecord = Nothing
                 Dim kategorie As String = nzStr(record.getValue("Kategorie"))
                 count += 1
-                fortschritt.update(count, "Kategorien anlegen (" & count & "/" & anzahl & "): " & kategorie)
+                If Not fortschritt.update(count, "Kategorien anlegen (" & count & "/" & anzahl & "): " & kategorie) Then Exit Try
                 If Not dbInterfaceUser.loadRecord(record1, "Data_TerminKategorien", kategorie, "*") Then Exit Try
                 ' Existing categories, including the standard ones just inserted, are not changed.
                 If record1 Is Nothing Then
@@ -963,7 +964,7 @@ Public Module ModulSpezialAnpassungen
             Dim recordEx As ClassDbRecordEx
             For Each benutzerRecord As ClassDbRecord In benutzerList
                 count += 1
-                If Not fortschritt.update(0, "Benutzer/Gruppen anpassen: " & count & "/" & anzahl) Then Exit Try
+                If Not fortschritt.update(count, "Benutzer/Gruppen anpassen: " & count & "/" & anzahl) Then Exit Try
                 IDGruppe = nzStr(benutzerRecord.getValue("idparent_user_group"))
                 Dim IDBenutzer As String = nzStr(benutzerRecord.getValue("system_ID"))
                 Select Case IDGruppe
