@@ -173,9 +173,9 @@ Public Module ModulSqlAssemblyAnpassen
                         typName = "BIT"
                     Case GlobalsE.SystemtypenE.SystemtypNVarchar
 
-                        ' -1 (MAX) and lengths above 4000 become 4000. Example: -1 gives "NVARCHAR
-                        ' (4000)".
-                        If laenge = -1 Or laenge > 4000 Then laenge = 4000
+                        ' -1 (MAX) becomes 4000; other lengths are in bytes and are halved. Example: -1
+                        ' gives "NVARCHAR (4000)".
+                        If laenge = -1 Then laenge = 4000 Else laenge = laenge \ 2
                         typName = "NVARCHAR (" & CStr(laenge) & ")"
 
                 End Select
@@ -225,7 +225,7 @@ Public Module ModulSqlAssemblyAnpassen
                         typName = "BIT"
                     Case GlobalsE.SystemtypenE.SystemtypNVarchar
 
-                        If laenge = -1 Or laenge > 4000 Then laenge = 4000
+                        If laenge = -1 Then laenge = 4000 Else laenge = laenge \ 2
                         typName = "NVARCHAR (" & CStr(laenge) & ")"
 
                 End Select
