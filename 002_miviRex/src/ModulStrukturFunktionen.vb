@@ -508,7 +508,7 @@ Public Module ModulStrukturFunktionen
                 Case 104
                     result = "bit"
                 Case 165
-                    result = "nvarchar"
+                    result = "varbinary"
                     ' -1 is the length SQL Server reports for (max). Examples: (231, 50) gives
                     ' "nvarchar(50)", and (231, -1) gives "nvarchar(max)".
                     If feldLänge = -1 Then
