@@ -1823,7 +1823,7 @@ Public Module ModulStrukturUpdate
                     fortschritt.setCount(records.Count)
                     For Each rec As ClassDbRecord In records
                         count += 1
-                        fortschritt.update(0, "'Nettobeitrag Alt' umkopieren: " & count & "\" & records.Count, 0)
+                        fortschritt.update(count, "'Nettobeitrag Alt' umkopieren: " & count & "\" & records.Count, 0)
                         wert = nzDbl(rec.getValue("Provisionsparameter", True))
                         rec.setValue("NettoJahresbeitragAlt", wert, True)
                         rec.setValue("system_last_change_IDUser", Nothing, True)
