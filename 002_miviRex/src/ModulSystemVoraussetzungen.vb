@@ -460,7 +460,7 @@ Module ModulSystemVoraussetzungen
                     Case 6
                         Select Case os.Version.Minor
                             Case 0
-                                setupDatei = "Windows6.0-KB942288-v2-x86.msu"
+                                If is64bit Then setupDatei = "Windows6.0-KB942288-v2-x64.msu" Else setupDatei = "Windows6.0-KB942288-v2-x86.msu"
                                 webPfad = "http://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
                             Case 1
                                 installWindowsInstaller = True
