@@ -98,10 +98,10 @@ Public Class aBNumericUpDown
             Dim text As String = Me.txtValue.Text
             If (text = Globalization.NumberFormatInfo.CurrentInfo.NegativeSign) Or (text = Globalization.NumberFormatInfo.CurrentInfo.PositiveSign) Then
                 Exit Sub
-            ElseIf scrollValue = CIntX(text) Then
+            ElseIf scrollValue = CDblX(text) Then
                 Exit Sub
             End If
-            scrollValue = CIntX(text)
+            scrollValue = CDblX(text)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
