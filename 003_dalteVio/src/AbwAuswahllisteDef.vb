@@ -152,7 +152,9 @@ Public Module ModulAuswahllisteDef
 
         Try
             Liste = kopieVon.actListeSource
+            Auswahllistedef = TryCast(kopieVon.actAuswahlListe, ClassAuswahlliste)
             AuswahllistedefSystem = kopieVon.actSystemListe
+            selektion = kopieVon.actSelektion
             objekt = kopieVon.actIDObjekt
             feld = kopieVon.actObjektFeld
             wertGebundenAn = kopieVon.actWertGebundenAn
