@@ -66,8 +66,8 @@ Public Class ClassApplikationClient
 
   ''' <summary>
   ''' Opens the connection and session, reads the application info from the server, checks versions,
-  ''' then loads the application definition and licence. Every failure after the connection is made
-  ''' runs close. Only the full success path leaves through Exit Try and skips that close.
+  ''' then loads the application definition and licence. Every failure closes the session and the
+  ''' connection, then runs close. Only the full success path leaves through Exit Try and skips that close.
   ''' </summary>
   Public Function open(ByRef startUpdate As ModulObjTypConst.startUpdateTyp, ByRef updateInfo As String, Optional ByVal spezialOption As String = "", Optional ByVal IDApplikation As String = "", Optional ByVal lizenzDatei As String = "", Optional ByVal checkIDApplikation As Boolean = True, Optional ByVal apIDZusatz As String = "") As Boolean
     Dim result As Boolean = False
@@ -130,8 +130,9 @@ Public Class ClassApplikationClient
             End If
           End If
         End If
-        Me.close()
       End If
+      Me.closeVerbindung()
+      Me.close()
     Catch ex As Exception
       showError(ex)
     End Try
@@ -763,7 +764,7 @@ Public Class ClassApplikationClient
     Dim result As Boolean = False
     Do
       Try
-        result = actServerInterface.renameFile(actIDSitzung, von, nach, True)
+        result = actServerInterface.renameFile(actIDSitzung, von, nach, inclMeldung)
         Exit Do
       Catch ex As Exception
         If Not reOpen(ex.Message) Then
