@@ -51,6 +51,7 @@ Public Class ClassBedingungen
                 mitd = findBedingung(d.actGebundenAn)
                 If mitd Is Nothing Then
                     mitd = New ClassBedingung(d.actGebundenAn)
+                    mitd.actSelektion = Me
                     actBedingungen.Add(mitd, mitd.actGebundenAn)
                 End If
                 mitd.actAnzeigen = d.actAnzeigen
