@@ -165,8 +165,8 @@ Public Class ClassDbRecordEx
                     Or Me.actChangedAll Then
                 ' bei neuem Datenstatz alle Felder übernehmen inkl system_ID
                 For Each feld As ClassDbFeld In Me.actRecord.actFelder.Values
-                    ' The '#' filter applies only to the full copy. Names in actChangeFields are
-                    ' copied unfiltered.
+                    ' The '#' filter applies to the full copy and also to the names in
+                    ' actChangeFields.
                     If feld.actGebundenAn.StartsWith("#") Then
                         ' nur echte DbFelder übernehmen
                         Continue For
@@ -180,6 +180,10 @@ Public Class ClassDbRecordEx
                 For Each gebundenAn In Me.actChangeFields
                     ' Names come in lower case from setChanged and are read back with checkExist
                     ' True.
+                    If gebundenAn.StartsWith("#") Then
+                        ' nur echte DbFelder übernehmen
+                        Continue For
+                    End If
                     erg.setValue(gebundenAn, Me.actRecord.getValue(gebundenAn), False)
                 Next
             End If
