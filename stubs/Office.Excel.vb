@@ -23,7 +23,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns As Object
         Public ReadOnly Property Rows As Object
 
-        Default Public ReadOnly Property _Default(Cell1 As Object) As Object
+        Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
             Get
                 Throw New NotSupportedException()
             End Get

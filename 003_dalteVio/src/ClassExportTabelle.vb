@@ -251,7 +251,7 @@ Public Class ClassExportTabelle
 
                 Case ModulExport.exportTyp.xls
                     ' *** Excel-DATEI
-                    actExcel("A1").Select()
+                    actExcel.Range("A1").Select()
                     actExcel.Cells.VerticalAlignment = Excel.XlVAlign.xlVAlignTop
                     actExcel.Columns.AutoFit()
                     actExcel.Rows.AutoFit()
