@@ -66,7 +66,11 @@ Public Class ClassObjektSpalte
             Do Until vaterBedingung Is Nothing
                 ' Inserting at position 1 puts the root first. For a chain C (actBedingung) →
                 ' B → A, the list is A, B, C.
-                vaterBedingungen.Add(vaterBedingung, Nothing, 1)
+                If vaterBedingungen.Count = 0 Then
+                    vaterBedingungen.Add(vaterBedingung)
+                Else
+                    vaterBedingungen.Add(vaterBedingung, Nothing, 1)
+                End If
                 vaterBedingung = vaterBedingung.actSelektion.actVaterBedingung
             Loop
             'Liste mit Vater-Selektionsknoten von oben nach unten durchlaufen und passende Knoten suchen:
