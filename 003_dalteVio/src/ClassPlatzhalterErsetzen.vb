@@ -308,7 +308,7 @@ Public Class ClassPlatzhalterErsetzen
 
             ' The postfix is appended only to non-empty strings, so an empty field adds no stray
             ' space or line break.
-            If postFix <> "" AndAlso data.GetType Is GetType(String) AndAlso nzStr(data) <> "" Then
+            If postFix <> "" AndAlso data IsNot Nothing AndAlso data.GetType Is GetType(String) AndAlso nzStr(data) <> "" Then
                 data = nzStr(data) & postFix
             End If
 
@@ -562,11 +562,13 @@ Public Class ClassPlatzhalterErsetzen
 
         Try
 
+            pos1 = 1
+
             Do
 
-                ' The search always restarts at the beginning, because each placeholder found is
-                ' replaced in the formula.
-                pos1 = InStr(formel, prefix, vbTextCompare)
+                ' The search resumes after the last inserted value, so placeholder characters
+                ' inside a value are never expanded.
+                pos1 = InStr(pos1, formel, prefix, vbTextCompare)
 
                 If pos1 = 0 Then Exit Do
 
@@ -606,6 +608,7 @@ Public Class ClassPlatzhalterErsetzen
                 wert = objToSqlConst(sqlWert, feldTyp, dateInSqlFormat, "'")
 
                 formel = Left(formel, pos1 - 1) & wert & Mid(formel, pos2 + 1)
+                pos1 = pos1 + Len(wert)
 
             Loop
 
@@ -1005,7 +1008,7 @@ Public Class ClassPlatzhalterErsetzen
                                 ' The property's own selection may contain brace placeholders
                                 ' taken from the current record; it is combined with the value
                                 ' selection by AND.
-                                platzhalterErsetzenFormel(platzhalterSelektion, platzhalterRecord, Nothing, "{", "}", False)
+                                If Not platzhalterErsetzenFormel(platzhalterSelektion, platzhalterRecord, Nothing, "{", "}", False) Then Exit Try
                                 selektion = appendBedingung(selektion, platzhalterSelektion, "AND")
                             End If
 
