@@ -24,7 +24,7 @@ Public Class ClassSEPADatei
     ' neue SEPA XML-Datei anlegen
     Sub New()
         Try
-            actXMLDoc = New XmlDocument
+            actXMLDoc = New SEPADokument
             ' Kontrollgrößen initialisieren
             actExportAnzahl = 0
             actSummeEuroBeträge = 0
@@ -333,6 +333,15 @@ Public Class ClassSEPADatei
             showError(ex, 0, "")
         End Try
     End Function
+
+    ' Elements created without prefix and namespace are placed in the pain.008 namespace.
+    Private Class SEPADokument
+        Inherits XmlDocument
+        Public Overrides Function CreateElement(prefix As String, localName As String, namespaceURI As String) As XmlElement
+            If String.IsNullOrEmpty(prefix) AndAlso String.IsNullOrEmpty(namespaceURI) Then namespaceURI = "urn:iso:std:iso:20022:tech:xsd:pain.008.002.02"
+            Return MyBase.CreateElement(prefix, localName, namespaceURI)
+        End Function
+    End Class
 
 
 End Class
