@@ -45,7 +45,7 @@ ByVal wählAdresse As String) As Boolean
 
         initTapi = False
         Try
-            doInit(aktiviert, anrufErkennung, prefix)
+            If Not doInit(aktiviert, anrufErkennung, prefix) Then Exit Function
             ' Prüfen ob Telefonfunktion aktiviert ist
             If aktiviert Then
                 ' Telefonlinie anhand der ID suchen und initialisieren
@@ -80,7 +80,7 @@ ByVal prefix As String, _
 ByVal wählAdresse As String) As Boolean
         initTapi = False
         Try
-            doInit(aktiviert, anrufErkennung, prefix)
+            If Not doInit(aktiviert, anrufErkennung, prefix) Then Exit Function
             If aktiviert Then
                 ' Telefonlinie anhand des Namens suchen und initialisieren
                 If Not initTapiLine(-1, deviceName, wählAdresse) Then
@@ -172,6 +172,11 @@ ByVal prefix As String) As Boolean
         ' Telefonapplikation deinitialisieren
         Try
             debugMeldung("Shutdown TAPI")
+            RemoveHandler TapiApp.IncomingCall, AddressOf handleIncomingOutgoingCall
+            RemoveHandler TapiApp.OutgoingCall, AddressOf handleIncomingOutgoingCall
+            RemoveHandler TapiApp.CallConnected, AddressOf handleCallDisConnected
+            RemoveHandler TapiApp.CallDisconnected, AddressOf handleCallDisConnected
+            RemoveHandler TapiApp.CallInfo, AddressOf handleCallInfo
             TapiApp.Shutdown()
 
         Catch ex As Exception
@@ -231,6 +236,7 @@ ByVal deviceName As String, _
 ByVal wählAdresse As String) As Boolean
         ' Initialisierung der TAPI Line und Adresse
         initTapiLine = False
+        actTapiAddress = Nothing
         Try
             ' -1 means "search by name", so a line whose ID is -1 can only be found by its name.
             If deviceID <> -1 Then
