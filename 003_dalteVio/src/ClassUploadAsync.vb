@@ -44,6 +44,7 @@ Public Class ClassUploadAsync
             ' The path returned by the upload replaces the target given to New.
             actNachServer = actApplikation.uploadFileSync(actVonLokal, actFortschritt, actNurFallsNeuer)
         Catch ex As Exception
+            actNachServer = ""
             ModulMeldung.showError(ex)
         End Try
     End Sub
