@@ -331,7 +331,7 @@ Public Class ClassVertrag
                                 If einzelBetrag Is Nothing Then Exit Function
                                 Dim provText As String = "Provision für Vertragsrisiko: " & zeileSpalteVersRisiko.actDef.actBezeichnung
                                 If (zeileSpalteVersRisiko.actTarifFeld <> "") Then
-                                    provText = provText & ", Tarif: " & zeileSpalteVersRisiko.actTarifFeld
+                                    provText = provText & ", Tarif: " & zeileSpalteVersRisiko.actTarifDaten
                                 End If
                                 meineProvision.addUnterberechnung(einzelBetrag, provText)
                             End If
