@@ -164,9 +164,11 @@ Public Class ClassDokumentenVerwaltung
             End If
             insertDokument = newDokument(dokuZeile)
             If insertDokument Is Nothing Then Exit Function
-            If insertDokument.updateDokument(lokaleDatei, fortschritt, protokollInfo) = False Then Exit Function
+            If insertDokument.updateDokument(lokaleDatei, fortschritt, protokollInfo) = False Then insertDokument = Nothing : Exit Function
             ' The entry is cached only after the file has been archived.
-            actDokumente.Add(insertDokument, dokuZeile.actIDInstanz)
+            SyncLock actDokumente
+                actDokumente.Add(insertDokument, dokuZeile.actIDInstanz)
+            End SyncLock
         Catch ex As Exception
             ModulMeldung.showError(ex)
         End Try
