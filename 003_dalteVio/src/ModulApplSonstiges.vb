@@ -107,6 +107,8 @@ Public Module ModulApplSonstiges
                                                                                           spezialOption, False, Nothing), lizenz)
             End If
 
+            If funcAnswer Is Nothing Then Exit Try
+
             ' When keineAPLizenzNotwendig is True, the login check is skipped.
             If keineAPLizenzNotwendig = False Then
                 'ist benutzer-login abgelaufen, wird versucht den Login zu wiederholen - nur für Gruppe Adminbenutzer
