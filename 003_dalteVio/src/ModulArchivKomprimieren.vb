@@ -27,8 +27,8 @@ Public Module ModulArchivKomprimieren
 
         ' Daten für die Statistik-Auswertungen
         ' Achtung: das wird ggf. überprüft!
-        Dim archivVolumen As Integer = 0
-        Dim zippedArchivVolumen As Integer = 0
+        Dim archivVolumen As Long = 0
+        Dim zippedArchivVolumen As Long = 0
 
         Dim recCount As Integer
 
@@ -124,8 +124,8 @@ Public Module ModulArchivKomprimieren
                             countZip += 1
                             ' Both sizes are read before deleteFile removes the original. Only
                             ' files that were zipped and recorded count towards the statistics.
-                            archivVolumen += CType(FileLen(file), Integer)
-                            zippedArchivVolumen += CType(FileLen(zipFileName), Integer)
+                            archivVolumen += CType(FileLen(file), Long)
+                            zippedArchivVolumen += CType(FileLen(zipFileName), Long)
 
                             ' The original is removed only after the zip was created and the
                             ' record was updated.
