@@ -562,7 +562,7 @@ ExitSub:
                 Dim gebundenAn As String = nzStr(recordEigenschaft.getValue("bound_on"))
 
                 If Not copyRecord(recordEigenschaft, "system_ID", dbFeldTyp.typText, recordEigenschaft.getValue("system_ID"), felderListe, "Properties", zielZugriff.actDbInterface, True, autoAbgleichDeaktivieren) Then
-                    aBMsgBox("Die Eigenschafts-Definition für '{Info1}' vom Objekt '{Info2}' konnte nicht kopiert werden.")
+                    aBMsgBox("Die Eigenschafts-Definition für '{Info1}' vom Objekt '{Info2}' konnte nicht kopiert werden.", gebundenAn, objektName)
                     GoTo ExitFunction
                 End If
             Next
