@@ -63,7 +63,7 @@ Public Module ModulDateTimeEx
 
             Dim tag, monat, jahr As String
 
-            If Not istGanzeZahl(datum, False) AndAlso CIntX(datum) > 0 Then
+            If Not istGanzeZahl(datum, False) Then
 
             Else
 
