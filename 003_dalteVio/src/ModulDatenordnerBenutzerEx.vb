@@ -591,7 +591,7 @@ Public Module ModulDatenordnerBenutzerEx
     Dim singleFeld As String
     Dim listeEigenschaften As Collection = Nothing
     Dim eigenschaft, feldIDAbsender As ClassObjektEigenschaft
-    Dim v, gruppe As String
+    Dim v, gruppe, gruppeText As String
     Dim quoteStart As String = ""
     Dim quoteEnde As String = ""
     Dim iEig As Integer
@@ -691,9 +691,9 @@ Public Module ModulDatenordnerBenutzerEx
 
         'Gruppenfeld als Text rausholen
         If feldIDAbsender Is Nothing Then
-          gruppe = ""
+          gruppeText = ""
         Else
-          gruppe = datenordnerBenutzer.actDatenordnerZugriffServer.eigenschaftToString(feldIDAbsender, sourceRecord.getValue(gruppe, True), True, False, Nothing)
+          gruppeText = datenordnerBenutzer.actDatenordnerZugriffServer.eigenschaftToString(feldIDAbsender, sourceRecord.getValue(gruppe, True), True, False, Nothing)
         End If
 
         'Record aufbereiten
@@ -703,7 +703,7 @@ Public Module ModulDatenordnerBenutzerEx
         resultRecord.Add("system_idObject", IDObjekt)
         resultRecord.Add("icon", def.actBildIndex)
         resultRecord.Add("system_ID", v)
-        resultRecord.Add("gruppe", gruppe)
+        resultRecord.Add("gruppe", gruppeText)
         resultRecord.Add("kurzinfo", kurzinfo)
         If inclListenSpalten Then
           resultRecord.Add("anzahlSpalten", listeEigenschaften.Count)
@@ -1191,7 +1191,7 @@ Ende:
       newUser.setValue("system_idObject", "43957381", True)
       newUser.setValue("name", benutzerName, True)
       newUser.setValue("password", konvertString(kennwort), True)
-      newUser.setValue("idparent_user_group", "admins", True)
+      newUser.setValue("idparent_user_group", If(isAdmin, "admins", "users"), True)
       newUser.setValue("optionFilter", 1, True)
       newUser.setValue("options", parameter.getParaString, True)
       If Not dbInterface.update("Users_Groups", "system_ID", newUser, dbFeldTyp.typText, False) Then Exit Function
