@@ -50,9 +50,9 @@ Public Module ModulDesignerSpezial
         Try
             ' Doubling single quotes keeps the value inside the SQL string literal.
             where = "system_ID='" + Replace(IDObjekt, "'", "''") + "'"
-            ' PATINDEX returns the 1-based position of the first match, or 0. It matches
-            ' substrings, so any listed field name that contains gebundenAn counts as a hit.
-            Dim field As String = "PATINDEX('%" + Replace(gebundenAn, "'", "''") + "%', not_userdefineable_fields)"
+            ' PATINDEX returns the 1-based position of the first match, or 0. Wildcard characters
+            ' in gebundenAn are bracketed, and the name must be bounded by non-name characters.
+            Dim field As String = "PATINDEX('%[^A-Za-z0-9_]" + Replace(Replace(Replace(Replace(gebundenAn, "'", "''"), "[", "[[]"), "_", "[_]"), "%", "[%]") + "[^A-Za-z0-9_]%', ' ' + not_userdefineable_fields + ' ')"
             ' If the lookup fails, result stays False, meaning "not user-definable".
             If db.dLookupSel("Objects", field, where, wert, Nothing) = False Then Exit Try
             result = nzInt(wert) = 0 'eigenschaft in not_userdefineable_fields nicht gefunden
