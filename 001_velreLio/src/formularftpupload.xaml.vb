@@ -104,7 +104,7 @@ Public Class FormularFtpUpload
             ftpFolder = ""
 
             ' With ftpFolder empty, the target folder is the customer number alone, e.g. "12345".
-            ftpUpload(txtDatei.Text, ftpFolder & actSubFtp, ftpServer, ftpUser, ftpPassword, actFortschritt)
+            If Not ftpUpload(txtDatei.Text, ftpFolder & actSubFtp, ftpServer, ftpUser, ftpPassword, actFortschritt) Then Exit Sub
 
             ' The marker file is uploaded only after the archive upload has returned, so its
             ' presence in the folder signals that the archive is complete. Its content is just the

@@ -12,6 +12,8 @@ Public Module ModulFTP
         Dim bufferSize As Integer = 2048
         Dim buffer(bufferSize - 1) As Byte
         Dim fileSize As Integer
+        Dim reqStream As Stream = Nothing
+        Dim file As FileStream = Nothing
 
         ftpUpload = False
 
@@ -36,10 +38,10 @@ Public Module ModulFTP
             ftpReq.Method = WebRequestMethods.Ftp.UploadFile
 
             'Get io stream 
-            Dim reqStream As Stream = ftpReq.GetRequestStream()
+            reqStream = ftpReq.GetRequestStream()
 
             'Upload file
-            Dim file = New FileStream(quelldatei, FileMode.Open, FileAccess.Read)
+            file = New FileStream(quelldatei, FileMode.Open, FileAccess.Read)
             Dim sGes = getWertAlsString(file.Length)
 
             If fortschritt IsNot Nothing Then fortschritt.setCount(file.Length)
@@ -69,11 +71,14 @@ Public Module ModulFTP
                 End If
             End If
 
-            Return True
+            Return fortschritt Is Nothing OrElse Not fortschritt.actAbbruch
 
 
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            If file IsNot Nothing Then file.Close()
+            If reqStream IsNot Nothing Then reqStream.Close()
         End Try
 
     End Function
@@ -87,7 +92,7 @@ Public Module ModulFTP
     Private Function checkFtpFolderExists(ByVal serverOrdner As String, ByVal ftpServerBenutzer As String, ByVal ftpServerPasswort As String) As Boolean
 
         Dim responseStream As Stream
-        Dim reader As StreamReader
+        Dim reader As StreamReader = Nothing
         Dim response As FtpWebResponse = Nothing
         Dim strBufferData As StringReader = Nothing
 
@@ -136,6 +141,8 @@ Public Module ModulFTP
             showError(ex, 0, "")
         Finally
             If strBufferData IsNot Nothing Then strBufferData.Close()
+            If reader IsNot Nothing Then reader.Close()
+            If response IsNot Nothing Then response.Close()
         End Try
 
     End Function
