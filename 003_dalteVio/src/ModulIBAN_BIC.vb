@@ -666,7 +666,7 @@ Public Module ModulIBAN_BIC
 
                     ' Only the first record whose range contains the account is applied, because
                     ' the function returns right after it.
-                    kto = Replace(ktoPad, Left(kontonummerVon, i), Left(buchungsnummerVon, i))
+                    kto = Replace(ktoPad, Left(kontonummerVon, i), Left(buchungsnummerVon, i), 1, 1)
                     vorabKtoAustausch = True : Exit Function
                 End If
 
@@ -846,7 +846,7 @@ Public Module ModulIBAN_BIC
                     ktoPad = kto.PadLeft(10, "0"c)
                     ' Digit 8 equal to 6, or digits 8 to 9 equal to 86, refuse the account.
                     If Mid(ktoPad, 8, 2) = "86" Or Mid(ktoPad, 8, 1) = "6" Then
-                        If actInklMeldung Then aBMsgBox("Die Kontonummer '{Info1}' ist von der Bank nicht für eine IBAN-Berechnung freigegeben", "", "", "", False, MessageBoxImage.None, False)
+                        If actInklMeldung Then aBMsgBox("Die Kontonummer '{Info1}' ist von der Bank nicht für eine IBAN-Berechnung freigegeben", kto, "", "", False, MessageBoxImage.None, False)
                         Exit Function
                     Else
                         getRichtigeKontonummerDE = ktoPad
