@@ -13,7 +13,7 @@ Public Module ModulIcons
         Try
             datei = checkIconDatei(datei)
             If datei = "" Then Return Nothing
-            getIcon = loadBitmap(datei, UriKind.Relative)
+            getIcon = loadBitmap(datei, If(Mid(datei, 2, 1) = ":", UriKind.Absolute, UriKind.Relative))
         Catch ex As Exception
             ModulMeldung.showError(ex)
         End Try
