@@ -204,12 +204,12 @@ Module ModulKontonummerPrüfen
 
             If prüfzifferIst = prüfzifferStr Then
                 methode63 = ktoText
-            ElseIf Left(kto, 3) = "000" Then
+            ElseIf Left(ktoText, 3) = "000" Then
                 gewichteteAddition = Mid(ktoText, 4, 6)
                 prüfzifferStr = Right(ktoText, 1)
-                ' With no reversal, weight 2 falls on the leftmost of digits 4-9 instead of the
-                ' rightmost.
-                If prüfzifferMethode63Bestimmen(prüfzifferIst, gewichteteAddition, pattern, False) = False Then Exit Try
+                ' Reversed as in the first check, so weight 2 falls on the rightmost of digits
+                ' 4-9.
+                If prüfzifferMethode63Bestimmen(prüfzifferIst, gewichteteAddition, pattern, True) = False Then Exit Try
                 If prüfzifferIst = prüfzifferStr Then
                     methode63 = ktoText
                 End If
@@ -234,6 +234,7 @@ Module ModulKontonummerPrüfen
         methode76 = ""
 
         Try
+            If kto = "" Then Exit Try
             ktoText = kto.PadLeft(10, "0"c)
             gewichteteAddition = Mid(ktoText, 2, 6)
             prüfzifferStr = Mid(ktoText, 8, 1)
@@ -262,10 +263,10 @@ Module ModulKontonummerPrüfen
                         If prüfziffer1 Then
                             methode76 = ktoText
                         Else
-                            ' Only the shifted layout matched, so the number is read as lacking
-                            ' its two-digit subaccount. Appending "00" moves the matched check
-                            ' digit to position 8.
-                            methode76 = (kto & "00").PadLeft(10, "0"c)
+                            ' Only the shifted layout matched. A number of up to eight digits is
+                            ' read as lacking its two-digit subaccount, and appending "00" moves
+                            ' the matched check digit to position 8.
+                            methode76 = If(kto.Length > 8, ktoText, (kto & "00").PadLeft(10, "0"c))
                         End If
                     Else
                         methode76 = ktoText
@@ -330,7 +331,7 @@ Module ModulKontonummerPrüfen
             If ktoText < vonKtoNr Or ktoText > bisKtoNr Then
                 methode99 = methode06(blz, ktoText)
             Else
-                methode99 = kto
+                methode99 = ktoText
             End If
 
         Catch ex As Exception
