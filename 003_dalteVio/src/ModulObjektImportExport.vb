@@ -95,15 +95,15 @@ Public Module ModulObjektImportExport
                             If dbDaten.execute(actSql, True, "", True) = False Then Exit Try
                             exportImportListe.Add(actTabellenName, actTabellenName)
                         End If
-                    Else
+                    ElseIf existDatei(actDateiName) Then
                         'Daten zum Objekt-Export löschen:
                         actSql = "DELETE " + actTabellenName
                         If where <> "" Then actSql += " WHERE " + where
                         If dbDaten.execute(actSql, True, "", True) = False Then Exit Try
                     End If
 
-                    ' A missing file is skipped, but this object's rows were already deleted
-                    ' above, so the object ends up empty.
+                    ' A missing file is skipped. This object's rows were deleted above only if the
+                    ' whole table was emptied.
                     If existDatei(actDateiName) Then 'evtl. nur ein Teil der Datenbank exportiert
                         actSql = "SELECT * FROM " + actTabellenName
                         rst = dbDaten.createRst(actSql, True)
