@@ -16,9 +16,10 @@ Public Module ModulRegistrierung
     Public Function getRegistryValue(ByVal gruppe As RegistryKey, ByVal schlüsselPfad As String, ByVal feld As String) As Object
         Dim wert As Object = Nothing
         Try
-            Dim schlüssel As RegistryKey = gruppe.OpenSubKey(schlüsselPfad, False)
-            If schlüssel Is Nothing Then Exit Function
-            wert = schlüssel.GetValue(feld)
+            Using schlüssel As RegistryKey = gruppe.OpenSubKey(schlüsselPfad, False)
+                If schlüssel Is Nothing Then Exit Function
+                wert = schlüssel.GetValue(feld)
+            End Using
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
