@@ -82,7 +82,7 @@ Public Module ModulUpDownload
     End Function
 
     Public Function saveRemoteFileInfo(ByVal copyFileInfo As RemoteCopyFile, ByVal fortschritt As ClassFortschritt) As Boolean
-        Dim outStream As FileStream
+        Dim outStream As FileStream = Nothing
         Dim buffer As Byte() = New Byte(chunkSize - 1) {}
         Dim ok, b As Boolean
 
@@ -94,7 +94,10 @@ Public Module ModulUpDownload
 
             ModulVerzeichnis.createOrdner(ModulDatei.cutName(pfad, "\"), True)
 
-            If File.Exists(pfad) Then File.Delete(pfad)
+            If File.Exists(pfad) Then
+                File.SetAttributes(pfad, FileAttributes.Normal)
+                File.Delete(pfad)
+            End If
 
             If fortschritt IsNot Nothing Then fortschritt.setCount(CInt(copyFileInfo.actLength))
             outStream = New FileStream(pfad, FileMode.CreateNew, FileAccess.Write)
@@ -117,6 +120,8 @@ Public Module ModulUpDownload
                 f.IsReadOnly = copyFileInfo.actSchreibschutz
             End If
         Catch ex As Exception
+            If outStream IsNot Nothing Then outStream.Dispose()
+            If copyFileInfo IsNot Nothing Then copyFileInfo.Dispose()
             ModulMeldung.showError(ex, 0, "")
         End Try
 
