@@ -119,9 +119,11 @@ Public Module ModulSelektion
                 ElseIf wertStr.StartsWith("%") Then
                     erg = ClassBedingung.selektionsArt.suffix
                     wertStr = Mid(wertStr, 2)
-                Else
+                ElseIf wertStr.EndsWith("%") Then
                     erg = ClassBedingung.selektionsArt.prefix
                     wertStr = Mid(wertStr, 1, Len(wertStr) - 1)
+                Else
+                    erg = standardArt
                 End If
             Else
                 erg = standardArt
