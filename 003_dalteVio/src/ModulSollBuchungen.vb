@@ -475,7 +475,7 @@ insertBuchungenEnd:
                     ' after erhBis and was booked with a lower or missing Beitragsstand. Each one
                     ' references that base entry.
                     selZusatz = "IDVertrag='" & vertrag.actID & "' AND art=" & ModulProvision.typProvisionsArt.BP & " AND IDReferenzBuchung is null AND bisZeitraum>" & ModulSql.sqlDateKonst(erhBis.Value) & " AND (Beitragsstand IS NULL OR Beitragsstand<" & ModulSql.objToSqlConst(vertrag.getBeitragsStand(), ModulDatentypen.dbFeldTyp.typWährung) & ")"
-                    buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "bisZeitraum", selZusatz, "VonZeitraum", 0, True)
+                    buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "vonZeitraum,bisZeitraum", selZusatz, "VonZeitraum", 0, True)
                     If buchungen Is Nothing Then Exit Function
                     For Each buchung In buchungen
                         provBis = buchung.getValue("bisZeitraum")
