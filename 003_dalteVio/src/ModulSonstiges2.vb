@@ -15,15 +15,16 @@ Public Module ModulSonstiges2
         Try
             'run command
             Dim psi As New ProcessStartInfo(command)
-            ' The process is started directly, not through the shell, so command has to name an
-            ' executable rather than a document.
+            ' Unless run as administrator, the process is started directly, not through the shell,
+            ' so command has to name an executable rather than a document.
             psi.UseShellExecute = False
             If workingDirectory <> "" Then psi.WorkingDirectory = workingDirectory
             ' The arguments get a leading space, for example " /x".
             If arguments <> "" Then psi.Arguments &= " " & arguments
             If hideWindow Then psi.WindowStyle = ProcessWindowStyle.Hidden
             If runAsAdministrator Then
-                If Environment.OSVersion.Version.Major > 6 Then
+                If Environment.OSVersion.Version.Major >= 6 Then
+                    psi.UseShellExecute = True
                     psi.Verb = "runas"
                 End If
             End If
@@ -159,12 +160,13 @@ Public Module ModulSonstiges2
             ElseIf obj.GetType Is GetType(Double) Then
                 Dim dblwert As Double = CType(obj, Double)
                 text = dblwert.ToString("G", getCultureInvariant)
+                If Not Double.IsNaN(dblwert) AndAlso Not Double.IsInfinity(dblwert) AndAlso text.IndexOfAny(New Char() {"."c, "E"c}) < 0 Then text &= ".0"
             ElseIf obj.GetType Is GetType(Date) Then
                 Dim dateWert As Date = CDate(obj)
                 Dim format As String
                 If dateWert.Year = 0 Then
                     format = "G"
-                ElseIf dateWert.Hour = 0 Then
+                ElseIf dateWert.TimeOfDay = TimeSpan.Zero Then
                     format = "d"
                 Else
                     format = "G"
@@ -211,7 +213,7 @@ Public Module ModulSonstiges2
                 text = Mid(text, 2, text.Length - 2)
                 obj = CDate(DateTime.Parse(text, getCultureInvariant))
             ElseIf istGanzeZahl(anfangsZeichen, True) OrElse ((anfangsZeichen = "-" OrElse anfangsZeichen = "+") AndAlso istGanzeZahl(anfangsZeichenExtra, True)) Then
-                If text.Contains(".") Then
+                If text.Contains(".") OrElse text.Contains("E") Then
                     obj = Double.Parse(text, getCultureInvariant)
                 Else
                     obj = CInt(text)
