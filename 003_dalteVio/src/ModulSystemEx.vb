@@ -99,16 +99,19 @@ Public Module ModulSystemEx
         Dim istadmin As Boolean = False
         Try
             ' Any failure while looking up the user or group returns False.
-            Dim upCurrent As UserPrincipal = UserPrincipal.Current
+            Using upCurrent As UserPrincipal = UserPrincipal.Current, ctxCurrent As PrincipalContext = upCurrent.Context
 
-            'Die Administratoren dienen blauäugig als Attendant
-            Dim adminGroup As GroupPrincipal = GroupPrincipal.FindByIdentity(New PrincipalContext(ContextType.Machine, Nothing), "Administratoren")
-            If upCurrent.IsMemberOf(adminGroup) Then
-                istadmin = True
-            Else
-                adminGroup = GroupPrincipal.FindByIdentity(New PrincipalContext(ContextType.Domain, Nothing), "Administratoren")
-                istadmin = upCurrent.IsMemberOf(adminGroup)
-            End If
+                'Die Administratoren dienen blauäugig als Attendant
+                Dim adminSid As String = New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.BuiltinAdministratorsSid, Nothing).Value
+                Using ctxMachine As New PrincipalContext(ContextType.Machine, Nothing), adminGroup As GroupPrincipal = GroupPrincipal.FindByIdentity(ctxMachine, IdentityType.Sid, adminSid)
+                    istadmin = upCurrent.IsMemberOf(adminGroup)
+                End Using
+                If Not istadmin Then
+                    Using ctxDomain As New PrincipalContext(ContextType.Domain, Nothing), adminGroupDomain As GroupPrincipal = GroupPrincipal.FindByIdentity(ctxDomain, IdentityType.Sid, adminSid)
+                        istadmin = upCurrent.IsMemberOf(adminGroupDomain)
+                    End Using
+                End If
+            End Using
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
