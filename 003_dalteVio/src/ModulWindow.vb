@@ -99,7 +99,7 @@ Public Module ModulWindow
                 y = CInt(actOptionsAllgemein.getOption(key, "y", dbFeldTyp.typGanzeZahl, 0))
                 ' Both values 0 means no position was saved, so the window is centered instead.
                 If x = 0 And y = 0 Then
-                    If frm.Parent Is Nothing Then
+                    If frm.Owner Is Nothing Then
                         frm.WindowStartupLocation = Windows.WindowStartupLocation.CenterScreen
                     Else
                         frm.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
@@ -169,7 +169,7 @@ Public Module ModulWindow
         Try
             Dim frm As Windows.Window = CType(sender, Windows.Window)
             frm.WindowState = Windows.WindowState.Maximized
-            RemoveHandler frm.Loaded, AddressOf window_SourceInitialized
+            RemoveHandler frm.SourceInitialized, AddressOf window_SourceInitialized
         Catch ex As Exception
             showError(ex)
         End Try
