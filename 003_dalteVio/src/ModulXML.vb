@@ -57,7 +57,7 @@ Public Module ModulXML
                     If attribut.Name.ContainsCI("xmlns") Then
                         ' For a declaration such as xmlns:p the LocalName is "p", which becomes
                         ' the prefix.
-                        namespaceManager.AddNamespace(attribut.LocalName, attribut.Value)
+                        namespaceManager.AddNamespace(If(attribut.Name = "xmlns", "", attribut.LocalName), attribut.Value)
                     End If
                 Next
             End If
