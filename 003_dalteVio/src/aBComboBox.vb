@@ -128,10 +128,11 @@ getout:
             actEchterFocusVerlust = False
 
             If Not (e.NewFocus Is Nothing) Then
-                Dim fe As FrameworkElement = CType(e.NewFocus, FrameworkElement)
-                If fe.IsDescendantOf(Me) Then Exit Sub
-                If Not (Window.GetWindow(fe) Is Window.GetWindow(Me)) Then Exit Sub
-                If (fe.GetType Is GetType(ComboBoxItem)) Then Exit Sub
+                Dim fe As FrameworkElement = TryCast(e.NewFocus, FrameworkElement)
+                If fe IsNot Nothing AndAlso fe.IsDescendantOf(Me) Then Exit Sub
+                Dim newFocusObj As DependencyObject = TryCast(e.NewFocus, DependencyObject)
+                If newFocusObj IsNot Nothing AndAlso Not (Window.GetWindow(newFocusObj) Is Window.GetWindow(Me)) Then Exit Sub
+                If (e.NewFocus.GetType Is GetType(ComboBoxItem)) Then Exit Sub
             End If
             ' A rejected value cancels the focus change by marking it handled, so the user stays
             ' in the box until the text matches an entry or is cleared.
