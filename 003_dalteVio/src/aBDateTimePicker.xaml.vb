@@ -293,8 +293,9 @@ Public Class aBDateTimePicker
         Try
             ' The flag is used once. The first layout pass after a deferred focus request moves
             ' focus to the text box.
-            If actSetFocusOnLayoutUpdated = False Or actTextBox.IsFocused Then Exit Sub
+            If actSetFocusOnLayoutUpdated = False Then Exit Sub
             actSetFocusOnLayoutUpdated = False
+            If actTextBox.IsFocused Then Exit Sub
             actTextBox.Focus()
         Catch ex As Exception
             showError(ex, 0, "")
