@@ -49,6 +49,7 @@ Public Class ClassFormel
             End Select
 
         Catch ex As Exception
+            actWert = -1
             showError(ex)
         End Try
     End Sub
@@ -77,6 +78,7 @@ Public Class ClassFormel
             actGebundenAn = feld
             actBetragZeitraum = typZeitraum.Jahr  ' Default
         Catch ex As Exception
+            actWert = -1
             showError(ex)
         End Try
     End Sub
