@@ -36,11 +36,13 @@ Public Class ClassUploadSync
             serverInterface.uploadFileEx(fi)
             funcAnswer = True
 
-            actUploadStreamWithProgress.Close()
-            actUploadStreamWithProgress.Dispose()
-
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex)
+        Finally
+            If Not (actUploadStreamWithProgress Is Nothing) Then
+                actUploadStreamWithProgress.Close()
+                actUploadStreamWithProgress.Dispose()
+            End If
         End Try
 
         Return funcAnswer
@@ -164,6 +166,7 @@ Class ClassStreamWithProgress
             funcAnswer = bytesNowRead
         Catch ex As Exception
             elteTra.ModulMeldung.showError(ex)
+            Throw
         End Try
 
         Return funcAnswer
