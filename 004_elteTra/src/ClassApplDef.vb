@@ -70,13 +70,14 @@ Public Class ClassApplDef
         actApplListe = "'" & Replace(actIDApplikation, "'", "''") & "'"
         ' Walks the parent chain and builds a quoted, comma-separated list for an IN clause.
         ' Example: "A" with parent "B", which has no parent, gives "'A','B'". The loop ends only
-        ' at a row without a parent, so the chain must not contain a cycle. The loop overwrites
-        ' actIDBasisApplikation, which is empty after a successful load.
-        While actIDBasisApplikation <> ""
-            actApplListe &= ",'" & Replace(actIDBasisApplikation, "'", "''") & "'"
+        ' at a row without a parent, so the chain must not contain a cycle. The loop uses a
+        ' local copy, so actIDBasisApplikation keeps the loaded parent ID.
+        Dim walkID As String = actIDBasisApplikation
+        While walkID <> ""
+            actApplListe &= ",'" & Replace(walkID, "'", "''") & "'"
             ' A failed lookup returns False with actApplListe partly built.
-            If Not db.dLookup("Applications", "IDparent_application", actIDBasisApplikation, value, Nothing, "ID", dbFeldTyp.typText) Then Exit Function
-            actIDBasisApplikation = nzStr(value)
+            If Not db.dLookup("Applications", "IDparent_application", walkID, value, Nothing, "ID", dbFeldTyp.typText) Then Exit Function
+            walkID = nzStr(value)
         End While
 
         load = True
