@@ -71,7 +71,9 @@ Public MustInherit Class ClassDatenordnerBenutzer
                     ' The flags are set on a copy, so the shared property definition keeps its
                     ' own record.
                     Dim c As ClassDbRecord = eigenschaft.actRecord.copy
-                    c.setValueEx("actChangeRecht", r.getRechtÄndern)
+                    ' Licence and portal write protection apply as in getDefRecht; chat objects
+                    ' stay writable, as saveRecordEx skips the rights check for them.
+                    c.setValueEx("actChangeRecht", r.getRechtÄndern AndAlso (def.isChatObjekt OrElse Not (actLizenzReadOnly Or actIDAdressePortalUser <> "")))
                     c.setValueEx("actIsStandardSystemFeld", eigenschaft.actIsStandardSystemFeld)
 
                     liste.Add(c)
