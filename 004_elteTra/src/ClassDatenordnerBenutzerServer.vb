@@ -413,7 +413,7 @@ Public Class ClassDatenordnerBenutzerServer
                     delAuswahl = deleteAuswahl.nurAktive
                 End If
 
-                auswahlBeding = getObjektSelektionx(def, delAuswahl, typRechtAktion.öffnen, ModulObjTypConst.typCheckRecht.checkAndFilter, False)
+                auswahlBeding = getObjektSelektionx(def, delAuswahl, typRechtAktion.löschen, ModulObjTypConst.typCheckRecht.checkAndFilter, False)
                 selektion = appendBedingung(selektion, auswahlBeding, "AND")
 
                 setBedingung = "system_delete_at=" & setWert
@@ -827,8 +827,8 @@ Public Class ClassDatenordnerBenutzerServer
 
             If IDAdresse = "" Then
                 IDAdresse = actDatenordnerZugriffServer.getIDAdresse(bezugIDObjekt, bezugIDInstanz)
-                record.setValue("IDAdresse", IDAdresse, True)
             End If
+            record.setValue("IDAdresse", IDAdresse, True)
 
             'Lookups von Bezug holen:
             autoFelder = New Collection
