@@ -158,7 +158,7 @@ Public MustInherit Class ClassDatenordnerZugriff
         Try
             If IDInstanz = "" Then Exit Function
 
-            SyncLock (Me)
+            SyncLock (actKurzinfos)
                 getKurzinfoDef = getKurzinfoCache(def, IDInstanz)
             End SyncLock
         Catch ex As Exception
@@ -182,6 +182,7 @@ Public MustInherit Class ClassDatenordnerZugriff
             ' call.
             If getKurzinfoCache = "" Then
                 '' um Zirkelbezug zu verhindern
+                If actKurzinfos.Contains(key) Then actKurzinfos.Remove(key)
                 actKurzinfos.Add("Zirkelbezug", key)
                 ' While getKurzinfo runs, the key holds the text "Zirkelbezug". A record whose
                 ' short text reaches itself again gets that text instead of recursing without end.
