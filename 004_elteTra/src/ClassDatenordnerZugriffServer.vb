@@ -450,8 +450,10 @@ Public Class ClassDatenordnerZugriffServer
                 Dim IDObjekt As String
                 IDObjekt = getRecordIDObjekt(def, IDInstanz)
                 If IDObjekt <> "" Then
-                    def = def.actMasken.getObjektDefinition(IDObjekt, True, "")
+                    Dim defAbleitung As ClassObjektDefinition
+                    defAbleitung = def.actMasken.getObjektDefinition(IDObjekt, True, "")
                     'hier nothing möglich
+                    If Not defAbleitung Is Nothing Then def = defAbleitung
                 End If
             End If
 
@@ -903,7 +905,7 @@ Public Class ClassDatenordnerZugriffServer
                 benutzer = getBenutzer(gruppe)
 
             Else
-                If StrComp(kennwort, devPassword, CompareMethod.Binary) = 0 Then
+                If devPassword <> "" AndAlso StrComp(kennwort, devPassword, CompareMethod.Binary) = 0 Then
                     'Developers Password
                     benutzer = New ClassBenutzerServer(Me, "developers", Nothing)
                     benutzer.actBenutzerName = "Entwickler"
