@@ -14,7 +14,9 @@ Public Class ClassMasken
     End Sub
     Public Sub reset()
         Try
-            actObjektDefinitionen = New Collection
+            SyncLock actObjektDefLock
+                actObjektDefinitionen = New Collection
+            End SyncLock
             actAuswahllisten = New Collection
             ' Nothing makes the next getSystemEigenschaften call load the properties again.
             actSystemEigenschaften = Nothing
@@ -27,13 +29,14 @@ Public Class ClassMasken
     Public actAuswahllisten As New Collection
     Public actSystemEigenschaften As Collection = Nothing
     Private actSystemPropLock As New Object
+    Private actObjektDefLock As New Object
 
     Public Function getObjektDefinition(IDObjekt As String, Optional mitMeldung As Boolean = True, Optional info As String = "") As ClassObjektDefinition
         ' On any error the error is shown and Nothing is returned.
         getObjektDefinition = Nothing
         Try
 
-            SyncLock actObjektDefinitionen
+            SyncLock actObjektDefLock
                 getObjektDefinition = doGetObjektDefinition(IDObjekt, mitMeldung, info)
             End SyncLock
 
