@@ -109,6 +109,7 @@ Public Class ClassObjektEigenschaft
             actID = nzStr(record.getValue("system_ID"))
             actTyp = record.getValue("type")
             actIDUnterobjekt = nzStr(record.getValue("IDsub_object"))
+            actUnterObjektDefinition = Nothing
             actObjektFeld = nzStr(record.getValue("objektFeld"))
             ' The sub-object ID and object field are only kept for Objekt, Eigenschaft and
             ' Relation types. For other types they are cleared, so getUnterObjektDefinition
@@ -119,6 +120,7 @@ Public Class ClassObjektEigenschaft
                 actObjektFeld = ""
             End If
             actIDListe = nzStr(record.getValue("IDlist"))
+            actAuswahlliste = Nothing
             actNoReport = record.getValue("no_report")
             actAutoBerichtFeld = record.getValue("isAutoBerichtFeld")
 
