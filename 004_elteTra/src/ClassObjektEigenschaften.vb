@@ -69,33 +69,39 @@ Public Class ClassObjektEigenschaften
                     ' Must be non-Nothing before importEigenschaften runs, because that method
                     ' reads its Count.
                     actEigenschaften = New Collection
+                    Dim fertig As Boolean = False
 
-                    ' Inherited properties (or system properties without a parent) are imported
-                    ' first. importEigenschaften only resolves overrides when the collection
-                    ' already holds entries.
-                    If actDefHauptgruppe.actAbleitungVater IsNot Nothing Then
-                        eigenschaften = actDefHauptgruppe.actAbleitungVater.actEigenschaften.getDefaultEigenschaften
-                    Else
-                        eigenschaften = actDefHauptgruppe.actMasken.getSystemEigenschaften
-                    End If
-                    If eigenschaften Is Nothing Then Exit Function
+                    Try
+                        ' Inherited properties (or system properties without a parent) are imported
+                        ' first. importEigenschaften only resolves overrides when the collection
+                        ' already holds entries.
+                        If actDefHauptgruppe.actAbleitungVater IsNot Nothing Then
+                            eigenschaften = actDefHauptgruppe.actAbleitungVater.actEigenschaften.getDefaultEigenschaften
+                        Else
+                            eigenschaften = actDefHauptgruppe.actMasken.getSystemEigenschaften
+                        End If
+                        If eigenschaften Is Nothing Then Exit Function
 
-                    importEigenschaften(eigenschaften)
+                        importEigenschaften(eigenschaften)
 
-                    ' Own stored properties come second, so an override replaces the inherited
-                    ' entry with the same actGebundenAn.
-                    eigenschaften = actMasken.actDatenordnerZugriff.loadEigenschaften(Me)
-                    If eigenschaften Is Nothing Then Exit Function
+                        ' Own stored properties come second, so an override replaces the inherited
+                        ' entry with the same actGebundenAn.
+                        eigenschaften = actMasken.actDatenordnerZugriff.loadEigenschaften(Me)
+                        If eigenschaften Is Nothing Then Exit Function
 
-                    importEigenschaften(eigenschaften)
+                        importEigenschaften(eigenschaften)
 
-                    ' Runs after loading, so a stored relation to "-8" stops the generated
-                    ' document relation from being added twice.
-                    insertDokumenteRelation()
+                        ' Runs after loading, so a stored relation to "-8" stops the generated
+                        ' document relation from being added twice.
+                        insertDokumenteRelation()
 
-                    ' sortEigenschaften returns a new collection, so the result must be assigned
-                    ' back.
-                    actEigenschaften = sortEigenschaften(actEigenschaften)
+                        ' sortEigenschaften returns a new collection, so the result must be assigned
+                        ' back.
+                        actEigenschaften = sortEigenschaften(actEigenschaften)
+                        fertig = True
+                    Finally
+                        If Not fertig Then actEigenschaften = Nothing
+                    End Try
 
                 End If
 
