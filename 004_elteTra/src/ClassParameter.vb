@@ -96,10 +96,11 @@ Public Class ClassParameter
             Dim data As Object = Nothing
 
             Dim abschnittbeginn As Integer
+            Dim paraString As String = actParaString
             If abschnitt = "" Then
                 abschnittbeginn = 1
                 ' A leading break lets a field on the first line match the break-feld-= search.
-                actParaString = actUmbruchZeichen & actParaString
+                paraString = actUmbruchZeichen & paraString
             Else
                 abschnittbeginn = InStr(actParaString, "[" & abschnitt & "]" & actUmbruchZeichen, CompareMethod.Text)
                 If abschnittbeginn = 0 Then Exit Try
@@ -107,28 +108,26 @@ Public Class ClassParameter
 
             ' Starting at the header skips same-named fields in earlier sections; the search can
             ' still run past this section, hence the check below.
-            Dim start As Integer = InStr(abschnittbeginn, actParaString, actUmbruchZeichen & feld & "=", CompareMethod.Text)
+            Dim start As Integer = InStr(abschnittbeginn, paraString, actUmbruchZeichen & feld & "=", CompareMethod.Text)
             If start = 0 Then Exit Try
 
-            If abschnitt <> "" Then
-                ' The first break followed by "[" after the header is the next section; a field
-                ' found beyond it belongs there.
-                Dim abschnittende As Integer = InStr(abschnittbeginn, actParaString, actUmbruchZeichen & "[", CompareMethod.Text)
-                If abschnittende <> 0 And abschnittende < start Then
-                    Exit Try
-                End If
+            ' The first break followed by "[" after the section start is the next section; a field
+            ' found beyond it belongs there.
+            Dim abschnittende As Integer = InStr(abschnittbeginn, paraString, actUmbruchZeichen & "[", CompareMethod.Text)
+            If abschnittende <> 0 And abschnittende < start Then
+                Exit Try
             End If
 
             ' Skips break, name and "=", e.g. CRLF (2) plus "Farbe" (5) plus 1 lands on the first
             ' value character.
             start += feld.Length + actUmbruchZeichen.Length + 1
-            Dim ende As Integer = InStr(start, actParaString, actUmbruchZeichen, CompareMethod.Text)
+            Dim ende As Integer = InStr(start, paraString, actUmbruchZeichen, CompareMethod.Text)
             Dim ergStr As String
             ' The last line may lack a break; the value then runs to the end.
             If ende = 0 Then
-                ergStr = Mid(actParaString, start)
+                ergStr = Mid(paraString, start)
             Else
-                ergStr = Mid(actParaString, start, ende - start)
+                ergStr = Mid(paraString, start, ende - start)
             End If
 
             'wenn Feld ein Text oder Memo ist, Returns decodieren
@@ -188,14 +187,20 @@ Public Class ClassParameter
 
             'Feldanfang suchen
             start = InStr(abschnittbeginn, actParaString, actUmbruchZeichen & feld & "=", CompareMethod.Text)
+            ' A field on the first line has no break before it; it belongs to the unnamed section.
+            If abschnitt = "" AndAlso Left(actParaString, Len(feld) + 1) = feld & "=" Then start = 1 - actUmbruchZeichen.Length
             ' Moved past the break so the removal below keeps the preceding line's break.
             If start <> 0 Then
                 start += actUmbruchZeichen.Length
+                Dim abschnittende As Integer
                 If abschnitt <> "" Then
-                    Dim abschnittende As Integer = InStr(abschnittbeginn, actParaString, actUmbruchZeichen & "[")
-                    ' The match lies in a later section, so it is treated as absent.
-                    If abschnittende <> 0 And abschnittende < start Then start = 0
+                    abschnittende = InStr(abschnittbeginn, actParaString, actUmbruchZeichen & "[")
+                Else
+                    ' The unnamed section ends at the first header, which may be the first line.
+                    abschnittende = InStr(actUmbruchZeichen & actParaString, actUmbruchZeichen & "[")
                 End If
+                ' The match lies in a later section, so it is treated as absent.
+                If abschnittende <> 0 And abschnittende < start Then start = 0
             End If
 
             ' The old line is removed with its break; the new line is then inserted, so a changed
@@ -211,11 +216,19 @@ Public Class ClassParameter
 
             'Zeile anhaengen
             If abschnitt = "" Then
-                ' Fields without a section are appended at the very end of the text.
-                If Right(actParaString, actUmbruchZeichen.Length) <> actUmbruchZeichen Then
-                    actParaString = actParaString & actUmbruchZeichen
+                ' Fields without a section are inserted before the first header, or appended at
+                ' the very end of the text when there is none.
+                abschnittbeginn = InStr(actUmbruchZeichen & actParaString, actUmbruchZeichen & "[")
+                If abschnittbeginn = 0 Then
+                    If Right(actParaString, actUmbruchZeichen.Length) <> actUmbruchZeichen Then
+                        actParaString = actParaString & actUmbruchZeichen
+                    End If
+                    actParaString = actParaString & feld & "=" & Data & actUmbruchZeichen
+                Else
+                    actParaString = Left(actParaString, abschnittbeginn - 1) _
+                                    & feld & "=" & Data & actUmbruchZeichen _
+                                    & Mid(actParaString, abschnittbeginn)
                 End If
-                actParaString = actParaString & feld & "=" & Data & actUmbruchZeichen
             Else
                 ' Points just after the header: "[" + name + "]" + break, e.g. "Druck" with CRLF
                 ' is 2 + 5 + 2 = 9 characters past the "[".
