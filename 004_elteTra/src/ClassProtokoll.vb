@@ -226,7 +226,11 @@ Public Class ClassProtokollDatensatz
             actSave.actInfo = info
 
             ' New saves go in front of the existing ones.
-            actSaves.Add(actSave, Nothing, 1)
+            If actSaves.Count = 0 Then
+                actSaves.Add(actSave)
+            Else
+                actSaves.Add(actSave, Nothing, 1)
+            End If
             result = actSave
 
         Catch ex As Exception
@@ -401,12 +405,13 @@ exiast:
 
             For Each actFeld In actFelder
                 i = 0
-                ' Adds the number of changes cut from the output: 5 changes with maxHistorie 3
-                ' adds 2. The list in memory is not shortened.
+                ' Writes the stored count plus the number of changes cut from the output: 5 changes
+                ' with maxHistorie 3 adds 2. The list in memory is not shortened.
+                Dim countDel As Integer = actFeld.actCountDel
                 If maxHistorie > 0 And actFeld.actÄnderungen.Count > maxHistorie Then
-                    actFeld.actCountDel += actFeld.actÄnderungen.Count - maxHistorie
+                    countDel += actFeld.actÄnderungen.Count - maxHistorie
                 End If
-                strWriter.Write(actFeld.actGebundenesFeld & vbTab & CStr(actFeld.actCountDel))
+                strWriter.Write(actFeld.actGebundenesFeld & vbTab & CStr(countDel))
                 For Each actChange In actFeld.actÄnderungen
                     result2 = actChange.actText
                     returnsAndTabsKodieren(result2, False)
