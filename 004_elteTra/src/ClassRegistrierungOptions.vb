@@ -53,8 +53,9 @@ Public Class ClassRegistrierungOptions
 
     Function checkRegKeyVorhanden(ByVal abschnitt As String, ByVal feld As String) As Boolean
         Dim erg As Boolean = False
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Try
-            Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\VB and VBA Program Settings\" & actHauptOrdner & "\" & abschnitt)
+            key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\VB and VBA Program Settings\" & actHauptOrdner & "\" & abschnitt)
             If key Is Nothing Then Exit Try
 
             Dim names() As String = key.GetValueNames
@@ -69,6 +70,8 @@ Public Class ClassRegistrierungOptions
             Next
         Catch ex As Exception
             showError(ex, 0)
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
         Return erg
     End Function
