@@ -672,7 +672,7 @@ Public Class ClassServerInterfaceWeb
             If sitzung Is Nothing Then
                 Exit Function
             End If
-            getSubObjects = collectionToListe(getAbleitungenEx(sitzung.actDatenordnerBenutzer, IDObjekt, False), ";")
+            getSubObjects = collectionToListe(getAbleitungenEx(sitzung.actDatenordnerBenutzer, IDObjekt, ohneArchiv), ";")
         Catch ex As Exception
             showError(ex)
         Finally
@@ -842,6 +842,7 @@ Public Class ClassServerInterfaceWeb
             showError(ex)
         Finally
             If objFileInfo Is Nothing = False Then objFileInfo.Directory.Delete(True)
+            endProc(sitzung)
         End Try
     End Function
     Public Function registerPortalUser(ByVal eMail As String, ByVal kennwort As String) As String Implements IServerInterfaceWeb.registerPortalUser
