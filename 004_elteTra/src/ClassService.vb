@@ -283,10 +283,10 @@ Start:
                     GoTo Start
                 End If
             Next
-
-            actSitzungenTimer.Start()
         Catch ex As Exception
             Call showError(ex)
+        Finally
+            actSitzungenTimer.Start()
         End Try
     End Sub
 End Class
