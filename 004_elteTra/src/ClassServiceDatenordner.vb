@@ -28,7 +28,7 @@ Public Class ClassServiceDatenordner
 
             ' Same lock as openDatenordnerZugriff, so no lookup sees the folder half removed.
             SyncLock actService.actServicesDatenordner
-                Call actService.actServicesDatenordner.Remove(actDatenordnerZugriff.actDatenOrdner)
+                If actDatenordnerZugriff IsNot Nothing Then Call actService.actServicesDatenordner.Remove(actDatenordnerZugriff.actDatenOrdner)
             End SyncLock
 
 
