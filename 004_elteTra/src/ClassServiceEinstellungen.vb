@@ -96,6 +96,9 @@ Public Class ClassServiceEinstellungen
             para.setPara(sectionName, "SMTPBenutzer", dbFeldTyp.typText, actSMTPBenutzer)
             para.setPara(sectionName, "SMTPKennwort", dbFeldTyp.typText, konvertString(actSMTPKennwort))
             para.setPara(sectionName, "externeIP", dbFeldTyp.typText, actExterneIP)
+            para.setPara(sectionName, "SSL", dbFeldTyp.typJaNein, actSSL)
+            para.setPara(sectionName, "Cors", dbFeldTyp.typJaNein, actCors)
+            para.setPara(sectionName, "nurWeb", dbFeldTyp.typJaNein, actNurWebService)
 
             saveServerSicherheit = saveText(file, para.getParaString)
         Catch ex As Exception
