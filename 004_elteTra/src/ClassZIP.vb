@@ -254,9 +254,9 @@ Public Class ClassZIP
         getInternalName = datei
         Try
             Dim ext = getExtension(datei)
-            ' The base name keeps at most 127 minus the extension length characters, e.g. 124 for
+            ' The base name keeps at most 126 minus the extension length characters, e.g. 123 for
             ' "pdf". Any folder part of the path is dropped.
-            getInternalName = Left(cutExtension(getName(datei)), 127 - ext.Length) & "." & ext
+            getInternalName = Left(cutExtension(getName(datei)), 126 - ext.Length) & "." & ext
         Catch ex As Exception
             showError(ex)
         End Try
