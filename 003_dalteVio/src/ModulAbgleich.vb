@@ -882,7 +882,7 @@ Public Module ModulAbgleich
                             ' Example: "Vorlage.docx" is kept as "Vorlage.bak" and replaces an
                             ' older "Vorlage.bak". A target that already ends in ".bak" gets no
                             ' backup.
-                            nachDateiBackup = cutExtension(nachDatei) & ".bak"
+                            nachDateiBackup = If(getExtension(nachDatei) = "", nachDatei, cutExtension(nachDatei)) & ".bak"
                             If nachDateiBackup <> nachDatei Then
                                 If nachApplikation.existDateiServer(nachDateiBackup) Then nachApplikation.deleteFileServer(nachDateiBackup, True, True)
                                 nachApplikation.renameFileServer(nachDatei, nachDateiBackup, True)

@@ -46,7 +46,7 @@ Public Module ModulDatei
                 deleteFile(nach, False)
             End If
             ' Creates the target folder, without which File.Copy would throw.
-            If createOrdner(cutName(nach), True) = False Then Return ergebnis
+            If InStr(nach, "\") <> 0 AndAlso createOrdner(cutName(nach), True) = False Then Return ergebnis
 
             System.IO.File.Copy(von, nach)
             ergebnis = True
@@ -148,7 +148,7 @@ Public Module ModulDatei
                     If Backup AndAlso existDatei(nachDatei) Then
                         ' The extension is replaced, e.g. C:\a\b.txt is backed up as C:\a\b.bak.
                         ' An older backup is removed even if it is read-only.
-                        Dim bakDatei As String = cutExtension(nachDatei) & ".bak"
+                        Dim bakDatei As String = If(getExtension(nachDatei) = "", nachDatei, cutExtension(nachDatei)) & ".bak"
                         ' Option Compare Text makes this comparison case-insensitive, so a target
                         ' already ending in .BAK is never renamed onto itself.
                         If bakDatei <> nachDatei Then
@@ -323,16 +323,16 @@ Public Module ModulDatei
         Try
             Dim daten As Byte()
             Dim länge As Integer
-            Dim fs As New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim s As New System.IO.BinaryReader(fs)
+            Using fs As New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read), s As New System.IO.BinaryReader(fs)
 
-            ' CInt limits this to files below 2 GB; larger ones throw and an empty string is
-            ' returned.
-            länge = CInt(fs.Length)
-            daten = s.ReadBytes(länge)
+                ' CInt limits this to files below 2 GB; larger ones throw and an empty string is
+                ' returned.
+                länge = CInt(fs.Length)
+                daten = s.ReadBytes(länge)
 
-            s.Close()
-            fs.Close()
+                s.Close()
+                fs.Close()
+            End Using
 
             If dekodieren Then daten = konvertBytes(daten)
             ergebnis = bytesToString(daten)
@@ -352,16 +352,15 @@ Public Module ModulDatei
         Try
             Dim daten As Byte()
             Dim länge As Integer
-            Dim fs As New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-            Dim s As New System.IO.BinaryReader(fs, encoding)
+            Using fs As New System.IO.FileStream(pfad, System.IO.FileMode.Open, System.IO.FileAccess.Read), s As New System.IO.BinaryReader(fs, encoding)
+                ' Same 2 GB limit as loadText. Failure returns Nothing, and an empty file gives an
+                ' empty array.
+                länge = CInt(fs.Length)
+                daten = s.ReadBytes(länge)
 
-            ' Same 2 GB limit as loadText. Failure returns Nothing, and an empty file gives an
-            ' empty array.
-            länge = CInt(fs.Length)
-            daten = s.ReadBytes(länge)
-
-            s.Close()
-            fs.Close()
+                s.Close()
+                fs.Close()
+            End Using
 
             ergebnis = daten
         Catch e As Exception
@@ -385,13 +384,13 @@ Public Module ModulDatei
 
             If kodieren Then bytesDaten = konvertBytes(bytesDaten)
             ' FileMode.Create truncates an existing file or creates a new one.
-            Dim fs As New System.IO.FileStream(pfad, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            Dim s As New System.IO.BinaryWriter(fs)
+            Using fs As New System.IO.FileStream(pfad, System.IO.FileMode.Create, System.IO.FileAccess.Write), s As New System.IO.BinaryWriter(fs)
 
-            s.Write(bytesDaten)
+                s.Write(bytesDaten)
 
-            s.Close()
-            fs.Close()
+                s.Close()
+                fs.Close()
+            End Using
             ergebnis = True
         Catch e As Exception
             showError(e, 0, "")
