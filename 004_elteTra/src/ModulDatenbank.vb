@@ -109,7 +109,7 @@ Public Module ModulDatenbank
                     feldTyp = dbFeldTyp.typDezimalzahl
                     fieldSizeObj = Nothing
                 ElseIf datentypString = "timestamp" Then
-                    feldTyp = dbFeldTyp.typUhrzeit
+                    feldTyp = dbFeldTyp.typUnbekannt
                     fieldSizeObj = Nothing
                 ElseIf datentypString = "smalldatetime" OrElse datentypString = "datetime" Then
                     feldTyp = dbFeldTyp.typDatumUhrzeit
