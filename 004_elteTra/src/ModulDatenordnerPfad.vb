@@ -29,6 +29,7 @@ Public Module ModulDatenordnerPfad
                 loadDatenordnerPfad.loadPara(para, "Zugangsdaten", False, True)
             End If
         Catch ex As Exception
+            loadDatenordnerPfad = Nothing
             ModulMeldung.showError(ex, 0, "")
         End Try
     End Function
