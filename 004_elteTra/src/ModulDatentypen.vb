@@ -290,8 +290,13 @@ ende:
             End Select
 
         Catch ex As Exception
-            ' Any conversion error falls back to the plain String conversion of the value.
-            dataToString = CType(Daten, String)
+            ' Any conversion error falls back to the plain String conversion of the value, or to
+            ' "" if the value has none.
+            Try
+                dataToString = CType(Daten, String)
+            Catch
+                dataToString = ""
+            End Try
         End Try
 
 ende:
@@ -365,7 +370,7 @@ ende:
                     End Select
 
                 Case dbFeldTyp.typGuid
-                    aBMsgBox("Text kann nicht in GUID konvertiert werden", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+                    erg = New Guid(Daten)
 
                 Case Else
                     erg = Daten
@@ -433,7 +438,11 @@ ende:
                     End If
 
                 Case dbFeldTyp.typGuid
-                    aBMsgBox("Objekt kann nicht in GUID konvertiert werden", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+                    If TypeOf obj Is Guid Then
+                        erg = obj
+                    Else
+                        erg = New Guid(nz)
+                    End If
 
                 Case Else
                     ' Text types receive the nzStr text, not the original object.
@@ -579,7 +588,10 @@ ende:
                     ' String.CompareTo is culture-sensitive.
                     ergInteger = nzStr(obj1).CompareTo(nzStr(obj2))
 
-                ' typLong, typGuid and typUnbekannt all land here and are compared as nzStr text.
+                Case dbFeldTyp.typLong
+                    ergInteger = nzLng(obj1).CompareTo(nzLng(obj2))
+
+                ' typGuid and typUnbekannt land here and are compared as nzStr text.
                 Case Else
                     'typGuid kann nicht verarbeitet werden
                     ergInteger = nzStr(obj1).CompareTo(nzStr(obj2))
@@ -609,7 +621,7 @@ ende:
     ''' 
     ''' Datum, Uhrzeit, DatumUhrzeit:
     ''' Year = 0 => kurze Uhrzeit
-    ''' Hour = 0 => nur Datum
+    ''' Uhrzeit = 00:00:00 => nur Datum
     ''' </summary>
     ''' <param name="daten">das übergebene Objekt</param>
     ''' <param name="datentyp">der Datentyp der vorliegenden Daten</param>
@@ -638,9 +650,9 @@ ende:
                     If d.Year = 0 Then
                         ergString = d.ToShortTimeString
                     Else
-                        ' Only the hour decides: a value whose hour is 0 is written as a date
+                        ' A value whose time of day is exactly 00:00:00 is written as a date
                         ' only.
-                        If d.Hour = 0 Then
+                        If d.TimeOfDay.Ticks = 0 Then
                             ergString = d.ToString("dd.MM.yyyy")
                         Else
                             ergString = d.ToString("dd.MM.yyyy HH:mm:ss")
@@ -751,7 +763,9 @@ ende:
                     End Select
 
                 Case dbFeldTyp.typGuid
-                    aBMsgBox("Text kann nicht in GUID konvertiert werden", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+                    If daten <> "" Then
+                        erg = New Guid(daten)
+                    End If
 
                 Case Else
                     erg = daten
