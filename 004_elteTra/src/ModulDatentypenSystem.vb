@@ -243,7 +243,7 @@ Public Module ModulDatentypenSystem
                     Dim datum As DateTime = CDate(Daten)
                     If datum.Year = 0 Then
                         dataToStringNeutralSystem = datum.ToShortTimeString
-                    ElseIf datum.Hour = 0 Then
+                    ElseIf datum.TimeOfDay = TimeSpan.Zero Then
                         dataToStringNeutralSystem = datum.ToString("dd.MM.yyyy")
                     Else
                         dataToStringNeutralSystem = datum.ToString("dd.MM.yyyy HH:mm:ss")
@@ -289,7 +289,12 @@ Public Module ModulDatentypenSystem
                 Case "System.Double"
                     erg = CDbl(Daten)
                 Case "System.DateTime"
-                    erg = CDate(Daten)
+                    Dim datum As DateTime
+                    If DateTime.TryParseExact(Daten, New String() {"dd.MM.yyyy HH:mm:ss", "dd.MM.yyyy"}, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, datum) Then
+                        erg = datum
+                    Else
+                        erg = CDate(Daten)
+                    End If
                 Case "System.Boolean"
                     ' Option Compare Text makes "ja" and "nein" match in any case; "1"/"0" are the
                     ' forms dataToStringNeutralSystem writes.
