@@ -76,7 +76,7 @@ Public Module ModulDbVerbindungen
                 Case oleTyp.oleAccess
                     verbindung = getVerbindungAccess(pfad, mdwDatei, userName, password, databasePassword)
                 Case oleTyp.oleFoxpro, oleTyp.oleDBase
-                    verbindung = getVerbindungDBase(pfad, treiber, dBaseVersion)
+                    If dBaseVersion = "" Then verbindung = getVerbindungDBase(pfad, treiber) Else verbindung = getVerbindungDBase(pfad, treiber, dBaseVersion)
                 Case Else
                     verbindung = ""
             End Select
@@ -237,8 +237,8 @@ ende:
         Try
             Select Case authentifizierung
                 Case typAuthentifizierung.sqlServer
-                    ' Single quotes in the password and user are doubled.
-                    connectionString = "data source=" + serverName + ";password=" + Replace(kennwort, "'", "''") + ";user id=" + Replace(benutzer, "'", "''") + ";workstation id=" + serverName + ";packet size=4096;Connect Timeout=" & CStr(timeout)
+                    ' The password and user are enclosed in single quotes, with inner single quotes doubled.
+                    connectionString = "data source=" + serverName + ";password='" + Replace(kennwort, "'", "''") + "';user id='" + Replace(benutzer, "'", "''") + "';workstation id=" + serverName + ";packet size=4096;Connect Timeout=" & CStr(timeout)
                 Case typAuthentifizierung.windows
                     ' With Windows authentication, benutzer and kennwort are ignored.
                     connectionString = "data source=" + serverName + ";Integrated Security=SSPI;workstation id=" + serverName + ";packet size=4096;Connect Timeout=" & CStr(timeout)
