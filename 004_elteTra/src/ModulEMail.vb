@@ -51,14 +51,13 @@ Public Module ModulEMail
 
 
         sendMail = False
+        Dim mail As System.Net.Mail.MailMessage = Nothing
+        Dim smtp As System.Net.Mail.SmtpClient = Nothing
 
         Try
 
             ' An empty recipient returns False without any message.
             If empfänger = "" Then Exit Function
-
-            Dim mail As System.Net.Mail.MailMessage = Nothing
-            Dim smtp As System.Net.Mail.SmtpClient = Nothing
 
             mail = New System.Net.Mail.MailMessage(absender, empfänger, betreff, plainText)
             If cc <> "" Then mail.CC.Add(cc)
@@ -102,6 +101,9 @@ Public Module ModulEMail
 
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            If Not mail Is Nothing Then mail.Dispose()
+            If Not smtp Is Nothing Then smtp.Dispose()
         End Try
     End Function
 
@@ -138,7 +140,7 @@ Public Module ModulEMail
                 ' Digits, letters (tested in upper case) and the listed punctuation stay as they
                 ' are. Everything else is hex-encoded, e.g. a space becomes "%20".
                 If (KC < 48 Or KC > 57) And (KC < 65 Or KC > 90) Then
-                    If InStr("!#$&*+-./:?@_~", PC, vbTextCompare) = 0 Then
+                    If InStr("!#$*-./:?@_~", PC, vbTextCompare) = 0 Then
                         'Restlichen Sonderzeichen in HEX-Werte 
                         Text = Left(Text, PI - 1) & "%" & Hex2(Asc(PC)) & Mid(Text, PI + 1)
                     End If
