@@ -84,6 +84,7 @@ Public Module ModulHTTP
                 If existDatei(zielDatei) Then
                     If New IO.FileInfo(zielDatei).Length = dateiLänge Then
                         count = dateiLänge
+                        httpResp.Close()
                         doHttpDownload = True
                         Exit Function
                     End If
@@ -163,9 +164,11 @@ Public Module ModulHTTP
             Select Case DirectCast(ex1.Response, System.Net.HttpWebResponse).StatusCode
                 Case HttpStatusCode.NotFound
                     If inklMeldung Then aBMsgBox("Internet-Download: Datei nicht gefunden", "", "", "", False, System.Windows.MessageBoxImage.None, False)
+                    ex1.Response.Close()
                     Exit Try
                 Case Else
                     If inklMeldung Then showError(ex1, 0, "")
+                    ex1.Response.Close()
                     Exit Try
             End Select
         Catch ex As Exception
@@ -307,7 +310,11 @@ Public Module ModulHTTP
             If httpResp Is Nothing Then Exit Function
 
             ' Returns -1 when the server sends no length, and 0 when the request fails.
-            Return CInt(httpResp.ContentLength)
+            Try
+                Return CInt(httpResp.ContentLength)
+            Finally
+                httpResp.Close()
+            End Try
 
         Catch ex As Exception
             showError(ex, 0, "")
