@@ -100,7 +100,7 @@ Public Module ModulRemote
             For Each op As OperationDescription In ep.Contract.Operations
                 ' Only operations that use the DataContractSerializer carry this behavior; the
                 ' others are left unchanged.
-                dcsob = op.Behaviors(GetType(DataContractSerializerOperationBehavior))
+                dcsob = op.Behaviors.Find(Of DataContractSerializerOperationBehavior)()
                 If dcsob IsNot Nothing Then
                     ' Int32.MaxValue is the largest value this property accepts, so it
                     ' effectively removes the limit.
