@@ -105,6 +105,8 @@ Public Module ModulSqlServer
 
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            If dienst IsNot Nothing Then dienst.Dispose()
         End Try
 
     End Function
