@@ -498,6 +498,7 @@ Public Module ModulString
             ' the result False.
             If auchNegativ AndAlso Left(Text, 1) = "-" Then
                 Text = Mid(Text, 2)
+                If Text = "" Then Exit Function
             End If
 
             Dim textLenght As Integer = Len(Text)
