@@ -48,6 +48,7 @@ Public Class elteTraTests
         Assert.True(istGanzeZahl("-42"))
         Assert.False(istGanzeZahl("-42", False))
         Assert.False(istGanzeZahl("4,2"))
+        Assert.False(istGanzeZahl("-"))
     End Sub
 
     ' Job 26: date comparison at a precision, validity ranges, time input
@@ -88,6 +89,36 @@ Public Class elteTraTests
         Finally
             IO.Directory.Delete(ordner, True)
         End Try
+    End Sub
+
+    ' Job 6: neutral texts (ini values, change log) keep the time of day and the type
+    <Fact>
+    Public Sub neutraleTexte()
+        Dim halbEins As New Date(2024, 3, 5, 0, 30, 15)
+        Assert.Equal("05.03.2024 00:30:15", dataToStringNeutral(halbEins, dbFeldTyp.typDatumUhrzeit))
+        Assert.Equal("05.03.2024 00:30:15", dataToStringNeutralSystem(halbEins))
+        Assert.True(compare(10L, 9L, dbFeldTyp.typLong) > 0)
+
+        Dim g As Guid = Guid.NewGuid
+        Dim erg As Object = Nothing
+        Assert.True(stringToDataNeutral(dataToStringNeutral(g, dbFeldTyp.typGuid), dbFeldTyp.typGuid, erg))
+        Assert.Equal(g, erg)
+    End Sub
+
+    ' Job 22: lines before the first header form the unnamed section of an ini text
+    <Fact>
+    Public Sub iniOhneAbschnitt()
+        Dim text As String = "user=sa" & vbCrLf & "[anmeldung]" & vbCrLf & "server=srv" & vbCrLf
+        Dim para As New ClassParameter(text)
+        Assert.Equal("sa", para.getPara("", "user", dbFeldTyp.typText, ""))
+        Assert.Equal("", para.getPara("", "server", dbFeldTyp.typText, ""))
+        Assert.Equal(text, para.getParaString)
+
+        Assert.True(para.setPara("", "server", dbFeldTyp.typText, "lokal"))
+        Assert.True(para.setPara("", "user", dbFeldTyp.typText, "admin"))
+        Assert.Equal("srv", para.getPara("anmeldung", "server", dbFeldTyp.typText, ""))
+        Assert.Equal("lokal", para.getPara("", "server", dbFeldTyp.typText, ""))
+        Assert.Equal("admin", para.getPara("", "user", dbFeldTyp.typText, ""))
     End Sub
 
     ' Job 22: command-line options such as /program_path= and /IDApplication=
