@@ -89,6 +89,53 @@ Public Class dalteVioTests
         Assert.Equal("", kontoPrüfen("methode60", "12345678"))
     End Sub
 
+    <Fact>
+    Public Sub Kontonummer_KurzeNummernZehnstellig()
+        ' seven digits without subaccount: check digit at position 10, weights from the right
+        Assert.Equal("0001234566", kontoPrüfen("methode63", "1234566"))
+        Assert.Equal("", kontoPrüfen("methode76", ""))
+        Assert.Equal("0396000000", kontoPrüfen("methode99", "396000000"))
+    End Sub
+
+    ' --- XML namespaces
+
+    <Fact>
+    Public Sub XML_NamespaceManagerMitStandardNamespace()
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<a xmlns=""urn:a""><b xmlns:p=""urn:p""/></a>")
+        Dim nsm As Xml.XmlNamespaceManager = ModulXML.getNamespaceManager(doc)
+        Assert.Equal("urn:p", nsm.LookupNamespace("p"))
+    End Sub
+
+    <Fact>
+    Public Sub SEPA_ElementeImPainNamespace()
+        Dim sepa As New ClassSEPADatei()
+        sepa.init("A", "COBADEFFXXX", "DE89370400440532013000", "DE98ZZZ09999999999", False, #1/1/2021#, "RCUR", False)
+        Assert.Equal("urn:iso:std:iso:20022:tech:xsd:pain.008.002.02", sepa.getXMLKnoten("GrpHdr")(0).NamespaceURI)
+        Assert.DoesNotContain("xmlns=""""", sepa.getXML())
+    End Sub
+
+    ' --- Selection
+
+    <Fact>
+    Public Sub Selektion_PlatzhalterInDerMitte()
+        Dim wert As String = "Mü%er"
+        Assert.Equal(ClassBedingung.selektionsArt.prefix, ModulSelektion.getSelektionsartFromWert(wert))
+        Assert.Equal("Mü%er", wert)
+        wert = "Mü%"
+        Assert.Equal(ClassBedingung.selektionsArt.prefix, ModulSelektion.getSelektionsartFromWert(wert))
+        Assert.Equal("Mü", wert)
+    End Sub
+
+    <Fact>
+    Public Sub Bedingungen_FeldauswahlUebernehmenSetztSelektion()
+        Dim von As New ClassBedingungen(CType(Nothing, ClassBedingung))
+        von.actBedingungen.Add(New ClassBedingung("name"), "name")
+        Dim nach As New ClassBedingungen(CType(Nothing, ClassBedingung))
+        nach.feldauswahlÜbernehmen(von)
+        Assert.Same(nach, nach.findBedingung("name").actSelektion)
+    End Sub
+
     ' --- SEPA direct debit
 
     <Fact>
@@ -190,6 +237,11 @@ Public Class dalteVioTests
         Assert.Equal("""a""""b""", ModulSonstiges2.objToString("a""b"))
         Assert.Equal("-3.5", ModulSonstiges2.objToString(-3.5))
         Assert.Equal("null", ModulSonstiges2.objToString(Nothing))
+        ' whole doubles and times after midnight survive the round trip
+        pos = 1
+        Assert.IsType(Of Double)(ModulSonstiges2.getNextObj(ModulSonstiges2.objToString(2.0), pos))
+        pos = 1
+        Assert.Equal(#1/31/2020 12:30:00 AM#, ModulSonstiges2.getNextObj(ModulSonstiges2.objToString(#1/31/2020 12:30:00 AM#), pos))
     End Sub
 
     <Fact>
