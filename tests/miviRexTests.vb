@@ -38,6 +38,7 @@ Public Class miviRexTests
         Assert.Equal("nvarchar(max)", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypNVarchar, -1))
         Assert.Equal("datetime", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypDatetime, 0))
         Assert.Equal("bit", miviRex.ModulStrukturFunktionen.getSQLTypName(miviRex.GlobalsE.SystemtypenE.SystemtypBit, 0))
+        Assert.Equal("varbinary(16)", miviRex.ModulStrukturFunktionen.getSQLTypName(165, 16))
         Assert.Equal("", miviRex.ModulStrukturFunktionen.getSQLTypName(35, 16))
     End Sub
 
