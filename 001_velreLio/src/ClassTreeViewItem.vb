@@ -249,11 +249,7 @@ Public Class ClassTreeViewItem
         Try
             ' If one of the removed children is the tree's selected item, the selection is cleared
             ' so the tree does not keep a removed item.
-            If actTreeView IsNot Nothing Then
-                For Each item As ClassTreeViewItem In actChildren.Children
-                    If actTreeView.actSelectedItem Is item Then actTreeView.actSelectedItem = Nothing
-                Next
-            End If
+            If actTreeView IsNot Nothing AndAlso actChildren.Children.Contains(actTreeView.actSelectedItem) Then actTreeView.actSelectedItem = Nothing
             actChildren.Children.Clear()
         Catch ex As Exception
             showError(ex, 0, "")

@@ -19,21 +19,21 @@ Public Module ModulAnpassungen
             ' thrown. A 32-bit process on 64-bit Windows is redirected to Wow6432Node. A missing
             ' key ends the sub silently.
             Using aKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Jet\4.0\Engines\Excel", True)
-            If aKey Is Nothing Then Exit Sub
+                If aKey Is Nothing Then Exit Sub
 
-            If backToOrg Then
-                ' If TypeGuessRows_ORG was never written, GetValue returns Nothing and SetValue
-                ' throws, which ends up in showError.
-                aKey.SetValue("TypeGuessRows", aKey.GetValue("TypeGuessRows_ORG"))
-            Else
-                ' The original is saved only while the current value is nonzero. A second call
-                ' therefore cannot overwrite the saved value with 0.
-                If nzInt(aKey.GetValue("TypeGuessRows")) <> 0 Then
-                    aKey.SetValue("TypeGuessRows_ORG", aKey.GetValue("TypeGuessRows"))
-                    ' With 0, the Jet Excel driver samples more rows before guessing column types.
-                    aKey.SetValue("TypeGuessRows", 0)
+                If backToOrg Then
+                    ' If TypeGuessRows_ORG was never written, GetValue returns Nothing and SetValue
+                    ' throws, which ends up in showError.
+                    aKey.SetValue("TypeGuessRows", aKey.GetValue("TypeGuessRows_ORG"))
+                Else
+                    ' The original is saved only while the current value is nonzero. A second call
+                    ' therefore cannot overwrite the saved value with 0.
+                    If nzInt(aKey.GetValue("TypeGuessRows")) <> 0 Then
+                        aKey.SetValue("TypeGuessRows_ORG", aKey.GetValue("TypeGuessRows"))
+                        ' With 0, the Jet Excel driver samples more rows before guessing column types.
+                        aKey.SetValue("TypeGuessRows", 0)
+                    End If
                 End If
-            End If
             End Using
         Catch exS As SecurityException
             'auf manchen Rechnern tritt dieser Fehler auf

@@ -45,8 +45,6 @@ Public Module ModulDrucken
 
             Dim sHVerh = ctl.ActualWidth / ctl.ActualHeight
 
-            Dim sHVerhPapier As Double = cap.OrientedPageMediaWidth / cap.OrientedPageMediaHeight
-
             Dim cntAutoZoom As Boolean
             Dim cntLeftMargin As Double, cntRightMargin As Double, cntTopMargin As Double, cntBottomMargin As Double
             Getdruckränder(cap, cntAutoZoom, cntLeftMargin, cntRightMargin, cntTopMargin, cntBottomMargin)

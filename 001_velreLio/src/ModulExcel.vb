@@ -39,12 +39,7 @@ Public Module ModulExcel
                 End If
             End If
 
-            Try
-                ' A failed Open is rethrown.
-                excelBook = excelApp.Workbooks.Open(Datei, [ReadOnly]:=flagReadOnly)
-            Catch excEx As Exception
-                Throw excEx
-            End Try
+            excelBook = excelApp.Workbooks.Open(Datei, [ReadOnly]:=flagReadOnly)
 
             If excelBook Is Nothing Then
                 If isNewExcel Then excelApp.Quit()
