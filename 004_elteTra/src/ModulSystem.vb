@@ -305,19 +305,23 @@ Public Module ModulSystem
         Try
             ' Empty and UNC paths are returned unchanged.
             If pfad = "" OrElse pfad.StartsWith("\\") Then Exit Function
-            Dim mc As New System.Management.ManagementClass("Win32_NetworkConnection")
-            Dim instances As ManagementObjectCollection = mc.GetInstances()
-            For Each instance As ManagementObject In instances
-                Dim localname As String = nzStr(instance.GetPropertyValue("LocalName"))
-                ' Only the first character, the drive letter, is compared, case-insensitively
-                ' under Option Compare Text. The first matching connection wins; with no match
-                ' the path stays unchanged. "Z:\daten\a.txt" with LocalName "Z:" and
-                ' RemotePath "\\srv\share" gives "\\srv\share\daten\a.txt".
-                If Left(localname, 1) = Left(pfad, 1) Then
-                    localPathToUNCPath = Replace(pfad, localname, nzStr(instance.GetPropertyValue("RemotePath")))
-                    Exit Function
-                End If
-            Next
+            Using mc As New System.Management.ManagementClass("Win32_NetworkConnection")
+                Using instances As ManagementObjectCollection = mc.GetInstances()
+                    For Each instance As ManagementObject In instances
+                        Using instance
+                            Dim localname As String = nzStr(instance.GetPropertyValue("LocalName"))
+                            ' Only the first character, the drive letter, is compared, case-insensitively
+                            ' under Option Compare Text. The first matching connection wins; with no match
+                            ' the path stays unchanged. "Z:\daten\a.txt" with LocalName "Z:" and
+                            ' RemotePath "\\srv\share" gives "\\srv\share\daten\a.txt".
+                            If Left(localname, 1) = Left(pfad, 1) Then
+                                localPathToUNCPath = Replace(pfad, localname, nzStr(instance.GetPropertyValue("RemotePath")))
+                                Exit Function
+                            End If
+                        End Using
+                    Next
+                End Using
+            End Using
 
         Catch err As Exception
             showError(err, 0, "")
