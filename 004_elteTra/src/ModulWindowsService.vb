@@ -8,7 +8,11 @@ Public Module ModulWindowsService
         Try
             service = Nothing
             Dim serv As ServiceController = New ServiceController(serviceName, rechnerName)
-            If isServiceInstalled(serv) Then service = serv
+            If isServiceInstalled(serv) Then
+                service = serv
+            Else
+                serv.Dispose()
+            End If
 
             ' True with service Nothing means not installed; False follows only an exception, and
             ' then the install state is unknown.
@@ -25,10 +29,10 @@ Public Module ModulWindowsService
 
         Try
             ' Creating a ServiceController contacts nothing; reading DisplayName is the first real
-            ' access, and any exception from it counts as not installed.
+            ' access; only a missing service counts as not installed, other errors are passed on.
             Dim serviceName As String = service.DisplayName
             erg = True
-        Catch ex As Exception
+        Catch ex As InvalidOperationException When TypeOf ex.InnerException Is ComponentModel.Win32Exception AndAlso CType(ex.InnerException, ComponentModel.Win32Exception).NativeErrorCode = 1060
 
         End Try
 
