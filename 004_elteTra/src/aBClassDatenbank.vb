@@ -415,7 +415,7 @@ Public Class ClassRow
                 actChanged = True
             End If
             ' An empty string is stored as DBNull, the same as Nothing.
-            If wert Is Nothing Or CType(wert, String) = "" Then wert = DBNull.Value
+            If wert Is Nothing OrElse (TypeOf wert Is String AndAlso CStr(wert) = "") Then wert = DBNull.Value
             actRow.Item(bezeichnung) = wert
         Catch ex As Exception
             showError(ex, 0, "")
@@ -498,9 +498,11 @@ Public MustInherit Class ClassRecordset
             ds.Tables.Add(actDt)
             ' IgnoreSchema is the default, so only data is written unless another mode is passed.
             ds.WriteXml(datei, mode)
+            ds.Tables.Remove(actDt)
             ds = Nothing
             xmlExport = True
         Catch ex As Exception
+            If Not ds Is Nothing AndAlso Not actDt Is Nothing AndAlso actDt.DataSet Is ds Then ds.Tables.Remove(actDt)
             showError(ex, 0, "")
         End Try
     End Function
@@ -515,10 +517,12 @@ Public MustInherit Class ClassRecordset
             ds.Tables.Add(actDt)
             ' ReadXml loads the file into actDt. updateAll then writes those rows to the database.
             ds.ReadXml(datei)
+            ds.Tables.Remove(actDt)
             ds = Nothing
-            updateAll(False)
+            If Not updateAll(False) Then Exit Function
             xmlImport = True
         Catch ex As Exception
+            If Not ds Is Nothing AndAlso Not actDt Is Nothing AndAlso actDt.DataSet Is ds Then ds.Tables.Remove(actDt)
             showError(ex, 0, "")
         End Try
     End Function
