@@ -108,7 +108,7 @@ Public Class ClassMSSQLDatenbank
                                       Optional ByRef meldung As String = "", _
                                       Optional ByVal inclEvent As Boolean = True) As Boolean
         Dim i As Integer = 0
-        Dim cmdSql As System.Data.SqlClient.SqlCommand
+        Dim cmdSql As System.Data.SqlClient.SqlCommand = Nothing
 
         execute = False
 
@@ -142,6 +142,8 @@ Public Class ClassMSSQLDatenbank
                     ' number in meldung, e.g. "Timeout expired." & vbCrLf & "Fehler-Nr.: 0".
                     meldung = ex.Message & vbCrLf & "Fehler-Nr.: " & i
                 End If
+            Finally
+                If cmdSql IsNot Nothing Then cmdSql.Dispose()
             End Try
 
             Exit While

@@ -106,7 +106,7 @@ Public Class ClassODBCDatenbank
                                       Optional ByVal mitMeldung As Boolean = True, _
                                       Optional ByRef meldung As String = "", _
                                       Optional ByVal inclEvent As Boolean = True) As Boolean
-        Dim cmdOdbc As System.Data.Odbc.OdbcCommand
+        Dim cmdOdbc As System.Data.Odbc.OdbcCommand = Nothing
 
         execute = False
 
@@ -130,6 +130,8 @@ Public Class ClassODBCDatenbank
                 ' number.
                 meldung = Err.Description
             End If
+        Finally
+            If cmdOdbc IsNot Nothing Then cmdOdbc.Dispose()
         End Try
 
     End Function

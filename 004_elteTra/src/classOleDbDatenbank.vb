@@ -121,7 +121,7 @@ Partial Public Class ClassOleDbDatenbank
                                       Optional ByVal mitMeldung As Boolean = True, _
                                       Optional ByRef meldung As String = "", _
                                       Optional ByVal inclEvent As Boolean = True) As Boolean
-        Dim cmdOleDb As System.Data.OleDb.OleDbCommand
+        Dim cmdOleDb As System.Data.OleDb.OleDbCommand = Nothing
 
         execute = False
 
@@ -158,6 +158,8 @@ Partial Public Class ClassOleDbDatenbank
                     ' ausgeführt werden:" & vbCrLf & "DELETE FROM x".
                     meldung = Err.Description & vbCrLf & vbCrLf & "Befehl konnte nicht ausgeführt werden:" & vbCrLf & sql
                 End If
+            Finally
+                If cmdOleDb IsNot Nothing Then cmdOleDb.Dispose()
             End Try
 
             Exit While
