@@ -139,4 +139,27 @@ Public Class elteTraTests
         Assert.Equal(3, j("anzahl"))
     End Sub
 
+    ' Job 2: rows loaded into a recordset take binary field values and are exported to XML, twice
+    ' from the same recordset. The table stands in for the rows that open loads from SQL Server.
+    <Fact>
+    Public Sub recordsetWerteUndXmlExport()
+        Dim ordner As String = neuerOrdner()
+        Try
+            Dim rst As New ClassMSSQLRecordset(Nothing, "SELECT * FROM dokumente")
+            rst.actDt = New DataTable
+            rst.actDt.Columns.Add("inhalt", GetType(Byte()))
+            rst.actDt.Rows.Add(DBNull.Value)
+            Dim zeile As ClassRow = rst.getRow(1)
+            zeile.setValue("inhalt", New Byte() {1, 2, 3})
+            Assert.Equal(New Byte() {1, 2, 3}, CType(zeile.getValue("inhalt"), Byte()))
+
+            Dim datei As String = IO.Path.Combine(ordner, "dokumente.xml")
+            Assert.True(rst.xmlExport(datei, "dokumente"))
+            Assert.True(rst.xmlExport(datei, "dokumente"))
+            Assert.Contains("<inhalt>AQID</inhalt>", IO.File.ReadAllText(datei))
+        Finally
+            IO.Directory.Delete(ordner, True)
+        End Try
+    End Sub
+
 End Class
