@@ -498,12 +498,13 @@ Public MustInherit Class ClassRecordset
             ds.Tables.Add(actDt)
             ' IgnoreSchema is the default, so only data is written unless another mode is passed.
             ds.WriteXml(datei, mode)
-            ds.Tables.Remove(actDt)
             ds = Nothing
             xmlExport = True
         Catch ex As Exception
-            If Not ds Is Nothing AndAlso Not actDt Is Nothing AndAlso actDt.DataSet Is ds Then ds.Tables.Remove(actDt)
             showError(ex, 0, "")
+        Finally
+            ' actDt leaves the temporary DataSet again, so the next export or import can add it.
+            If Not actDt Is Nothing AndAlso Not actDt.DataSet Is Nothing Then actDt.DataSet.Tables.Remove(actDt)
         End Try
     End Function
     Public Function xmlImport(datei As String, Optional tabelle As String = "") As Boolean
@@ -517,13 +518,14 @@ Public MustInherit Class ClassRecordset
             ds.Tables.Add(actDt)
             ' ReadXml loads the file into actDt. updateAll then writes those rows to the database.
             ds.ReadXml(datei)
-            ds.Tables.Remove(actDt)
             ds = Nothing
             If Not updateAll(False) Then Exit Function
             xmlImport = True
         Catch ex As Exception
-            If Not ds Is Nothing AndAlso Not actDt Is Nothing AndAlso actDt.DataSet Is ds Then ds.Tables.Remove(actDt)
             showError(ex, 0, "")
+        Finally
+            ' actDt leaves the temporary DataSet again, so the next export or import can add it.
+            If Not actDt Is Nothing AndAlso Not actDt.DataSet Is Nothing Then actDt.DataSet.Tables.Remove(actDt)
         End Try
     End Function
 
