@@ -16,7 +16,7 @@ Public Class ClassPages
     ''' A handler sets abbruch to True to cancel going back.
     ''' </summary>
     Public Event beforeBack(ByRef abbruch As Boolean)
-    Private WithEvents actZurück As New obveTor
+    Private WithEvents actZurück As New aBButton
     Private actGrid As New Grid
     Private WithEvents actTa1 As ThicknessAnimation
     Private WithEvents actTa2 As ThicknessAnimation

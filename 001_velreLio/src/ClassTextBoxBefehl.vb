@@ -31,7 +31,7 @@ Public Class ClassTextBoxBefehl
     Public actChanged As Boolean    'flag that the value of the textbox has been changed by the user (insert, delete a character; select another row in the combobox)
 
     'commmandbutton for processing
-    Public WithEvents actBefehl As obveTor
+    Public WithEvents actBefehl As aBButton
 
     ''' <summary>
     ''' One-shot request to focus the control after the next layout pass.

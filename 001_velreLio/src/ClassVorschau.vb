@@ -50,8 +50,8 @@ Public Class ClassVorschau
     Private actMediaElement As MediaElement          'dies ist das Videoelement
     Private actRtf As RichTextBox
     Private actThread As Thread = Nothing
-    Private WithEvents btnÖffnen As New dalteVio.obveTor
-    Private WithEvents btnSave As New dalteVio.obveTor
+    Private WithEvents btnÖffnen As New dalteVio.aBButton
+    Private WithEvents btnSave As New dalteVio.aBButton
 
     Private actMailAnhänge As New ListBox
     Private actLabelMailAnhänge As New Label

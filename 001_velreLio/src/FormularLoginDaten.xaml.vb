@@ -121,7 +121,7 @@ Partial Public Class LoginFormular
     ''' <summary>
     ''' verlässt den Dialog ohne Ergebnis
     ''' </summary>
-    Private Sub btnCancel_obveTorClick(sender As Object, e As EventArgs) Handles btnCancel.Click
+    Private Sub btnCancel_aBButtonClick(sender As Object, e As EventArgs) Handles btnCancel.Click
 
         Try
 
@@ -137,7 +137,7 @@ Partial Public Class LoginFormular
     ''' <summary>
     ''' speichert die Anmeldedaten
     ''' </summary>
-    Private Sub btnOK_obveTorClick(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOK.Click
+    Private Sub btnOK_aBButtonClick(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOK.Click
 
         Try
 

@@ -234,7 +234,7 @@ Public Class FormularManuellerAbgleich
 
     End Sub
 
-    Private Sub btnSaveZuordnung_obveTorClick(sender As Object, e As RoutedEventArgs) Handles btnSaveZuordnung.Click
+    Private Sub btnSaveZuordnung_aBButtonClick(sender As Object, e As RoutedEventArgs) Handles btnSaveZuordnung.Click
 
         Try
 

@@ -103,7 +103,7 @@ Partial Public Class FormularProtokoll
     ''' <summary>
     ''' Es wurde auf den Abbruch-Kopf geklickt.
     ''' </summary>
-    Private Sub btnAbbruch_obveTorClick() Handles btnAbbruch.Click
+    Private Sub btnAbbruch_aBButtonClick() Handles btnAbbruch.Click
         Try
 
             Call Close()
@@ -118,7 +118,7 @@ Partial Public Class FormularProtokoll
     ''' <summary>
     ''' Es wurde auf den Hilfe-Kopf geklickt.
     ''' </summary>
-    Private Sub btnHilfe_obveTorClick() Handles btnHilfe.Click
+    Private Sub btnHilfe_aBButtonClick() Handles btnHilfe.Click
         Try
             Call openHelp(actZeile.actApplikation.actApplHilfeDatei(), "protocol")
         Catch ex As Exception
@@ -128,7 +128,7 @@ Partial Public Class FormularProtokoll
     End Sub
 
 
-    Private Sub btnDrucken_obveTorClick() Handles btnDrucken.Click
+    Private Sub btnDrucken_aBButtonClick() Handles btnDrucken.Click
 
         Try
             ' Ausdruck des aktuellen Protokolls

@@ -374,7 +374,7 @@ Partial Public Class FormularSuche
         End Try
     End Sub
 
-    Private Sub btnHilfe_obveTorClick() Handles btnHilfe.Click
+    Private Sub btnHilfe_aBButtonClick() Handles btnHilfe.Click
         Try
             openHelp(actApplikationUI.actApplikation.actApplHilfeDatei, "search")
         Catch ex As Exception

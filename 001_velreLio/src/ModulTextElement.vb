@@ -134,10 +134,10 @@ Public Module ModulTextElement
     ''' Builds a borderless button with fixed width dx, stretched to the row height. It starts
     ''' collapsed, so the caller must make it visible. An empty tooltip leaves no tooltip set.
     ''' </summary>
-    Public Function createBefehl(ByVal bildIndex As String, ByVal dx As Double, ByVal tooltip As String) As dalteVio.obveTor
-        Dim btn As dalteVio.obveTor = Nothing
+    Public Function createBefehl(ByVal bildIndex As String, ByVal dx As Double, ByVal tooltip As String) As dalteVio.aBButton
+        Dim btn As dalteVio.aBButton = Nothing
         Try
-            btn = New dalteVio.obveTor("", bildIndex)
+            btn = New dalteVio.aBButton("", bildIndex)
             ' Not focusable, so a click leaves keyboard focus on the current text element.
             btn.Focusable = False
             btn.BorderThickness = New Thickness(0)

@@ -145,7 +145,7 @@ Public Class FormularSqlAnmeldung
     End Sub
 
 
-    Private Sub btnDataPath_obveTorClick(sender As Object, e As EventArgs) Handles btnDataPath.Click
+    Private Sub btnDataPath_aBButtonClick(sender As Object, e As EventArgs) Handles btnDataPath.Click
 
         Try
 
@@ -166,7 +166,7 @@ Public Class FormularSqlAnmeldung
     End Sub
 
 
-    Private Sub btnBackupPath_obveTorClick(sender As Object, e As EventArgs) Handles btnBackupPath.Click
+    Private Sub btnBackupPath_aBButtonClick(sender As Object, e As EventArgs) Handles btnBackupPath.Click
 
         Try
 

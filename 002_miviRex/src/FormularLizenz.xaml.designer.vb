@@ -23,7 +23,7 @@ Partial Public Class FormularLizenz
     
     Friend WithEvents txtLizenzdatei As System.Windows.Controls.TextBox
     
-    Friend WithEvents btnLizenzdatei As dalteVio.obveTor
+    Friend WithEvents btnLizenzdatei As dalteVio.aBButton
     
     Friend WithEvents lblKundennummer As System.Windows.Controls.Label
     
@@ -37,11 +37,11 @@ Partial Public Class FormularLizenz
     
     Friend WithEvents linkAGBs As System.Windows.Documents.Hyperlink
     
-    Friend WithEvents btnHelp As dalteVio.obveTor
+    Friend WithEvents btnHelp As dalteVio.aBButton
     
-    Friend WithEvents btnCancel As dalteVio.obveTor
+    Friend WithEvents btnCancel As dalteVio.aBButton
     
-    Friend WithEvents btnNext As dalteVio.obveTor
+    Friend WithEvents btnNext As dalteVio.aBButton
     
     Friend WithEvents actStatusLabel As System.Windows.Controls.Label
     
@@ -106,7 +106,7 @@ Partial Public Class FormularLizenz
             Return
         End If
         If (connectionId = 11) Then
-            Me.btnLizenzdatei = CType(target, dalteVio.obveTor)
+            Me.btnLizenzdatei = CType(target, dalteVio.aBButton)
             Return
         End If
         If (connectionId = 12) Then
@@ -134,15 +134,15 @@ Partial Public Class FormularLizenz
             Return
         End If
         If (connectionId = 18) Then
-            Me.btnHelp = CType(target, dalteVio.obveTor)
+            Me.btnHelp = CType(target, dalteVio.aBButton)
             Return
         End If
         If (connectionId = 19) Then
-            Me.btnCancel = CType(target, dalteVio.obveTor)
+            Me.btnCancel = CType(target, dalteVio.aBButton)
             Return
         End If
         If (connectionId = 20) Then
-            Me.btnNext = CType(target, dalteVio.obveTor)
+            Me.btnNext = CType(target, dalteVio.aBButton)
             Return
         End If
         If (connectionId = 21) Then

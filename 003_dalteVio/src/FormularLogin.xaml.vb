@@ -28,7 +28,7 @@ Public Class FormularLogin
         End Try
     End Sub
 
-    Private Sub btnCancel_obveTorClick(sender As System.Object, e As System.EventArgs) Handles btnCancel.Click
+    Private Sub btnCancel_aBButtonClick(sender As System.Object, e As System.EventArgs) Handles btnCancel.Click
         Try
             Me.DialogResult = False
             Me.Close()
@@ -38,7 +38,7 @@ Public Class FormularLogin
 
     End Sub
 
-    Private Sub btnOK_obveTorClick(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnOK.Click
+    Private Sub btnOK_aBButtonClick(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnOK.Click
         Try
             If Me.txtUser.Text = "" Then
                 Call aBMsgBox("Bitte geben Sie einen Benutzernamen ein!", "", "", "", False, MessageBoxImage.None, False)

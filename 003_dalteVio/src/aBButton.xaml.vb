@@ -6,9 +6,9 @@ Imports System.Windows.Media
 Imports elteTra
 
 ''' <summary>
-''' Interaction logic for obveTor.xaml
+''' Interaction logic for aBButton.xaml
 ''' </summary>
-Partial Public Class obveTor
+Partial Public Class aBButton
     Inherits Button
     ''' <summary>
     ''' Holds the key last passed to imageSource; the getter returns this key, not the loaded image.
@@ -187,7 +187,7 @@ Partial Public Class obveTor
     ''' <summary>
     ''' Only the image is animated on hover; the text stays as it is.
     ''' </summary>
-    Private Sub obveTor_MouseEnter(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.MouseEnter
+    Private Sub aBButton_MouseEnter(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.MouseEnter
         Try
             animateMouseEnter(actImage)
         Catch ex As Exception
@@ -195,7 +195,7 @@ Partial Public Class obveTor
         End Try
     End Sub
 
-    Private Sub obveTor_MouseLeave(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
+    Private Sub aBButton_MouseLeave(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles Me.MouseLeave
         Try
             animateMouseLeave(actImage)
         Catch ex As Exception
