@@ -8,7 +8,7 @@ Public Class elteTraTests
         Return ordner
     End Function
 
-    ' Job 15: a password-zipped archive document (ZipCrypto, as the archive stores them) is read back
+    ' A password-zipped archive document (ZipCrypto, as the archive stores them) is read back
     ' through ModulZip/ClassZIP. Zipping goes through ClassZIP.save, which calls aBMsgBox and so
     ' does not run under Mono; the document is made here with the zip package itself.
     <Fact>
@@ -30,7 +30,7 @@ Public Class elteTraTests
         End Try
     End Sub
 
-    ' Job 26: XOR coding of ini files and passwords, message texts, text helpers
+    ' XOR coding of ini files and passwords, message texts, text helpers
     <Fact>
     Public Sub stringHelfer()
         ' Each byte XOR its 1-based position
@@ -51,7 +51,7 @@ Public Class elteTraTests
         Assert.False(istGanzeZahl("-"))
     End Sub
 
-    ' Job 26: date comparison at a precision, validity ranges, time input
+    ' Date comparison at a precision, validity ranges, time input
     <Fact>
     Public Sub datumHelfer()
         Dim a As New Date(2024, 3, 5, 10, 15, 59)
@@ -71,7 +71,7 @@ Public Class elteTraTests
         Assert.Equal("2560", formatUhrzeit("2560"))
     End Sub
 
-    ' Job 25: coded text files (aBOptions.ini, licences) are written and read back
+    ' Coded text files (aBOptions.ini, licences) are written and read back
     <Fact>
     Public Sub kodierteTextdatei()
         Dim ordner As String = neuerOrdner()
@@ -91,7 +91,7 @@ Public Class elteTraTests
         End Try
     End Sub
 
-    ' Job 6: neutral texts (ini values, change log) keep the time of day and the type
+    ' Neutral texts (ini values, change log) keep the time of day and the type
     <Fact>
     Public Sub neutraleTexte()
         Dim halbEins As New Date(2024, 3, 5, 0, 30, 15)
@@ -105,7 +105,7 @@ Public Class elteTraTests
         Assert.Equal(g, erg)
     End Sub
 
-    ' Job 22: lines before the first header form the unnamed section of an ini text
+    ' Lines before the first header form the unnamed section of an ini text
     <Fact>
     Public Sub iniOhneAbschnitt()
         Dim text As String = "user=sa" & vbCrLf & "[anmeldung]" & vbCrLf & "server=srv" & vbCrLf
@@ -121,7 +121,7 @@ Public Class elteTraTests
         Assert.Equal("admin", para.getPara("", "user", dbFeldTyp.typText, ""))
     End Sub
 
-    ' Job 22: command-line options such as /program_path= and /IDApplication=
+    ' Command-line options such as /program_path= and /IDApplication=
     <Fact>
     Public Sub kommandozeilenOptionen()
         Dim cmd As String = "/program_path=C:\Programme\x y /IDApplication=5"
@@ -130,7 +130,7 @@ Public Class elteTraTests
         Assert.Equal("", getOption(cmd, "webAppOrdner"))
     End Sub
 
-    ' Job 21: a JSON object becomes the dictionary of ClassJson
+    ' A JSON object becomes the dictionary of ClassJson
     <Fact>
     Public Sub jsonObjekt()
         Dim j As New ClassJson("{""ID"":""4711"",""anzahl"":3}")
@@ -139,7 +139,7 @@ Public Class elteTraTests
         Assert.Equal(3, j("anzahl"))
     End Sub
 
-    ' Job 2: rows loaded into a recordset take binary field values and are exported to XML, twice
+    ' Rows loaded into a recordset take binary field values and are exported to XML, twice
     ' from the same recordset. The table stands in for the rows that open loads from SQL Server.
     <Fact>
     Public Sub recordsetWerteUndXmlExport()

@@ -1,6 +1,6 @@
-' Tests of velreLio's jobs in the second half of its files whose path runs under Mono (no
-' System.Windows type on it), through the client's own code.
-Public Class velreLioTestsB
+' Tests of velreLio's jobs whose path runs under Mono (no System.Windows type on it), through
+' the client's own code.
+Public Class velreLioTests
 
     ''' <summary>A record of the import source as the takeover builds it (ClassDatensatz is MustInherit).</summary>
     Private Class ImportDatensatz
@@ -17,7 +17,7 @@ Public Class velreLioTestsB
         Return New ImportDatensatz(def)
     End Function
 
-    ' Job 17 (import / takeover): an imported address is normalised. The OMDS salutation is taken from
+    ' Import / takeover: an imported address is normalised. The OMDS salutation is taken from
     ' the sex, a missing or empty letter greeting is built from title and name, an existing one is kept.
     <Fact>
     Public Sub importAdresseAnpassen()
@@ -44,7 +44,7 @@ Public Class velreLioTestsB
         Assert.False(ohneGeschlecht.existFeld("IDAgentur"))
     End Sub
 
-    ' Job 17 (import / takeover): a claim's done flag and completion date are matched. A completion
+    ' Import / takeover: a claim's done flag and completion date are matched. A completion
     ' date already there is kept, and a claim marked not done that has one is switched to done.
     <Fact>
     Public Sub importSchadenAnpassen()
@@ -61,7 +61,7 @@ Public Class velreLioTestsB
         Assert.Equal("ja", offen.getValue("Erledigter Schaden"))
     End Sub
 
-    ' Job 17 (import / matching): two fields flagged for matching share a name and the first is a
+    ' Import / matching: two fields flagged for matching share a name and the first is a
     ' reference field. The second is skipped like any repeated name, and the fields after it still
     ' count for matching.
     <Fact>
@@ -77,7 +77,7 @@ Public Class velreLioTestsB
         Assert.True(ziel.getAbgleichFelder(False).Contains("Ort"))
     End Sub
 
-    ' Job 17 (import schema copy): a copied field mapping keeps the source data type.
+    ' Import schema copy: a copied field mapping keeps the source data type.
     <Fact>
     Public Sub feldZuordnungKopie()
         Dim zuordnung As New velreLio.ClassFeldZuordnung(Nothing, "PLZ", "Zahl")
@@ -131,7 +131,7 @@ Public Class velreLioTestsB
         End Sub
     End Class
 
-    ' Job 10 (Word reports): the width of a report table is the sum of its column widths; Word counts
+    ' Word reports: the width of a report table is the sum of its column widths; Word counts
     ' the columns from 1.
     <Fact>
     Public Sub wordTabellenBreite()
