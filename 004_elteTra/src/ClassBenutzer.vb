@@ -75,8 +75,7 @@ Public Class ClassBenutzer
                     actUseUserFilter = nzBool(record.getValue("UseUserFilter"))
                     ' UserListe is comma-separated, while the owner lists checked by
                     ' ClassUserFilter are split on semicolons.
-                    Dim b As String = nzStr(record.getValue("UserListe"))
-                    actUserListe = listeToCollection(b, ",", False, dbFeldTyp.typText, True)
+                    actUserListe = listeToCollection(nzStr(record.getValue("UserListe")), ",", False, dbFeldTyp.typText, True)
 
                 End If
 

@@ -157,9 +157,7 @@ exiast:
     ''' </summary>
     Function setValueEx(ByVal gebundenAn As String, ByVal wert As Object) As ClassDbFeld
 
-        Dim result As ClassDbFeld = setValue(gebundenAn, wert, False)
-
-        Return result
+        Return setValue(gebundenAn, wert, False)
 
     End Function
 

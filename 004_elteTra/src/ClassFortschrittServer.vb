@@ -12,13 +12,10 @@ Partial Public Class ClassFortschrittServer
     ''' caller can cancel. Without callbacks it never cancels.
     ''' </summary>
     Public Overrides Sub updateBasis(nr As Double, info As String, ByRef abbruch As Boolean)
-        Dim ret As Boolean
-
         Try
             abbruch = False
             If Not actSitzung.actCallbacks Is Nothing Then 'Versuchen bei vorlaufenden Callbacks zu erkennen, dass die Verbindung weg is (keine Callback exceptions möglich)
-                ret = actSitzung.actCallbacks.fortschritt(nr, actAnzahl, info)
-                abbruch = Not ret
+                abbruch = Not actSitzung.actCallbacks.fortschritt(nr, actAnzahl, info)
             End If
         Catch ex As Exception
             ModulMeldung.showError(ex)

@@ -55,9 +55,7 @@ Public Class ClassRechtInclSel
     'returns true if a userselektion exists
     Public Function hatUserSelektion() As Boolean
         ' Checks the stored text, so this can be true while getRechtUserSelektion returns "".
-        Dim istRueck As Boolean = actRechtUserSelektion <> ""
-
-        Return istRueck
+        Return actRechtUserSelektion <> ""
     End Function
 
     'copy rechte from vaterrecht that ones in rechtinclsel

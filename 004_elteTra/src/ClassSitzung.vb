@@ -79,9 +79,7 @@ Public Class ClassSitzung
     End Sub
 
     Public Function newFortschritt() As ClassFortschrittServer
-        Dim ret As New ClassFortschrittServer(Me)
-
-        newFortschritt = ret
+        newFortschritt = New ClassFortschrittServer(Me)
     End Function
 
     Public Function open(datenpfad As String, anmeldung As ClassAnmeldung, wartungErforderlich As Boolean) As Boolean

@@ -309,12 +309,9 @@ ende:
     End Function
 
     Public Function getODBCVerbindung(treiber As String, datei As String) As String
-        Dim verbindung As String
-
         ' The driver name is wrapped in braces because driver names may contain spaces and
         ' parentheses.
-        verbindung = "Driver={" + treiber + "};Dbq=" + datei + ";"
-        Return verbindung
+        Return "Driver={" + treiber + "};Dbq=" + datei + ";"
 
     End Function
 
