@@ -261,15 +261,15 @@ Public Class ClassObjektEigenschaften
 
             ' Example: object "7" bound to "RelationDokumente" gives system_ID
             ' "7/RelationDokumente".
-            record.add("system_ID", CStr(actDefHauptgruppe.actIDObjekt & "/" & gebundenAn))
-            record.add("bound_on", CStr(gebundenAn))
-            record.add("name", CStr(bezeichnung))
-            record.add("substitution_symbol", CStr(interneBezeichnung))
+            record.add("system_ID", actDefHauptgruppe.actIDObjekt & "/" & gebundenAn)
+            record.add("bound_on", gebundenAn)
+            record.add("name", bezeichnung)
+            record.add("substitution_symbol", interneBezeichnung)
             record.add("type", 4)
-            record.add("IDsub_object", CStr(IDObjekt))
-            record.add("relation_field", CStr(nachFeld))
+            record.add("IDsub_object", IDObjekt)
+            record.add("relation_field", nachFeld)
             record.add("relation_auto_open", autoOpen)
-            record.add("relation_selection", CStr(selektion))
+            record.add("relation_selection", selektion)
             record.add("relation_derivation_info", showAbleitungsInfo)
 
             eigenschaft = New ClassObjektEigenschaft(actDefHauptgruppe.actMasken, actDefHauptgruppe, record)

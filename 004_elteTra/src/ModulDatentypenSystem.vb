@@ -300,9 +300,9 @@ Public Module ModulDatentypenSystem
                     ' forms dataToStringNeutralSystem writes.
                     Select Case Daten
                         Case "", "0", "nein"
-                            erg = CBool(False)
+                            erg = False
                         Case "1", "ja"
-                            erg = CBool(True)
+                            erg = True
                         Case Else
                             erg = CBool(Daten)
                     End Select
