@@ -765,7 +765,7 @@ Public Class ClassDatenordnerBenutzerServer
         Dim defDokument As ClassObjektDefinition
         Try
             'Zieldatei und Kennwort erzeugen:
-            defDokument = getObjektDefinition("-8", True)
+            defDokument = getObjektDefinition(IDObjektDokumente, True)
             If defDokument Is Nothing Then
                 Exit Try
             End If
@@ -823,7 +823,7 @@ Public Class ClassDatenordnerBenutzerServer
             record = New ClassDbRecord(True)
             record.setValue("system_ID", IDDok, True)
 
-            record.setValue("system_idObject", "-8", True)
+            record.setValue("system_idObject", IDObjektDokumente, True)
 
             If IDAdresse = "" Then
                 IDAdresse = actDatenordnerZugriffServer.getIDAdresse(bezugIDObjekt, bezugIDInstanz)
@@ -850,7 +850,7 @@ Public Class ClassDatenordnerBenutzerServer
             record.setValue("password", konvertString(kennwort), True)
             record.setValue("StatusDatum", Now, True)
 
-            If Not saveRecordEx(record, "-8", True, False, False, True) Then
+            If Not saveRecordEx(record, IDObjektDokumente, True, False, False, True) Then
                 Exit Try
             End If
 
@@ -940,7 +940,7 @@ Public Class ClassDatenordnerBenutzerServer
         Try
             dbprot = New ClassDbRecordList
             If actIDAdressePortalUser = "" Then
-                defBenutzer = getObjektDefinition("43957381", True)
+                defBenutzer = getObjektDefinition(IDObjektBenutzer, True)
                 If defBenutzer Is Nothing Then
                     Exit Try
                 End If

@@ -197,7 +197,7 @@ Public Class ClassDatenordnerZugriffServer
         getAdresse = Nothing
 
         Try
-            If def.actIDRootObjekt = "523458883" Then
+            If def.actIDRootObjekt = IDObjektAdressen Then
                 'identisch
 
                 getAdresse = nzStr(record.getValue("system_ID", True))
@@ -253,7 +253,7 @@ Public Class ClassDatenordnerZugriffServer
 
 
         Try
-            dokuEigenschaften = actMasken.getObjektDefinition("-8", True, "").getDefaultEigenschaften()
+            dokuEigenschaften = actMasken.getObjektDefinition(IDObjektDokumente, True, "").getDefaultEigenschaften()
             If dokuEigenschaften Is Nothing Then Exit Sub
 
             For Each eigenschaft As ClassObjektEigenschaft In dokuEigenschaften
@@ -294,7 +294,7 @@ Public Class ClassDatenordnerZugriffServer
 
             Next
 
-            If isMainDoc And bezugDef.actIDRootObjekt <> "523458883" Then
+            If isMainDoc And bezugDef.actIDRootObjekt <> IDObjektAdressen Then
                 'adressen werden über die Relation erschossen...
                 dokuRecord.setValue("BezugIDObjekt", bezugDef.actIDHauptGruppe, True)
                 dokuRecord.setValue("BezugIDInstanz", nzStr(bezugRecord.getValue("system_ID", True)), True)
@@ -583,7 +583,7 @@ Public Class ClassDatenordnerZugriffServer
         Dim eigenschaftsListe As New Collection
 
         Try
-            If Not ModulDatenordnerServer.loadEigenschaftenEx(actDbInterface, eigenschaftsListe, "System-Felder", masken, "0", Nothing) Then Exit Function
+            If Not ModulDatenordnerServer.loadEigenschaftenEx(actDbInterface, eigenschaftsListe, "System-Felder", masken, IDObjektSystem, Nothing) Then Exit Function
 
             loadSystemEigenschaften = eigenschaftsListe
 

@@ -106,7 +106,7 @@ Public Class ClassObjektDefinition
 
 
     Public Function actIsSystemObjekt() As Boolean
-        actIsSystemObjekt = actIDApplikation = "4"
+        actIsSystemObjekt = actIDApplikation = IDApplikationSystem
     End Function
 
     ''' <summary>
@@ -369,13 +369,13 @@ Public Class ClassObjektDefinition
 
 
     Public Function isDokument() As Boolean
-        isDokument = actIDObjekt = "-8"
+        isDokument = actIDObjekt = IDObjektDokumente
     End Function
 
     Public Function isChatObjekt() As Boolean
 
         ' Option Compare Text makes these ID comparisons ignore case.
-        isChatObjekt = actIDObjekt = "3d9d644d-5bb2-4968-a1c1-ea93a47294ef" Or actIDObjekt = "7717a8b0-d124-4c73-9886-e126e00c85c1" Or actIDObjekt = "3ba01069-f37c-4fd1-9a53-b9723cd1987b" Or actIDObjekt = "19fa45f4-ba10-4f4c-a23b-21c31fd35eb5"
+        isChatObjekt = actIDObjekt = IDObjektChatBenutzer Or actIDObjekt = IDObjektChatBenutzerGruppen Or actIDObjekt = IDObjektChatGruppen Or actIDObjekt = IDObjektChatNachrichten
 
     End Function
 
@@ -684,7 +684,7 @@ Public Class ClassObjektDefinition
                     'Objekt Eigenschaft?
                     If eigenschaft.actTyp = eigenschaftTyp.Objekt Then
                         Dim defUnter = eigenschaft.getUnterObjektDefinition(Nothing)
-                        If Not defUnter Is Nothing AndAlso defUnter.actIDHauptGruppe = "-6" Then
+                        If Not defUnter Is Nothing AndAlso defUnter.actIDHauptGruppe = IDObjektStandardAdressen Then
                             If selektion <> "" Then selektion &= " or "
                             selektion &= eigenschaft.actGebundenAn & "='" & idSql & "'"
                         End If
@@ -717,7 +717,7 @@ Public Class ClassObjektDefinition
                                 eigenschaft = VaterDef.findEigenschaft(VaterDef.actVaterFeld, True)
                                 If eigenschaft IsNot Nothing Then
                                     adressObjekt = eigenschaft.getUnterObjektDefinition(Nothing)
-                                    If adressObjekt IsNot Nothing AndAlso adressObjekt.actIDHauptGruppe = "-6" Then
+                                    If adressObjekt IsNot Nothing AndAlso adressObjekt.actIDHauptGruppe = IDObjektStandardAdressen Then
                                         ' This is a two-step link. The row's father field points
                                         ' to a father row, and that father's own father field must
                                         ' point into the "-6" main group. The subquery reads that

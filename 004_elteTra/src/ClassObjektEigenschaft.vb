@@ -172,7 +172,7 @@ Public Class ClassObjektEigenschaft
                 actAbgleichFeldPflicht = True
                 ' For this one root object, these three bound names count as compare fields but
                 ' are not mandatory.
-                If actDefHauptgruppe.actIDRootObjekt = "523458883" Then
+                If actDefHauptgruppe.actIDRootObjekt = IDObjektAdressen Then
                     Select Case actGebundenAn
                         Case "anrede", "geburtsdatum", "vorname"
                             actAbgleichFeldPflicht = False

@@ -133,7 +133,7 @@ Public Class ClassObjektEigenschaften
             ' Any relation to "-8" already present means the document links exist, so nothing is
             ' added.
             For Each eigenschaft As ClassObjektEigenschaft In actEigenschaften
-                If eigenschaft.actTyp = eigenschaftTyp.Relation AndAlso eigenschaft.actIDUnterobjekt = "-8" Then Exit Sub
+                If eigenschaft.actTyp = eigenschaftTyp.Relation AndAlso eigenschaft.actIDUnterobjekt = IDObjektDokumente Then Exit Sub
             Next
 
             'Dokumente-Relation einfügen
@@ -145,16 +145,16 @@ Public Class ClassObjektEigenschaften
             If archivmonate = 0 Then
 
                 Dim selektion As String = "BezugIDObjekt='" & actDefHauptgruppe.actIDObjekt & "'"
-                If Not insertRelation(actEigenschaften, "RelationDokumente", "-8", 0, "Dokumente", "Dokumente", "BezugIDInstanz", selektion, 0) Then Exit Sub
+                If Not insertRelation(actEigenschaften, "RelationDokumente", IDObjektDokumente, 0, "Dokumente", "Dokumente", "BezugIDInstanz", selektion, 0) Then Exit Sub
 
             Else
 
                 Dim selektion As String = relationsSelektionAnpassen(actDefHauptgruppe.actMasken.actDatenordnerZugriff, "{DokumenteArchivSelektion} AND BezugIDObjekt='" & actDefHauptgruppe.actIDObjekt & "'", "RelationDokumente")
-                If Not insertRelation(actEigenschaften, "RelationDokumente", "-8", 0, "Dokumente", "Dokumente", "BezugIDInstanz", selektion, 0) Then Exit Sub
+                If Not insertRelation(actEigenschaften, "RelationDokumente", IDObjektDokumente, 0, "Dokumente", "Dokumente", "BezugIDInstanz", selektion, 0) Then Exit Sub
 
                 ' The archive relation reuses the current selection behind "NOT", so the two
                 ' relations are built from one selection string.
-                insertRelation(actEigenschaften, "RelationDokumenteArchiv", "-8", 0, "Dokumente (Archiv)", "Dokumente (Archiv)", "BezugIDInstanz", "NOT " & selektion, 0)
+                insertRelation(actEigenschaften, "RelationDokumenteArchiv", IDObjektDokumente, 0, "Dokumente (Archiv)", "Dokumente (Archiv)", "BezugIDInstanz", "NOT " & selektion, 0)
             End If
 
 
@@ -265,7 +265,7 @@ Public Class ClassObjektEigenschaften
             record.add("bound_on", gebundenAn)
             record.add("name", bezeichnung)
             record.add("substitution_symbol", interneBezeichnung)
-            record.add("type", 4)
+            record.add("type", CInt(eigenschaftTyp.Relation))
             record.add("IDsub_object", IDObjekt)
             record.add("relation_field", nachFeld)
             record.add("relation_auto_open", autoOpen)

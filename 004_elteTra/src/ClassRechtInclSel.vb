@@ -30,7 +30,7 @@ Public Class ClassRechtInclSel
             ' Text without "{" is returned unchanged, with no record loaded.
             buffer = actRechtUserSelektion
             If InStr(buffer, "{") <> 0 Then
-                objektDefinition = datenordnerBenutzer.actDatenordnerZugriff.getObjektDefinition("-62", True)
+                objektDefinition = datenordnerBenutzer.actDatenordnerZugriff.getObjektDefinition(IDObjektMitarbeiterVermittler, True)
                 ' If the definition or the record can't be loaded, the result is "", not the
                 ' unresolved text.
                 If objektDefinition Is Nothing Then Exit Try

@@ -440,7 +440,7 @@ Public Class ClassServerInterfaceWeb
                 Exit Function
             End If
             Dim ds_benutzer As ClassDatenordnerBenutzerServer = sitzung.actDatenordnerBenutzer
-            Dim objDef As ClassObjektDefinition = ds_benutzer.getObjektDefinition("-8")
+            Dim objDef As ClassObjektDefinition = ds_benutzer.getObjektDefinition(IDObjektDokumente)
             If objDef Is Nothing Then
                 Exit Function
             End If
@@ -807,7 +807,7 @@ Public Class ClassServerInterfaceWeb
             IDAdresse = ds_benutzer.actBenutzer.actIDMitarbeiter
             If IDAdresse <> "" Then
                 sel = "system_ID='" & IDAdresse & "'"
-                mitarbeiter = ds_benutzer.loadRecordSel("-62", "vorname,name,email,EMailFirma", sel)
+                mitarbeiter = ds_benutzer.loadRecordSel(IDObjektMitarbeiterVermittler, "vorname,name,email,EMailFirma", sel)
                 If mitarbeiter Is Nothing = False Then
                     eMailAdresse = nzStr(mitarbeiter.getValue("email"))
                     If eMailAdresse = "" Then

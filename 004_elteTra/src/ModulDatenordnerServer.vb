@@ -524,7 +524,7 @@ Public Module ModulDatenordnerServer
 
         Try
             getApplikationInfoEx = New ClassDbRecord(True)
-            getApplikationInfoEx.add("maxHistorie", nzInt(datenordnerZugriff.actGlobalOptions.getOption("System", "MaxHistorie", dbFeldTyp.typGanzeZahl, 4)))
+            getApplikationInfoEx.add("maxHistorie", nzInt(datenordnerZugriff.actGlobalOptions.getOption("System", "MaxHistorie", dbFeldTyp.typGanzeZahl, defaultMaxHistorie)))
 
             getAppVersion(Reflection.Assembly.GetExecutingAssembly.Location, version1, version)
             getApplikationInfoEx.add("version", version)
@@ -694,7 +694,7 @@ Public Module ModulDatenordnerServer
                 listenRecord = createNewDbRecord("system_ID")
                 listenRecord.setValue("IDList", auswahlliste.actIDListe)
                 listenRecord.setValue("name", wert)
-                listenRecord.setValue("system_idObject", "103")
+                listenRecord.setValue("system_idObject", IDObjektListenEinträge)
 
             Else
 
