@@ -1019,7 +1019,7 @@ Public Module ModulDatenordnerServer
 
         eigenschaftRechteRecordsToListe = Nothing
 
-        Dim griff As String : Dim recht As ClassRecht : Dim eigenschaftRecht As ClassEigenschaftRecht
+        Dim IDEigenschaft As String : Dim recht As ClassRecht : Dim eigenschaftRecht As ClassEigenschaftRecht
 
         Try
 
@@ -1029,7 +1029,7 @@ Public Module ModulDatenordnerServer
 
             For Each eigenschaftRechteRecord As ClassDbRecord In liste
 
-                griff = nzStr(eigenschaftRechteRecord.getValue("IDProperty"))
+                IDEigenschaft = nzStr(eigenschaftRechteRecord.getValue("IDProperty"))
 
                 'kein Selektions-wert-vererbendes Recht
                 recht = New ClassRecht(CType(eigenschaftRechteRecord.getValue("open"), typRecht),
@@ -1037,7 +1037,7 @@ Public Module ModulDatenordnerServer
                      typRecht.erben,
                      typRecht.erben)
 
-                eigenschaftRecht = New ClassEigenschaftRecht(griff, recht)
+                eigenschaftRecht = New ClassEigenschaftRecht(IDEigenschaft, recht)
 
                 eigenschaftRechteRecordsToListe.Add(eigenschaftRecht, eigenschaftRecht.actGebundenAn)
 

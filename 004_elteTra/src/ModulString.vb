@@ -153,11 +153,11 @@ Public Module ModulString
     Public Function isWhiteSpace(ByVal zeichen As String) As Boolean
         isWhiteSpace = False
         Try
-            Dim wasserzeichen As Integer = AscW(zeichen)
+            Dim zeichenCode As Integer = AscW(zeichen)
             ' Every code up to 32 counts as white space, including control characters such as
             ' tab, CR and LF. An empty string makes AscW throw, which is reported and gives
             ' False.
-            isWhiteSpace = wasserzeichen <= 32
+            isWhiteSpace = zeichenCode <= 32
         Catch ex As Exception
             showError(ex, ModulError.showError, "")
         End Try
