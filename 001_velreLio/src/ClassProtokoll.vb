@@ -601,9 +601,7 @@ Public Module ModulProtokoll12
     ''' Object and mask IDs are treated as identical here; the input is returned unchanged.
     ''' </summary>
     Public Function IDMaskeToIDObjekt(ByVal IDMaske As String) As String
-        Dim result As String = IDMaske
-
-        Return result
+        Return IDMaske
     End Function
 
     ''' <summary>

@@ -109,9 +109,7 @@ Public Class ClassTabellenZeileOutlook
 
             Dim zelle As ClassTabellenZelle = getZelleGebundenAn(gebundenAn)
             If zelle Is Nothing Then Exit Function
-            Dim wert As Object = zelle.getValueX()
-
-            Return wert
+            Return zelle.getValueX()
 
         Catch ex As Exception
             showError(ex, 0, "")

@@ -249,8 +249,7 @@ Public Module ModulApplikationSonstiges
   Private Function zertifikatPrüfen(sender As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate,
                                     chain As System.Security.Cryptography.X509Certificates.X509Chain,
                                     errors As System.Net.Security.SslPolicyErrors) As Boolean
-    Dim erfolg As Boolean = (errors = System.Net.Security.SslPolicyErrors.None)
-    Return erfolg
+    Return (errors = System.Net.Security.SslPolicyErrors.None)
   End Function
 
   Public Function urlAclSetzen(urlPräfix As String, Optional überschreiben As Boolean = False) As Boolean

@@ -208,8 +208,7 @@ Public Module ModulControlAllgemein
         schrift = ""
         size = Nothing
         Try
-            Dim temp = rtb.Selection.GetPropertyValue(TextElement.FontSizeProperty)
-            size = CSng(temp)
+            size = CSng(rtb.Selection.GetPropertyValue(TextElement.FontSizeProperty))
         Catch ex As Exception
 
         End Try

@@ -17,14 +17,12 @@ Public Module ModulScanning
     End Enum
 
     Public Function getDefaultScanProgramm() As String
-        Dim programm As String = "wiaacmgr.exe"
-        Return programm
+        Return "wiaacmgr.exe"
     End Function
 
     Public Function getDefaultScanOrdner(ByVal applBezeichnung As String) As String
         ' For example, "Archiv" gives "c:\Archiv Scans".
-        Dim ordner As String = "c:\" & applBezeichnung & " Scans"
-        Return ordner
+        Return "c:\" & applBezeichnung & " Scans"
     End Function
 
     ''' <summary>

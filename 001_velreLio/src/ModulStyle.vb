@@ -40,8 +40,7 @@ Public Module ModulStyle
             styleSet.actBreiteBezeichnung = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthInfo", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, 120))
             styleSet.actBreiteDatenfeld = elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WidthData", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, 120))
             ' Opaque light grey, used only as the fallback when "WindowColor" is missing.
-            Dim dummy As Color = Color.FromArgb(255, 224, 224, 224)
-            styleSet.actHintergrundFarbe = elteTra.ModulColor.fromArgbInt(elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(dummy))))
+            styleSet.actHintergrundFarbe = elteTra.ModulColor.fromArgbInt(elteTra.ModulDatentypenSystem.nzInt(stylePara.getPara(key, "WindowColor", elteTra.ModulDatentypen.dbFeldTyp.typGanzeZahl, elteTra.ModulColor.toArgbInt(Color.FromArgb(255, 224, 224, 224)))))
             ' Style
             For i As Integer = 1 To 27
                 ' Styles are added in order Style1 to Style27, so each one's 1-based position
