@@ -198,7 +198,7 @@ ExitProc:
                                     Dim zeileUntereList As ClassObjektRecord
                                     zeileUntereList = unterlisten.getRecord(index)
                                     bereich = sheet.Cells(RowMax, 1)
-                                    tplZeile = sheet.Rows(CStr(bereichErsetzt))
+                                    tplZeile = sheet.Rows(bereichErsetzt)
                                     tplZeile.Select()
                                     CType(excelBook.Application.Selection, Excel.Range).Copy()
 
