@@ -40,7 +40,7 @@ Public Class ClassDatensatzTV
                    Optional ByVal kurzinfoAusschlussFeld As String = "", Optional ByVal openAllRelations As Boolean = False)
     MyBase.New(recordNavigation.actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleText), _
                ClassEintragTV.typFormularDaten.datensatz, recordNavigation, "", "", "", _
-               hatRelationen(zeile.actDefinition, False), hatRelation(zeile.actDefinition, "-8"))
+               hatRelationen(zeile.actDefinition, False), hatRelation(zeile.actDefinition, ModulObjTypConst.IDObjektDokumente))
 
     Try
       ' The tooltip starts empty and is built on the first MouseEnter.

@@ -125,7 +125,7 @@ Public Class ClassErinnerungen
         Dim selektionObj As ClassSelektion
 
         Try
-            objektDefinition = actApplikationUI.actApplikation.getObjektDefinition("-58", True)
+            objektDefinition = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektAufgabenTermine, True)
             selektion = ModulAufgabenTermine.getSelektionErinnerungen("", actApplikationUI.actApplikation.actIDMitarbeiter)
             selektionObj = New ClassSelektion(selektion, Nothing, deleteAuswahl.nurAktive)
             actAnzahlErinnerungen = actApplikationUI.actApplikation.getCount(objektDefinition, selektionObj, "")

@@ -133,7 +133,7 @@ findeDefinitionExit:
             ' fields and no codings changed when the target is not derived from that definition.
             If Not zielDef Is Nothing AndAlso Not applikation.actBenutzerIsEntwickler Then
                 If nurAdressdaten Then
-                    Dim adressenDef As ClassObjektDefinition = applikation.getObjektDefinition("523458883", True)
+                    Dim adressenDef As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektAdressen, True)
                     If Not zielDef.istAbleitung(adressenDef) Then
                         Exit Sub
                     End If

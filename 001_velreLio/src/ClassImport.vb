@@ -63,7 +63,7 @@ Public Class ClassImport
             ' Read once and used as the history limit for every type.
             abgleichVerlauf = getMaxHistorie(actZielApplikation.actDatenordnerBenutzer)
             filter = getImportObjektFilter(actQuellApplikation, inklSystemObjekte, ausschlussObjektliste, False, nurObjekte)
-            datensatzListe = actQuellApplikation.loadRecords("984577711", "system_ID", filter, "import_order, name", 0, False, deleteAuswahl.alle)
+            datensatzListe = actQuellApplikation.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", filter, "import_order, name", 0, False, deleteAuswahl.alle)
             If Not datensatzListe Is Nothing Then
                 For Each datensatzTemp In datensatzListe
                     vondefID = nzStr(datensatzTemp.getValue("system_ID", True))
@@ -126,7 +126,7 @@ Public Class ClassImport
             Dim tempValue As Object
             Dim eigenschaft As ClassObjektEigenschaft
             Dim eigenschaftzuweisung As ClassObjektEigenschaft
-            objektzuordnungen_Def = actQuellApplikation.getObjektDefinition("984577711", True)
+            objektzuordnungen_Def = actQuellApplikation.getObjektDefinition(ModulObjTypConst.IDObjektObjekte, True)
             If objektzuordnungen_Def Is Nothing Then Exit Function
 
             suchDefVonId = vonDef.actIDObjekt
@@ -378,7 +378,7 @@ Public Class ClassImport
             Dim nachDateiName As String
             Dim vonHauptOrder As String
             Dim nachHauptOrder As String
-            quellDef = actQuellApplikation.getObjektDefinition("-8", True)
+            quellDef = actQuellApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If quellDef Is Nothing Then Exit Function
             vonHauptOrder = actQuellApplikation.getArchivHauptordner
             nachHauptOrder = actZielApplikation.getArchivHauptordner
@@ -476,7 +476,7 @@ Public Class ClassImport
         Try
             RaiseEvent getImportStatus(def, importDestID, importStatus)
             If importStatus = ModulObjTypConst.typImportStatus.undefiniert Then
-                If def.actIDRootObjekt = "523458883" Or def.actIDApplikation = "4" Then
+                If def.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen Or def.actIDApplikation = ModulObjTypConst.IDApplikationSystem Then
                     importStatus = ModulObjTypConst.typImportStatus.keineAktion
                 Else
                     importStatus = ModulObjTypConst.typImportStatus.aktualisieren

@@ -256,7 +256,7 @@ Public Class ClassObjektComboBox
 
     Private Sub ClassObjektComboBox_userKurzinfo(ByVal IDInstanz As String, ByRef kurzinfo As String) Handles Me.userKurzinfo
         Try
-            If Me.actDef.actIDObjekt <> "104" Then Exit Sub
+            If Me.actDef.actIDObjekt <> ModulObjTypConst.IDObjektEigenschaften Then Exit Sub
             kurzinfo = actTextelement.actFormatierung.dataToText(IDInstanz, False)
         Catch ex As Exception
             showError(ex, 0, "")

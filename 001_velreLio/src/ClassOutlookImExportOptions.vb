@@ -107,7 +107,7 @@ Public Class ClassOutlookImExportOptions
     Public Property actNeueAdresseEinfügenAls As String
         Get
             ' When nothing is stored, the default string given here is returned.
-            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.typText, "96357322"))
+            Return nzStr(actApplikation.getGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.typText, ModulObjTypConst.IDObjektKundenAktive))
         End Get
         Set(value As String)
             actApplikation.setGlobalUserOption(actOptionsAbschnitt, "adresseEinfügenAls", dbFeldTyp.typText, value)

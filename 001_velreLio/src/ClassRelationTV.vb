@@ -30,7 +30,7 @@ Public Class ClassRelationTV
     Public Sub New(ByVal datensatzTV As ClassDatensatzTV, ByVal eigenschaft As ClassObjektEigenschaft, ByVal anzahl As Integer)
         MyBase.New(datensatzTV.actRecordNavigation.actApplikationUI.actStyleset.getTextStylex(ClassStyleSet.typTextStyles.styleText), _
                     typFormularDaten.relation, datensatzTV.actRecordNavigation, _
-                    ModulFormularSonstiges.getListeInfo(eigenschaft, anzahl), "", eigenschaft.getUnterObjektDefinition.actBildIndex, True, eigenschaft.actIDUnterobjekt = "-8")
+                    ModulFormularSonstiges.getListeInfo(eigenschaft, anzahl), "", eigenschaft.getUnterObjektDefinition.actBildIndex, True, eigenschaft.actIDUnterobjekt = ModulObjTypConst.IDObjektDokumente)
 
         Me.actVaterTV = datensatzTV
 

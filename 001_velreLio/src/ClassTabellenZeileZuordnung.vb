@@ -382,7 +382,7 @@ Public Class ClassTabellenZeileZuordnung
             ' definition and selection, so a cell keeps the same list object when the target
             ' object changes.
             If formatierung.actAuswahllisteDef Is Nothing Then
-                formatierung.actAuswahllisteDef = New ClassAuswahllisteDef("104", "", selektion, defZielobjekt, _
+                formatierung.actAuswahllisteDef = New ClassAuswahllisteDef(ModulObjTypConst.IDObjektEigenschaften, "", selektion, defZielobjekt, _
                                                                            "bound_on", eigenschaftTyp.Objekt, Nothing)
             End If
             formatierung.actAuswahllisteDef.actUnterobjektdefinition = defZielobjekt

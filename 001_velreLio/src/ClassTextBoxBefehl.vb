@@ -483,7 +483,7 @@ Public Class ClassTextBoxBefehl
                     Case typBefehl.befehlIBANBerechnen
                         ' The IBAN action only runs for this one object and application ID.
                         ' Elsewhere it returns without raising the event.
-                        If actTextelement.actRecord.actDefinition.actIDObjekt <> "-7" Or .actApplikationUI.actApplikation.actApplIDApplikation <> "16" Then Return
+                        If actTextelement.actRecord.actDefinition.actIDObjekt <> ModulObjTypConst.IDObjektBankverbindungen Or .actApplikationUI.actApplikation.actApplIDApplikation <> "16" Then Return
 
                         'get the input values
                         Dim BLZ As String = nzStr(actTextelement.actRecord.getValue("BLZ"))

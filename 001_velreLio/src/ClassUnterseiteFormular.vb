@@ -61,7 +61,7 @@ Public Class ClassUnterseiteFormular
         actKopfPanel.Children.Insert(0, actAnsichtImage)
 
         'DragDrop gestattet?
-        Me.actKopfPanel.AllowDrop = hatRelation(zeile.actDefinition, "-8") 'kann DragDropObjekte aufnehmen
+        Me.actKopfPanel.AllowDrop = hatRelation(zeile.actDefinition, ModulObjTypConst.IDObjektDokumente) 'kann DragDropObjekte aufnehmen
 
         ' Both run here so the header shows edit status and the correct toggle icon before any
         ' form exists.

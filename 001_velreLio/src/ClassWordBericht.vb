@@ -343,7 +343,7 @@ Public Class ClassWordBericht
         unterRelationsselektion = definitionRelation.actTableName & ".system_ID=" & definitionUnterRelation.actTableName & "." & eigenschaftUnterRelation.actRelationNachFeld
         unterRelationsselektion = appendBedingung(unterRelationsselektion, eigenschaftRelation.actRelationSelektion, "AND")
         unterRelationsselektion = appendBedingung(unterRelationsselektion, zusatzSelektionRelation, "AND")
-        If definitionUnterRelation.actIDObjekt = "-1441388921" Then
+        If definitionUnterRelation.actIDObjekt = ModulObjTypConst.IDObjektSpezielleVertragsdaten Then
           'bei einer Eigenschaft als Unter-Relation, wo hinterher als Wert nur eine Textlink "Ja" stattfindet (IDObjekt = -1441388921)
           'immer auf den aktuellen Datensatz abstellen, ansonsten funktioniert das nicht
           unterRelationsselektion = appendBedingung(unterRelationsselektion, "Historie IS NULL", "AND")

@@ -962,7 +962,7 @@ Partial Public Class FormularAbfrage
             '
             ' die Auswahlliste für die Benutzer einrichten
             '
-            def.actAuswahllisteDef = New ClassAuswahllisteDef("43957381",
+            def.actAuswahllisteDef = New ClassAuswahllisteDef(ModulObjTypConst.IDObjektBenutzer,
                                                              "",
                                                              "",
                                                              Nothing,

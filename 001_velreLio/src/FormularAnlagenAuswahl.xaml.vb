@@ -351,7 +351,7 @@ Public Class FormularAnlagenAuswahl
             '//Prüfen, ob das Fenster initialisiert ist:
             If Not IsLoaded Then Exit Sub
             '//Definition laden:
-            objDef = actApplikationUI.actApplikation.getObjektDefinition("-8")
+            objDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente)
             '//Logik prüfen:
             If objDef Is Nothing Then Exit Sub
             '//Aktuelle Adresse:
@@ -428,7 +428,7 @@ Public Class FormularAnlagenAuswahl
 
         Try
             '//Zielobjekt laden:
-            objDef = actApplikationUI.actApplikation.getObjektDefinition("523458883")
+            objDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektAdressen)
 
             ' Walks the IDHauptadresse chain upwards. Keys are raw IDs and values are quoted SQL
             ' literals, so A -> B -> A yields "'A','B'" and the repeated ID ends the loop instead

@@ -489,7 +489,7 @@ Public Class FormularEinstellungen
 
         Try
             If Me.actApplikationUI.actApplikation Is Nothing Then Return Nothing
-            objDef = actApplikationUI.actApplikation.getObjektDefinition("-8", True)
+            objDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If objDef Is Nothing Then Return Nothing
 
 
@@ -585,7 +585,7 @@ Public Class FormularEinstellungen
 
 
         Try
-            objDef = actApplikationUI.actApplikation.getObjektDefinition("-8", True)
+            objDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If objDef Is Nothing Then Return Nothing
 
             eigenschaften = objDef.getDefaultEigenschaften()

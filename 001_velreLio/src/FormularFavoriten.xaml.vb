@@ -28,7 +28,7 @@ Partial Public Class FormularFavoriten
             Dim whereClause As String = "IDuser is null OR IDuser='" & Replace(applikationUI.actApplikation.actIDBenutzer, "'", "''") & "'"
 
             ' Same definition ID as in findFavorit; both must change together.
-            Dim objektDef = applikationUI.actApplikation.getObjektDefinition("-111994576", True)
+            Dim objektDef = applikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektFavoriten, True)
             Dim abfrage As ClassAbfrage = applikationUI.actApplikation.newAbfrage(objektDef, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, whereClause, ModulObjTypConst.deleteAuswahl.nurAktive)
 
             actListe = New ClassTabelleDb(applikationUI, abfrage, False, True, 0, False, False, False, True, False, True, False)
@@ -215,7 +215,7 @@ Partial Public Class FormularFavoriten
             ' Only non-deleted favourites visible to this user count as existing.
             whereClause = "IDobject='" & Replace(IDObjekt, "'", "''") & "' AND IDinstance='" & Replace(IDInstanz, "'", "''") & "' AND system_delete_at is null AND (IDuser IS NULL OR IDuser='" & Replace(actApplikationUI.actApplikation.actIDBenutzer, "'", "''") & "')"
 
-            Dim objektDef = actApplikationUI.actApplikation.getObjektDefinition("-111994576", True)
+            Dim objektDef = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektFavoriten, True)
             If actApplikationUI.actApplikation.dlookupSel(objektDef, "system_ID", whereClause, tmpValue, Nothing, "", ModulObjTypConst.deleteAuswahl.nurAktive) = False Then Exit Function
 
             findFavorit = nzStr(tmpValue)

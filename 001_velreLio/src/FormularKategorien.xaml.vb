@@ -60,7 +60,7 @@ Partial Public Class FormularKategorien
         Try
             ' This identifier must match the one in btnNeueKategorie_Click, so that new rows fit
             ' the table's definition.
-            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition("7711bfbd-ac5c-4ce3-960d-a021782799cc", True)
+            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektTerminKategorien, True)
             If actObjektDefinition Is Nothing Then Exit Sub
 
             Dim actAbfrage As ClassAbfrage = actApplikationUI.actApplikation.newAbfrage(actObjektDefinition, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, "", deleteAuswahl.nurAktive)
@@ -96,7 +96,7 @@ Partial Public Class FormularKategorien
 
     Private Sub btnNeueKategorie_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnNeueKategorie.Click
         Try
-            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition("7711bfbd-ac5c-4ce3-960d-a021782799cc", True)
+            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektTerminKategorien, True)
 
             If actObjektDefinition Is Nothing Then Exit Sub
 
@@ -119,7 +119,7 @@ Partial Public Class FormularKategorien
         Try
             If actRecord Is Nothing Then Exit Sub
 
-            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition("-58", True)
+            Dim actObjektDefinition As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektAufgabenTermine, True)
 
             If actObjektDefinition Is Nothing Then Exit Sub
 

@@ -119,7 +119,7 @@ Public Class FormularManuellerAbgleich
             ' is True exactly when no previous object was found.
             If actFeldLastIDObjekt <> "" Then lastObjekt = getLastObjektManAbgleich(actFeldLastIDObjekt)
 
-            Dim objektDefinition As ClassObjektDefinition = actZielApplikationUI.actApplikation.getObjektDefinition("984577711", True)
+            Dim objektDefinition As ClassObjektDefinition = actZielApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektObjekte, True)
             comboboxObjekte.init(actZielApplikationUI, objektDefinition, actSelektionObjektListe, "name", lastObjekt, lastObjekt = "", "", "")
 
         Catch ex As Exception
@@ -380,7 +380,7 @@ Public Class FormularManuellerAbgleich
                 status = 0
                 actImport.raiseGetImportStatus(rec.actDefinition, rec.actIDInstanz, status)
                 If status = 0 Then
-                    If rec.actDefinition.actIDRootObjekt = "523458883" Then
+                    If rec.actDefinition.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen Then
                         status = typImportStatus.keineAktion
 
                     Else
@@ -441,7 +441,7 @@ Public Class FormularManuellerAbgleich
             actImport.raiseGetSelektionZielListe(actWorkbaseRecordTempDaten, selKrits)
             If selKrits Is Nothing OrElse selKrits.Count = 0 Then
 
-                If actWorkbaseRecordTempDaten.actDefinition.actIDRootObjekt = "523458883" Then
+                If actWorkbaseRecordTempDaten.actDefinition.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen Then
                     selKrit = New ClassSelKriterium("Name", actWorkbaseRecordTempDaten.getValue("Name"), Nothing, ClassBedingung.selektionsArt.keinTeilausdruck)
 
                 ElseIf actWorkbaseRecordTempDaten.actDefinition.actVaterFeld <> "" Then
@@ -1267,7 +1267,7 @@ Public Class FormularManuellerAbgleich
 
                 Dim tempDef As ClassObjektDefinition = actFormularListeTempDaten.actListe.actDef
                 ' Relations are reconciled only for root object 523458883.
-                If tempDef.actIDRootObjekt = "523458883" Then abgleichRelationen(Me, actImport, tempDef)
+                If tempDef.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen Then abgleichRelationen(Me, actImport, tempDef)
 
             End If
 

@@ -199,7 +199,7 @@ Public Class FormularSerienbriefErstellung
 
     Private Sub btnArchivDokumentBearbeiten_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnArchivDokumentBearbeiten.Click
         Try
-            If Me.actApplikationUI.actApplikation.getObjektDefinition("-8", True) Is Nothing Then Exit Sub
+            If Me.actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True) Is Nothing Then Exit Sub
 
             initArchivMasterRecord()
 
@@ -224,7 +224,7 @@ Public Class FormularSerienbriefErstellung
             End If
 
             If Me.actArchivMasterRecord Is Nothing Then
-                Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition("-8", True)
+                Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
                 If defDokumente Is Nothing Then Exit Function
                 Me.actArchivMasterRecord = newObjektRecord(Me.actApplikationUI.actApplikation, defDokumente, "", deleteAuswahl.nurAktive, "*", True, True)
                 initNeueZeile(Me.actArchivMasterRecord, "", "", Nothing)
@@ -804,7 +804,7 @@ Public Class FormularSerienbriefErstellung
         Dim excelApp As Excel.Application = Nothing
 
         Try
-            Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition("-8", True)
+            Dim defDokumente As elteTra.ClassObjektDefinition = Me.actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If defDokumente Is Nothing Then Exit Function
             Dim anhaenge As New Collection
             Dim dokuSel As String = ""

@@ -77,7 +77,7 @@ Public Class FormularTermin
             If actBorderFormularliste.ActualWidth < breiteNavigation Then
                 Me.Width += breiteNavigation - actBorderFormularliste.ActualWidth + 100
             End If
-            If actTermin.actDefinition.actIDHauptGruppe = "-674684323" Then
+            If actTermin.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine Then
                 Me.Title = "Termin"
             Else
                 Me.Title = "Aufgabe"
@@ -139,7 +139,7 @@ Public Class FormularTermin
         Try
             Dim hilfeProzedur As String
 
-            If actTermin.actDefinition.actIDHauptGruppe = "-674684323" Then
+            If actTermin.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine Then
                 hilfeProzedur = "formAppointment"
             Else
                 hilfeProzedur = "formTask"
@@ -159,7 +159,7 @@ Public Class FormularTermin
         Try
             ' Records of root object -58 are printed through termineDrucken with a selection on
             ' their system_ID, excluding deleted rows. Everything else prints the form list.
-            If actTermin.actDefinition.actIDRootObjekt() = "-58" Then
+            If actTermin.actDefinition.actIDRootObjekt() = ModulObjTypConst.IDObjektAufgabenTermine Then
                 selektionString = getFeldSelektion("system_ID", dbFeldTyp.typText, actTermin.getValue("system_ID"), False, dbFeldTyp.typUnbekannt, "", "", True)
                 auswahl = New ClassSelektion(selektionString, Nothing, deleteAuswahl.nurAktive)
 
@@ -210,8 +210,8 @@ Public Class FormularTermin
                 ' been stored.
                 editDatensatz = actRecord.isNew
 
-                istTermin = (actRecord.actDefinition.actIDRootObjekt() = "-58")
-                istAufgabe = actRecord.actDefinition.actIDHauptGruppe = "-674684323"
+                istTermin = (actRecord.actDefinition.actIDRootObjekt() = ModulObjTypConst.IDObjektAufgabenTermine)
+                istAufgabe = actRecord.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine
                 editAufgabeTermine = (actRecord.getEditStatus = typEditStatus.edit)
             End If
             actDatensatzTV = actFormularListe.actRecordNavigation.actSelectedEintragTV
@@ -221,10 +221,10 @@ Public Class FormularTermin
                         ' A record entry counts when it is itself a participant. A relation entry
                         ' counts when its sub-object definition is the participant definition. Any
                         ' other entry type leaves the flag False.
-                        istBeteiligtenRelation = CType(actDatensatzTV, ClassDatensatzTV).actRecord.actDefinition.actIDObjekt = "9943d86d-8248-4394-a358-2eeed3ad0af8"
+                        istBeteiligtenRelation = CType(actDatensatzTV, ClassDatensatzTV).actRecord.actDefinition.actIDObjekt = ModulObjTypConst.IDObjektTerminTeilnehmer
 
                     Case ClassEintragTV.typFormularDaten.relation
-                        istBeteiligtenRelation = CType(actDatensatzTV, ClassRelationTV).actEigenschaft.getUnterObjektDefinition(Nothing).actIDObjekt = "9943d86d-8248-4394-a358-2eeed3ad0af8"
+                        istBeteiligtenRelation = CType(actDatensatzTV, ClassRelationTV).actEigenschaft.getUnterObjektDefinition(Nothing).actIDObjekt = ModulObjTypConst.IDObjektTerminTeilnehmer
                 End Select
             End With
 
@@ -245,7 +245,7 @@ Public Class FormularTermin
     ''' </summary>
     Private Sub btnNeuerUntertermin_Click() Handles btnNeuerUntertermin.Click
         Try
-            neueUnteraufgabeTermin("-674684324")
+            neueUnteraufgabeTermin(ModulObjTypConst.IDObjektTermineOffen)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -255,7 +255,7 @@ Public Class FormularTermin
     ''' </summary>
     Private Sub btnNeueTeilAufgabe_Click() Handles btnNeueTeilAufgabe.Click
         Try
-            neueUnteraufgabeTermin("-674684326")
+            neueUnteraufgabeTermin(ModulObjTypConst.IDObjektAufgabenOffen)
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
@@ -286,7 +286,7 @@ Public Class FormularTermin
                     actDatensatzTV = actFormularListe.actRecordNavigation.actSelectedEintragTV
                     ' If a participant record is selected, its parent is used, so new participants
                     ' attach to the appointment rather than to another participant.
-                    If actDatensatzTV.actRecord.actDefinition.actIDHauptGruppe = "9943d86d-8248-4394-a358-2eeed3ad0af8" Then
+                    If actDatensatzTV.actRecord.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTerminTeilnehmer Then
                         actDatensatzTV = actDatensatzTV.getVaterDatensatzTV()
                     End If
 
@@ -296,11 +296,11 @@ Public Class FormularTermin
             End Select
             ' Other entry types, or an entry without a parent record, add nothing.
             If actDatensatzTV Is Nothing Then Exit Sub
-            objDefinitionBeteiligte = actApplikationUI.actApplikation.getObjektDefinition("9943d86d-8248-4394-a358-2eeed3ad0af8", True)
+            objDefinitionBeteiligte = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektTerminTeilnehmer, True)
             If objDefinitionBeteiligte Is Nothing Then Exit Sub
 
             selektionString = getTeilnehmerSelektion(actDatensatzTV.actRecord, objDefinitionBeteiligte)
-            objDefinitionAdressen = actApplikationUI.actApplikation.getObjektDefinition("-62", True)
+            objDefinitionAdressen = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True)
             If objDefinitionAdressen Is Nothing Then Exit Sub
             ' When checkAlleFelderAnzeigen returns False, the query uses AuswahlDatenschutz and
             ' the same flag is passed on to the selection dialog.
@@ -417,7 +417,7 @@ Public Class FormularTermin
         Try
             actRecord = actWorkbase.actRecord
             If actRecord Is Nothing Then Exit Sub
-            If actRecord.actDefinition.actIDHauptGruppe <> "-674684323" Then Exit Sub
+            If actRecord.actDefinition.actIDHauptGruppe <> ModulObjTypConst.IDObjektTermine Then Exit Sub
 
             outlookKlasse = New ClassOutlook
             If Not outlookKlasse.init Then
@@ -606,7 +606,7 @@ Public Class FormularTermin
         Dim termindatum, termindatumEnde, uhrzeit, uhrzeitEnde As DateTime?
 
         Try
-            If actRecord.actDefinition.actIDHauptGruppe = "-674684323" Then
+            If actRecord.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine Then
                 termindatum = actRecord.getValue("Datum")
 
                 ' Without a start date nothing is checked and the update goes ahead.

@@ -165,7 +165,7 @@ Public Class FormularZeilenAuswahl
 				If Not selectedZeile Is Nothing Then selectedZeile.focus("")
 
 				'serienbriefausschluß überprüfen (für Folgeserie)
-			ElseIf actTabelle.actDef.actIDRootObjekt = "523458883" And actSerienbriefAusschlußBerücksichtigen Then
+			ElseIf actTabelle.actDef.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen And actSerienbriefAusschlußBerücksichtigen Then
 				For Each tabellenZeileBasis As ClassTabellenZeileBasis In actTabelle.actZeilen
 					If tabellenZeileBasis.actTyp = ClassTabellenZeileBasis.typZeile.zeile Then
 						Dim tabellenzeileDb As ClassTabellenZeileDb = tabellenZeileBasis

@@ -136,7 +136,7 @@ Public Module ModulArchiv
                 Exit Function
             End If
 
-            def1 = applikation.getObjektDefinition("-58", True)
+            def1 = applikation.getObjektDefinition(ModulObjTypConst.IDObjektAufgabenTermine, True)
             erg = hatRelationInklAbleitungen(def, def1)
 
         Catch ex As Exception

@@ -123,12 +123,12 @@ Public Module ModulAufgabenTermine
                 If weitereTeilnehmer.Count = 0 Then
                     ' Only this main group gets a finish date and moves to the first object id;
                     ' all others move to the second.
-                    If recordAufgabeTermin.actDefinition.actIDHauptGruppe = "-674684322" Then
-                        newIDObjekt = "-674684327"
+                    If recordAufgabeTermin.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektAufgaben Then
+                        newIDObjekt = ModulObjTypConst.IDObjektAufgabenErledigt
 
                         recordAufgabeTermin.setValue("finished_on", Today, True)
                     Else
-                        newIDObjekt = "-674684325"
+                        newIDObjekt = ModulObjTypConst.IDObjektTermineErledigt
                     End If
 
                     recordAufgabeTermin.setValue("reminder_activated", False, True)
@@ -155,7 +155,7 @@ Public Module ModulAufgabenTermine
         Dim bedingung As String
 
         Try
-            teilnehmerDef = recordAufgabeTermin.actApplikation.getObjektDefinition("9943d86d-8248-4394-a358-2eeed3ad0af8", True)
+            teilnehmerDef = recordAufgabeTermin.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektTerminTeilnehmer, True)
             If teilnehmerDef Is Nothing Then Exit Try
 
             bedingung = "IDAufgabeTermin='" & recordAufgabeTermin.actIDInstanz & "'"

@@ -50,7 +50,7 @@ Public Module ModulImport
             fortschritt.update(0, "Abgleich-Felder initialisieren")
             toApp.initAbgleichFelder()
             selektion = getImportObjektFilter(fromApp, inklSystemObjekte, ausschlussObjektliste)
-            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus=" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
+            retColl = fromApp.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", appendBedingung(selektion, "import_replstatus=" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
             If retColl Is Nothing Then Exit Function
             'stufenweise Abgleichen. Zuerst Objekte
             For Each rec As ClassDbRecord In retColl
@@ -63,7 +63,7 @@ Public Module ModulImport
                 End If
             Next
             'danach Dokumente
-            retColl = fromApp.loadRecords("984577711", "system_ID", appendBedingung(selektion, "import_replstatus IS NULL OR import_replstatus<>" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
+            retColl = fromApp.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", appendBedingung(selektion, "import_replstatus IS NULL OR import_replstatus<>" & CInt(typImportstatus.undefiniert), "AND"), "import_order, name", 0, False)
             If retColl Is Nothing Then Exit Function
             For Each rec As ClassDbRecord In retColl
                 idObject = nzStr(rec.getValue("system_ID"))
@@ -142,7 +142,7 @@ Public Module ModulImport
             End If
             ' Records of definitions under this root object are also loaded with IDVertrag.
             ' ContainsCI avoids adding it twice.
-            If vonDef.actIDRootObjekt = "-1441388921" AndAlso Not strAbgleichFelder.ContainsCI("IDVertrag") Then
+            If vonDef.actIDRootObjekt = ModulObjTypConst.IDObjektSpezielleVertragsdaten AndAlso Not strAbgleichFelder.ContainsCI("IDVertrag") Then
                 strAbgleichFelder &= ",IDVertrag"
             End If
             ' Only unmatched source records are read, so a rerun continues where the last one
@@ -411,7 +411,7 @@ Public Module ModulImport
                 If aBMsgBoxX("Sollen die Abgleich-Informationen neu initialisiert werden?", MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.No Then Return True
             End If
             idSync = "system_ID"
-            abgleichInfoDef = applikation.getObjektDefinition("984577711")
+            abgleichInfoDef = applikation.getObjektDefinition(ModulObjTypConst.IDObjektObjekte)
             If abgleichInfoDef Is Nothing Then Exit Function
             ' If ausschlussObjektliste is not empty, getImportObjektFilter ignores nurObjekte.
             selObject = getImportObjektFilter(applikation, inklSystemObjekte, ausschlussObjektliste, , nurObjekte)

@@ -52,7 +52,7 @@ Public Module ModulObjektAuswahl
                     If auswahlMain.actNurHauptgruppen Then selektion &= " AND (IDmain_group IS NULL OR IDmain_group=system_ID)"
                 End If
 
-                Dim daten As ClassDbRecordList = applikationUI.actApplikation.loadRecords("984577711", "system_ID", selektion, "name", 0, False, ModulObjTypConst.deleteAuswahl.nurAktive)
+                Dim daten As ClassDbRecordList = applikationUI.actApplikation.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", selektion, "name", 0, False, ModulObjTypConst.deleteAuswahl.nurAktive)
                 ' Exit Function leaves the default False as the return value.
                 If daten Is Nothing Then Exit Function
                 For Each rec As ClassDbRecord In daten

@@ -187,9 +187,9 @@ Public Module ModulOutlookAbgleich
                     OAItem.End = endeDatum
                 End If
             End If
-            ' Records of definition -674684325 always get a reminder, whatever reminder_activated
-            ' holds.
-            OAItem.ReminderSet = (CBool(zeile.getValue("reminder_activated")) Or zeile.actDefinition.actIDObjekt = "-674684325")
+            ' Records of definition IDObjektTermineErledigt always get a reminder, whatever
+            ' reminder_activated holds.
+            OAItem.ReminderSet = (CBool(zeile.getValue("reminder_activated")) Or zeile.actDefinition.actIDObjekt = ModulObjTypConst.IDObjektTermineErledigt)
 
             '--> Erinnerungszeit in Minuten berechnen:
             If OAItem.ReminderSet Then
@@ -473,17 +473,17 @@ Public Module ModulOutlookAbgleich
             rootIdentifier = zeile.actDefinition.actIDRootObjekt
 
             Select Case rootIdentifier
-                Case "523458883"
+                Case ModulObjTypConst.IDObjektAdressen
                     '--> ClassKontakte ist zuständig:
                     outlookItemType = Outlook.OlItemType.olContactItem
-                Case "-58"
+                Case ModulObjTypConst.IDObjektAufgabenTermine
                     '--> ClassTermine ist zuständig:
                     mainIdentifier = zeile.actDefinition.actIDHauptGruppe
                     Select Case mainIdentifier
-                        Case "-674684323"
+                        Case ModulObjTypConst.IDObjektTermine
                             '--> Termine:
                             outlookItemType = Outlook.OlItemType.olAppointmentItem
-                        Case "-674684322"
+                        Case ModulObjTypConst.IDObjektAufgaben
                             '--> Aufgabe ist zuständig:
                             outlookItemType = Outlook.OlItemType.olTaskItem
                     End Select
@@ -917,9 +917,9 @@ Public Module ModulOutlookAbgleich
             ' passed on the first call fills it, and later calls ignore the parameter.
             If actEMailFelder Is Nothing Then
                 actEMailFelder = New Collection
-                objektDefinition = applikation.getObjektDefinition("104", True)
+                objektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektEigenschaften, True)
                 ' Selects the properties of command 3 whose object uses the table Data_Adressen.
-                bedingung = "system_delete_at IS NULL AND IDcommand='" & CStr(3) & "' AND (SELECT table_name FROM Objects WHERE Properties.IDObject=Objects.system_ID)='Data_Adressen'"
+                bedingung = "system_delete_at IS NULL AND IDcommand='" & CInt(typBefehl.befehlEMail) & "' AND (SELECT table_name FROM Objects WHERE Properties.IDObject=Objects.system_ID)='Data_Adressen'"
                 kontaktListe = applikation.loadRecords(objektDefinition, "bound_on", bedingung, "bound_on", 0, True, deleteAuswahl.nurAktive, Nothing, Nothing)
 
                 '--> Liste durchgehen und prüfen, ob der Eigenschaftsname schon im Cache-Array ist:
@@ -1332,7 +1332,7 @@ Public Module ModulOutlookAbgleich
 
         Try
             '--> Überprüfung:
-            If startzeile.actDefinition.actIDRootObjekt <> "523458883" Then
+            If startzeile.actDefinition.actIDRootObjekt <> ModulObjTypConst.IDObjektAdressen Then
                 '--> kein Kontaktobjekt, deshalb ist kein Feld idHauptadresse vorhanden und es kann keinen Zirkelbezug geben:
                 Exit Try
             End If

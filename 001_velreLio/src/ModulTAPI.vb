@@ -121,9 +121,9 @@ Public Module ModulTAPI
             If telNummer = "" Then Exit Function
             ' Quotes are doubled because the number is placed inside SQL string literals below.
             telNummer = Replace(telNummer, "'", "''")
-            Dim defMemberType As ClassObjektDefinition = applikation.getObjektDefinition("104", True)
+            Dim defMemberType As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektEigenschaften, True)
             If defMemberType Is Nothing Then Exit Function
-            defAdresse = applikation.getObjektDefinition("523458883", True)
+            defAdresse = applikation.getObjektDefinition(ModulObjTypConst.IDObjektAdressen, True)
             If defAdresse Is Nothing Then Exit Function
             landesVorwahl = dalteVio.ModulTelefon.landesVorwahlBestimmen()
             Dim eigeneVorwahl As String = Replace(actGlobalTapi.actEigeneVorwahl, "'", "''")
@@ -139,7 +139,7 @@ Public Module ModulTAPI
             If telNummer.Length <= 3 Then
                 'man kann als Notruftaste und Servicenummern auswählen,
                 'als Nummer eintragen, diese zusätzlich zu suchen
-                defTelefon = applikation.getObjektDefinition("-62", True)
+                defTelefon = applikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True)
             Else
                 defTelefon = defAdresse
             End If
@@ -169,7 +169,7 @@ Public Module ModulTAPI
             If applikation.dlookupSel(defTelefon, "system_ID", memberBedingung, id, Nothing, "", ModulObjTypConst.deleteAuswahl.nurAktive) = False Then Exit Function
             feldWert = nzStr(id)
             If feldWert = "" Then
-                defMember = applikation.getObjektDefinition("11899860-701c-4ccc-be65-0fa185b7fdd8", True)
+                defMember = applikation.getObjektDefinition(ModulObjTypConst.IDObjektKommunikationsdaten, True)
                 ' The second search looks at rows whose Typ contains "Telefon" and whose cleaned
                 ' Daten matches a candidate. It returns their IDAdresse.
                 memberBedingung = "system_delete_at IS NULL AND PATINDEX('%Telefon%', Typ)>0 AND dbo.aBFunctionTelNrBereinigen(Daten, 1," & landesVorwahl & ") IN (" & bedingungTelNummer & ")"

@@ -440,7 +440,7 @@ Public Module ModulÜbernahme
                 Case "Sonstiges"
             End Select
 
-            objDef = app.getObjektDefinition("11899860-701c-4ccc-be65-0fa185b7fdd8", True)
+            objDef = app.getObjektDefinition(ModulObjTypConst.IDObjektKommunikationsdaten, True)
             If objDef Is Nothing Then Exit Function
 
             If titel <> "" Then

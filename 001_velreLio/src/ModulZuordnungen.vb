@@ -68,7 +68,7 @@ Public Module ModulZuordnungen
                 .actTooltip = "In welches Objekt sollen die Quell-Daten importiert werden?"
                 ' The target object list is filtered by the selection string from
                 ' getSelektionZielObjekte.
-                .actAuswahllisteDef = New ClassAuswahllisteDef("984577711", "",
+                .actAuswahllisteDef = New ClassAuswahllisteDef(ModulObjTypConst.IDObjektObjekte, "",
                                           getSelektionZielObjekte(applikationUI.actApplikation, nurIDZielObjekt),
                                           Nothing, "", ModulObjTypConst.eigenschaftTyp.Kodierung, Nothing)
             End With

@@ -188,7 +188,7 @@ Public Class ClassTabellenZeileDb : Inherits ClassTabellenZeile
             textStyle = getTextStyle()
 
             'Drag möglich
-            actLabel.AllowDrop = dalteVio.ModulObjektDefinitionEx.hatRelation(actZeile.actDefinition, "-8")
+            actLabel.AllowDrop = dalteVio.ModulObjektDefinitionEx.hatRelation(actZeile.actDefinition, ModulObjTypConst.IDObjektDokumente)
 
             'Kontextmenü anzeigen
             actLabel.ContextMenu = CType(tabelleDb.actKontextMenu, System.Windows.Controls.ContextMenu)

@@ -304,7 +304,7 @@ Public Class ClassWorkbase
                 Me.actRechtÖffnen = Me.actApplikationUI.actApplikation.getRechtÖffnen(Me.actDefinition)
                 Me.actRechtLöschen = Me.actApplikationUI.actApplikation.getRechtLöschen(Me.actDefinition) And Not schreibschutz
                 Me.actRechtÄndern = (Me.actApplikationUI.actApplikation.getRechtÄndern(Me.actDefinition) Or Me.actIsNew) And Not schreibschutz
-                Me.actHatDokumente = hatRelation(Me.actDefinition, "-8")
+                Me.actHatDokumente = hatRelation(Me.actDefinition, ModulObjTypConst.IDObjektDokumente)
 
             End If
 

@@ -269,7 +269,7 @@ Public Class FormularArchivDokumentFilterKriterien
             checkWindowSize(Me, "ArchivDokumentFilterKriterien", True, True, 0)
             Me.actApplikationUI = applikationUI
 
-            Dim objektDef As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition("-8", True)
+            Dim objektDef As ClassObjektDefinition = actApplikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
 
             Me.actTabelleKriterien = New ClassTabelleFilterKriterien(actApplikationUI, objektDef, bedingungen)
             ' Right and bottom margins of 41 = 12 + 23 + 6 leave room for the +/- button column

@@ -84,12 +84,12 @@ Public Class FormularErinnerungen
 
                 ' nur wenn die Option auswahl ist werden sie unterschiedlich dargestellt
 
-                Dim actODefTermine As ClassObjektDefinition = applikation.getObjektDefinition("-674684324", True)
+                Dim actODefTermine As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektTermineOffen, True)
                 Dim selektionTermine As String = getSelektionErinnerungen(actODefTermine.actIDObjekt, applikation.actIDMitarbeiter)
 
                 Dim cntTermin As Integer = applikation.getCount(actODefTermine, selektionTermine, deleteAuswahl.nurAktive, "")
 
-                Dim actODefAufgaben As ClassObjektDefinition = applikation.getObjektDefinition("-674684326", True)
+                Dim actODefAufgaben As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektAufgabenOffen, True)
                 Dim selektionAufgaben As String = getSelektionErinnerungen(actODefAufgaben.actIDObjekt, applikation.actIDMitarbeiter)
 
                 Dim cntAufgabe As Integer = applikation.getCount(actODefAufgaben, selektionAufgaben, deleteAuswahl.nurAktive, "")
@@ -158,7 +158,7 @@ Public Class FormularErinnerungen
 
             Else
 
-                Dim actODef As ClassObjektDefinition = applikation.getObjektDefinition("-58", True)
+                Dim actODef As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektAufgabenTermine, True)
                 Dim selektion As String = getSelektionErinnerungen("", applikation.actIDMitarbeiter)
 
                 Dim anzahlErinnerungen As Integer = applikation.getCount(actODef, selektion, deleteAuswahl.nurAktive, "")
@@ -204,7 +204,7 @@ Public Class FormularErinnerungen
         Try
             ' Only acts when the record's main group matches this list. Otherwise the record stays
             ' set so the other list's handler can still use it.
-            If actSelektierterRecord Is Nothing OrElse actSelektierterRecord.actDefinition.actIDHauptGruppe <> "-674684322" Then
+            If actSelektierterRecord Is Nothing OrElse actSelektierterRecord.actDefinition.actIDHauptGruppe <> ModulObjTypConst.IDObjektAufgaben Then
                 Exit Sub
             End If
 
@@ -222,7 +222,7 @@ Public Class FormularErinnerungen
 
     Private Sub actTabelleTermine_dataLoaded() Handles actTabelleTermine.dataLoaded
         Try
-            If actSelektierterRecord Is Nothing OrElse (optionAufgabenTermineTrennen.IsChecked AndAlso actSelektierterRecord.actDefinition.actIDHauptGruppe <> "-674684323") Then
+            If actSelektierterRecord Is Nothing OrElse (optionAufgabenTermineTrennen.IsChecked AndAlso actSelektierterRecord.actDefinition.actIDHauptGruppe <> ModulObjTypConst.IDObjektTermine) Then
                 Exit Sub
             End If
 
@@ -478,7 +478,7 @@ Public Class FormularErinnerungen
 
             ' je nach Objekttyp einen eigenen Datensatz öffnen?
 
-            If zeile.actDefinition.actIDHauptGruppe = "-674684323" Then
+            If zeile.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine Then
                 openAufgabeTermin(actErinnerungen.actApplikationUI, Me, zeile)
             Else
                 ' Anzeige öffnen

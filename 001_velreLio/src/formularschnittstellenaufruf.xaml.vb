@@ -60,7 +60,7 @@ Public Class FormularSchnittstellenAufruf
             End If
 
             ' Kundennamen anzeigen
-            If record.actDefinition.actIDHauptGruppe = "-6" Then
+            If record.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektStandardAdressen Then
                 recPerson = record
             Else
                 ' Personenrecord ermitteln
@@ -74,7 +74,7 @@ Public Class FormularSchnittstellenAufruf
             End If
 
             ' Vertrag anzeigen
-            If record.actDefinition.actIDHauptGruppe = "-5" Then Me.txtVertrag.Content = record.getKurzinfo
+            If record.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektVerträge Then Me.txtVertrag.Content = record.getKurzinfo
 
             ' Hidden keeps the space of the contract row, unlike Collapsed.
             If vertragAusblenden = True Then

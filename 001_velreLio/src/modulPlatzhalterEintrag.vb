@@ -29,7 +29,7 @@ Friend Module ModulPlatzhalterEintrag
 
             ' Entries under this folder get the prefix "Benutzer", so their codes read
             ' "Benutzer.Feld".
-            standardDef = applikationUI.actApplikation.getObjektDefinition("-62", True)
+            standardDef = applikationUI.actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True)
             insertOrdner(applikationUI, ClassPlatzhalterEintrag.eintragTyp.ObjektDefinition, standardDef, "Benutzer", "Benutzer", tw)
 
             insertOrdner(applikationUI, ClassPlatzhalterEintrag.eintragTyp.DbOptionOrdner, Nothing, "", "Datenbank-Optionen", tw)
