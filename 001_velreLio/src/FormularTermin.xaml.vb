@@ -190,8 +190,8 @@ Public Class FormularTermin
     ''' Enabled Menu entsprechend des Terminzustandes.
     ''' </summary>
     Private Sub enableMenu()
+        Dim istAufgabeOderTermin As Boolean = False
         Dim istTermin As Boolean = False
-        Dim istAufgabe As Boolean = False
         Dim istBeteiligtenRelation As Boolean
         Dim editAufgabeTermine As Boolean = False
         ' editDatensatz starts as True and editAufgabeTermine as False. With no selected record,
@@ -210,8 +210,8 @@ Public Class FormularTermin
                 ' been stored.
                 editDatensatz = actRecord.isNew
 
-                istTermin = (actRecord.actDefinition.actIDRootObjekt() = ModulObjTypConst.IDObjektAufgabenTermine)
-                istAufgabe = actRecord.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine
+                istAufgabeOderTermin = (actRecord.actDefinition.actIDRootObjekt() = ModulObjTypConst.IDObjektAufgabenTermine)
+                istTermin = actRecord.actDefinition.actIDHauptGruppe = ModulObjTypConst.IDObjektTermine
                 editAufgabeTermine = (actRecord.getEditStatus = typEditStatus.edit)
             End If
             actDatensatzTV = actFormularListe.actRecordNavigation.actSelectedEintragTV
@@ -232,10 +232,10 @@ Public Class FormularTermin
             btnLöschen.IsEnabled = Not editDatensatz
             ' The participant button needs an appointment root record, or a selected entry that is
             ' or lists participants.
-            btnWeitererTeilnehmer.IsEnabled = Not editDatensatz And (istTermin Or istBeteiligtenRelation)
-            btnNeuerUntertermin.IsEnabled = Not editDatensatz And istTermin
-            btnNeueTeilAufgabe.IsEnabled = Not editDatensatz And istTermin
-            btnOutlook.IsEnabled = Not editDatensatz And istAufgabe
+            btnWeitererTeilnehmer.IsEnabled = Not editDatensatz And (istAufgabeOderTermin Or istBeteiligtenRelation)
+            btnNeuerUntertermin.IsEnabled = Not editDatensatz And istAufgabeOderTermin
+            btnNeueTeilAufgabe.IsEnabled = Not editDatensatz And istAufgabeOderTermin
+            btnOutlook.IsEnabled = Not editDatensatz And istTermin
         Catch ex As Exception
             showError(ex, 0, "")
         End Try
