@@ -76,8 +76,8 @@ Partial Public Class FormularDatensatzAuswahl
             If Not IsNothing(Me.actFormularListe) Then Me.actFormularListe.free()
             Me.actGridDaten.Children.Clear()
             Dim abfrage As ClassAbfrage = Me.actApplikationUI.actApplikation.newAbfrage(Me.actDef, ClassAbfrage.abfrageTyp.Selektion, ClassAbfrage.abfrageAuswahl.Alle, Nothing, Me.actSelektion, ModulObjTypConst.deleteAuswahl.nurAktive)
-            ' This narrows the query to system_idObject = 1, and only when inklObjektFeld was
-            ' passed as True.
+            ' Only when inklObjektFeld was passed as True, a condition on system_idObject is put
+            ' first in the selection, unless the selection already has one.
             If Me.actInklObjektFeld Then abfrage.actSelektion.actBedingungen.addBedingung("system_idObject", 1)
             Me.actFormularListe = New ClassFormularListe(Me.actApplikationUI, Nothing, abfrage, False, Nothing, True, 0, 0, True, 0, False, False)
             Me.actGridDaten.Children.Add(Me.actFormularListe)
