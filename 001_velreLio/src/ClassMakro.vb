@@ -51,7 +51,7 @@ Public Class ClassMakro
         Dim u As Integer
 
         Dim neuerWert As Object = Nothing
-        Dim fff As ClassPlatzhalterErsetzen
+        Dim platzhalterErsetzen As ClassPlatzhalterErsetzen
         Dim datei As String
         Dim pfad As String
         Dim befehl As String
@@ -68,7 +68,7 @@ Public Class ClassMakro
         Dim eig As ClassObjektEigenschaft = Nothing
         executeZeile = False
         Try
-            fff = New ClassPlatzhalterErsetzen(applikation, Nothing)
+            platzhalterErsetzen = New ClassPlatzhalterErsetzen(applikation, Nothing)
             i = InStr(makroZeile, "(", CompareMethod.Text)
             If i <> 0 Then
                 befehl = Trim(Left(makroZeile, i - 1))
@@ -115,7 +115,7 @@ Public Class ClassMakro
                             End If
                             If InStr(getArg1, "{", CompareMethod.Text) > 0 Then
                                 getArg1 = Mid(getArg1, 2, getArg1.Length - 2)
-                                feldHinweis = fff.getPlatzhalter(objZeile, Nothing, getArg1, def)
+                                feldHinweis = platzhalterErsetzen.getPlatzhalter(objZeile, Nothing, getArg1, def)
                                 If feldHinweis Is Nothing Then
                                     aBMsgBox("Datenfeld '{Info1}' nicht gefunden", getArg1, "", "", False, MessageBoxImage.None, False)
                                     Exit Function
@@ -130,7 +130,7 @@ Public Class ClassMakro
                                 feldHinweis = New ClassPlatzhalterZelle(objZeile, eig)
                             End If
                             If Not feldHinweis.actZeile Is Nothing Then
-                                If Not fff.evalFeldFormel("=" & getArg0, objZeile, Nothing, feldHinweis.actEigenschaft.actDatentypUser, neuerTyp, neuerWert, _
+                                If Not platzhalterErsetzen.evalFeldFormel("=" & getArg0, objZeile, Nothing, feldHinweis.actEigenschaft.actDatentypUser, neuerTyp, neuerWert, _
                                                           "Makro-Zeile " & zeilenNr, "{", "}") Then
                                     Exit Function
                                 End If
@@ -163,7 +163,7 @@ Public Class ClassMakro
                             End If
                             datei = pfad & "\" & datei
                             If existDatei(datei) Then
-                                fff.platzhalterErsetzenText(nzStr(col(2)), args, objZeile, Nothing, Nothing, False, True)
+                                platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(2)), args, objZeile, Nothing, Nothing, False, True)
                                 If Not openDokumentShell(datei, AppWinStyle.NormalFocus, args) Then
                                     Exit Function
                                 End If
@@ -171,15 +171,15 @@ Public Class ClassMakro
                             RaiseEvent makroShell(datei)
 
                         Case "openMail"
-                            fff.platzhalterErsetzenText(nzStr(col(1)), getArg0, objZeile, Nothing, Nothing, False, True)
-                            fff.platzhalterErsetzenText(nzStr(col(2)), getArg1, objZeile, Nothing, Nothing, True, True)
-                            fff.platzhalterErsetzenText(nzStr(col(3)), getArg2, objZeile, Nothing, Nothing, True, True)
-                            fff.platzhalterErsetzenText(nzStr(col(4)), getArg3, objZeile, Nothing, Nothing, True, True)
-                            fff.platzhalterErsetzenText(nzStr(col(5)), getArg4, objZeile, Nothing, Nothing, True, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(1)), getArg0, objZeile, Nothing, Nothing, False, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(2)), getArg1, objZeile, Nothing, Nothing, True, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(3)), getArg2, objZeile, Nothing, Nothing, True, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(4)), getArg3, objZeile, Nothing, Nothing, True, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(nzStr(col(5)), getArg4, objZeile, Nothing, Nothing, True, True)
                             OpenMail(getArg0, getArg1, getArg2, getArg3, getArg4)
 
                         Case "openLink", "postRequest"
-                            fff.actDatenEntschlüsseln = True
+                            platzhalterErsetzen.actDatenEntschlüsseln = True
                             getArg0 = getString(nzStr(col(1)))
                             If getArg0 = "" Then
                                 aBMsgBox("Für die Funktion '{Info1}' wurde keine URL angegeben", befehl, "", "", False, MessageBoxImage.None, False)
@@ -192,11 +192,11 @@ Public Class ClassMakro
                                     urlencode = True
                                 End If
                             End If
-                            fff.platzhalterErsetzenText(getArg0, getArg0, objZeile, Nothing, Nothing, urlencode, True)
+                            platzhalterErsetzen.platzhalterErsetzenText(getArg0, getArg0, objZeile, Nothing, Nothing, urlencode, True)
                             For u = 2 To col.Count
                                 getArg3 = getString(nzStr(col(u)))
                                 If getArg3 <> "" Then
-                                    fff.platzhalterErsetzenText(getArg3, getArg3, objZeile, Nothing, Nothing, urlencode, True)
+                                    platzhalterErsetzen.platzhalterErsetzenText(getArg3, getArg3, objZeile, Nothing, Nothing, urlencode, True)
                                 End If
                                 getArg0 = Replace(getArg0,
                                                   "{arg" & u - 1 & "}",
@@ -215,7 +215,7 @@ weiter:
                                 aBMsgBox("Für die Funktion '{Info1}' wurde keine Formel angegeben", befehl, "", "", False, MessageBoxImage.None, False)
                                 GoTo weiter2
                             End If
-                            If Not fff.evalFeldFormel("=" & getArg0, objZeile, Nothing, dbFeldTyp.typText, neuerTyp, neuerWert, _
+                            If Not platzhalterErsetzen.evalFeldFormel("=" & getArg0, objZeile, Nothing, dbFeldTyp.typText, neuerTyp, neuerWert, _
                                                       "Makro-Zeile " & zeilenNr, "{", "}") Then
                                 Exit Function
                             End If

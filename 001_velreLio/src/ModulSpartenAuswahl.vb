@@ -108,10 +108,10 @@ Public Module ModulSpartenAuswahl
         Dim Selektion As String = ""
 
         Try
-            Dim darFile As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition("-274622228", True)
+            Dim spartenDef As ClassObjektDefinition = applikationUI.actApplikation.getObjektDefinition("-274622228", True)
             Selektion = getSpartenSelektion(IDSparte, applikationUI.actApplikation.actApplListe, showHide)
 
-            Return applikationUI.actApplikation.datenVorhanden(darFile, Selektion, ModulObjTypConst.deleteAuswahl.nurAktive)
+            Return applikationUI.actApplikation.datenVorhanden(spartenDef, Selektion, ModulObjTypConst.deleteAuswahl.nurAktive)
 
         Catch ex As Exception
             showError(ex, 0, "")
