@@ -43,7 +43,7 @@ Public Class ClassObjektAuswahl
             ' The type check is exact, so a parent of a type derived from ClassObjektAuswahl
             ' returns Nothing.
             If Me.Parent.GetType Is GetType(ClassObjektAuswahl) Then
-                Return CType(CObj(Me.Parent), ClassObjektAuswahl)
+                Return CType(Me.Parent, ClassObjektAuswahl)
             End If
         Catch ex As Exception
             showError(ex, 0, "")

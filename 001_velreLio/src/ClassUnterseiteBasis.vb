@@ -158,9 +158,9 @@ Public Class ClassUnterseiteBasis
                     ' A formular subpage is assumed to be a ClassUnterseiteFormular and a liste
                     ' subpage a ClassUnterseiteListe; if the cast fails, the error is shown and
                     ' Nothing is returned.
-                    z = DirectCast(CObj(Me), ClassUnterseiteFormular).actZeile
+                    z = DirectCast(Me, ClassUnterseiteFormular).actZeile
                 Case typUnterseite.liste
-                    z = DirectCast(CObj(Me), ClassUnterseiteListe).actListe.getActZeile
+                    z = DirectCast(Me, ClassUnterseiteListe).actListe.getActZeile
             End Select
         Catch ex As Exception
             Call showError(ex, 0, "")
@@ -175,7 +175,7 @@ Public Class ClassUnterseiteBasis
         Try
             Select Case actTyp
                 Case typUnterseite.liste
-                    t = DirectCast(CObj(Me), ClassUnterseiteListe).actListe
+                    t = DirectCast(Me, ClassUnterseiteListe).actListe
             End Select
         Catch ex As Exception
             Call showError(ex, 0, "")
@@ -187,7 +187,7 @@ Public Class ClassUnterseiteBasis
         Try
             Select Case actTyp
                 Case typUnterseite.formular
-                    f = DirectCast(CObj(Me), ClassUnterseiteFormular).actFormular
+                    f = DirectCast(Me, ClassUnterseiteFormular).actFormular
             End Select
         Catch ex As Exception
             Call showError(ex, 0, "")

@@ -157,7 +157,7 @@ Partial Public Class FormularProtokoll
                 ' Only data rows are compared, and only the first match gets focus. Under Option
                 ' Compare Text the match ignores case.
                 If zeileAct.actTyp = ClassTabellenZeileBasis.typZeile.zeile AndAlso
-                    nzStr(CType(CObj(zeileAct), ClassProtokollZeile).actRecord.getValue("gebundenAn", True)) = actSelectGebundenAn Then
+                    nzStr(CType(zeileAct, ClassProtokollZeile).actRecord.getValue("gebundenAn", True)) = actSelectGebundenAn Then
                     zeileAct.focus("")
                     Exit For
                 End If
