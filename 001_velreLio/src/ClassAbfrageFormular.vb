@@ -227,11 +227,8 @@ Public Class ClassAbfrageFormular
 
     End Function
     Public Function checkAnzeige() As Boolean
-        Dim m As Boolean
-
         ' Display columns are not shown in replacement mode or in relation forms.
-        m = (Not actIstErsetzung) And (actTyp <> ModulAbfrageFormular.AbfrageTyp.Relation)
-        Return m
+        Return (Not actIstErsetzung) And (actTyp <> ModulAbfrageFormular.AbfrageTyp.Relation)
     End Function
     Public Function checkErsetzung(ByVal applikationUI As ClassApplikationUI, ByVal def As ClassObjektDefinition, ByVal eigenschaft As elteTra.ClassObjektEigenschaft) As Boolean
         Dim flag As Boolean = False
@@ -251,11 +248,8 @@ Public Class ClassAbfrageFormular
 
     End Function
     Public Function checkSelektion() As Boolean
-        Dim flag As Boolean
-
         ' Sub-object forms have no selection columns.
-        flag = (actTyp <> ModulAbfrageFormular.AbfrageTyp.UnterObjekt)
-        Return flag
+        Return (actTyp <> ModulAbfrageFormular.AbfrageTyp.UnterObjekt)
     End Function
     Public Function save() As Boolean
         Dim ok As Boolean = False

@@ -84,11 +84,7 @@ Public Class ClassDatensatzTV
   ''' Gibt Wahr zurück, wenn der Datensatz mit allen Relationen aufgeklappt ist.
   ''' </summary>
   Public Function isVollständig() As Boolean
-    Dim ergebnis As Boolean
-
-    ergebnis = IsExpanded And Not actIsUnvollständig
-
-    Return ergebnis
+    Return IsExpanded And Not actIsUnvollständig
   End Function
 
 
