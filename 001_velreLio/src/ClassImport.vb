@@ -490,11 +490,11 @@ Public Class ClassImport
 
     Public Sub raiseGetAbgleichBereich(ByVal def As ClassObjektDefinition, ByRef abgleichBereich As ModulObjTypConst.typAbgleichBereich)
         Try
-            ' -1 marks "no answer". Any other value set by a handler overrides the definition's
-            ' default.
-            abgleichBereich = -1
+            ' undefiniert marks "no answer". Any other value set by a handler overrides the
+            ' definition's default.
+            abgleichBereich = ModulObjTypConst.typAbgleichBereich.undefiniert
             RaiseEvent getAbgleichBereich(def, abgleichBereich)
-            If abgleichBereich = -1 Then
+            If abgleichBereich = ModulObjTypConst.typAbgleichBereich.undefiniert Then
                 abgleichBereich = def.actAbgleichBereich
             End If
         Catch ex As Exception

@@ -828,8 +828,8 @@ Public Class ClassTabelleDb
 			If Not saveActTextElement() Then Exit Sub
 
 			exportTyp = dialogExport(Window.GetWindow(Me), actApplikationUI.actApplikation, dateiname, formatieren, summenIncl)
-			' 0 means the export dialog was cancelled.
-			If exportTyp = 0 Then Exit Sub
+			' kein means the export dialog was cancelled.
+			If exportTyp = ModulExport.exportTyp.kein Then Exit Sub
 
 			abfrage = actAbfrage
 			' With sums included, the rows come from the table, capped by the user's export limit.

@@ -832,7 +832,7 @@ Public Class FormularSerienbriefErstellung
                 getQuote(quoteO, quoteS)
                 ' Each set condition becomes an SQL expression on the quoted column table.field of
                 ' the document definition.
-                If bedingung.actArt <> 0 Then ' Bedingung gesetzt?
+                If bedingung.actArt <> ClassBedingung.selektionsArt.keineSelektion Then ' Bedingung gesetzt?
                     feld = quoteO & defDokumente.actTableName & quoteS & "." & quoteO & feldDef.actGebundenAn & quoteS
                     dokuSel = dalteVio.ModulSelektionEx.getBedingungAusdruck(platzhalterErsetzen, feldDef, bedingung.actArt, feld, bedingung.actVon, bedingung.actBis, True)
                     anhangDokuRecord = getAnhangDokuRecord(dokuSel, defDokumente, bezugRecord)
