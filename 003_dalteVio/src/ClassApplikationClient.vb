@@ -48,8 +48,7 @@ Public Class ClassApplikationClient
   ''' Every retry loop in this class ends once this returns False.
   ''' </summary>
   Public Function reOpen(ByVal err As String) As Boolean
-    Dim result As [Boolean] = actSitzung.reOpen(err)
-    Return result
+    Return actSitzung.reOpen(err)
   End Function
 
   ''' <summary>

@@ -629,17 +629,13 @@ Public Class ClassObjektRecord
     ''' </summary>
     Public Function isChanged() As Boolean
 
-        Dim erg As Boolean = actRecord.istChanged()
-
-        Return erg
+        Return actRecord.istChanged()
 
     End Function
 
     Public Function getEditStatus() As ModulObjTypConst.typEditStatus
 
-        Dim status As ModulObjTypConst.typEditStatus = actEditStatus
-
-        Return status
+        Return actEditStatus
     End Function
 
 

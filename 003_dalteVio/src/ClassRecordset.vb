@@ -492,9 +492,7 @@ Public Class ClassObjektRecordStreamer
     End Sub
 
     Public Function count() As Integer
-        Dim result As Integer = Me.actCount
-
-        Return result
+        Return Me.actCount
     End Function
 
     ''' <summary>

@@ -52,8 +52,7 @@ Partial Public Class aBButton
     ''' </summary>
     Public Property text() As String
         Get
-            Dim tempText = actText.Text
-            Return tempText
+            Return actText.Text
         End Get
         Set(ByVal value As String)
             actText.Text = value
@@ -108,8 +107,7 @@ Partial Public Class aBButton
     ''' </summary>
     Public Property imageSource() As String
         Get
-            Dim tempText = actImageIndex
-            Return tempText
+            Return actImageIndex
         End Get
         Set(ByVal value As String)
             actImageIndex = value
