@@ -955,7 +955,7 @@ Public Class ClassApplikationClient
       Loop
     Else
       Try
-        result = CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).loadRecords(tabelle, selektion, felder, sortierung, maxRecords)
+        result = actProgrammDatenbank.actPrgDbInterface.loadRecords(tabelle, selektion, felder, sortierung, maxRecords)
       Catch ex As Exception
         showError(ex)
       End Try

@@ -1023,7 +1023,7 @@ Public Class ClassPlatzhalterErsetzen
                                 subPlatzhalter = Left(subPlatzhalter, pos - 1)
                             End If
 
-                            If Not CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).dLookupSel(auswahlliste.actTabelle, subPlatzhalter, selektion, platzhalterWert, "", listenFeld) Then Exit Try
+                            If Not actProgrammDatenbank.actPrgDbInterface.dLookupSel(auswahlliste.actTabelle, subPlatzhalter, selektion, platzhalterWert, "", listenFeld) Then Exit Try
 
                             erg = New ClassPlatzhalterZelle(platzhalterWert, dbFeldTyp.typText)
 

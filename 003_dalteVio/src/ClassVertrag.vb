@@ -62,7 +62,7 @@ Public Class ClassVertrag
             actGesVersSumme = nzDbl(actRecord.getValue("gesVersSumme"))
             actHauptfälligkeitDefault = nzStr(actRecord.getValue("Hauptfälligkeit"))
             actIDVermittlernummer = nzStr(actRecord.getValue("IDVermittlernr"))
-            actArtOption = CInt(nzInt(actRecord.getValue("ProvArt")))
+            actArtOption = nzInt(actRecord.getValue("ProvArt"))
 
             actIDAgenturFormelAP = nzStr(actRecord.getValue("IDAgenturFormelAP"))
             actIDAgenturFormelBP = nzStr(actRecord.getValue("IDAgenturFormelBP"))

@@ -124,8 +124,8 @@ Public Module ModulArchivKomprimieren
                             countZip += 1
                             ' Both sizes are read before deleteFile removes the original. Only
                             ' files that were zipped and recorded count towards the statistics.
-                            archivVolumen += CType(FileLen(file), Long)
-                            zippedArchivVolumen += CType(FileLen(zipFileName), Long)
+                            archivVolumen += FileLen(file)
+                            zippedArchivVolumen += FileLen(zipFileName)
 
                             ' The original is removed only after the zip was created and the
                             ' record was updated.

@@ -53,7 +53,7 @@ Public Module ModulBefehl
             Dim criteria As String = "ID='" & nzStr(IDBefehl) & "'"
             Dim befehlListe As ClassDbRecordList
             If applikation Is Nothing And actProgrammDatenbank IsNot Nothing Then
-                befehlListe = CType(actProgrammDatenbank.actPrgDbInterface, ClassDatenbank).loadRecords("commands", criteria, fields, "", 1)
+                befehlListe = actProgrammDatenbank.actPrgDbInterface.loadRecords("commands", criteria, fields, "", 1)
             Else
                 befehlListe = applikation.loadSystemRecords("commands", fields, criteria, "", 1)
             End If

@@ -569,7 +569,7 @@ Public Module ModulBuchungen
             End If
 
             Dim sollBetrag As Double
-            sollBetrag = CType(nzDbl(buchung.getValue("Betrag")), Double)
+            sollBetrag = nzDbl(buchung.getValue("Betrag"))
             buchung.setValue("SollBetrag", sollBetrag, True)
 
             istAkzeptieren = saveAgenturBuchung(provisionsabrechnung, buchung)

@@ -211,7 +211,7 @@ Public Module ModulSonstiges2
                 obj = Mid(text, 2, text.Length - 2).Replace("""""", """")
             ElseIf anfangsZeichen = "#" And endeZeichen = "#" Then
                 text = Mid(text, 2, text.Length - 2)
-                obj = CDate(DateTime.Parse(text, getCultureInvariant))
+                obj = DateTime.Parse(text, getCultureInvariant)
             ElseIf istGanzeZahl(anfangsZeichen, True) OrElse ((anfangsZeichen = "-" OrElse anfangsZeichen = "+") AndAlso istGanzeZahl(anfangsZeichenExtra, True)) Then
                 If text.Contains(".") OrElse text.Contains("E") Then
                     obj = Double.Parse(text, getCultureInvariant)
