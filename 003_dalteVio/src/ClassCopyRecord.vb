@@ -222,7 +222,7 @@ Public Class ClassCopyRecord
                 For Each objektFeld As ClassObjektEigenschaft In objektFelder
                     If objektFeld.actTyp = ModulObjTypConst.eigenschaftTyp.relation Then
                         unterdef = objektFeld.getUnterObjektDefinition(Nothing)
-                        If objektFeld.istEchteRelation AndAlso unterdef.actIDObjekt <> "-8" Then
+                        If objektFeld.istEchteRelation AndAlso unterdef.actIDObjekt <> ModulObjTypConst.IDObjektDokumente Then
                             relSel = objektFeld.getRelationSelektion(orgZeileID)
                             ' Child copies go through copyDatensätze with inclUnterDatensätzen
                             ' True, so the whole tree below is copied.

@@ -339,7 +339,7 @@ Public Class ClassObjektRecord
 
                 ' Instances of this root object use their instance ID as the address; all others
                 ' need actAdressFeld.
-                If actDefinition.actIDRootObjekt = "523458883" Then
+                If actDefinition.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen Then
                     erg = actIDInstanz
                 Else
                     ' Exit Function returns the function's own implicit value, Nothing here, not

@@ -729,7 +729,7 @@ Public Class ClassPlatzhalterErsetzen
             ' is read without a rights check.
             If info = "Benutzer" And subPlatzhalter <> "" Then
 
-                platzhalterDef = actApplikation.getObjektDefinition("-62", True)
+                platzhalterDef = actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True)
 
                 If platzhalterDef Is Nothing Then Exit Try
 

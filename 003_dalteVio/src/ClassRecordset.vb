@@ -267,7 +267,7 @@ exitFunction:
 
             ' For records of this root type, the result counts as found without setting any field,
             ' unless auchFürAdressen is True.
-            If bezugDefinition.actIDRootObjekt = "523458883" And Not auchFürAdressen Then
+            If bezugDefinition.actIDRootObjekt = ModulObjTypConst.IDObjektAdressen And Not auchFürAdressen Then
                 '--> Person
                 bezugGefunden = True
                 Exit Sub
@@ -329,7 +329,7 @@ exitFunction:
 
             If selektion.Contains("{AdressSelektion}") Then
                 Dim adressOption As Boolean
-                If def.actIDHauptGruppe = "-5" Then
+                If def.actIDHauptGruppe = ModulObjTypConst.IDObjektVerträge Then
                     adressOption = nzBool(applikation.getGlobalDbOption("System", "Vor_FolgevertragProKunde", dbFeldTyp.typJaNein, True, False))
                 Else
                     adressOption = True

@@ -79,7 +79,7 @@ Public Class ClassDokumentenVerwaltung
         newDokument = Nothing
         Try
             If IDDokument = "" Then Exit Function
-            Dim dokuDef As ClassObjektDefinition = actApplikation.getObjektDefinition("-8", True)
+            Dim dokuDef As ClassObjektDefinition = actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If dokuDef Is Nothing Then Exit Function
             Dim dokuZeile As ClassObjektRecord = newObjektRecord(actApplikation, dokuDef, IDDokument, ModulObjTypConst.deleteAuswahl.alle, "*", True, inclMeldung)
             If dokuZeile Is Nothing Then Exit Function

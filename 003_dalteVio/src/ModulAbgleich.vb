@@ -42,17 +42,17 @@ Public Module ModulAbgleich
             ' Definitions go across before any records. exportObjektDaten skips, and counts as
             ' success, every object the target has no definition for, so new objects would
             ' otherwise lose their records.
-            If abgleichObjektDaten("984577711", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
+            If abgleichObjektDaten(ModulObjTypConst.IDObjektObjekte, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
 
             ' The subquery finds the owning application through Objects, so this filter only
             ' matches rows whose parent row exists. Rows with IDobject '0' are included whatever
             ' their application.
             selektion = "(SELECT Objects.IDApplication FROM Objects WHERE Objects.system_ID=Properties.IDObject) IN (" & applikationLokal.actApplListe & ", 4) OR IDobject='0'"
-            If abgleichObjektDaten("104", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
+            If abgleichObjektDaten(ModulObjTypConst.IDObjektEigenschaften, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
             selektion = "IDApplication IN (" & applikationLokal.actApplListe & ", 4)"
-            If abgleichObjektDaten("673634654", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
+            If abgleichObjektDaten(ModulObjTypConst.IDObjektListen, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
             selektion = "(SELECT Lists.IDApplication FROM Lists WHERE Lists.system_ID=List_Values.IDList) IN (" & applikationLokal.actApplListe & ", 4)"
-            If abgleichObjektDaten("103", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
+            If abgleichObjektDaten(ModulObjTypConst.IDObjektListenEinträge, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, selektion) = False Then Exit Try
 
             '--- die höchste Versionsnummer ist ausschlaggebend
             setObjectVersion(applikationLokal, abgleichApplikation)
@@ -73,11 +73,11 @@ Public Module ModulAbgleich
             If inclRechte Then
                 ' The rights tables get an empty extra filter, so all their rows take part,
                 ' whatever application they belong to.
-                If abgleichObjektDaten("43957380", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
-                If abgleichObjektDaten("43957381", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
-                If abgleichObjektDaten("546121324", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
-                If abgleichObjektDaten("7798dd2f-a973-434d-bc35-4f5d37948398", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
-                If abgleichObjektDaten("-111994576", applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                If abgleichObjektDaten(ModulObjTypConst.IDObjektGruppen, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                If abgleichObjektDaten(ModulObjTypConst.IDObjektBenutzer, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                If abgleichObjektDaten(ModulObjTypConst.IDObjektRechte, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                If abgleichObjektDaten(ModulObjTypConst.IDObjektFeldRechte, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                If abgleichObjektDaten(ModulObjTypConst.IDObjektFavoriten, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
             End If
 
             If nurMasken = False Then
@@ -85,7 +85,7 @@ Public Module ModulAbgleich
                 ' against the partner's definition. Objects the partner lacks, or marks as
                 ' no-replication (unless inklNoReplication), are skipped.
                 selektion = getAbgleichObjektFilter(applikationLokal, inklNoReplication)
-                records = applikationLokal.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
+                records = applikationLokal.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
                 If records Is Nothing Then Exit Try
                 fortschritt.setCount(records.Count)
                 exportIndex = 1
@@ -455,7 +455,7 @@ Public Module ModulAbgleich
             '--- alle Daten löschen, die durch den Import ersetzt werden sollen
             fortschritt.update(0, "Objekte laden ...", 0)
             selektion = getAbgleichObjektFilter(applikationServer, True)
-            records = applikationServer.loadRecords("984577711", "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
+            records = applikationServer.loadRecords(ModulObjTypConst.IDObjektObjekte, "system_ID", selektion, "name", 0, False, deleteAuswahl.nurAktive)
             '--- Aktion bei Fehler: Abbruch
             If records Is Nothing Then Exit Try
             fortschritt.setCount(records.Count)
@@ -478,23 +478,23 @@ Public Module ModulAbgleich
             selektion = "(SELECT Objects.IDApplication FROM Objects WHERE Objects.system_ID=Properties.IDObject) IN (" & applikationLokal.actApplListe & ")"
             ' The subquery filters read Objects and Lists. Each must run while the parent rows it
             ' reads are still present, or the subquery yields NULL and the rows are not matched.
-            If objektDatenLöschen(applikationServer, "104", selektion) = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektEigenschaften, selektion) = False Then Exit Try
             selektion = "IDApplication IN (" & applikationLokal.actApplListe & ")"
-            If objektDatenLöschen(applikationServer, "984577711", selektion) = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektObjekte, selektion) = False Then Exit Try
             selektion = "(SELECT Lists.IDApplication FROM Lists WHERE Lists.system_ID=List_Values.IDList) IN (" & applikationLokal.actApplListe & ")"
-            If objektDatenLöschen(applikationServer, "103", selektion) = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektListenEinträge, selektion) = False Then Exit Try
             selektion = "IDApplication IN (" & applikationLokal.actApplListe & ")"
-            If objektDatenLöschen(applikationServer, "673634654", selektion) = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektListen, selektion) = False Then Exit Try
 
             '--- Rechte werden auch zunächst komplett gelöscht
             fortschritt.update(0, "Zugriffsrechte löschen ...", 0)
 
             ' The rights tables are cleared completely, without any filter.
-            If objektDatenLöschen(applikationServer, "43957380", "") = False Then Exit Try
-            If objektDatenLöschen(applikationServer, "43957381", "") = False Then Exit Try
-            If objektDatenLöschen(applikationServer, "546121324", "") = False Then Exit Try
-            If objektDatenLöschen(applikationServer, "7798dd2f-a973-434d-bc35-4f5d37948398", "") = False Then Exit Try
-            If objektDatenLöschen(applikationServer, "-111994576", "") = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektGruppen, "") = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektBenutzer, "") = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektRechte, "") = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektFeldRechte, "") = False Then Exit Try
+            If objektDatenLöschen(applikationServer, ModulObjTypConst.IDObjektFavoriten, "") = False Then Exit Try
 
             ergebnis = True
         Catch ex As Exception
@@ -1009,7 +1009,7 @@ Public Module ModulAbgleich
             ' in abgleichen mode, since only then can files flow into it.
             If Not abgleichApplikation.existOrdnerServer(abgleichHauptOrdner) Then abgleichApplikation.createOrdnerServer(abgleichHauptOrdner, False)
 
-            copyAboDef = actApplikation.getObjektDefinition("-8", True)
+            copyAboDef = actApplikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If copyAboDef Is Nothing Then Exit Try
             feldliste = "Dateninfo,StatusDatum"
             selektion = getAbgleichSelektion(abDatum, lastIDAbgleich, "", "system_last_change_at")

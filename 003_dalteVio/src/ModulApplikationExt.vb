@@ -109,7 +109,7 @@ Public Module ModulApplikationExt
                 End If
             End If
 
-            dokuDef = applikation.getObjektDefinition("-8", True)
+            dokuDef = applikation.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
             If dokuDef Is Nothing Then Exit Function
 
             ' With a master record the copy is used as is. The block further down is skipped, so
@@ -232,7 +232,7 @@ Public Module ModulApplikationExt
             Next
 
 
-            If setBezugInstanz And bezugRecord.actDefinition.actIDRootObjekt <> "523458883" Then 'Verweis auf Dokumente vermeiden, die beim Anlegen eines Archivs entstehen
+            If setBezugInstanz And bezugRecord.actDefinition.actIDRootObjekt <> ModulObjTypConst.IDObjektAdressen Then 'Verweis auf Dokumente vermeiden, die beim Anlegen eines Archivs entstehen
                 dokuRecord.setValue("BezugIDObjekt", bezugRecord.actDefinition.actIDHauptGruppe)
                 dokuRecord.setValue("BezugIDInstanz", bezugRecord.actIDInstanz)
             End If
@@ -286,7 +286,7 @@ Public Module ModulApplikationExt
 
         Try
             'Ressourcen löschen
-            applDef = applikation.getObjektDefinition("984577711", True)
+            applDef = applikation.getObjektDefinition(ModulObjTypConst.IDObjektObjekte, True)
             If applDef Is Nothing Then Exit Function
 
             selektion = "internal_object=0 AND deactivated=0 AND write_protection=0" _

@@ -297,7 +297,7 @@ ExitSub:
             If Not benutzer Is Nothing AndAlso
                Not benutzer.actIsEntwickler AndAlso
                Not copyObjectsData Is Nothing AndAlso
-               Not (copyObjectsData.Contains("43957381") Or copyObjectsData.Contains("43957379")) Then
+               Not (copyObjectsData.Contains(ModulObjTypConst.IDObjektBenutzer) Or copyObjectsData.Contains(ModulObjTypConst.IDObjektGruppenBenutzer)) Then
                 ' Single quotes are doubled for the SQL literal, e.g. a'b becomes 'a''b'.
                 sel = "system_ID='" & Replace(benutzer.actID, "'", "''") & "'"
                 If Not dbInterfaceNach.loadRecordSel(recordBenutzerNach, "users_groups", sel, "*") Then GoTo ExitFunction
@@ -305,7 +305,7 @@ ExitSub:
                     recordBenutzerNach = New ClassDbRecord(True)
                     recordBenutzerNach.setValue("system_ID", benutzer.actID)
                 End If
-                recordBenutzerNach.setValue("system_idObject", "43957381")
+                recordBenutzerNach.setValue("system_idObject", ModulObjTypConst.IDObjektBenutzer)
                 recordBenutzerNach.setValue("name", benutzer.actBenutzerName)
                 recordBenutzerNach.setValue("password", konvertString(benutzer.actKennwort))
                 recordBenutzerNach.setValue("IDparent_user_group", benutzer.actIDGruppe)

@@ -534,7 +534,7 @@ Public Module ModulDatenordnerBenutzerEx
 
     Try
       'Objekt-Definition einlesen
-      def = datenordnerBenutzer.getObjektDefinition("-8", True)
+      def = datenordnerBenutzer.getObjektDefinition(ModulObjTypConst.IDObjektDokumente, True)
       If def Is Nothing Then Exit Function
 
       If Not dokuZeile.actIstNeu Then
@@ -1112,7 +1112,7 @@ Public Module ModulDatenordnerBenutzerEx
         'Fall AutoValue-Wert nicht vorhanden
         recAutoValue = createNewDbRecord("system_ID", IDAutoValue)
         If recAutoValue Is Nothing Then Exit Function
-        recAutoValue.setValue("system_idObject", "-342432733", True)
+        recAutoValue.setValue("system_idObject", ModulObjTypConst.IDObjektAutoValues, True)
         recAutoValue.setValue("mask", Nothing, True)
         recAutoValue.setValue("next_number", 1, True)
       End If
@@ -1188,7 +1188,7 @@ Ende:
       parameter = New ClassParameter("", "")
       parameter.setPara("Module", "ModulFilter", dbFeldTyp.typGanzeZahl, optionUserFilter.noFilter)
 
-      newUser.setValue("system_idObject", "43957381", True)
+      newUser.setValue("system_idObject", ModulObjTypConst.IDObjektBenutzer, True)
       newUser.setValue("name", benutzerName, True)
       newUser.setValue("password", konvertString(kennwort), True)
       newUser.setValue("idparent_user_group", If(isAdmin, "admins", "users"), True)
@@ -1242,7 +1242,7 @@ Ende:
       If Not dbInterface.loadRecord(userGroup, "Users_Groups", id, "*", "system_ID", dbFeldTyp.typText, True) Then Exit Function
       If userGroup Is Nothing Then
         userGroup = createNewDbRecord("system_ID", id)
-        userGroup.setValue("system_idObject", "43957380", True)
+        userGroup.setValue("system_idObject", ModulObjTypConst.IDObjektGruppen, True)
       Else
         If Not überschreiben Then
           gruppeAnlegen = True
@@ -1560,7 +1560,7 @@ Ende:
         getAuswahllisteDef = New ClassAuswahllisteDef(eigenschaft.actIDUnterobjekt, eigenschaft.actObjektFeld, eigenschaft.actSelektion, eigenschaft.actDefHauptgruppe, "", eigenschaftTyp.Objekt, Nothing)
       ElseIf eigenschaft.actTyp = eigenschaftTyp.Eigenschaft Then
         filterListe = getFilterEigenschaftenListe(applikation, eigenschaft, "")
-        getAuswahllisteDef = New ClassAuswahllisteDef("104", "", filterListe, eigenschaft.actDefHauptgruppe, "bound_on", eigenschaftTyp.Eigenschaft, eigenschaft.getUnterObjektDefinition(Nothing))
+        getAuswahllisteDef = New ClassAuswahllisteDef(ModulObjTypConst.IDObjektEigenschaften, "", filterListe, eigenschaft.actDefHauptgruppe, "bound_on", eigenschaftTyp.Eigenschaft, eigenschaft.getUnterObjektDefinition(Nothing))
       ElseIf eigenschaft.actAuswahlSystemTabelle <> "" Then
         systemListe = New ClassAuswahllisteSystem(eigenschaft.actMasken, eigenschaft.actAuswahlSystemTabelle, eigenschaft.actDatentypUser, eigenschaft.actAuswahlSystemInfoFeld, eigenschaft.actAuswahlSystemCodeFeld, eigenschaft.actAuswahlSystemDistinctSelection, eigenschaft.actAuswahlSystemSortierung, eigenschaft.actSelektion)
         getAuswahllisteDef = New ClassAuswahllisteDef(systemListe)

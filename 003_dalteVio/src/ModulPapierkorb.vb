@@ -56,7 +56,7 @@ Public Module ModulPapierkorb
                 ' Only rows already in the recycle bin whose deletion date is on or before
                 ' bisDatum.
                 where = "system_IDObject='" + Replace(actId, "'", "''") + "' AND not system_delete_at is null AND system_delete_at<=" + sqlDateKonst(bisDatum)
-                If actId = "-8" Then
+                If actId = ModulObjTypConst.IDObjektDokumente Then
                     ' The file names must be read before the DELETE, because afterwards the rows
                     ' are gone.
                     listeDokuDateien = dbInterface.loadRecords(actTable, where, "Dateninfo,password")
@@ -67,7 +67,7 @@ Public Module ModulPapierkorb
 
                 ' Files are removed only after the row DELETE succeeded. If it fails, no file is
                 ' touched.
-                If actId = "-8" Then 'Dokumente-Dateien löschen
+                If actId = ModulObjTypConst.IDObjektDokumente Then 'Dokumente-Dateien löschen
                     If Not fortschritt Is Nothing Then
                         If Not fortschritt.update(i, "Dokumente-Dateien") Then Exit Try
                     End If

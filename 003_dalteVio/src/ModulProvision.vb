@@ -365,7 +365,7 @@ Public Module ModulProvision
         Try
             ' An empty ID returns an empty name without a lookup.
             If IDMitarbeiter = "" Then Exit Function
-            getVermittlerName = applikation.getObjektDefinition("-62", True).getKurzinfo(IDMitarbeiter)
+            getVermittlerName = applikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True).getKurzinfo(IDMitarbeiter)
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
         End Try
@@ -431,7 +431,7 @@ Public Module ModulProvision
         Dim IDVUAbrechnungFormel As String = ""
         Try
             Dim rs As ClassObjektRecordset
-            Dim defFormel As ClassObjektDefinition = applikation.getObjektDefinition("-5", True)
+            Dim defFormel As ClassObjektDefinition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektVerträge, True)
             If defFormel Is Nothing Then Exit Function
             Dim def As ClassObjektDefinition
             If istVermittler Then

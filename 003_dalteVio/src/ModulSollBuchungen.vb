@@ -35,9 +35,9 @@ Public Module ModulSollBuchungen
             ' system_idObject '-54346246' are deleted across all contracts. Passing Nothing omits
             ' the contract condition.
             If provisionsabrechnung.actArchivVerträgeBerechnen = True Then
-                actIDObjVertrag = "-5"
+                actIDObjVertrag = ModulObjTypConst.IDObjektVerträge
             Else
-                actIDObjVertrag = "-54346245"
+                actIDObjVertrag = ModulObjTypConst.IDObjektVerträgeAktive
 
                 If fortschritt IsNot Nothing Then
                     fortschritt.update(0, "Forderungen zu Archiv-Verträge löschen ...")

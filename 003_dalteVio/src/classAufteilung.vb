@@ -241,7 +241,7 @@ Public Class ClassVermittlerStruktur
         getVermittlerName = ""
         Try
             ' Returns "" if the lookup fails.
-            definition = applikation.getObjektDefinition("-62", True)
+            definition = applikation.getObjektDefinition(ModulObjTypConst.IDObjektMitarbeiterVermittler, True)
             getVermittlerName = definition.getKurzinfo(actIDVermittler)
 
         Catch ex As Exception
