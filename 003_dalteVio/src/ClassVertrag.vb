@@ -254,7 +254,7 @@ Public Class ClassVertrag
             Dim recsetContractRisk As ClassObjektRecordset
             Dim filterMatchTest As Boolean
             Dim istAustria = isAustria(meineApplikation)
-            defFormelZeile = meineApplikation.getObjektDefinition("356783764", True)
+            defFormelZeile = meineApplikation.getObjektDefinition(ModulProvision.IDObjektRisikoProvisionsDefinition, True)
             If agenturFormel.actArt = typProvisionsArt.AP Then
                 ' AP is always calculated as a one-off amount, whatever the contract's payment
                 ' mode is.

@@ -45,7 +45,7 @@ Public Module ModulAufteilung
     Function hatManuelleAufteilungen(applikation As ClassApplikation, IDVertrag As String, art As ModulProvision.typProvisionsArt) As Boolean
         hatManuelleAufteilungen = False
         Try
-            Dim objDef As ClassObjektDefinition = applikation.getObjektDefinition("6acd2cec-5cd5-4b28-8176-63b9009896bc", True)
+            Dim objDef As ClassObjektDefinition = applikation.getObjektDefinition(ModulProvision.IDObjektVermittlerAufteilung, True)
             ' A missing definition counts as no manual split, so the split is calculated.
             If objDef Is Nothing Then Exit Function
 

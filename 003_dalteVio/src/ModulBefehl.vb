@@ -15,7 +15,7 @@ Public Module ModulBefehl
         Try
             ' ID 0, and TestWizard outside application "16", return Nothing and are never
             ' cached.
-            If IDBefehl = 0 OrElse (IDBefehl = typBefehl.TestWizard AndAlso applikation.actApplIDApplikation <> "16") Then Exit Function
+            If IDBefehl = 0 OrElse (IDBefehl = typBefehl.TestWizard AndAlso applikation.actApplIDApplikation <> ModulProvision.IDApplikationAustria) Then Exit Function
             ' The lookup, load and add happen under one lock, so two threads cannot both add a
             ' key; Collection.Add throws on a duplicate key. Other callers wait while the
             ' database is queried.

@@ -135,7 +135,7 @@ Public Module ModulBuchungen
 
             'Lade Basis-Definition
             If flagDefaultSollBuchung Then
-                objID = "7c00eadb-250f-419d-914d-22d0fb82bdd2" 'AgenturBuchungenSYS
+                objID = ModulProvision.IDObjektAgenturSollBuchungen 'AgenturBuchungenSYS
             Else
 
                 ' Hint types exist only as expected entries. As actual entries they are rejected,
@@ -150,7 +150,7 @@ Public Module ModulBuchungen
                     Exit Try
                 End If
 
-                objID = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" 'AgenturBuchungenNeuSYS
+                objID = ModulProvision.IDObjektAgenturIstBuchungen 'AgenturBuchungenNeuSYS
             End If
 
             defBuchungen = applikation.getObjektDefinition(objID)
@@ -199,7 +199,7 @@ Public Module ModulBuchungen
                         ' A deleted former actual entry is cleared so its old amount does not come
                         ' back. The expected branch below reads Betrag as the actual amount, which
                         ' is then 0.
-                        If (buchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f") Then 'AgenturBuchungenNeuSYS
+                        If (buchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen) Then 'AgenturBuchungenNeuSYS
                             buchung.setValue("Buchungstext", "")
                             buchung.setValue("Betrag", 0)
                         End If
@@ -252,7 +252,7 @@ Public Module ModulBuchungen
                         sollBetrag = betrag
                         istBetrag = nzDbl(buchung.getValue("Betrag"))
 
-                        If buchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then 'Istbuchung
+                        If buchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen Then 'Istbuchung
 
                             ' An existing actual entry with status value 1 is returned unchanged
                             ' when an expected amount is booked onto it.
@@ -275,7 +275,7 @@ Public Module ModulBuchungen
                         ' An expected entry becomes an actual entry here. The definition is
                         ' switched and its previous expected amount is kept, so the status
                         ' compares the new actual amount with it.
-                        If (buchung.actDefinition.actIDObjekt = "7c00eadb-250f-419d-914d-22d0fb82bdd2") Then 'Sollbuchung
+                        If (buchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturSollBuchungen) Then 'Sollbuchung
 
                             buchung.setValue("system_idObject", objID)
                             sollBetrag = nzDbl(buchung.getValue("SollBetrag")) 'Übernehme bisherigen Sollstand
@@ -343,9 +343,9 @@ Public Module ModulBuchungen
                     If (IDKonto = "") Then
                         Select Case provArt
                             Case ModulProvision.typProvisionsArt.AP
-                                IDKonto = "1016546449" ' AP Erfolg
+                                IDKonto = ModulProvision.IDKontoAP ' AP Erfolg
                             Case ModulProvision.typProvisionsArt.BP
-                                IDKonto = "-1653517442"
+                                IDKonto = ModulProvision.IDKontoBP
                             Case ModulProvision.typProvisionsArt.Einmalprovision
                                 IDKonto = "2079338299" ' = "EP"
                             Case Else
@@ -435,14 +435,14 @@ Public Module ModulBuchungen
 
         Try
 
-            If buchung.actDefinition.actIDObjekt <> "7c00eadb-250f-419d-914d-22d0fb82bdd2" Then 'Sollbuchung
+            If buchung.actDefinition.actIDObjekt <> ModulProvision.IDObjektAgenturSollBuchungen Then 'Sollbuchung
                 aBMsgBox("Erwarte Soll-Buchung")
                 Exit Try
             End If
 
             'Zuerst Buchungsart ändern
             '==> sonst erfolgt hier durch saveAgenturBuchung ein neues Load Vermittler-Buchungen!!!
-            buchung.setValue("system_idObject", "05862626-e4bb-41e2-9cfb-8bdd62a6744f")
+            buchung.setValue("system_idObject", ModulProvision.IDObjektAgenturIstBuchungen)
 
             ' updateStatus reads system_idObject, so the switch above makes the save below compute
             ' an actual status instead of clearing it.
@@ -492,10 +492,10 @@ Public Module ModulBuchungen
 
             Dim flagSR_Buchung As Boolean
 
-            flagSR_Buchung = (nzStr(agenturBuchung.getValue("IDKonto")) = "1022844939") 'Stornoreserve
+            flagSR_Buchung = (nzStr(agenturBuchung.getValue("IDKonto")) = ModulProvision.IDKontoSRAgentur) 'Stornoreserve
 
             Dim defVermittlerBuchungen As ClassObjektDefinition
-            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("21a0bba5-ebb5-4f99-a197-d3f216a6d3a0") 'VermittlerBuchungenNeu
+            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerSollBuchungen) 'VermittlerBuchungenNeu
 
             Dim orderby As String
             Dim selVermittler As String
@@ -520,13 +520,13 @@ Public Module ModulBuchungen
                 ' Broker reserve entries take their period start as booking date, which after a
                 ' split is the end of the liability time. Only direct reserve booking, or an
                 ' agency entry on the reserve account, uses the given date.
-                If nzStr(vermittlerBuchung.getValue("IDKonto")) = "1016554700" And Not provisionsabrechnung.actSRDirektbuchen And Not flagSR_Buchung Then 'Stornoreserve
+                If nzStr(vermittlerBuchung.getValue("IDKonto")) = ModulProvision.IDKontoSRVermittler And Not provisionsabrechnung.actSRDirektbuchen And Not flagSR_Buchung Then 'Stornoreserve
                     buchungsdatumUpd = CType(vermittlerBuchung.getValue("VonZeitraum"), Date)
                 Else
                     buchungsdatumUpd = buchungsdatum
                 End If
 
-                vermittlerBuchung.setValue("system_idObject", "dfaadbbf-831b-4f97-895d-ba381453a753")
+                vermittlerBuchung.setValue("system_idObject", ModulProvision.IDObjektVermittlerIstBuchungen)
                 vermittlerBuchung.setValue("Buchungsdatum", buchungsdatumUpd)
 
                 If buchungsInfo <> "" Then
@@ -558,7 +558,7 @@ Public Module ModulBuchungen
 
         Try
 
-            If buchung.actDefinition.actIDObjekt <> "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then 'Ist-Buchung
+            If buchung.actDefinition.actIDObjekt <> ModulProvision.IDObjektAgenturIstBuchungen Then 'Ist-Buchung
                 aBMsgBox("Erwarte Ist-Buchung")
                 Exit Try
             End If
@@ -617,7 +617,7 @@ Public Module ModulBuchungen
 
             'Vermittler-Buchungen bei Soll-Buchung, neuer oder wiederhergestellter Agentur-Buchung neu aufteilen
             If (Not aufteilung Is Nothing) And
-               (defID = "7c00eadb-250f-419d-914d-22d0fb82bdd2" Or
+               (defID = ModulProvision.IDObjektAgenturSollBuchungen Or
                 istNew Or
                 wiederhergestellteAgenturBuchung) And Not provisionsabrechnung.actIsLimited Then
 
@@ -653,7 +653,7 @@ Public Module ModulBuchungen
 
             idObject = nzStr(buchung.getValue("system_idObject"))
 
-            If idObject = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then 'AgenturBuchungenIstSYS
+            If idObject = ModulProvision.IDObjektAgenturIstBuchungen Then 'AgenturBuchungenIstSYS
 
                 'sichere Abgleich
                 istBetrag = betragRunden(nzDbl(buchung.getValue("Betrag")))
@@ -677,7 +677,7 @@ Public Module ModulBuchungen
 
                 buchung.setValue("Status", status)
 
-            ElseIf idObject = "7c00eadb-250f-419d-914d-22d0fb82bdd2" Then 'AgenturBuchungenSYS
+            ElseIf idObject = ModulProvision.IDObjektAgenturSollBuchungen Then 'AgenturBuchungenSYS
                 buchung.setValue("Status", Nothing)
             Else
                 aBMsgBox("Ungültige Agentur-Buchung")
@@ -707,7 +707,7 @@ Public Module ModulBuchungen
             'Loeschen der bisherigen Records
             Dim defVermittlerBuchungen As ClassObjektDefinition
 
-            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("21a0bba5-ebb5-4f99-a197-d3f216a6d3a0") 'VermittlerBuchungenNeu
+            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerSollBuchungen) 'VermittlerBuchungenNeu
 
 
             Dim selVermittler As String
@@ -741,15 +741,15 @@ Public Module ModulBuchungen
             ' after the delete above has already run.
             Select Case agenturBuchung.actDefinition.actIDObjekt
 
-                Case "05862626-e4bb-41e2-9cfb-8bdd62a6744f" 'Ist-Buchung
+                Case ModulProvision.IDObjektAgenturIstBuchungen 'Ist-Buchung
 
                     'Vermittlerbuchungen anpassen
-                    objIDVermittlerBuchungen = "dfaadbbf-831b-4f97-895d-ba381453a753"
+                    objIDVermittlerBuchungen = ModulProvision.IDObjektVermittlerIstBuchungen
 
-                Case "7c00eadb-250f-419d-914d-22d0fb82bdd2" 'Soll-Buchung
+                Case ModulProvision.IDObjektAgenturSollBuchungen 'Soll-Buchung
 
                     'Vermittlerbuchungen anlegen
-                    objIDVermittlerBuchungen = "21a0bba5-ebb5-4f99-a197-d3f216a6d3a0"
+                    objIDVermittlerBuchungen = ModulProvision.IDObjektVermittlerSollBuchungen
 
                 Case Else
 
@@ -769,8 +769,8 @@ Public Module ModulBuchungen
 
             ' Agency entries on the agency reserve account go to brokers on the broker reserve
             ' account, and they are not split again below.
-            If konto = "1022844939" Then
-                konto_VermittlerBuchung = "1016554700" 'Stornoreserve
+            If konto = ModulProvision.IDKontoSRAgentur Then
+                konto_VermittlerBuchung = ModulProvision.IDKontoSRVermittler 'Stornoreserve
             Else
                 konto_VermittlerBuchung = konto
             End If
@@ -817,7 +817,7 @@ Public Module ModulBuchungen
                     ' time are off, when the type is not AP, or when the agency entry is already
                     ' on the reserve account. Only AP shares with a reserve reach the split below.
                     If (vermittler.actStornoreserve = 0) Or (aufteilung.actStornoHaftungszeit = 0) And Not provisionsabrechnung.actSRBuchenOhneHaftungszeit Or Not (provArt = ModulProvision.typProvisionsArt.AP) Or
-                        (konto = "1022844939") Then 'Stornoreserve, da schon doppelte Berechnungsgrundlage
+                        (konto = ModulProvision.IDKontoSRAgentur) Then 'Stornoreserve, da schon doppelte Berechnungsgrundlage
                         If insertVermittlerBuchung(agenturBuchung, vermittler, defVermittlerBuchungenZiel, berechnung.getBetrag(), konto_VermittlerBuchung, vonZeitraum, bisZeitraum, buchungsdatum, berechnung.actInfo, "", abwProtokollInfo) Is Nothing Then
                             Exit Try
                         End If
@@ -857,7 +857,7 @@ Public Module ModulBuchungen
                         berechnungSR.calcProzente(vermittler.actStornoreserve, "Stornoreserve")
                         berechnungSR.runden()
 
-                        If insertVermittlerBuchung(agenturBuchung, vermittler, defVermittlerBuchungenZiel, berechnungSR.getBetrag(), "1016554700", vonZeitraumSR, vonZeitraumSR, buchungsdatumSR, berechnungSR.actInfo, "", abwProtokollInfo) Is Nothing Then
+                        If insertVermittlerBuchung(agenturBuchung, vermittler, defVermittlerBuchungenZiel, berechnungSR.getBetrag(), ModulProvision.IDKontoSRVermittler, vonZeitraumSR, vonZeitraumSR, buchungsdatumSR, berechnungSR.actInfo, "", abwProtokollInfo) Is Nothing Then
                             Exit Try
                         End If
 
@@ -1055,7 +1055,7 @@ Public Module ModulBuchungen
 
             Dim defVermittlerBuchungen As ClassObjektDefinition
 
-            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("dfaadbbf-831b-4f97-895d-ba381453a753") 'vermittlerBuchungen
+            defVermittlerBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerIstBuchungen) 'vermittlerBuchungen
 
             Dim vermittlerBuchung As ClassObjektRecord
 
@@ -1181,7 +1181,7 @@ Public Module ModulBuchungen
                                 "' OR IDReferenzBuchung='" & Replace(IDAgenturBuchung, "'", "''") & "'"
 
             agenturBuchungen = applikation.loadRecords(
-                                        "c6603b4d-ee91-48fd-9c04-700c8a2b4151",
+                                        ModulProvision.IDObjektAgenturBuchungenBasis,
                                         "system_ID",
                                         selAgenturBuchung, "")
 
@@ -1209,7 +1209,7 @@ Public Module ModulBuchungen
             selVermittlerBuchungen = "IDReferenzBuchung IN (" & idList & ") AND NOT IDAbrechnung IS NULL"
 
             countVermittlerBuchungen = applikation.getCount(
-                                            "dfaadbbf-831b-4f97-895d-ba381453a753",
+                                            ModulProvision.IDObjektVermittlerIstBuchungen,
                                             selVermittlerBuchungen)
 
             If countVermittlerBuchungen > 0 Then

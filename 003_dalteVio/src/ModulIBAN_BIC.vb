@@ -149,7 +149,7 @@ Public Module ModulIBAN_BIC
                     Case 8
                         getLändercode = IBANLändercode.deutschland
                     Case Is <= 5
-                        If blz.Length = 5 And IDApplikation <> "600" Then  'DTA-Verfahren 600 ist für Euro, Dollar und Schweizer Franken
+                        If blz.Length = 5 And IDApplikation <> ModulProvision.IDApplikationCH Then  'DTA-Verfahren 600 ist für Euro, Dollar und Schweizer Franken
                             getLändercode = IBANLändercode.österreich
                         Else
                             getLändercode = IBANLändercode.schweiz
@@ -159,9 +159,9 @@ Public Module ModulIBAN_BIC
                 ' With no input at all, Germany is the fallback for every application except 16
                 ' and 600.
                 Select Case IDApplikation
-                    Case "16"
+                    Case ModulProvision.IDApplikationAustria
                         getLändercode = IBANLändercode.österreich
-                    Case "600"  'Euro, Dollar und Schweizer Franken
+                    Case ModulProvision.IDApplikationCH  'Euro, Dollar und Schweizer Franken
                         getLändercode = IBANLändercode.schweiz
                     Case Else
                         getLändercode = IBANLändercode.deutschland

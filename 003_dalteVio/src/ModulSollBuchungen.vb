@@ -154,7 +154,7 @@ Public Module ModulSollBuchungen
             End Select
 
             If vertrag.actArtOption = ModulProvision.typArtOptionVertrag.AP Or vertrag.actArtOption = ModulProvision.typArtOptionVertrag.AP_BP Then
-                definAgentur = provisionsabrechnung.actApplikation.getObjektDefinition("356783761", True)
+                definAgentur = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturProvisionsDefinitionAbschluss, True)
                 ' When no formula matches the filter at all, a note is written only if
                 ' actImmerAgenturHinweis is set. The jump into the Else branch then removes the
                 ' unreferenced AP entries as if the contract had no AP option.
@@ -188,7 +188,7 @@ deleteAP:
 
 
             If vertrag.actArtOption = ModulProvision.typArtOptionVertrag.BP Or vertrag.actArtOption = ModulProvision.typArtOptionVertrag.AP_BP Then
-                definAgentur = provisionsabrechnung.actApplikation.getObjektDefinition("356783759", True)
+                definAgentur = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturProvisionsDefinitionFolge, True)
                 If definAgentur Is Nothing Then Exit Function
                 ' The same handling applies to BP: with no matching formula, the unreferenced BP
                 ' entries are removed.
@@ -235,7 +235,7 @@ deleteBP:
                     Dim buchungen As ClassObjektRecordset
                     Dim buchung As ClassObjektRecord
 
-                    definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
+                    definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturBuchungenBasis, True)
                     selZusatzB = "IDVertrag='" & vertrag.actID & "' AND bisZeitraum>" & ModulSql.sqlDateKonst(vertragsAblauf) & " AND (ReferenzStatus IS NULL OR NOT ReferenzStatus IN (" & ModulProvision.typReferenzStatus.stornobuchung & "," & ModulProvision.typReferenzStatus.stornoreserve & "))"
                     buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "*", selZusatzB)
                     If buchungen Is Nothing Then Exit Function
@@ -324,7 +324,7 @@ insertBuchungenEnd:
                             Dim definBuchung As ClassObjektDefinition
                             Dim IDReferenzBuchung As String = ""
                             Dim erhöhungsBerechnung As ClassBerechnung
-                            definBuchung = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
+                            definBuchung = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturBuchungenBasis, True)
                             ' The base AP entry whose period covers the increase date and that was
                             ' booked with a lower or missing Beitragsstand becomes the reference
                             ' of the increase entry. If none is found, the reference stays empty.
@@ -380,7 +380,7 @@ insertBuchungenEnd:
         Try
 
             IDAgenturFormel = ""
-            definAblauf = provisionsabrechnung.actApplikation.getObjektDefinition("05862626-e4bb-41e2-9cfb-8bdd62a6744f", True)
+            definAblauf = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturIstBuchungen, True)
             If definAblauf Is Nothing Then Exit Function
 
             'Alle bestehenden Folgebuchungen für den Vertrag löschen, die später liegen als die vorhandenen Basisbuchungen
@@ -469,7 +469,7 @@ insertBuchungenEnd:
             If vertrag.isErhöhung AndAlso Not erhBis Is Nothing Then
                 If erhBis >= von Then
                     'Alle BP-Erhöhungsbuchungen regenerieren und ggfs. Betragen anpassen bzw. neue hinzufügen
-                    definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
+                    definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturBuchungenBasis, True)
                     If definBuchungen Is Nothing Then Exit Function
                     ' Increase entries are added against every unreferenced BP entry that ends
                     ' after erhBis and was booked with a lower or missing Beitragsstand. Each one
@@ -845,7 +845,7 @@ insertBuchungenEnd:
                         ' When the inserted record belongs to definition
                         ' '05862626-e4bb-41e2-9cfb-8bdd62a6744f', no further entries are written
                         ' and the result is typOk.
-                        If agenturBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
+                        If agenturBuchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen Then
                             'Bei getPlusBetrag aufteilung ist nur insert-Aufrruf sonstr nix passiert
                             insertAPSollBuchungen = ModulProvision.typAgenturProvErg.typOk
                             Exit Function
@@ -857,7 +857,7 @@ insertBuchungenEnd:
                         hauptBerechnungSR = New ClassBerechnung(hauptBerechnung)
                         hauptBerechnungSR.calcProzente(agenturFormel.actStornoreserve, "Stornoreserve")
                         hauptBerechnungSR.runden()
-                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), Nothing, buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornoreserve, , aufteilung, vorgang, "1022844939")
+                        BPBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, bisSR, bisSR, ModulProvision.typProvisionsArt.AP, hauptBerechnungSR.getBetrag(), Nothing, buchungsInfo, hauptBerechnungSR.actInfo, True, agenturFormel.actID, agenturBuchung.actIDInstanz, ModulProvision.typReferenzStatus.stornoreserve, , aufteilung, vorgang, ModulProvision.IDKontoSRAgentur)
                         If BPBuchung Is Nothing Then Exit Function
                     End If
                 Case Else
@@ -878,7 +878,7 @@ insertBuchungenEnd:
                         hauptBerechnungDirekt.runden()
                         agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnungDirekt.getBetrag(), Nothing, buchungsInfo, hauptBerechnungDirekt.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang)
                         If agenturBuchung Is Nothing Then Exit Function
-                        If agenturBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
+                        If agenturBuchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen Then
                             'Bei getPlusBetrag aufteilung ist nur insert-Aufrruf sonstr nix passiert
                             insertAPSollBuchungen = ModulProvision.typAgenturProvErg.typOk
                             Exit Function
@@ -906,7 +906,7 @@ insertBuchungenEnd:
                         agenturBuchung = ModulBuchungen.insertAgenturBuchung(provisionsabrechnung, vertrag, IDVUAbrechnung, provBeginn, provisionszeitraumBis, ModulProvision.typProvisionsArt.AP, hauptBerechnung.getBetrag(), Nothing, buchungsInfo, hauptBerechnung.getInfo(), True, agenturFormel.actID, IDReferenzBuchungErstVerteilung, referenzStatus, , aufteilung, vorgang, , AP_Buchung)
                         If agenturBuchung Is Nothing Then Exit Function
                         If IDReferenzBuchungErstVerteilung = "" Then IDReferenzBuchungErstVerteilung = agenturBuchung.actIDInstanz
-                        If agenturBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
+                        If agenturBuchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen Then
                             'Bei getPlusBetrag aufteilung ist nur insert-Aufrruf sonstr nix passiert
                             insertAPSollBuchungen = ModulProvision.typAgenturProvErg.typOk
                             Exit Function
@@ -964,7 +964,7 @@ insertBuchungenEnd:
                 ' then covers the withheld reserve as well as the amount already booked.
                 If provisionsArt = ModulProvision.typProvisionsArt.AP Then
                     'ggfs. vorhandene SR-Buchung zur Reso mit einzurechnen
-                    definSR = provisionsabrechnung.actApplikation.getObjektDefinition("c6603b4d-ee91-48fd-9c04-700c8a2b4151", True)
+                    definSR = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektAgenturBuchungenBasis, True)
                     selZusatz = "IDReferenzbuchung='" & agenturBuchung.actIDInstanz & "' AND referenzStatus=" & ModulProvision.typReferenzStatus.stornoreserve
                     If provisionsabrechnung.actApplikation.loadRecordSel(vorBuchung, definSR, "*", selZusatz) = False Then Exit Function
                     If Not vorBuchung Is Nothing Then
@@ -1004,7 +1004,7 @@ insertBuchungenEnd:
                 If Not vorBuchung Is Nothing Then
                     vorBuchung.setValue("vonZeitraum", von)
                     vorBuchung.setValue("bisZeitraum", von)
-                    If vorBuchung.actDefinition.actIDObjekt = "05862626-e4bb-41e2-9cfb-8bdd62a6744f" Then
+                    If vorBuchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturIstBuchungen Then
                         vorBuchung.setValue("Buchungsdatum", von)
                     End If
                     vorBuchung.setValue("Buchungstext", "Rückrechnung Stornoreserve")
@@ -1048,7 +1048,7 @@ insertBuchungenEnd:
             ' Rows booked to the agency itself are excluded, so only intermediary shares are
             ' collected.
             selZusatz = "IDReferenzbuchung='" & agenturBuchung.actIDInstanz & "' AND IDMitarbeiter<>'" & IDAgentur & "'"
-            definBuchungen = agenturBuchung.actApplikation.getObjektDefinition("db6bf091-51cd-4f42-a823-a6fdf8a92129", True)
+            definBuchungen = agenturBuchung.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerBuchungenBasis, True)
             buchungen = agenturBuchung.actApplikation.loadRecords(definBuchungen, "IDMitarbeiter,Betrag", selZusatz)
             If buchungen Is Nothing Then Exit Function
 
@@ -1085,7 +1085,7 @@ insertBuchungenEnd:
             getAgenturBetrag = agenturBuchung.getValue("betrag")
             ' Only entries of the definition that deleteAgenturSollBuchungen works on fall back to
             ' sollBetrag, and only when betrag is zero.
-            If agenturBuchung.actDefinition.actIDObjekt = "7c00eadb-250f-419d-914d-22d0fb82bdd2" Then
+            If agenturBuchung.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturSollBuchungen Then
                 If getAgenturBetrag = 0 Then
                     'Infos aus "weicher Buchungstabelle" zusammentragen
                     getAgenturBetrag = agenturBuchung.getValue("sollBetrag")
@@ -1109,14 +1109,14 @@ insertBuchungenEnd:
             ' Only entries not yet settled (IDAbrechnung IS NULL) are re-dated. Settled ones keep
             ' their dates.
             selZusatz = "IDReferenzbuchung='" & agenturBuchung.actIDInstanz & "' AND IDKonto='1016554700' AND IDAbrechnung IS NULL"
-            definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition("db6bf091-51cd-4f42-a823-a6fdf8a92129", True)
+            definBuchungen = provisionsabrechnung.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerBuchungenBasis, True)
             buchungen = provisionsabrechnung.actApplikation.loadRecords(definBuchungen, "Buchungsdatum,Buchungstext", selZusatz)
             If buchungen Is Nothing Then Exit Function
 
             For Each buchung In buchungen
                 buchung.setValue("vonZeitraum", datum)
                 buchung.setValue("bisZeitraum", datum)
-                If buchung.actDefinition.actIDObjekt = "dfaadbbf-831b-4f97-895d-ba381453a753" Then
+                If buchung.actDefinition.actIDObjekt = ModulProvision.IDObjektVermittlerIstBuchungen Then
                     buchung.setValue("Buchungsdatum", datum)
                 End If
                 buchung.setValue("Buchungstext", "Rückrechnung Stornoreserve")
@@ -1380,7 +1380,7 @@ insertBuchungenEnd:
                 selZusatzComp = ModulSql.appendBedingung(selZusatz, "IDVertrag='" & vertrag.actID & "'", "AND")
             End If
 
-            definBuchungen = applikation.getObjektDefinition("7c00eadb-250f-419d-914d-22d0fb82bdd2", True)
+            definBuchungen = applikation.getObjektDefinition(ModulProvision.IDObjektAgenturSollBuchungen, True)
             If definBuchungen Is Nothing Then Exit Function
 
             deleteAgenturSollBuchungen = applikation.deleteRecordsx(definBuchungen, selZusatzComp)

@@ -58,14 +58,14 @@ Public Class ClassAgenturFormel
             actVermittlerMehrAls100ProzentErlaubt = record.getValue("VermÜber100ProzErlaubt")
 
             Select Case record.actDefinition.actIDObjekt
-                Case "356783761"    ' Pauschale
+                Case ModulProvision.IDObjektAgenturProvisionsDefinitionAbschluss    ' Pauschale
                     actArt = typProvisionsArt.AP
                     actStornohaftungszeit = nzStr(record.getValue("Stornohaftungszeit"))
                     actStornoreserve = nzDbl(record.getValue("Stornoreserve"))
                     actRatenZeitraumMonate = nzInt(record.getValue("APZeitraumMonate"))
                     actRatenProzent = nzDbl(record.getValue("RatenProzent"))
 
-                Case "356783759"    ' BP
+                Case ModulProvision.IDObjektAgenturProvisionsDefinitionFolge    ' BP
                     actArt = typProvisionsArt.BP
                     actHauptfälligkeit = nzStr(record.getValue("Hauptfälligkeit"))
                     actAbMonat = nzInt(record.getValue("abMonat"))

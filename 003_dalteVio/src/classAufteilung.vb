@@ -206,7 +206,7 @@ Public Class ClassVermittlerStruktur
             ' A new row is created only for entries that were not loaded. The owner group is set
             ' only on that new row.
             If Me.actZeile Is Nothing Then
-                definition = Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation.getObjektDefinition("6acd2cec-5cd5-4b28-8176-63b9009896bc", True)
+                definition = Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerAufteilung, True)
                 Me.actZeile = ModulObjektRecordset.newObjektRecord(Me.actVermittlerAufteilung.actVertrag.actRecord.actApplikation, definition, "", ModulObjTypConst.deleteAuswahl.nurAktive, "*", True, True)
                 If Me.actZeile Is Nothing Then Exit Function
                 Call Me.actZeile.setValue("system_IDUserGroupOwner", Me.actVermittlerAufteilung.actVertrag.actIDOwner, True)
@@ -617,7 +617,7 @@ ende:
         Try
             ' Uses the same definition ID as ClassVermittlerStruktur.save; both must point at the
             ' same table.
-            definitionAufteilung = Me.actVertrag.actRecord.actApplikation.getObjektDefinition("6acd2cec-5cd5-4b28-8176-63b9009896bc", True)
+            definitionAufteilung = Me.actVertrag.actRecord.actApplikation.getObjektDefinition(ModulProvision.IDObjektVermittlerAufteilung, True)
             If definitionAufteilung Is Nothing Then
                 Exit Function
             End If

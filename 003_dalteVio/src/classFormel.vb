@@ -23,7 +23,7 @@ Public Class ClassFormel
 
             ' The Pauschale definition always counts per year. Other definitions with no period
             ' set also fall back to Jahr.
-            If zeile.actDefinition.actIDObjekt = "356783761" Then
+            If zeile.actDefinition.actIDObjekt = ModulProvision.IDObjektAgenturProvisionsDefinitionAbschluss Then
                 ' Bei der Pauschale-Definition dient das Feld "Betrag" statt "BetragZeitraum" zur Definition des Bezugszeitraums
                 actBetragZeitraum = typZeitraum.Jahr
             Else

@@ -40,7 +40,7 @@ Public Class ClassVermittlerFormel
 
             ' Only the broker Pauschale definition has parent rule IDs. All other definitions get
             ' empty strings.
-            If record.actDefinition.actIDObjekt = "356783763" Then  ' DVSVermittlerPauschaleProvision
+            If record.actDefinition.actIDObjekt = ModulProvision.IDObjektVermittlerStandardDefinition Then  ' DVSVermittlerPauschaleProvision
                 actIDVaterAP = nzStr(record.getValue("IDVaterAP"))
                 actIDVaterBP = nzStr(record.getValue("IDVaterBP"))
             Else
