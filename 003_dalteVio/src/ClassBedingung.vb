@@ -170,10 +170,10 @@ Public Class ClassBedingung
                                           False)
             actArt = CType(iniPara.getPara(abschnitt, "type", dbFeldTyp.typGanzeZahl, _
                                            selektionsArt.keineSelektion), selektionsArt)
-            Dim datatype As dbFeldTyp = CType(iniPara.getPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, CType(0, dbFeldTyp)), dbFeldTyp)
+            Dim datatype As dbFeldTyp = CType(iniPara.getPara(abschnitt, "datatype", dbFeldTyp.typGanzeZahl, dbFeldTyp.typUnbekannt), dbFeldTyp)
             ' 0 means no datatype was stored, as for formulas, empty lists or no selection; the
             ' property's user data type is used instead.
-            If datatype = 0 Then datatype = eigenschaft.actDatentypUser
+            If datatype = dbFeldTyp.typUnbekannt Then datatype = eigenschaft.actDatentypUser
             ' Clears values left from earlier, so a condition without a type holds none.
             If actArt = selektionsArt.keineSelektion Then
                 actVon = Nothing

@@ -147,7 +147,7 @@ Public Class ClassExportTabelle
 
                     ' Bold and alignment are applied through Selection, so the cell must be
                     ' selected first; plain cells skip the selection.
-                    If fett Or ausrichtung <> 0 Then
+                    If fett Or ausrichtung <> Windows.HorizontalAlignment.Left Then
                         feld.Select()
                     End If
 
@@ -484,7 +484,7 @@ Public Module ModulExport
         Try
 
             ' Only properties with actTyp 1 are aligned by data type; all others stay left.
-            If eigenschaft.actTyp = 1 Then
+            If eigenschaft.actTyp = eigenschaftTyp.Standard Then
                 ' *** Feldausrichtung bestimmen
                 Select Case eigenschaft.actDatentypUser
                     ' Numbers and amounts are right-aligned, Yes/No centred.

@@ -179,7 +179,7 @@ Public Class ClassVolltextsuche
                             For Each suchWert In actSuchWerte
                                 found = False
                                 For Each eigenschaft As ClassObjektEigenschaft In eigenschaftenDef
-                                    If eigenschaft.actTyp <> 2 And eigenschaft.actTyp <> 4 And Not eigenschaft.actIsStandardSystemFeld Then
+                                    If eigenschaft.actTyp <> eigenschaftTyp.Objekt And eigenschaft.actTyp <> eigenschaftTyp.Relation And Not eigenschaft.actIsStandardSystemFeld Then
                                         value = record.getValue(eigenschaft.actGebundenAn)
                                         ' konvertData writes the converted value back into value.
                                         ' A failed conversion or a null value counts as no match

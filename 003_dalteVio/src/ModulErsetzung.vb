@@ -143,7 +143,7 @@ Public Module ModulErsetzung
 
                     ' With type 0 no value is written, yet the record still counts as changed and
                     ' is saved.
-                    If typ <> 0 Then
+                    If typ <> ModulDatentypen.dbFeldTyp.typUnbekannt Then
                         zeile.setValue(feld, wert, True)
                     End If
                     geändert = True

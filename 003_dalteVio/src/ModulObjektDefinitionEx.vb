@@ -160,7 +160,7 @@ Public Module ModulObjektDefinitionEx
         Try
             Dim eigenschaft As ClassObjektEigenschaft = def.findEigenschaftPlatzhalter(bezeichnung)
             'eigene Suche:
-            If Not eigenschaft Is Nothing AndAlso eigenschaft.actTyp = 4 Then 'Relation
+            If Not eigenschaft Is Nothing AndAlso eigenschaft.actTyp = eigenschaftTyp.Relation Then 'Relation
                 relationDef = eigenschaft.getUnterObjektDefinition()
                 result = eigenschaft
             Else

@@ -122,7 +122,7 @@ Public Module ModulSelektionEx
             ' Ausdruck selbst:
             If tabellenName = "" Then tabellenName = def.actTableName
             ausdruck = ""
-            If Not eigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Relation And Not bedingung.actArt = 0 Then
+            If Not eigenschaft.actTyp = elteTra.ModulObjTypConst.eigenschaftTyp.Relation And Not bedingung.actArt = ClassBedingung.selektionsArt.keineSelektion Then
                 feld = quot & tabellenName & quotE & "." & quot & eigenschaft.actGebundenAn & quotE
                 ausdruck = getBedingungAusdruck(platzhalterErsetzen, eigenschaft, bedingung.actArt, feld, bedingung.actVon, bedingung.actBis, True)
             End If
@@ -186,7 +186,7 @@ Public Module ModulSelektionEx
         Dim selektion As String = ""
 
         Try
-            If art = 0 Then Return selektion
+            If art = ClassBedingung.selektionsArt.keineSelektion Then Return selektion
             ' 1. Fall formel ausdruck ersetzen:
             If eigenschaft.actDatentypUser <> elteTra.ModulDatentypen.dbFeldTyp.typJaNein Then
                 Select Case art
