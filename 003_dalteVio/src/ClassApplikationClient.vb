@@ -145,7 +145,7 @@ Public Class ClassApplikationClient
   Public Function openVerbindung(ByRef startUpdate As ModulObjTypConst.startUpdateTyp, ByRef updateInfo As String, Optional ByVal apIDZusatz As String = "") As Boolean
     Dim result As Boolean = False
     Try
-      Dim APID As [String]
+      Dim APID As String
       Dim computer As String
       Dim port As Integer
       Dim clientDomain As String
@@ -288,7 +288,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function unlockRecord(ByVal IDObjekt As String, ByVal IDInstanz As String) As [Boolean]
+  Public Overrides Function unlockRecord(ByVal IDObjekt As String, ByVal IDInstanz As String) As Boolean
     Dim result As Boolean = False
     Do
       Try
@@ -577,7 +577,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function syncRecord(ByVal record As ClassDbRecord, ByVal IDObjekt As String, ByVal löschungÜbertragen As Boolean, ByVal änderungsDatumBeibehalten As Boolean, ByVal newIDAbgleich As String, ByVal returnChangedRecord As [Boolean], ByVal abDatum As Nullable(Of DateTime), ByVal recordVollständig As [Boolean]) As ClassDbRecord
+  Public Overrides Function syncRecord(ByVal record As ClassDbRecord, ByVal IDObjekt As String, ByVal löschungÜbertragen As Boolean, ByVal änderungsDatumBeibehalten As Boolean, ByVal newIDAbgleich As String, ByVal returnChangedRecord As Boolean, ByVal abDatum As Nullable(Of DateTime), ByVal recordVollständig As Boolean) As ClassDbRecord
     Dim result As ClassDbRecord = Nothing
     Do
       Try
@@ -1094,7 +1094,7 @@ Public Class ClassApplikationClient
     Return result
   End Function
 
-  Public Overrides Function setIDMasterbestand(ByVal IDMasterBestand As String) As [Boolean]
+  Public Overrides Function setIDMasterbestand(ByVal IDMasterBestand As String) As Boolean
     ' An unassigned Boolean starts as False, which is what a failed reconnect returns.
     Dim result As Boolean
     Do
