@@ -841,7 +841,7 @@ Public Module ModulSpezialAnpassungen
                     Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Jahresbruttobeitrag anpassen: " & count & "/" & anzahl) Then Exit Try
-                        recordEx = New ClassDbRecordEx(CType(record, ClassDbRecord))
+                        recordEx = New ClassDbRecordEx(record)
                         valueBeitrag = nzDbl(recordEx.getValue("BeitragInclSt"))
                         typZW = CType(nzInt(recordEx.getValue("Zahlungsweise")), typZahlungsweise)
                         valueNetto = nzDbl(recordEx.getValue("NettoJahresbeitrag"))
@@ -899,7 +899,7 @@ Public Module ModulSpezialAnpassungen
                     Case ClassRecordStreamer.ergNext.ergDatensatz
                         count += 1
                         If Not fortschritt.update(count, "Dokumente anpassen: " & count & "/" & anzahl) Then Exit Try
-                        recordEx = New ClassDbRecordEx(CType(record, ClassDbRecord))
+                        recordEx = New ClassDbRecordEx(record)
                         recordEx.setValue("gelesen", True)
                         recordEx.setValue("system_last_change_IDUser", Nothing)
                         If Not db.update("Data_Dokumente", "system_ID", recordEx.getUpdateRecord("Online-Update")) Then Exit Try

@@ -456,7 +456,7 @@ Public Module ModulStrukturFunktionen
             dbRecords = dbVon.loadRecords(sql, ende, attribute, "name")
             If dbRecords Is Nothing Then Exit Try
 
-            anz = CInt(dbRecords.Count)
+            anz = dbRecords.Count
             fortschritt.setCount(anz)
 
             For Each tabelle In dbRecords
