@@ -896,8 +896,6 @@ Partial Public Class FormularMain
                 Exit Try
             End If
 
-            Dim ordnerSepProposal As String = getOrdnerTrennzeichen(Me.actSourceOrdner)
-
             ' Two confirmations, then a login and an admin check, all come before the existing
             ' data is overwritten.
             If aBMsgBoxX("Sollen die vorhandenen Daten in '{Info1}' durch die Demo-Daten ersetzt werden?", MessageBoxButton.YesNo, MessageBoxResult.Yes, "", demoImportOrdner, "", "", False, MessageBoxImage.None, False) = Windows.MessageBoxResult.No Then Exit Try

@@ -1819,13 +1819,11 @@ Public Module ModulStrukturUpdate
                     records = dbUser.loadRecords("Data_Verträge", "IsNumeric(Provisionsparameter)=1", "system_ID,Provisionsparameter,NettoJahresbeitragAlt,system_last_change_IDUser,system_last_change_info", "", 0)
                     If records Is Nothing Then Exit Function
                     count = 0
-                    Dim wert As Double
                     fortschritt.setCount(records.Count)
                     For Each rec As ClassDbRecord In records
                         count += 1
                         fortschritt.update(count, "'Nettobeitrag Alt' umkopieren: " & count & "\" & records.Count, 0)
-                        wert = nzDbl(rec.getValue("Provisionsparameter", True))
-                        rec.setValue("NettoJahresbeitragAlt", wert, True)
+                        rec.setValue("NettoJahresbeitragAlt", nzDbl(rec.getValue("Provisionsparameter", True)), True)
                         rec.setValue("system_last_change_IDUser", Nothing, True)
                         rec.setValue("system_last_change_info", "Online-Update", True)
                         ' The result of each row update is ignored, so one failing row does not
