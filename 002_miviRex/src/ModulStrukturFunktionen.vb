@@ -501,11 +501,11 @@ Public Module ModulStrukturFunktionen
                     result = "smallint"
                 Case 56
                     result = "int"
-                Case 61
+                Case GlobalsE.SystemtypenE.SystemtypDatetime
                     result = "datetime"
                 Case 62
                     result = "float"
-                Case 104
+                Case GlobalsE.SystemtypenE.SystemtypBit
                     result = "bit"
                 Case 165
                     result = "varbinary"
@@ -520,7 +520,7 @@ Public Module ModulStrukturFunktionen
                         result = result & "(" & feldLänge & ")"
                     End If
 
-                Case 231
+                Case GlobalsE.SystemtypenE.SystemtypNVarchar
                     result = "nvarchar"
                     If feldLänge = -1 Then
                         result = result & "(max)"

@@ -34,9 +34,9 @@ Public Module ModulStrukturUpdate
 
             ' Only an exact match skips the update. Any other stored value goes through all steps,
             ' including a date later than this one. In that case every block is skipped because
-            ' its date is not greater, and database_version ends up set to this date. VB date
-            ' literals are month/day/year, so #10/01/2015# is 1 October 2015.
-            If dbVersion = #10/01/2015# Then
+            ' its date is not greater, and database_version ends up set to this date, actDbVersion
+            ' (1 October 2015).
+            If dbVersion = actDbVersion Then
                 datenbankStrukturAnpassen = True
                 Exit Function
             End If
@@ -432,9 +432,8 @@ Public Module ModulStrukturUpdate
             ' or exception leaves the old date in Info, so the next run repeats the pending
             ' blocks. Every step therefore has to survive a second run, which is why insertColumn,
             ' createIndex, insertTabelle, dropTabelle and renameObject check for existence first.
-            ' This date must stay equal to the one in the early-exit check and in the last version
-            ' block.
-            recInfo.setValue("database_version", #10/01/2015#, True)
+            ' actDbVersion must stay equal to the date of the last version block.
+            recInfo.setValue("database_version", actDbVersion, True)
             If Not dbUser.update("Info", "ID", recInfo, dbFeldTyp.typText, False) Then Exit Function
 
             ' Progress is reset only on success. After a failure, the last message stays visible
