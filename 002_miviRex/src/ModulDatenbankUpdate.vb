@@ -221,7 +221,7 @@ Public Module ModulDatenbankUpdate
 
                 ' Properties with IDObject '0' are handled here, outside updateObjects. Passing
                 ' True replaces them in full from the master.
-                If (updateProperties(dbMaster, dbInterface, "0", True, updateFilter)) = False Then Exit Function
+                If (updateProperties(dbMaster, dbInterface, IDObjektSystem, True, updateFilter)) = False Then Exit Function
                 If (updateObjects(dbMaster, dbInterface, updateFilter, fortschritt)) = False Then Exit Function
                 If (updateLists(dbMaster, dbInterface, fortschritt)) = False Then Exit Function
                 If (updateFormulareAbfragen(dbMaster, dbInterface, fortschritt)) = False Then Exit Function
@@ -911,8 +911,8 @@ continue_:
             If objektVersion < #3/18/2014# Then
                 If zugriffUser.actMasterBestand Then
                     fortschritt.update(0, "Dokumenten-Maske anpassen ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "-8", "BezugIDObjekt", "IDAufgabeTermin", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
-                    If insertFormField(zugriffUser.actDbInterface, "-8", "BezugIDInstanz", "BezugIDObjekt", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektDokumente, "BezugIDObjekt", "IDAufgabeTermin", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektDokumente, "BezugIDInstanz", "BezugIDObjekt", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
                 End If
             End If
 
@@ -970,7 +970,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "8D7F8521-57B2-4DE5-8F1B-378E99753B31", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                     End If
                     record.setValue("name", "LKW bis 3,5t", True)
@@ -984,7 +984,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "8FD7C81D-6E12-411E-91E7-FB521E3016FF", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                     End If
                     record.setValue("name", "LKW über 3,5t", True)
@@ -997,7 +997,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "ab0ddbeb-8fa6-409b-8543-a40e7160415a", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                     End If
                     record.setValue("name", "Wohnwagen", True)
@@ -1022,7 +1022,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "579bba07-34b5-4731-ae53-accacdc34905", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                     End If
                     record.setValue("name", "Quad", True)
@@ -1035,7 +1035,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "d1c06875-947f-4b7b-9571-6a399ec463fb", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                     End If
                     record.setValue("name", "Microcar", True)
@@ -1119,7 +1119,7 @@ continue_:
                         ' The new ID is the list ID followed by the name, e.g.
                         ' "342566584597634976Maklervertrag".
                         record.setValue("system_ID", "342566584597634976" & "Maklervertrag", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "342566584597634976", True)
                         record.setValue("name", "Maklervertrag", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
@@ -1132,7 +1132,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "342566584597634976" & "Maklervollmacht", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "342566584597634976", True)
                         record.setValue("name", "Maklervollmacht", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
@@ -1145,7 +1145,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "342566584597634976" & "Scan", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "342566584597634976", True)
                         record.setValue("name", "Scan", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
@@ -1168,7 +1168,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "628c3706-9a28-4e4a-b51f-19457b946c63", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "1D9355FF-770B-4D3B-A7BD-952D7B8B71A6", True)
                         record.setValue("name", "selbstfahrende Arbeitsmaschine", True)
                         record.setValue("system_last_change_info", PROTOKOLL_INFO, True)
@@ -1603,7 +1603,7 @@ continue_:
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
 
                     fortschritt.update(0, "Feld in der Maske der Eigenschaften einblenden ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "104", "dont_copy_from_parent", "AlwaysObjSelection", Nothing, False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektEigenschaften, "dont_copy_from_parent", "AlwaysObjSelection", Nothing, False, False, "") = False Then Exit Function
                 End If
             End If
 
@@ -1617,24 +1617,24 @@ continue_:
             If alteObjektversion < #6/11/2008# Then
                 If isMasterBestand Then
                     fortschritt.update(0, "Objekttyp-Feld einblenden ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "-58", "system_IDObject", "system_ID", Nothing, False, False, "") = False Then Exit Function
-                    If insertListField(zugriffUser.actDbInterface, "-58", "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
-                    If insertListField(zugriffUser.actDbInterface, "-674684322", "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
-                    If insertListField(zugriffUser.actDbInterface, "-674684323", "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektAufgabenTermine, "system_IDObject", "system_ID", Nothing, False, False, "") = False Then Exit Function
+                    If insertListField(zugriffUser.actDbInterface, IDObjektAufgabenTermine, "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
+                    If insertListField(zugriffUser.actDbInterface, IDObjektAufgaben, "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
+                    If insertListField(zugriffUser.actDbInterface, IDObjektTermine, "system_IDObject", Nothing, "IDAdresse", False, False, "") = False Then Exit Function
                 End If
             End If
 
             If alteObjektversion < #6/16/2008# Then
                 If isMasterBestand Then
                     fortschritt.update(0, "Alter-Feld einblenden ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "-6", "Alter", "Geburtsdatum", Nothing, False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektStandardAdressen, "Alter", "Geburtsdatum", Nothing, False, False, "") = False Then Exit Function
                 End If
             End If
 
             If alteObjektversion < #6/26/2008# Then
                 If isMasterBestand Then
                     fortschritt.update(0, "Alter-Feld einblenden ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "-62", "Alter", "Geburtsdatum", Nothing, False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektMitarbeiterVermittler, "Alter", "Geburtsdatum", Nothing, False, False, "") = False Then Exit Function
 
                     fortschritt.update(0, "Datentypen für Foto-Feld im Schaden umstellen ...", 0)
                     sql = "UPDATE Properties SET [datatype_user]=1,[datatype_database]=1 WHERE IDObject='-57' AND bound_on='Foto'"
@@ -1654,7 +1654,7 @@ continue_:
             If alteObjektversion < #9/25/2008# Then
                 If isMasterBestand Then
                     fortschritt.update(0, "Objekttyp bei Adressen einblenden ...", 0)
-                    If insertFormField(zugriffUser.actDbInterface, "523458883", "system_idObject", "system_last_change_info", Nothing, False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektAdressen, "system_idObject", "system_last_change_info", Nothing, False, False, "") = False Then Exit Function
                 End If
 
                 If applDef.actIDApplikation = "16" Then
@@ -1880,10 +1880,10 @@ continue_:
                     If (removeFormField(zugriffUser.actDbInterface, "25153126-6792-4998-adde-ef0fc4cf8d58", "IDVaterRisiko", False, False, "")) = False Then Exit Function
 
                     fortschritt.update(0, "Dokumenten-Maske anpassen ...", 0)
-                    insertFormField(zugriffUser.actDbInterface, "-8", "orgFileName", "DatenInfo", Nothing, False, False, "")
+                    insertFormField(zugriffUser.actDbInterface, IDObjektDokumente, "orgFileName", "DatenInfo", Nothing, False, False, "")
 
                     fortschritt.update(0, "Vertragsmaske anpassen ...", 0)
-                    If (insertFormField(zugriffUser.actDbInterface, "-5", "IDVUAbrechnung", "IDVU", Nothing, False, False, "")) = False Then Exit Function
+                    If (insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "IDVUAbrechnung", "IDVU", Nothing, False, False, "")) = False Then Exit Function
                 End If
 
                 fortschritt.update(0, "Definition zu OMDS-Objekt löschen ...", 0)
@@ -2033,7 +2033,7 @@ continue_:
 
             If alteObjektversion < #9/8/2011# Then
                 fortschritt.update(0, "Formular für Listen anpassen ...", 0)
-                If (removeFormField(zugriffUser.actDbInterface, "673634654", "encoded", False, False, "")) = False Then Exit Function
+                If (removeFormField(zugriffUser.actDbInterface, IDObjektListen, "encoded", False, False, "")) = False Then Exit Function
             End If
 
             If alteObjektversion < #9/13/2011# Then
@@ -2195,10 +2195,10 @@ continue_:
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
 
                     fortschritt.update(0, "Vertragsmaske anpassen ...", 0)
-                    If (insertFormField(zugriffUser.actDbInterface, "-5", "ProvArt", "GDV_OMDSÄnderungsdatum", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
-                    If (insertFormField(zugriffUser.actDbInterface, "-5", "ProvBezugsWert", "ProvArt", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
-                    If (insertFormField(zugriffUser.actDbInterface, "-5", "ProvBezugInfo", "ProvBezugsWert", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
-                    If (insertFormField(zugriffUser.actDbInterface, "-5", "ProvBezugAblauf", "ProvBezugInfo", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
+                    If (insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "ProvArt", "GDV_OMDSÄnderungsdatum", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
+                    If (insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "ProvBezugsWert", "ProvArt", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
+                    If (insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "ProvBezugInfo", "ProvBezugsWert", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
+                    If (insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "ProvBezugAblauf", "ProvBezugInfo", Nothing, False, True, PROTOKOLL_INFO)) = False Then Exit Function
 
                     fortschritt.update(0, "Standardwert für Tarif-Feld anpassen ...", 0)
                     sql = "UPDATE Properties SET default_value=NULL, " & getDefaultChangeInfo() & " WHERE system_ID='446aac06-b5bb-4f14-a1b2-4e10e685a3a0'"
@@ -2247,7 +2247,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "bc1c85cf-5f01-495b-beee-adb59e0eb666", True)
-                        record.setValue("system_idObject", "103", True)
+                        record.setValue("system_idObject", IDObjektListenEinträge, True)
                         record.setValue("IDList", "754756754756753", True)
                         record.setValue("name", "Dynamik", True)
                         If (zugriffUser.actDbInterface.update("List_Values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
@@ -2384,7 +2384,7 @@ continue_:
                     sql = "UPDATE properties SET hidden=0 WHERE system_ID='-735290966'"
                     If (zugriffUser.actDbInterface.execute(sql, True, "", True)) = False Then Exit Function
 
-                    insertFormField(zugriffUser.actDbInterface, "-5", "Änderungsdatum", Nothing, "NettoJahresbeitragAlt", False, True, "")
+                    insertFormField(zugriffUser.actDbInterface, IDObjektVerträge, "Änderungsdatum", Nothing, "NettoJahresbeitragAlt", False, True, "")
                 End If
             End If
 
@@ -2479,7 +2479,7 @@ continue_:
                     If record Is Nothing Then
                         record = New ClassDbRecord(True)
                         record.setValue("system_ID", "kundennummer", True)
-                        record.setValue("system_idObject", "-342432733", True)
+                        record.setValue("system_idObject", IDObjektAutoValues, True)
                         record.setValue("next_number", 1, True)
                         If (zugriffUser.actDbInterface.update("auto_values", "system_ID", record, dbFeldTyp.typText, False)) = False Then Exit Function
                     End If
@@ -2516,10 +2516,10 @@ continue_:
                     fortschritt.update(0, "Objekt 'Bankverbindungen' anpassen ...", 0)
                     ' Removing before inserting moves the field, so BIC ends up after BLZ and IBAN
                     ' after Kontonummer.
-                    If removeFormField(zugriffUser.actDbInterface, "-7", "BIC", False, False, "") = False Then Exit Function
-                    If insertFormField(zugriffUser.actDbInterface, "-7", "BIC", "BLZ", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
-                    If removeFormField(zugriffUser.actDbInterface, "-7", "IBAN", False, False, "") = False Then Exit Function
-                    If insertFormField(zugriffUser.actDbInterface, "-7", "IBAN", "Kontonummer", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
+                    If removeFormField(zugriffUser.actDbInterface, IDObjektBankverbindungen, "BIC", False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektBankverbindungen, "BIC", "BLZ", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
+                    If removeFormField(zugriffUser.actDbInterface, IDObjektBankverbindungen, "IBAN", False, False, "") = False Then Exit Function
+                    If insertFormField(zugriffUser.actDbInterface, IDObjektBankverbindungen, "IBAN", "Kontonummer", Nothing, False, True, PROTOKOLL_INFO) = False Then Exit Function
                 End If
             End If
 

@@ -712,20 +712,20 @@ Public Module ModulSpezialAnpassungen
             ' "Aufsichtsfreier Vertrag", "Änderungsgrund 1", "Mehrzweckfeld"), so the order of
             ' these calls must be kept. A failure stops the run, and fields already inserted
             ' remain.
-            If Not insertFormField(dbInterfaceUser, "-5", "AktionVom", "Beginn", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsdatum", "NettoJahresbeitragAlt", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 1", "Policendatum", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 2", "Inkassoart", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Änderungsgrund 3", "Versandart", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Aufsichtsfreier Vertrag", "Stornogrund", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Versicherungssteuer frei", "Aufsichtsfreier Vertrag", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Aufteilung Versicherungssteuer", "Versicherungssteuer frei", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "importBeitrag", "BeitragInclSt", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Vermittlers", "IDVermittlerNr", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Kundennummer des Versicherers", "Änderungsgrund 1", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Mehrzweckfeld", "GesVersSumme", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Referenz-Versicherungsschein-Nr", "Vertragsstatus", Nothing, False, True) Then Exit Try
-            If Not insertFormField(dbInterfaceUser, "-5", "Spezifikation der Referenz-Nr", "Mehrzweckfeld", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "AktionVom", "Beginn", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Änderungsdatum", "NettoJahresbeitragAlt", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Änderungsgrund 1", "Policendatum", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Änderungsgrund 2", "Inkassoart", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Änderungsgrund 3", "Versandart", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Aufsichtsfreier Vertrag", "Stornogrund", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Versicherungssteuer frei", "Aufsichtsfreier Vertrag", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Aufteilung Versicherungssteuer", "Versicherungssteuer frei", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "importBeitrag", "BeitragInclSt", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Kundennummer des Vermittlers", "IDVermittlerNr", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Kundennummer des Versicherers", "Änderungsgrund 1", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Mehrzweckfeld", "GesVersSumme", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Referenz-Versicherungsschein-Nr", "Vertragsstatus", Nothing, False, True) Then Exit Try
+            If Not insertFormField(dbInterfaceUser, IDObjektVerträge, "Spezifikation der Referenz-Nr", "Mehrzweckfeld", Nothing, False, True) Then Exit Try
 
             ergebnis = True
 
@@ -757,7 +757,7 @@ Public Module ModulSpezialAnpassungen
                     'anlegen
                     record1 = New ClassDbRecord(True)
                     record1.setValue("system_ID", kategorie)
-                    record1.setValue("system_idObject", "7711bfbd-ac5c-4ce3-960d-a021782799cc")
+                    record1.setValue("system_idObject", IDObjektTerminKategorien)
                     record1.setValue("name", kategorie)
                     If Not dbInterfaceUser.update("Data_TerminKategorien", "system_ID", record1) Then Exit Try
                 End If
@@ -803,7 +803,7 @@ Public Module ModulSpezialAnpassungen
                 If record Is Nothing Then
                     record = New ClassDbRecord(True)
                     record.setValue("system_ID", IDKategorie)
-                    record.setValue("system_idObject", "7711bfbd-ac5c-4ce3-960d-a021782799cc")
+                    record.setValue("system_idObject", IDObjektTerminKategorien)
                     record.setValue("name", kategorie)
                     record.setValue("farbe", farbe)
                     If Not dbInterfaceUser.update("Data_TerminKategorien", "system_ID", record) Then Exit Try
@@ -991,7 +991,7 @@ Public Module ModulSpezialAnpassungen
                             End If
                         End If
 
-                        If nzStr(benutzerRecord.getValue("system_idObject")) = "43957380" Then 'kundenportal untergebenen bei normalen Gruppen
+                        If nzStr(benutzerRecord.getValue("system_idObject")) = IDObjektGruppen Then 'kundenportal untergebenen bei normalen Gruppen
                             benutzerRecord.setValue("idparent_user_group", "users")
 
                         Else

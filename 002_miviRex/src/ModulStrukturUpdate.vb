@@ -99,7 +99,7 @@ Public Module ModulStrukturUpdate
 
                 fortschritt.update(0, "Adress-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "unterschrift", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-62", "unterschrift", "GläubigerID", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektMitarbeiterVermittler, "unterschrift", "GläubigerID", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Vertrags-Tabelle anpassen ...", 0)
                 ' The empty positions keep nullErlaubt = True and add no constraint. The final
@@ -209,7 +209,7 @@ Public Module ModulStrukturUpdate
 
                 fortschritt.update(0, "Tabelle Termin-Teilnehmer anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_TerminTeilnehmer", "erledigtAm", "datetime", , , True) Then Exit Function
-                If Not insertFormField(dbUser, "9943d86d-8248-4394-a358-2eeed3ad0af8", "erledigtAm", "IDAdresse", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektTerminTeilnehmer, "erledigtAm", "IDAdresse", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Tabelle Users_Groups anpassen ...", 0)
                 If Not insertColumn(dbUser, "Users_Groups", "StandardNeuBesitzer", "nvarchar(50)") Then Exit Function
@@ -223,9 +223,9 @@ Public Module ModulStrukturUpdate
                 fortschritt.update(0, "Tabelle Data_Dokumente anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Dokumente", "KundenportalGelesenAm", "datetime", , , True) Then Exit Function
                 If Not insertColumn(dbUser, "Data_Dokumente", "DateiGröße", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-8", "DateiGröße", "orgFileName", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektDokumente, "DateiGröße", "orgFileName", Nothing, False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Dokumente", "ExterneID", "nvarchar(255)", , , True) Then Exit Function
-                If Not insertFormField(dbUser, "-62", "ExterneID", "Status", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektMitarbeiterVermittler, "ExterneID", "Status", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Tabelle Data_Adressen anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "WebStatus", "int") Then Exit Function
@@ -233,7 +233,7 @@ Public Module ModulStrukturUpdate
                 If Not insertColumn(dbUser, "Data_Adressen", "WebSystemBenutzer", "nvarchar(50)") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Adressen", "WebOneTimeKey", "nvarchar(50)") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Adressen", "Terminfarbe", "int") Then Exit Function
-                If Not insertFormField(dbUser, "-62", "Terminfarbe", "GläubigerID", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektMitarbeiterVermittler, "Terminfarbe", "GläubigerID", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Feldgrößen anpassen ...", 0)
                 If Not updateColumn(dbUser, "Properties", "relation_selection", "nvarchar(max)") Then Exit Function
@@ -327,7 +327,7 @@ Public Module ModulStrukturUpdate
 
                 fortschritt.update(0, "Tabelle für Standardadressen anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "empfehlungsgeber", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-6", "empfehlungsgeber", "InteresseAn", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektStandardAdressen, "empfehlungsgeber", "InteresseAn", Nothing, False, True, "Online-Update") Then Exit Function
             End If
 
             If dbVersion < #06/02/2015# Then
@@ -380,10 +380,10 @@ Public Module ModulStrukturUpdate
                 ' 3.10 / Version 1.5.4494.21813
                 fortschritt.update(0, "Tabelle für Standardadressen anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "Staatsangehörigkeit", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-6", "staatsangehörigkeit", "nationalität", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektStandardAdressen, "staatsangehörigkeit", "nationalität", Nothing, False, True, "Online-Update") Then Exit Function
                 fortschritt.update(0, "Tabelle für Verträge anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "BruttoJahresbeitrag", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "BruttoJahresbeitrag", "BeitragInclSt", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "BruttoJahresbeitrag", "BeitragInclSt", Nothing, False, True, "Online-Update") Then Exit Function
                 fortschritt.update(0, "Tabelle für Agentur-Definitionen anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_ProvisionDefinitionsAgencies", "VertragsBeginnVon", "datetime") Then Exit Function
                 If Not insertColumn(dbUser, "Data_ProvisionDefinitionsAgencies", "VertragsBeginnBis", "datetime") Then Exit Function
@@ -410,10 +410,10 @@ Public Module ModulStrukturUpdate
                 ' add it to a table that already has rows, filling them with 0. The trailing True
                 ' also indexes it.
                 If Not insertColumn(dbUser, "Data_Dokumente", "gelesen", "bit", False, "DF_Data_Dokumente_gelesen DEFAULT ((0))", True) Then Exit Function
-                If Not insertFormField(dbUser, "-8", "gelesen", "info", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektDokumente, "gelesen", "info", Nothing, False, True, "Online-Update") Then Exit Function
                 fortschritt.update(0, "Tabelle für Verträge anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "zahlBeitrag", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "zahlBeitrag", "beitraginclst", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "zahlBeitrag", "beitraginclst", Nothing, False, True, "Online-Update") Then Exit Function
                 fortschritt.update(0, "Tabelle für Aufgaben/Termine anpassen ...", 0)
                 If Not dbFeldAnpassen(dbUser, "Data_Termine", "Besprechungsort", "nvarchar(255)") Then Exit Function
                 fortschritt.update(0, "Tabelle für Schäden anpassen ...", 0)
@@ -1096,8 +1096,8 @@ Public Module ModulStrukturUpdate
                 If Not insertColumn(dbUser, "Data_Verträge", "Beteiligung2", "nvarchar(50)") Then Exit Function
                 ' The insertFormField results in this block are not checked, so a failing form
                 ' entry does not stop the update.
-                insertFormField(dbUser, "-5", "Beteiligung1", "IDVermittler", Nothing, False, True, "Online-Update")
-                insertFormField(dbUser, "-5", "Beteiligung2", "Beteiligung1", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektVerträge, "Beteiligung1", "IDVermittler", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektVerträge, "Beteiligung2", "Beteiligung1", Nothing, False, True, "Online-Update")
                 fortschritt.update(0, "Beteiligungs-Feld in Agentur-Provisions-Definition einfügen ...", 0)
                 If Not insertColumn(dbUser, "Data_ProvisiondefinitionsAgencies", "BeteiligungsAbrechnung", "int") Then Exit Function
                 If Not insertColumn(dbUser, "Data_ProvisiondefinitionsAgencies", "APZeitraumMonate", "int") Then Exit Function
@@ -1117,10 +1117,10 @@ Public Module ModulStrukturUpdate
                 fortschritt.update(0, "Neue Felder im Vertrag einfügen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "DruckVertragsnummer", "nvarchar(50)") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "BezugInfo", "nvarchar(50)") Then Exit Function
-                insertFormField(dbUser, "-5", "BezugInfo", Nothing, "IDVUAbrechnung", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektVerträge, "BezugInfo", Nothing, "IDVUAbrechnung", False, True, "Online-Update")
                 fortschritt.update(0, "Tätigkeits-Status in Standardadressen einfügen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "BerufStatus", "nvarchar(50)") Then Exit Function
-                insertFormField(dbUser, "-6", "BerufStatus", "Beruf", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektStandardAdressen, "BerufStatus", "Beruf", Nothing, False, True, "Online-Update")
             End If
             If databaseVersion < #02/05/2009# Then
                 fortschritt.update(0, "Prozess-Tabelle anlegen ...", 0)
@@ -1216,22 +1216,22 @@ Public Module ModulStrukturUpdate
                 If Not insertColumn(dbUser, "Data_Termine", "Stundensatz", "float") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Termine", "Betrag", "float") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Termine", "Abrechnungsdatum", "datetime") Then Exit Function
-                insertFormField(dbUser, "-8", "IDAufgabeTermin", "IDWeitereDaten", Nothing, False, True, "Online-Update")
-                insertFormField(dbUser, "-58", "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
-                insertFormField(dbUser, "-58", "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-58", "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-58", "Betrag", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-58", "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684322", "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
-                insertFormField(dbUser, "-674684322", "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684322", "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684322", "Betrag", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684322", "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684323", "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
-                insertFormField(dbUser, "-674684323", "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684323", "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684323", "Betrag", Nothing, "Notizen", False, True, "Online-Update")
-                insertFormField(dbUser, "-674684323", "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektDokumente, "IDAufgabeTermin", "IDWeitereDaten", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgabenTermine, "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgabenTermine, "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgabenTermine, "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgabenTermine, "Betrag", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgabenTermine, "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgaben, "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgaben, "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgaben, "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgaben, "Betrag", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektAufgaben, "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektTermine, "IDHauptTerminAufgabe", "system_ID", Nothing, False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektTermine, "Zeitaufwand", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektTermine, "Stundensatz", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektTermine, "Betrag", Nothing, "Notizen", False, True, "Online-Update")
+                insertFormField(dbUser, IDObjektTermine, "Abrechnungsdatum", Nothing, "Notizen", False, True, "Online-Update")
             End If
             If databaseVersion < #04/28/2009# Then
                 fortschritt.update(0, "Felder für Extranet-Zugriff anlegen ...", 0)
@@ -1366,7 +1366,7 @@ Public Module ModulStrukturUpdate
                 sql = "ALTER TABLE Data_Adressen ALTER COLUMN urlExtranet nvarchar(1000) NULL"
                 If Not dbUser.execute(sql, True, "", True) Then Exit Function
                 If Not insertColumn(dbUser, "Data_Adressen", "FamilienstandDatum", "datetime") Then Exit Function
-                If Not insertFormField(dbUser, "-6", "FamilienstandDatum", "Familienstand", Nothing, True, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektStandardAdressen, "FamilienstandDatum", "Familienstand", Nothing, True, True, "Online-Update") Then Exit Function
             End If
             If databaseVersion < #02/04/2010# Then
                 fortschritt.update(0, "Zuordnungs-Tabelle anlegen ...", 0)
@@ -1403,7 +1403,7 @@ Public Module ModulStrukturUpdate
                     ' show_in_brief_info<>isAutoBerichtFeld".
                     sql = "UPDATE Properties SET isAutoBerichtFeld=show_in_brief_info, " & getDefaultChangeInfo() & " WHERE show_in_brief_info<>isAutoBerichtFeld"
                     If Not dbUser.execute(sql, True, "", True) Then Exit Function
-                    insertFormField(dbUser, "104", "isAutoBerichtFeld", "no_report", Nothing, False, True, "Online-Update")
+                    insertFormField(dbUser, IDObjektEigenschaften, "isAutoBerichtFeld", "no_report", Nothing, False, True, "Online-Update")
                 End If
                 fortschritt.update(0, "Zuordnungs-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_ImportZuordnungen", "ImportStatus", "int") Then Exit Function
@@ -1542,7 +1542,7 @@ Public Module ModulStrukturUpdate
             If databaseVersion < #06/08/2010# Then
                 fortschritt.update(0, "Schadens-Maske anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Schäden_Daten", "fahrer", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-57", "fahrer", "Erledigter Schaden", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektSchäden, "fahrer", "Erledigter Schaden", Nothing, False, True, "Online-Update") Then Exit Function
             End If
             If databaseVersion < #06/17/2010# Then
                 fortschritt.update(0, "Schadens-Maske anpassen ...", 0)
@@ -1554,13 +1554,13 @@ Public Module ModulStrukturUpdate
                     If Not dbUser.execute(sql, True, "", True) Then Exit Function
                     sql = "UPDATE Properties SET bound_on='beteiligter' WHERE system_ID='0db8231a-cf3d-48dc-a623-76c63b1d6873'"
                     If Not dbUser.execute(sql, True, "", True) Then Exit Function
-                    If Not renameFormField(dbUser, "-57", "fahrer", "beteiligter", False, True, "Online-Update") Then Exit Function
+                    If Not renameFormField(dbUser, IDObjektSchäden, "fahrer", "beteiligter", False, True, "Online-Update") Then Exit Function
                 End If
             End If
             If databaseVersion < #06/28/2010# Then
                 fortschritt.update(0, "Standardadressen-Maske anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "SteuerID", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-6", "SteuerID", "Steuernummer", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektStandardAdressen, "SteuerID", "Steuernummer", Nothing, False, True, "Online-Update") Then Exit Function
             End If
             If databaseVersion < #11/03/2010# Then
 
@@ -1589,7 +1589,7 @@ Public Module ModulStrukturUpdate
 
                 fortschritt.update(0, "Vertrags-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "importBeitrag", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "importBeitrag", "IDKonto", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "importBeitrag", "IDKonto", Nothing, False, True, "Online-Update") Then Exit Function
 
                 ' IDVUAbrechnung bedeutet beim Folgevertrag: Bezugs-Adresse
                 ' deshalb den Feldnamen in der Datenbank ändern
@@ -1600,7 +1600,7 @@ Public Module ModulStrukturUpdate
                     ' existing target name as already done.
                     If Not renameObject(dbUser, "Data_Verträge", "IDVUAbrechnung", "IDBezugAdresse", "COLUMN") Then Exit Function
                     If Not renameObject(dbUser, "Data_Verträge", "IDVUAbrechnung", "IDBezugAdresse", "INDEX") Then Exit Function
-                    If Not renameFormField(dbUser, "-5", "IDVUAbrechnung", "IDBezugAdresse", False, True, "Online-Update") Then Exit Function
+                    If Not renameFormField(dbUser, IDObjektVerträge, "IDVUAbrechnung", "IDBezugAdresse", False, True, "Online-Update") Then Exit Function
                     sql = "UPDATE Properties SET bound_on='IDBezugAdresse' WHERE system_ID='1150959253'"
                     If Not dbUser.execute(sql, True, "", True) Then Exit Function
                 End If
@@ -1610,7 +1610,7 @@ Public Module ModulStrukturUpdate
                 ' column.
                 If Not insertColumn(dbUser, "Data_Verträge", "IDVUAbrechnung", "nvarchar(50)") Then Exit Function
                 If Not createIndex(dbUser, "Data_Verträge", "IDVUAbrechnung") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "IDVUAbrechnung", "IDVU", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "IDVUAbrechnung", "IDVU", Nothing, False, True, "Online-Update") Then Exit Function
 
             End If
             If databaseVersion < #02/25/2011# Then
@@ -1618,7 +1618,7 @@ Public Module ModulStrukturUpdate
                 fortschritt.update(0, "Schaden-Tabelle anpassen ...", 0)
                 If Not createIndex(dbUser, "Data_Schäden_Daten", "SchadennummerVU") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Schäden_Daten", "IDSachbearbeiterVU", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-57", "IDSachbearbeiterVU", "IDMitarbeiter", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektSchäden, "IDSachbearbeiterVU", "IDMitarbeiter", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Adress-Tabelle anpassen ...", 0)
                 sql = "ALTER TABLE Data_Adressen ALTER COLUMN eMail nvarchar(128)"
@@ -1771,20 +1771,20 @@ Public Module ModulStrukturUpdate
                 ' 6 August 2012 block.
                 If Not dbUser.checkFeldVorhanden("Data_Verträge", "ProvAblauf") Then
                     If Not renameObject(dbUser, "Data_Verträge", "ProvBezugAblauf", "ProvAblauf", "COLUMN") Then Exit Function
-                    If Not renameFormField(dbUser, "-5", "ProvBezugAblauf", "ProvAblauf", False, True, "Online-Update") Then Exit Function
+                    If Not renameFormField(dbUser, IDObjektVerträge, "ProvBezugAblauf", "ProvAblauf", False, True, "Online-Update") Then Exit Function
                 End If
                 If Not insertColumn(dbUser, "Data_Verträge", "ProvBeginn", "datetime") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "ProvBeginn", "ProvAblauf", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "ProvBeginn", "ProvAblauf", Nothing, False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "DynamikProzent", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "DynamikProzent", Nothing, "AFB", False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "DynamikProzent", Nothing, "AFB", False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "IDAgenturFormelAP", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "IDAgenturFormelAP", "ProvAblauf", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "IDAgenturFormelAP", "ProvAblauf", Nothing, False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "IDAgenturFormelBP", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "IDAgenturFormelBP", "IDAgenturFormelAP", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "IDAgenturFormelBP", "IDAgenturFormelAP", Nothing, False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "abwProvJahrBP", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "abwProvJahrBP", "IDAgenturFormelBP", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "abwProvJahrBP", "IDAgenturFormelBP", Nothing, False, True, "Online-Update") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Verträge", "NettoJahresbeitragAlt", "float") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "NettoJahresbeitragAlt", "LetzteÄnderung", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "NettoJahresbeitragAlt", "LetzteÄnderung", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Ungültige Eigenschaft löschen ...", 0)
                 sql = "DELETE Properties WHERE system_id='ad98c8a2-a14f-4eff-a3f1-58ed5342f7fd'"
@@ -1855,18 +1855,18 @@ Public Module ModulStrukturUpdate
 
                 fortschritt.update(0, "Vertrags-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "FolgeVertrag", "nvarchar(50)", , , True) Then Exit Function
-                If Not insertFormField(dbUser, "-5", "Folgevertrag", "IDAgProvision", Nothing, True, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "Folgevertrag", "IDAgProvision", Nothing, True, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Objects-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Objects", "default_right", "int") Then Exit Function
 
                 fortschritt.update(0, "Dokumenten-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Dokumente", "nichtArchivieren", "bit", False, "DF_Data_Dokumente_nichtArchivieren DEFAULT ((0))", True) Then Exit Function
-                If Not insertFormField(dbUser, "-8", "nichtArchivieren", "Info", Nothing, True, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektDokumente, "nichtArchivieren", "Info", Nothing, True, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Eigenschafts-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Properties", "notInRegister", "bit", False, "DF_Properties_notInRegister DEFAULT ((0))") Then Exit Function
-                If Not insertFormField(dbUser, "104", "notInRegister", "show_age", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektEigenschaften, "notInRegister", "show_age", Nothing, False, True, "Online-Update") Then Exit Function
                 ' Only these five fixed Properties rows get 1. All others keep the 0 from the
                 ' column default.
                 sql = "UPDATE Properties SET notInRegister=1 WHERE system_ID IN ('909822060','1113693332','1315487319','4587e949-7dc0-43d8-b8a6-a2492d09cc69','956d7189-9b9c-4394-b1d5-5b85a2984f12')"
@@ -1885,16 +1885,16 @@ Public Module ModulStrukturUpdate
                 If Not insertColumn(dbUser, "Data_Schäden_Daten", "Daten18", "nvarchar(50)") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Schäden_Daten", "Daten19", "nvarchar(50)") Then Exit Function
                 If Not insertColumn(dbUser, "Data_Schäden_Daten", "Daten20", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-57", "Gutachter", "Sachverständiger", Nothing, False, True, "Online-Update") Then Exit Function
-                If Not insertFormField(dbUser, "-57", "SchadenNrGutachter", "Gutachter", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektSchäden, "Gutachter", "Sachverständiger", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektSchäden, "SchadenNrGutachter", "Gutachter", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Adress-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Adressen", "GläubigerID", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-62", "GläubigerID", "Geburtsdatum", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektMitarbeiterVermittler, "GläubigerID", "Geburtsdatum", Nothing, False, True, "Online-Update") Then Exit Function
 
                 fortschritt.update(0, "Vertrags-Tabelle anpassen ...", 0)
                 If Not insertColumn(dbUser, "Data_Verträge", "MandatsReferenz", "nvarchar(50)") Then Exit Function
-                If Not insertFormField(dbUser, "-5", "MandatsReferenz", "IDKonto", Nothing, False, True, "Online-Update") Then Exit Function
+                If Not insertFormField(dbUser, IDObjektVerträge, "MandatsReferenz", "IDKonto", Nothing, False, True, "Online-Update") Then Exit Function
 
             End If
 
