@@ -284,7 +284,7 @@ Public Module ModulDatenbankUpdate
             End If
 
             Dim sqlString As String
-            Dim type As Object
+            Dim feldLänge As Object
 
             If alteObjektVersion < #2/14/2011# Then
                 sqlString = "DELETE Properties WHERE system_ID IN ('d5e21865-859d-42ff-a431-d26570a309b1','b0098cd6-81cd-4a1f-80b5-cca77b9b7935')"
@@ -322,11 +322,11 @@ Public Module ModulDatenbankUpdate
                     If dbUser.execute(sqlString, True, "", True) = False Then Exit Function
                 End If
 
-                type = Nothing
+                feldLänge = Nothing
                 ' Reads the stored length of any column named comparestring. The ALTER below runs
                 ' only while that length isn't 1000, which keeps the step repeatable.
-                If (dbUser.dLookupSel("syscolumns", "prec", "name='comparestring'", type, 0, "")) = False Then Exit Function
-                If nzInt(type) <> 1000 Then
+                If (dbUser.dLookupSel("syscolumns", "prec", "name='comparestring'", feldLänge, 0, "")) = False Then Exit Function
+                If nzInt(feldLänge) <> 1000 Then
                     sqlString = "ALTER TABLE Data_ImportZuordnungen ALTER COLUMN comparestring nvarchar(1000)"
                     If dbUser.execute(sqlString, True, "", True) = False Then Exit Function
                 End If
@@ -823,7 +823,7 @@ continue_:
         Dim recordOrg As ClassDbRecord
         Dim recordUser As ClassDbRecord
         Dim recordEx As ClassDbRecordEx
-        Dim IDObjekt As String
+        Dim IDFormularAbfrage As String
         Dim info As String
         Dim daten As String
         Dim schreibschutz As Boolean
@@ -836,8 +836,8 @@ continue_:
 
             fortschritt.setCount(recordListOrg.Count)
             For Each recordOrg In recordListOrg
-                ' IDObjekt holds the row's system_ID, which is the copy key.
-                IDObjekt = nzStr(recordOrg.getValue("system_ID", True))
+                ' The row's system_ID is the copy key.
+                IDFormularAbfrage = nzStr(recordOrg.getValue("system_ID", True))
                 Call nzStr(recordOrg.getValue("IDObjekt", True))
                 info = nzStr(recordOrg.getValue("info", True))
                 daten = nzStr(recordOrg.getValue("Daten", True))
@@ -849,7 +849,7 @@ continue_:
                 If fortschritt.update(count, "Formulare/Abfragen aktualisieren: " & count & "/" & recordListOrg.Count & ", " & info, 0) = False Then Exit Function
 
                 recordUser = Nothing
-                If (dbUser.loadRecord(recordUser, "Data_FormulareAbfragen", IDObjekt, "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
+                If (dbUser.loadRecord(recordUser, "Data_FormulareAbfragen", IDFormularAbfrage, "*", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Function
                 If recordUser Is Nothing Then
                     recordEx = New ClassDbRecordEx(recordOrg)
                     recordEx.actRecord.actIstNeu = True
@@ -886,7 +886,7 @@ continue_:
         Dim sql As String
         Dim record As ClassDbRecord
         Dim recordList As ClassDbRecordList
-        Dim fieldName As String
+        Dim tableName As String
         Dim p As ClassParameter
         Dim dbPrg As ClassProgrammDatenbank = Nothing
 
@@ -1253,15 +1253,14 @@ continue_:
                 If (recordList Is Nothing) Then Exit Function
                 '
                 For Each record In recordList
-                    ' Holds a table name.
-                    fieldName = nzStr(record.getValue("TABLE_NAME", True))
+                    tableName = nzStr(record.getValue("TABLE_NAME", True))
                     '
-                    If zugriffUser.actDbInterface.checkFeldVorhanden(fieldName, "system_idObject") Then
-                        If (createIndex(zugriffUser.actDbInterface, fieldName, "system_idObject", "", True, False)) = False Then Exit Function
+                    If zugriffUser.actDbInterface.checkFeldVorhanden(tableName, "system_idObject") Then
+                        If (createIndex(zugriffUser.actDbInterface, tableName, "system_idObject", "", True, False)) = False Then Exit Function
                     End If
                     '
-                    If zugriffUser.actDbInterface.checkFeldVorhanden(fieldName, "system_id_replication") Then
-                        If (createIndex(zugriffUser.actDbInterface, fieldName, "system_id_replication", "", True, False)) = False Then Exit Function
+                    If zugriffUser.actDbInterface.checkFeldVorhanden(tableName, "system_id_replication") Then
+                        If (createIndex(zugriffUser.actDbInterface, tableName, "system_id_replication", "", True, False)) = False Then Exit Function
                     End If
                 Next
             End If
@@ -1478,7 +1477,7 @@ continue_:
         Dim record As ClassDbRecord
         Dim recordTmp As ClassDbRecord
         Dim count As Integer = 0
-        Dim boundOn As String
+        Dim IDProperty As String
         Dim selectFields As String
 
         Try
@@ -1552,10 +1551,10 @@ continue_:
                 count = count + 1
                 fortschritt.update(0, "Eigenschaft " & count & " von " & recordList.Count & " kopieren", 0)
                 '
-                boundOn = nzStr(record.getValue("system_ID", True))
+                IDProperty = nzStr(record.getValue("system_ID", True))
 
                 recordTmp = Nothing
-                If (dbInterfaceUser.loadRecord(recordTmp, "Properties", boundOn, "system_ID", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Sub
+                If (dbInterfaceUser.loadRecord(recordTmp, "Properties", IDProperty, "system_ID", "system_ID", dbFeldTyp.typText, True)) = False Then Exit Sub
                 If recordTmp Is Nothing Then
                     '*** nicht gefunden -> anlegen
                     record.actIstNeu = True
