@@ -443,7 +443,7 @@ Public Module ModulStrukturFunktionen
         Dim tabelle As ClassDbRecord
         Dim sql As String
         Dim attribute As String
-        Dim ende As String
+        Dim filter As String
         Dim anz As Integer
         Dim j As Integer = 0
 
@@ -451,9 +451,9 @@ Public Module ModulStrukturFunktionen
 
             sql = "sys.tables"
             ' The diagram support tables are left out of the comparison.
-            ende = "NOT name in ('dtproperties','sysdiagrams')"
+            filter = "NOT name in ('dtproperties','sysdiagrams')"
             attribute = "*"
-            dbRecords = dbVon.loadRecords(sql, ende, attribute, "name")
+            dbRecords = dbVon.loadRecords(sql, filter, attribute, "name")
             If dbRecords Is Nothing Then Exit Try
 
             anz = dbRecords.Count

@@ -605,13 +605,13 @@ Public Module ModulStrukturUpdate
     Private Function checkDefaultConstraintExists(dbInterface As ClassDatenbank, tabelle As String, spalte As String) As Boolean
         checkDefaultConstraintExists = False
         Dim where As String
-        Dim ObjectOne As Object = Nothing
+        Dim anzahl As Object = Nothing
 
         Try
             where = "parent_object_id=OBJECT_ID('" & tabelle & "') AND parent_column_id=COLUMNPROPERTY(OBJECT_ID('" & tabelle & "'),'" & spalte & "','ColumnId')"
-            If Not dbInterface.dLookupSel("sys.default_constraints", "COUNT(object_id)", where, ObjectOne, Nothing, "") Then Exit Function
-            If ObjectOne Is Nothing Then Exit Function
-            checkDefaultConstraintExists = nzInt(ObjectOne) > 0
+            If Not dbInterface.dLookupSel("sys.default_constraints", "COUNT(object_id)", where, anzahl, Nothing, "") Then Exit Function
+            If anzahl Is Nothing Then Exit Function
+            checkDefaultConstraintExists = nzInt(anzahl) > 0
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -647,12 +647,12 @@ Public Module ModulStrukturUpdate
     ''' </summary>
     Private Function modulVorhanden(dbInterface As ClassDatenbank, modulName As String) As Boolean
         modulVorhanden = False
-        Dim ObjectOne As Object = Nothing
+        Dim anzahl As Object = Nothing
 
         Try
-            If Not dbInterface.dLookupSel("sys.assembly_modules", "COUNT(object_id)", "assembly_method='" & modulName & "'", ObjectOne, Nothing, "") Then Exit Function
-            If ObjectOne Is Nothing Then Exit Function
-            modulVorhanden = nzInt(ObjectOne) > 0
+            If Not dbInterface.dLookupSel("sys.assembly_modules", "COUNT(object_id)", "assembly_method='" & modulName & "'", anzahl, Nothing, "") Then Exit Function
+            If anzahl Is Nothing Then Exit Function
+            modulVorhanden = nzInt(anzahl) > 0
 
         Catch ex As Exception
             showError(ex, 0, "")
@@ -880,12 +880,12 @@ Public Module ModulStrukturUpdate
     Private Function checkPKConstraintExists(dbUser As ClassMSSQLDatenbank, einschränkungsName As String) As Boolean
         checkPKConstraintExists = False
         Dim where As String
-        Dim ObjectOne As Object = Nothing
+        Dim anzahl As Object = Nothing
 
         Try
             where = "CONSTRAINT_NAME='" & einschränkungsName & "'"
-            If Not dbUser.dLookupSel("INFORMATION_SCHEMA.KEY_COLUMN_USAGE", "COUNT(COLUMN_NAME)", where, ObjectOne, Nothing, "") Then Exit Function
-            checkPKConstraintExists = nzInt(ObjectOne) > 0
+            If Not dbUser.dLookupSel("INFORMATION_SCHEMA.KEY_COLUMN_USAGE", "COUNT(COLUMN_NAME)", where, anzahl, Nothing, "") Then Exit Function
+            checkPKConstraintExists = nzInt(anzahl) > 0
 
         Catch ex As Exception
             showError(ex, 0, "")
