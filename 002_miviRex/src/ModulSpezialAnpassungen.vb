@@ -120,7 +120,7 @@ Public Module ModulSpezialAnpassungen
     'durch den anderen Vertrag sind manche Felder in KFZ Österreich nicht mehr nötig. Diese werden gelöscht, weil sie im Suchen- und Filtern- Assistenten erscheinen und dortnichts zu suchen ist
     Public Function kfzFelderÖsterreichLöschen(dbInterfaceUser As ClassDatenbank, felderAlt As Collection) As Boolean
         Dim ergebnis As Boolean = False
-        Dim bounds As String = ""
+        Dim IDProperties As String = ""
         Dim updateSQL As String
         Dim record As ClassDbRecord = Nothing
 
@@ -142,22 +142,22 @@ Public Module ModulSpezialAnpassungen
             Dim formList As Collection = listeToCollection(nzStr(record.getValue("form_order")))
 
             For Each feld As String In felderAlt
-                Dim newFeld As String = ""
+                Dim IDProperty As String = ""
                 ' Only these seven old fields have a property to delete. Any other name is only
-                ' removed from the form order. E.g. felderAlt = Daten26, Daten99 gives bounds
+                ' removed from the form order. E.g. felderAlt = Daten26, Daten99 gives IDProperties
                 ' "'1059296448'".
                 Select Case feld
-                    Case "Daten26" : newFeld = "1059296448"
-                    Case "Daten18" : newFeld = "-428135408"
-                    Case "Daten4" : newFeld = "-849622321"
-                    Case "Daten7" : newFeld = "1196336714"
-                    Case "Daten8" : newFeld = "-759580925"
-                    Case "Daten20" : newFeld = "-525455170"
-                    Case "Daten14" : newFeld = "-514268937"
+                    Case "Daten26" : IDProperty = "1059296448"
+                    Case "Daten18" : IDProperty = "-428135408"
+                    Case "Daten4" : IDProperty = "-849622321"
+                    Case "Daten7" : IDProperty = "1196336714"
+                    Case "Daten8" : IDProperty = "-759580925"
+                    Case "Daten20" : IDProperty = "-525455170"
+                    Case "Daten14" : IDProperty = "-514268937"
                 End Select
-                If newFeld <> "" Then
-                    If bounds <> "" Then bounds = bounds & ","
-                    bounds = bounds & "'" & newFeld & "'"
+                If IDProperty <> "" Then
+                    If IDProperties <> "" Then IDProperties = IDProperties & ","
+                    IDProperties = IDProperties & "'" & IDProperty & "'"
                 End If
                 If formList.Contains(feld) Then formList.Remove(feld)
             Next
@@ -170,10 +170,10 @@ Public Module ModulSpezialAnpassungen
             ' deleted.
             If Not dbInterfaceUser.update("Objects", "system_ID", record) Then Exit Try
 
-            If bounds <> "" Then
+            If IDProperties <> "" Then
                 ' This is a soft delete: the property rows stay and only get system_delete_at set
                 ' to now.
-                updateSQL = "UPDATE Properties SET system_delete_at=" & objToSqlConst(Now, True) & "," & getDefaultChangeInfo() & " WHERE system_ID IN (" & bounds & ")"
+                updateSQL = "UPDATE Properties SET system_delete_at=" & objToSqlConst(Now, True) & "," & getDefaultChangeInfo() & " WHERE system_ID IN (" & IDProperties & ")"
                 dbInterfaceUser.execute(updateSQL)
             End If
             ergebnis = True
@@ -189,7 +189,7 @@ Public Module ModulSpezialAnpassungen
         Dim bounds As String = ""
         Dim record As ClassDbRecord = Nothing
         Dim formList As Collection
-        Dim felderList As String
+        Dim ankerFeld As String
         Dim feldNr As String
         Dim feldNeu As String
         Dim notizFeld As New Collection
@@ -225,9 +225,9 @@ Public Module ModulSpezialAnpassungen
                 ' The anchor is the last form entry, or the one before it if the last is
                 ' "Notizen", so moved fields stay above the notes. An empty form order makes
                 ' Item(0) throw, which is caught and gives False.
-                felderList = nzStr(formList.Item(formList.Count))
-                If felderList = "Notizen" Then
-                    felderList = nzStr(formList.Item(formList.Count - 1))
+                ankerFeld = nzStr(formList.Item(formList.Count))
+                If ankerFeld = "Notizen" Then
+                    ankerFeld = nzStr(formList.Item(formList.Count - 1))
                 End If
 
                 For Each feld As String In felderAlt
@@ -247,7 +247,7 @@ Public Module ModulSpezialAnpassungen
                         ' after the anchor, which puts it at the end of the form.
                         If Not formList.Contains(feldNr) Then formList.Add(feldNr, feldNr,, feld)
                         formList.Remove(feld)
-                        formList.Add(feld, feld,, felderList)
+                        formList.Add(feld, feld,, ankerFeld)
                         notizFeld.Remove(feldNr)
                     End If
                 Next
@@ -514,7 +514,7 @@ Public Module ModulSpezialAnpassungen
     'Das hat dazu geführt, dass die Risiken nicht korrekt werden und somit die Lösch-Kennzeichnung falsch gesetzt wurde.
     'Achtung: das hat auch dazu geführt, dass die Risiken NOCH nicht von den Kindern der rückgeholten Verträge erreicht werden konnten. Somit dürfen sie in KEINEM Fall in den Papierkorb geschoben werden, weil sonst die "Kinder" gelöschte Väter hätten
     Public Sub deleteRisks(zugriffUser As ClassDatenordnerZugriffServer, fortschritt As ClassFortschritt)
-        Dim filter, sort, sql, IDRisiko As String
+        Dim filter, felder, sql, IDRisiko As String
         Dim record As ClassDbRecord
         Dim vaterLöschDatum As Date
         Dim anzahl, count As Integer
@@ -530,11 +530,11 @@ Public Module ModulSpezialAnpassungen
 
             Dim filterBasis As String = "system_delete_at IS NULL AND NOT IDVaterRisiko IS NULL"
 
-            sort = "system_ID"
+            felder = "system_ID"
             ' Pass one: child risks whose father record no longer exists at all. They are removed
             ' with DELETE and not moved to the paper bin.
             filter = filterBasis & " AND (SELECT COUNT(system_ID) FROM Data_VerträgeSparten AS Väter WHERE Väter.system_ID=Data_VerträgeSparten.IDVaterRisiko)=0"
-            Dim stream As New ClassRecordStreamer(zugriffUser.actDbInterface, "Data_VerträgeSparten", filter, sort, "system_ID")
+            Dim stream As New ClassRecordStreamer(zugriffUser.actDbInterface, "Data_VerträgeSparten", filter, felder, "system_ID")
             anzahl = stream.count
             fortschritt.setCount(anzahl)
             Do
@@ -558,11 +558,11 @@ Public Module ModulSpezialAnpassungen
             Loop
             ' As in the other streamer calls, this fourth argument is the field list. It brings
             ' the father's delete date in as LöschDatumVater.
-            sort = "system_ID,system_delete_at, (SELECT system_delete_at FROM Data_VerträgeSparten AS Väter WHERE Väter.system_ID=Data_VerträgeSparten.IDVaterRisiko) AS LöschDatumVater"
+            felder = "system_ID,system_delete_at, (SELECT system_delete_at FROM Data_VerträgeSparten AS Väter WHERE Väter.system_ID=Data_VerträgeSparten.IDVaterRisiko) AS LöschDatumVater"
             ' Pass two: child risks whose father is already in the paper bin. Each one gets the
             ' father's delete date, so father and child keep the same delete date.
             filter = filterBasis & " AND NOT (SELECT system_delete_at FROM Data_VerträgeSparten AS Väter WHERE Väter.system_ID=Data_VerträgeSparten.IDVaterRisiko) IS NULL"
-            stream = New ClassRecordStreamer(zugriffUser.actDbInterface, "Data_VerträgeSparten", filter, sort, "system_ID")
+            stream = New ClassRecordStreamer(zugriffUser.actDbInterface, "Data_VerträgeSparten", filter, felder, "system_ID")
             anzahl = stream.count
             count = 0
             fortschritt.setCount(anzahl)
