@@ -52,16 +52,16 @@ Public Module ModulDrittanbieterKomponenten
         End Try
     End Sub
 
-    Private Function getBiproClientInstallationshilfeDatei(proxy As IWebProxy, sourceOrdner As String, ByRef ordner As String, ByRef biproClientInstallDatei As String, fortschritt As ClassFortschritt) As Boolean
+    Private Function getBiproClientInstallationshilfeDatei(proxy As IWebProxy, sourceOrdner As String, ByRef ordner As String, ByRef hilfeDatei As String, fortschritt As ClassFortschritt) As Boolean
         Dim result As Boolean = False
 
         Try
-            biproClientInstallDatei = "Installation_b-tix_Client.pdf"
+            hilfeDatei = "Installation_b-tix_Client.pdf"
             If isInternetDownload(sourceOrdner) Then
                 fortschritt.update(0, "Die Hilfe-Datei wird aus dem Internet geladen ...", 0)
 
                 ordner = getTempSetupOrdner()
-                If Not downloadFile("http://downloads.example/download/b-tix", proxy, biproClientInstallDatei, ordner, fortschritt, 0, True, True, False, True) Then
+                If Not downloadFile("http://downloads.example/download/b-tix", proxy, hilfeDatei, ordner, fortschritt, 0, True, True, False, True) Then
                     aBMsgBox("Der Download der Hilfe-Datei konnte nicht erfolgreich beendet werden. Bitte starten Sie den Vorgang erneut.", "", "", "", False, MessageBoxImage.None, False)
                     Exit Try
                 End If

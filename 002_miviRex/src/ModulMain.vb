@@ -19,7 +19,7 @@ Module ModulMain
         Dim autostart As Boolean
 
         Dim appName, sourceOrdner, netzwerkOrdner As String
-        Dim applIDAppliaktion As Object = Nothing
+        Dim installFolder As Object = Nothing
 
         Dim signifikanterDatenOrdner As ClassDatenOrdnerPfad
 
@@ -95,12 +95,12 @@ Module ModulMain
             If licence Is Nothing Then Exit Function
 
             ' datenordner
-            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, applIDAppliaktion, Nothing, "ID") Then
+            If Not setupDatabase.dLookup("applications", "installFolder", licence.actIDApplikation, installFolder, Nothing, "ID") Then
 
                 Exit Function
             End If
 
-            appName = nzStr(applIDAppliaktion)
+            appName = nzStr(installFolder)
 
             ' For example, appName "X" gives "c:\X Programm".
             If programmOrdner = "" Then programmOrdner = "c:\" & appName & " Programm"

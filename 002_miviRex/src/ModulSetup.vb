@@ -454,7 +454,7 @@ Module ModulSetup
         Dim progressText As String
         Dim bytesDone As Integer
         Dim size As Integer
-        Dim existFile As Boolean
+        Dim dateiEntpacken As Boolean
         Dim count As Integer = 0
         Dim sourceZipOrdner As String = ""
 
@@ -522,11 +522,11 @@ Module ModulSetup
                         dateiDatenOrdner = datenPfad + "\" + pfad
                     End If
                     If fileType = dateiTyp.dateiDatenbankx Or fileType = dateiTyp.dateiInitVorlage Then
-                        existFile = Not existDatei(dateiDatenOrdner + "\" + fileName)
+                        dateiEntpacken = Not existDatei(dateiDatenOrdner + "\" + fileName)
                     Else
-                        existFile = True
+                        dateiEntpacken = True
                     End If
-                    If existFile Then
+                    If dateiEntpacken Then
                         fortschritt.update(0, progressText & "Datei '" & fileName & "' aus Archiv entpacken ...", 0)
                         unzipDatei(setupOrdner + "\" + archivName + ".zip", dateiZielOrdner, pwd, fileID, fileName)
                     End If
@@ -605,7 +605,7 @@ Module ModulSetup
     ''' </summary>
     Private Function checkKomprimierterOrdner(datenOrdner As String, fortschritt As ClassFortschritt) As Boolean
         Dim info As System.IO.DirectoryInfo
-        Dim object1 As ManagementObject
+        Dim ordnerObjekt As ManagementObject
         Dim returnvalue As Integer
 
         checkKomprimierterOrdner = False
@@ -613,11 +613,11 @@ Module ModulSetup
             info = My.Computer.FileSystem.GetDirectoryInfo(datenOrdner)
             If (info.Attributes And FileAttributes.Compressed) = FileAttributes.Compressed Then
                 fortschritt.update(0, "Komprimierung für das Datenverzeichnis '" & datenOrdner & "' aufheben ...", 0)
-                object1 = New ManagementObject("Win32_Directory.Name='" + datenOrdner.Replace("\", "\\").Replace("'", "\'") + "'")
+                ordnerObjekt = New ManagementObject("Win32_Directory.Name='" + datenOrdner.Replace("\", "\\").Replace("'", "\'") + "'")
                 'Die Methode UncompressEx wird nicht unterstützt auf Windows Server 2003, Windows XP,
                 'oder Windows 2000, siehe Microsoft Style Guide for Technical Publications und
                 'Dokumentation von Microsoft Windows Management Instrumentation (WMI).
-                returnvalue = object1.InvokeMethod("UncompressEx", {"", "", True})
+                returnvalue = ordnerObjekt.InvokeMethod("UncompressEx", {"", "", True})
                 If returnvalue <> 0 Then
                     aBMsgBox("Das Datenverzeichnis '{Info1}' ist ganz oder teilweise komprimiert. Bitte dekomprimieren Sie das Datenverzeichnis!", datenOrdner)
                     Exit Function
