@@ -315,16 +315,16 @@ Public Class FormularLizenz
 
     Private Sub linkAGBs_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles linkAGBs.Click
         Try
-            Dim datei As String
+            Dim lizenzVertrag As String
             Dim ordnerTrennzeichen = getOrdnerTrennzeichen(actSourceOrdner)
 
-            datei = ModulSetup.loadLizenzvertrag(Nothing, actSourceOrdner & ordnerTrennzeichen & "ProgramZipFiles", Nothing)
-            ' An empty path means no contract was loaded, so no window is opened.
-            If datei = "" Then
+            lizenzVertrag = ModulSetup.loadLizenzvertrag(Nothing, actSourceOrdner & ordnerTrennzeichen & "ProgramZipFiles", Nothing)
+            ' An empty text means no contract was loaded, so no window is opened.
+            If lizenzVertrag = "" Then
                 Exit Sub
             End If
 
-            openForm(New FormularAGBs(datei), Me, True)
+            openForm(New FormularAGBs(lizenzVertrag), Me, True)
         Catch ex As System.Exception
             showError(ex, 0, "")
         End Try

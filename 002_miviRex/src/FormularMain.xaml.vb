@@ -277,8 +277,8 @@ Partial Public Class FormularMain
             If isInternetDownload(Me.actSourceOrdner) Or Me.actLizenz.actOnlyRemote Then
                 If actFortschritt.update(0, "Verbindung aufbauen ...", 0) = False Then Exit Try
                 pcDialog = New ClassServerInterfaceWebCallbacks
-                Dim err As Boolean = nzBool(actOptionsAllgemein.getOption("Setup", "Fehler-Ausgabe", dbFeldTyp.typJaNein, False))
-                serverInterface = openRemoteClientTcp("login.example", 50002, "demo", "{demo-password}", "", pcDialog, channelFactoryClient, startUpdateTyp.keinUpdate, userPara, err)
+                Dim fehlerAusgabe As Boolean = nzBool(actOptionsAllgemein.getOption("Setup", "Fehler-Ausgabe", dbFeldTyp.typJaNein, False))
+                serverInterface = openRemoteClientTcp("login.example", 50002, "demo", "{demo-password}", "", pcDialog, channelFactoryClient, startUpdateTyp.keinUpdate, userPara, fehlerAusgabe)
                 ' Outside the online-demo case a failed connection does not stop setup;
                 ' serverInterface stays Nothing, and the update log call further down checks for
                 ' that.
@@ -907,8 +907,8 @@ Partial Public Class FormularMain
             actProgrammDatenbank = New ClassProgrammDatenbank(prgPfad)
             If actProgrammDatenbank.open() = False Then Exit Try
 
-            Dim registerSortenDaten As New ClassDatenOrdnerPfad(demoImportOrdner)
-            actApplikation = openApplikation(registerSortenDaten, prgPfad, True, startUpdateTyp.keinUpdate, "", "", False, "", "", True, "")
+            Dim demoImportPfad As New ClassDatenOrdnerPfad(demoImportOrdner)
+            actApplikation = openApplikation(demoImportPfad, prgPfad, True, startUpdateTyp.keinUpdate, "", "", False, "", "", True, "")
             If actApplikation Is Nothing Then Exit Try
 
             'Sicherheitsfrage:
