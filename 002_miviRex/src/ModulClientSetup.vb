@@ -80,9 +80,11 @@ Module ModulClientSetup
             System.Security.Principal.NTAccount))
             AccessControl = RegistryKey.GetAccessControl()
 
+            ' Nur Lesen/Schreiben dieses Keys (ohne Unterschlüssel): der Client öffnet ihn beschreibbar
+            ' und setzt TypeGuessRows beim Excel-Import (changeJetExcelRegistry).
             AccessRule = New System.Security.AccessControl.RegistryAccessRule(NTAcct.ToString, System.Security. _
-            AccessControl.RegistryRights.FullControl, System.Security.AccessControl.InheritanceFlags.ContainerInherit Or _
-            System.Security.AccessControl.InheritanceFlags.ObjectInherit, System.Security.AccessControl. _
+            AccessControl.RegistryRights.ReadKey Or System.Security.AccessControl.RegistryRights.WriteKey, _
+            System.Security.AccessControl.InheritanceFlags.None, System.Security.AccessControl. _
             PropagationFlags.None, System.Security.AccessControl.AccessControlType.Allow)
 
             AccessControl.AddAccessRule(AccessRule)
