@@ -220,7 +220,7 @@ Module ModulSystemVoraussetzungen
 
             Select Case sqlInstallation
                 Case typSqlInstallation.sql2012, typSqlInstallation.ssms2012
-                    webPfad = "http://download.microsoft.com/download/1/A/8/1A8770A8-C504-461D-BF4E-5E4EFAA6CB72/"
+                    webPfad = "https://download.microsoft.com/download/1/A/8/1A8770A8-C504-461D-BF4E-5E4EFAA6CB72/"
                     softwarename = "SQL-Server 2012"
                     If internetDownload Then
                         If sqlInstallation = typSqlInstallation.sql2012 Then
@@ -232,7 +232,7 @@ Module ModulSystemVoraussetzungen
                         If is64bit Then sqlDatei = "SQLEXPRWT_x64_DEU.exe" Else sqlDatei = "SQLEXPRWT_x86_DEU.exe"
                     End If
                 Case typSqlInstallation.sql2008
-                    webPfad = "http://download.microsoft.com/download/0/8/6/08624CD2-4282-42B4-8E48-43AB3981569B/"
+                    webPfad = "https://download.microsoft.com/download/0/8/6/08624CD2-4282-42B4-8E48-43AB3981569B/"
                     softwarename = "SQL-Server 2008"
                     If is64bit Then
                         sqlDatei = "SQLEXPR_x64_DEU.exe"
@@ -448,20 +448,20 @@ Module ModulSystemVoraussetzungen
                             Case 1
                                 If is64bit Then
                                     setupDatei = "WindowsServer2003-KB942288-v4-x86.exe"
-                                    webPfad = "http://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
+                                    webPfad = "https://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
                                 Else
                                     setupDatei = "WindowsXP-KB942288-v3-x86.exe"
-                                    webPfad = "http://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
+                                    webPfad = "https://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
                                 End If
                             Case 2
                                 setupDatei = "WindowsServer2003-KB942288-v4-x86.exe"
-                                webPfad = "http://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
+                                webPfad = "https://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
                         End Select
                     Case 6
                         Select Case os.Version.Minor
                             Case 0
                                 If is64bit Then setupDatei = "Windows6.0-KB942288-v2-x64.msu" Else setupDatei = "Windows6.0-KB942288-v2-x86.msu"
-                                webPfad = "http://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
+                                webPfad = "https://download.microsoft.com/download/2/6/1/261fca42-22c0-4f91-9451-0e0f2e08356d"
                             Case 1
                                 installWindowsInstaller = True
                                 Exit Function
