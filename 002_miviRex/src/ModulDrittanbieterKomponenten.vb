@@ -17,7 +17,7 @@ Public Module ModulDrittanbieterKomponenten
 
                 dateiPath = downloadOrdner + "\AdbeRdr11000_mui_Std.zip"
                 If Not existDatei(dateiPath) Then
-                    If Not downloadFile("http://ardownload.adobe.com/pub/adobe/reader/win/11.x/11.0.00/misc", proxy, _
+                    If Not downloadFile("https://ardownload.adobe.com/pub/adobe/reader/win/11.x/11.0.00/misc", proxy, _
                                         "AdbeRdr11000_mui_Std.zip", downloadOrdner, fortschritt, 0, True, True, False, True) Then
                         aBMsgBox("Der Download der Adobe Reader Installations-Datei konnte nicht erfolgreich beendet werden. Bitte starten Sie den Vorgang erneut.", "", "", "", False, MessageBoxImage.None, False)
                         Exit Try
