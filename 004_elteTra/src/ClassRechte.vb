@@ -172,12 +172,13 @@ Public Class ClassRechte
     Public Function getEigenschaftenListe() As ClassDbRecordList
         getEigenschaftenListe = Nothing
         Try
-            ' Returns Nothing only when an earlier load failed; with no field rights the list
-            ' is empty. Only open and change are exported, as the Integer values of typRecht.
+            ' Returns Nothing when loading the field rights failed, now or earlier; with no field
+            ' rights the list is empty. Only open and change are exported, as the Integer values
+            ' of typRecht.
+            Dim rechte As Collection = getEigenschaftenRechte(True)
             If actEigenschaftRechteStatus = typRechteBestimmung.fehler Then Exit Function
 
             getEigenschaftenListe = New ClassDbRecordList
-            Dim rechte As Collection = getEigenschaftenRechte(True)
             If rechte Is Nothing Then Exit Function
 
             For Each recht As ClassEigenschaftRecht In rechte
