@@ -17,6 +17,14 @@ Public Class ClassMeldungsCatcher
         actCallbacks = callbacks
     End Sub
 
+    ''' <summary>
+    ''' Ends catching at the end of the session or call: the handler on the shared message object
+    ''' is removed, actErrMsg keeps what was collected.
+    ''' </summary>
+    Public Sub close()
+        actMeldungCatcher = Nothing
+    End Sub
+
     Private Sub eventMeldung(info As String) Handles actMeldungCatcher.eventMeldung
         Try
             ' Messages that are shown in a box are not collected.

@@ -856,6 +856,8 @@ Public Class ClassServerInterfaceWeb
             registerPortalUser = "ok"
         Catch ex As Exception
             showError(ex)
+        Finally
+            meldung.close()
         End Try
     End Function
     Public Function registerConfirmationPortalUser(IDAdresse As String, key As String) As String Implements IServerInterfaceWeb.registerConfirmationPortalUser
@@ -869,6 +871,8 @@ Public Class ClassServerInterfaceWeb
             registerConfirmationPortalUser = "ok"
         Catch ex As Exception
             showError(ex)
+        Finally
+            meldung.close()
         End Try
     End Function
     Public Function portalUserForgotPassword(eMail As String) As String Implements IServerInterfaceWeb.portalUserForgotPassword
@@ -882,6 +886,8 @@ Public Class ClassServerInterfaceWeb
             portalUserForgotPassword = "ok"
         Catch ex As Exception
             showError(ex)
+        Finally
+            meldung.close()
         End Try
     End Function
     Public Function portalUserChangePassword(IDAdresse As String, kennwort As String, key As String) As String Implements IServerInterfaceWeb.portalUserChangePassword
@@ -895,6 +901,8 @@ Public Class ClassServerInterfaceWeb
             portalUserChangePassword = "ok"
         Catch ex As Exception
             showError(ex)
+        Finally
+            meldung.close()
         End Try
     End Function
     '-----------------------------------------HELPER-----------------------------------------

@@ -130,6 +130,10 @@ Public Class ClassSitzung
             open = True
         Catch ex As Exception
             ModulMeldung.showError(ex)
+        Finally
+            ' A session that fails to open is not registered and so never closed; its catcher
+            ' stops here, after collecting the messages the caller reads.
+            If Not open And Not actMeldungsCatcher Is Nothing Then actMeldungsCatcher.close()
         End Try
     End Function
 
@@ -146,6 +150,7 @@ Public Class ClassSitzung
             If inclDatenordner Then actDatenordner.close(True)
             actDatenordnerBenutzer = Nothing
             actDatenordner = Nothing
+            If Not actMeldungsCatcher Is Nothing Then actMeldungsCatcher.close()
             actMeldungsCatcher = Nothing
             actCallbacks = Nothing
 
