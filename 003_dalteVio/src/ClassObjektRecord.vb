@@ -1965,7 +1965,7 @@ Public Class ClassObjektRecord
                 'alle Felder protokolieren (z.B. neuer Datensatz)
                 changesColl = New Collection
                 For Each feld In actRecord.actRecord.actFelder.Values
-                    changesColl.Add(feld.actWert, feld.actGebundenAn.ToLower)
+                    changesColl.Add(feld.actGebundenAn.ToLower, feld.actGebundenAn.ToLower)
                 Next
 
             Else
