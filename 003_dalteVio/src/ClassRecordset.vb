@@ -195,11 +195,13 @@ exitFunction:
         Return result
     End Function
 
-    Public Sub getRecordAlsText(ByVal zeile As ClassObjektRecord, ByVal def As ClassObjektDefinition, ByVal selektion As ClassBedingungen, ByRef text As String)
+    Public Sub getRecordAlsText(ByVal zeile As ClassObjektRecord, ByVal def As ClassObjektDefinition, ByVal selektion As ClassBedingungen, ByRef text As String, Optional ByVal applikation As ClassApplikation = Nothing)
         Dim eDef As ClassObjektDefinition
         Dim eZeile As ClassObjektRecord
 
         Try
+            ' A missing sub-object row comes in as Nothing, so the application is passed down.
+            If applikation Is Nothing Then applikation = zeile.actApplikation
             'Felder:
             For Each bed As ClassBedingung In selektion.actBedingungen
                 Dim eigenschaft As ClassObjektEigenschaft = def.findEigenschaft(bed.actGebundenAn, True)
@@ -208,7 +210,7 @@ exitFunction:
                 If eigenschaft Is Nothing Then Exit Sub
 
                 'Feld nur anzeigen, wenn die Bedingung erfuellt ist
-                If zeile.actApplikation.feldAnzeigen(def, eigenschaft, bed, "", False) Then
+                If applikation.feldAnzeigen(def, eigenschaft, bed, "", False) Then
                     Dim zelleText As String
                     If zeile Is Nothing Then
                         zelleText = ""
@@ -219,7 +221,7 @@ exitFunction:
                     text = text & zelleText
                 End If
 
-                If zeile.actApplikation.objektAnzeigen(def, eigenschaft, bed) Then
+                If applikation.objektAnzeigen(def, eigenschaft, bed) Then
                     eDef = eigenschaft.getUnterObjektDefinition(Nothing)
                     If zeile Is Nothing Then
                         eZeile = Nothing
@@ -228,7 +230,7 @@ exitFunction:
                     End If
                     ' The recursion appends to the same text, so sub-object cells follow their
                     ' parent's cells on one tab-separated line.
-                    getRecordAlsText(eZeile, eDef, bed.actUnterselektion, text)
+                    getRecordAlsText(eZeile, eDef, bed.actUnterselektion, text, applikation)
                 End If
             Next
         Catch ex As Exception
