@@ -162,15 +162,14 @@ Public Class ClassVolltextsuche
 
                         ' vorerst das Objekt selbst holen:
                         objektID = nzStr(record.getValue("system_idObject"))
-                        ' From here on, actDef is replaced by the definition named in this
-                        ' record's system_idObject. Later progress texts and later calls use the
-                        ' definition of the last record read. A record whose definition cannot be
-                        ' resolved is not searched.
+                        ' The record is searched with the definition named in its
+                        ' system_idObject; actDef stays the searched group for progress texts and
+                        ' later calls. A record whose definition cannot be resolved is not searched.
                         defName = objektID
-                        actDef = ord.getObjektDefinition(defName, True)
+                        Dim satzDef As ClassObjektDefinition = ord.getObjektDefinition(defName, True)
 
-                        If Not ReferenceEquals(actDef, Nothing) Then
-                            Dim eigenschaftenDef As Collection = actDef.actEigenschaften.getDefaultEigenschaften()
+                        If Not ReferenceEquals(satzDef, Nothing) Then
+                            Dim eigenschaftenDef As Collection = satzDef.actEigenschaften.getDefaultEigenschaften()
 
                             ' AND logic: found is reset for each term, and the term loop stops at
                             ' the first term without a hit. After the loop, found is True only if
