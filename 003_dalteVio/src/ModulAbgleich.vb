@@ -398,8 +398,7 @@ Public Module ModulAbgleich
                                     Dim dbFeld As ClassDbFeld = ergRecord.findFeldx("system_idObject")
                                     Dim vonAktObjektdef As ClassObjektDefinition
                                     If dbFeld IsNot Nothing Then
-                                        IDObjekt = nzStr(dbFeld.actWert)
-                                        vonAktObjektdef = vonApplikation.getObjektDefinition(IDObjekt, True)
+                                        vonAktObjektdef = vonApplikation.getObjektDefinition(nzStr(dbFeld.actWert), True)
                                     Else
                                         vonAktObjektdef = aktDef
                                     End If
