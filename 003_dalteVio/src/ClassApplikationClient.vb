@@ -374,7 +374,7 @@ Public Class ClassApplikationClient
         End If
       End If
       ' The upload runs once, with no reOpen retry.
-      If uploadSync.uploadFileSync(actVerbindung.actInterface, vonLokal, remoteDatei, fortschritt) = False Then Exit Try
+      If uploadSync.uploadFileSync(actVerbindung.actInterface, actIDSitzung, vonLokal, remoteDatei, fortschritt) = False Then Exit Try
       result = remoteDatei
     Catch ex As Exception
       showError(ex)

@@ -430,6 +430,9 @@ OK:
         Dim sitzung As ClassSitzung = Nothing
 
         Try
+            sitzung = beginProc("uploadFileX", copyFileInfo.actIDSitzung, copyFileInfo.actNachDatei, "", True)
+            If sitzung Is Nothing Then Exit Try
+
             Call saveRemoteFileInfo(copyFileInfo, Nothing)
 
         Catch ex As Exception

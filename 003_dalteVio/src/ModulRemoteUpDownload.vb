@@ -22,6 +22,9 @@ Public Class RemoteCopyFile
     Implements IDisposable
 
     <MessageHeader(MustUnderstand:=True)> _
+    Public actIDSitzung As String
+
+    <MessageHeader(MustUnderstand:=True)> _
     Public actNachDatei As String
 
     <MessageHeader(MustUnderstand:=True)> _

@@ -15,13 +15,14 @@ Public Class ClassUploadSync
     Private WithEvents actUploadStreamWithProgress As ClassStreamWithProgress
 
     '13.05.2015
-    Public Function uploadFileSync(serverInterface As IServerInterfaceWebEx, vonLokal As String, nachServer As String, fortschritt As elteTra.ClassFortschritt) As Boolean
+    Public Function uploadFileSync(serverInterface As IServerInterfaceWebEx, IDSitzung As String, vonLokal As String, nachServer As String, fortschritt As elteTra.ClassFortschritt) As Boolean
         Dim funcAnswer As Boolean = False
 
         Try
             actFortschritt = fortschritt
 
             Dim fi As dalteVio.RemoteCopyFile = ModulUpDownload.getRemoteFileInfo(vonLokal, nachServer)
+            fi.actIDSitzung = IDSitzung
 
             ' The wrapper replaces fi.actFileByteStream, so every read the upload makes goes
             ' through it and raises ProgressChanged.
