@@ -452,7 +452,13 @@ OK:
             sitzung = beginProc("startDownloadX", downloadFileInfo.actIDSitzung, "", "", False)
             If sitzung Is Nothing Then Exit Try
 
-            Return getRemoteFileInfo(InstallPfad(False) & "\" & downloadFileInfo.actVonServer, downloadFileInfo.actNachLokal)
+            Dim datei As String = InstallPfad(False) & "\" & downloadFileInfo.actVonServer
+            If Not istUnterordner(IO.Path.GetFullPath(datei), IO.Path.GetFullPath(InstallPfad(False) & "\").TrimEnd("\"c)) Then
+                aBMsgBox("Unzulässiger Pfad '{Info1}'", downloadFileInfo.actVonServer)
+                Exit Try
+            End If
+
+            Return getRemoteFileInfo(datei, downloadFileInfo.actNachLokal)
 
         Catch ex As Exception
             showError(ex, 0, "")
