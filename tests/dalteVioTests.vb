@@ -307,6 +307,43 @@ Public Class dalteVioTests
         Assert.Contains("DeleteAuswahl=" & CInt(ModulObjTypConst.deleteAuswahl.alle), text)
     End Sub
 
+    ' --- Server web interface
+
+    ''' <summary>
+    ''' Stand-in for the server: existDatei answers False, uploadFileEx reads the stream and keeps the upload.
+    ''' </summary>
+    Private Class ServerInterfaceAttrappe
+        Inherits System.Runtime.Remoting.Proxies.RealProxy
+        Public actUpload As RemoteCopyFile
+        Public Sub New()
+            MyBase.New(GetType(IServerInterfaceWebEx))
+        End Sub
+        Public Overrides Function Invoke(msg As System.Runtime.Remoting.Messaging.IMessage) As System.Runtime.Remoting.Messaging.IMessage
+            Dim aufruf = DirectCast(msg, System.Runtime.Remoting.Messaging.IMethodCallMessage)
+            Dim ergebnis As Object = Nothing
+            If aufruf.MethodName = "existDatei" Then ergebnis = False
+            If aufruf.MethodName = "uploadFileEx" Then
+                actUpload = DirectCast(aufruf.Args(0), RemoteCopyFile)
+                actUpload.actFileByteStream.CopyTo(IO.Stream.Null)
+            End If
+            Return New System.Runtime.Remoting.Messaging.ReturnMessage(ergebnis, Nothing, 0, aufruf.LogicalCallContext, aufruf)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub UploadFileSync_LaedtEinmalMitSitzungHoch()
+        Dim lokal As String = IO.Path.GetTempFileName()
+        Try
+            IO.File.WriteAllBytes(lokal, New Byte() {1, 2, 3})
+            Dim server As New ServerInterfaceAttrappe
+            Assert.True(ModulUpDownload.uploadFileSync(DirectCast(server.GetTransparentProxy(), IServerInterfaceWebEx), "S1", lokal, "D:\Daten\a.txt"))
+            Assert.Equal("S1", server.actUpload.actIDSitzung)
+            Assert.Equal("D:\Daten\a.txt", server.actUpload.actNachDatei)
+        Finally
+            IO.File.Delete(lokal)
+        End Try
+    End Sub
+
     ' --- Day password
 
     <Fact>

@@ -146,7 +146,7 @@ Public Module ModulUpDownload
                     Exit Function
                 End If
             End If
-            If Not ModulUpDownload.uploadFileSync(serverInterface, IDSitzung, vonLokal, nachServer, fortschritt, True) Then Exit Function
+            If Not New ClassUploadSync().uploadFileSync(serverInterface, IDSitzung, vonLokal, nachServer, fortschritt) Then Exit Function
             uploadFileSync = True
         Catch ex As Exception
             ModulMeldung.showError(ex, 0, "")
