@@ -979,8 +979,8 @@ Public Module ModulOutlookAbgleich
                 geburtsdatum = zeile.getValue("Geburtsdatum")
             End If
 
-            '--> überprüfen, ob alle Suchkriterien vorhanden sind:
-            If Not (familienName <> "" And plz <> "" And ort <> "") Or Not (name <> "" And anrede <> "" And Not isNullObj(geburtsdatum)) Then
+            '--> überprüfen, ob Name, PLZ und Ort oder Vorname, Anrede und Geburtsdatum vorhanden sind:
+            If Not (familienName <> "" And plz <> "" And ort <> "") And Not (name <> "" And anrede <> "" And Not isNullObj(geburtsdatum)) Then
                 Exit Try
             End If
 
