@@ -641,7 +641,8 @@ abbruch:
             Do
                 If Not server.open() Then
                     If editSqlAnmeldung(vaterForm, anm, hilfeDatei, isEntwickler, True, True) Then
-                        'Nochmal versuchen zu connecten
+                        'Nochmal versuchen zu connecten, mit den korrigierten Anmeldedaten
+                        server = New ClassMSSqlServer(getTimeoutSec, anm.actServer, anm.actBenutzer, anm.actKennwort, anm.actAuthentifizierung)
                         Continue Do
                     Else
                         Call server.close()
