@@ -149,7 +149,7 @@ Public Module ModulÜbernahme
             If kundennummer <> "" Then
                 ' Mapping rows with NULL kundennummern apply to every customer. The customer
                 ' condition is only added when a customer number is passed.
-                selKundennummern = "(kundennummern IS NULL OR ';' & kundennummern & ';' LIKE ';" & Replace(kundennummer, "'", "''") & ";')"
+                selKundennummern = "(kundennummern IS NULL OR ';' & kundennummern & ';' LIKE '%;" & Replace(kundennummer, "'", "''") & ";%')"
             Else
                 selKundennummern = ""
             End If
