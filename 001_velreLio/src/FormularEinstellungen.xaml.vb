@@ -364,7 +364,7 @@ Public Class FormularEinstellungen
                 actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Abfragen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.typText, "").actFormularfeld.actTextelement
 
                 cAbschnitt = "Notizen"
-                actAbfragenPfad = newRegisterDatenfeld(optionTyp.benutzer, panel, "Notizen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.typText, "").actFormularfeld.actTextelement
+                newRegisterDatenfeld(optionTyp.benutzer, panel, "Notizen-Unterordner", cAbschnitt, "Unterordner", dbFeldTyp.typText, "")
 
                 applOptionenEinfügen(spApp, optionTyp.datenbankGlobal)
                 applOptionenEinfügen(spApp, optionTyp.benutzer)
