@@ -69,7 +69,7 @@ Public Class ClassTabelleKodierung
         Return f
     End Function
     ''' <summary>
-    ''' Columns are rebuilt only when inklSpalten is set; rows are inserted on every call.
+    ''' Columns are rebuilt only when inklSpalten is set; rows are rebuilt on every call.
     ''' </summary>
     Public Sub update(ByVal inklSpalten As Boolean)
 
@@ -77,6 +77,7 @@ Public Class ClassTabelleKodierung
             If inklSpalten Then
                 insertColumns()
             End If
+            deleteZeilen()
             insertZeilen()
         Catch ex As Exception
             showError(ex)
