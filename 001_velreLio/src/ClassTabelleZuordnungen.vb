@@ -52,6 +52,7 @@ Public Class ClassTabelleZuordnungen
             If inklSpalten Then
                 insertColumns()
             End If
+            deleteZeilen()
             insertZeilen()
 
         Catch ex As Exception
