@@ -91,8 +91,8 @@ Public Class ClassTabelleRecords
                             vorlageFormatierung.actBezeichnung = feldValue.actGebundenAn
                             ' Spalten erstellen
                             Dim spalte As New ClassTabellenColumnRecords(Me, vorlageFormatierung, 100, True)
-                            ' setSortierung uses the label as the sort field, so it must stay the
-                            ' field name.
+                            ' The label stays the field name; setSortierung sorts by the bound
+                            ' field.
                             spalte.actBezeichnung = feldValue.actGebundenAn
                             addColumn(spalte, Nothing)
                         Next
@@ -178,7 +178,7 @@ Public Class ClassTabelleRecords
                 deleteZeilen()
 
                 ' Sortierung setzen
-                actSortierung = tabellenSpalte.actBezeichnung
+                actSortierung = tabellenSpalte.actFormatierung.actGebundenAn
 
                 ' Reloads the records from the database in the new order.
                 init(False)
