@@ -477,7 +477,7 @@ Public Class ClassAbfrageZeile
                 vonValue = actVon.getValueX
             End If
             bisValue = If(actBis Is Nothing, Nothing, actBis.getValueX)
-            Überschrift = If(actÜberschrift Is Nothing, "", elteTra.ModulDatentypenSystem.nzStr(actÜberschrift.getValueX))
+            Überschrift = If(actÜberschrift Is Nothing, If(actBedingung Is Nothing, "", actBedingung.actAlternativeBezeichnung), elteTra.ModulDatentypenSystem.nzStr(actÜberschrift.getValueX))
 
             ersetzungWert = If(actErsetzenWert Is Nothing, If(actBedingung Is Nothing, Nothing, actBedingung.actErsetzenWert), actErsetzenWert.getValueX)
             ersetzungFormel = If(actErsetzenFormel Is Nothing, If(actBedingung Is Nothing, "", actBedingung.actErsetzenFormel), elteTra.ModulDatentypenSystem.nzStr(actErsetzenFormel.getValueX))
