@@ -1447,6 +1447,8 @@ OK:
 
         Catch ex As Exception
             showError(ex, 0, "")
+        Finally
+            endProc(sitzung)
         End Try
     End Function
 
