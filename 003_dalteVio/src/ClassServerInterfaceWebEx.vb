@@ -1452,12 +1452,13 @@ OK:
         End Try
     End Function
 
-    Public Function getAktiveAnmeldungen() As ClassDbRecordList Implements IServerInterfaceWebEx.getAktiveAnmeldungen
+    Public Function getAktiveAnmeldungen(serverModulKennwort As String) As ClassDbRecordList Implements IServerInterfaceWebEx.getAktiveAnmeldungen
         Dim sitzung As ClassSitzung = Nothing
         Dim anmeldungen As ClassDbRecordList
         getAktiveAnmeldungen = Nothing
 
         Try
+            If serverModulKennwort <> actServiceGlobal.actServiceEinstellungen.actServerModulKennwort Then Exit Try
             anmeldungen = New ClassDbRecordList
 
             For Each sitzung In actServiceGlobal.actSitzungen
@@ -1471,11 +1472,12 @@ OK:
         End Try
     End Function
 
-    Public Function aktiveAnmeldungenSchließen(Optional nurIDSitzung As String = "") As Boolean Implements IServerInterfaceWebEx.aktiveAnmeldungenSchließen
+    Public Function aktiveAnmeldungenSchließen(serverModulKennwort As String, Optional nurIDSitzung As String = "") As Boolean Implements IServerInterfaceWebEx.aktiveAnmeldungenSchließen
         Dim sitzung As ClassSitzung = Nothing
         aktiveAnmeldungenSchließen = False
 
         Try
+            If serverModulKennwort <> actServiceGlobal.actServiceEinstellungen.actServerModulKennwort Then Exit Try
             For i As Integer = actServiceGlobal.actSitzungen.Count To 1 Step -1
                 sitzung = actServiceGlobal.actSitzungen(i)
 

@@ -208,10 +208,10 @@ Public Interface IServerInterfaceWebEx
     Function saveUpdateLog(kundennummer As String, seriennummer As String, IDApplikation As String, produktArt As Integer, programmRechner As String) As Boolean
 
     <OperationContract()> <WebGet(ResponseFormat:=WebMessageFormat.Json)> <CorsEnabled()>
-    Function getAktiveAnmeldungen() As ClassDbRecordList
+    Function getAktiveAnmeldungen(serverModulKennwort As String) As ClassDbRecordList
 
     <OperationContract()> <WebGet(ResponseFormat:=WebMessageFormat.Json)> <CorsEnabled()>
-    Function aktiveAnmeldungenSchließen(Optional nurIDSitzung As String = "") As Boolean
+    Function aktiveAnmeldungenSchließen(serverModulKennwort As String, Optional nurIDSitzung As String = "") As Boolean
 
 #End Region
 
