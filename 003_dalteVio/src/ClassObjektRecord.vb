@@ -898,9 +898,6 @@ Public Class ClassObjektRecord
             End If
 
 
-            If actApplikation.saveRecord(record, objID, True, updateLernfähigeListen) = False Then Exit Function
-
-
             'Falls Objekt geändert wird (eigenes Splitting uf Tabellen)
             If objID <> actDefinition.actIDObjekt Then
 
@@ -911,8 +908,12 @@ Public Class ClassObjektRecord
                     aBMsgBox("Objekttyp kann nur innerhalb einer Hauptgruppe umgestellt werden")
                     Exit Function
                 End If
-                actDefinition = def
             End If
+
+
+            If actApplikation.saveRecord(record, objID, True, updateLernfähigeListen) = False Then Exit Function
+
+            If def IsNot Nothing Then actDefinition = def
 
 
             ' After this, isChanged is False and isNew is False until new edits are made.
