@@ -344,8 +344,7 @@ exitFunction:
                     ' If either address field is empty, the placeholder is replaced by an empty
                     ' string.
                     If selDef.actAdressFeld <> "" And record.actDefinition.actAdressFeld <> "" Then
-                        adressSelektion = textErsetzen(selektion, "{AdressSelektion}",
-                             getFeldSelektion(selDef.actAdressFeld, dbFeldTyp.typText, record.getAdresse, False, Nothing, "", "", True), CompareMethod.Text)
+                        adressSelektion = getFeldSelektion(selDef.actAdressFeld, dbFeldTyp.typText, record.getAdresse, False, Nothing, "", "", True)
                     End If
                 End If
                 selektion = textErsetzen(selektion, "{AdressSelektion}", adressSelektion, CompareMethod.Text)
@@ -517,6 +516,7 @@ Public Class ClassObjektRecordStreamer
             If Me.actPaket Is Nothing OrElse Me.actPaketIndex > Me.actPaket.Count Then
                 'paket neu laden
                 Dim nSel As String = Me.actSel
+                Dim selectionListe As New Collection
                 If Me.actSelRecords Is Nothing Then
                     'alle tätigen, nur die nächsten laden:
                     If Me.actLastID <> "" Then
@@ -524,7 +524,6 @@ Public Class ClassObjektRecordStreamer
                     End If
                 Else
                     'nur die paketanzahl der Selection laden:
-                    Dim selectionListe As New Collection
                     ' In list mode a batch covers positions actGesamtIndex to actGesamtIndex +
                     ' batch size - 1 of the given recordset. Example: at index 501 with size 500,
                     ' positions 501 to 1000 are loaded. getRecord returns Nothing past the end,
@@ -544,6 +543,8 @@ Public Class ClassObjektRecordStreamer
                 ' A failed load leaves the result at ergError, which is also what the caller gets
                 ' after an exception.
                 If Me.actPaket Is Nothing Then GoTo exitFunction
+                ' Requested positions that returned no row (deleted or not visible) count as passed.
+                If Me.actSelRecords IsNot Nothing Then Me.actGesamtIndex += selectionListe.Count - Me.actPaket.Count
                 If Me.actPaket.Count = 0 Then
                     result = ClassRecordStreamer.ergNext.ergEof
                     GoTo exitFunction
