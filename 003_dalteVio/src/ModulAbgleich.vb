@@ -97,7 +97,7 @@ Public Module ModulAbgleich
                     IDInstanz = nzStr(aktRecord.getValue("system_ID", True))
                     aktDef = abgleichApplikation.getObjektDefinition(IDInstanz, True)
                     If aktDef IsNot Nothing AndAlso ((inklNoReplication) Or (aktDef.actNoReplication = False)) Then
-                        If abgleichObjektDaten(IDInstanz, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "") = False Then Exit Try
+                        If abgleichObjektDaten(IDInstanz, applikationLokal, abgleichApplikation, importDatum, exportDatum, richtung, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, "", inklNoReplication) = False Then Exit Try
                     Else
                         aktDef = Nothing
                     End If
@@ -152,7 +152,8 @@ Public Module ModulAbgleich
                                          ByVal fortschritt As ClassFortschritt,
                                          ByVal änderungsDatumBeibehalten As Boolean,
                                          ByVal löschungÜbertragen As Boolean,
-                                         Optional ByVal zusatzSelektion As String = "") As Boolean
+                                         Optional ByVal zusatzSelektion As String = "",
+                                         Optional ByVal inklNoReplication As Boolean = False) As Boolean
         Dim ergebnis As Boolean
 
         Try
@@ -160,12 +161,12 @@ Public Module ModulAbgleich
 
             Select Case richtung
                 Case abgleichRichtung.Export
-                    If Not exportObjektDaten("Export", IDObjekt, applikationLokal, abgleichApplikation, False, exportDatum, False, Nothing, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion) Then Exit Try
+                    If Not exportObjektDaten("Export", IDObjekt, applikationLokal, abgleichApplikation, False, exportDatum, False, Nothing, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion, inklNoReplication) Then Exit Try
                 Case abgleichRichtung.Import
                     ' When the local data was wiped beforehand, complete rows are imported instead
                     ' of change sets, and moved records are not searched for, since nothing local
                     ' is left to remove.
-                    If Not exportObjektDaten("Import", IDObjekt, abgleichApplikation, applikationLokal, True, importDatum, False, Nothing, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion) Then Exit Try
+                    If Not exportObjektDaten("Import", IDObjekt, abgleichApplikation, applikationLokal, True, importDatum, False, Nothing, alleDatenVorherGelöscht, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion, inklNoReplication) Then Exit Try
                     If alleDatenVorherGelöscht = False Then
                         '--- Auswanderer löschen
                         If Not löscheAuswanderer(IDObjekt, applikationLokal, abgleichApplikation, importDatum, fortschritt) Then Exit Try
@@ -174,8 +175,8 @@ Public Module ModulAbgleich
                     ' Both ways: the export runs first with bidirektional set. The record returned
                     ' by the partner is then saved back locally. exportDatum is passed in both
                     ' date slots of this call. The import and the removal of moved records follow.
-                    If Not exportObjektDaten("Export", IDObjekt, applikationLokal, abgleichApplikation, False, exportDatum, True, exportDatum, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion) Then Exit Try
-                    If Not exportObjektDaten("Import", IDObjekt, abgleichApplikation, applikationLokal, True, importDatum, False, Nothing, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion) Then Exit Try
+                    If Not exportObjektDaten("Export", IDObjekt, applikationLokal, abgleichApplikation, False, exportDatum, True, exportDatum, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion, inklNoReplication) Then Exit Try
+                    If Not exportObjektDaten("Import", IDObjekt, abgleichApplikation, applikationLokal, True, importDatum, False, Nothing, False, lastIDAbgleich, newIDAbgleich, fortschritt, änderungsDatumBeibehalten, löschungÜbertragen, zusatzSelektion, inklNoReplication) Then Exit Try
                     '--- Auswanderer löschen
                     If Not löscheAuswanderer(IDObjekt, applikationLokal, abgleichApplikation, importDatum, fortschritt) Then Exit Try
             End Select
@@ -258,7 +259,8 @@ Public Module ModulAbgleich
                                        ByVal fortschritt As ClassFortschritt,
                                        ByVal änderungsDatumBeibehalten As Boolean,
                                        ByVal löschungÜbertragen As Boolean,
-                                       Optional ByVal zusatzSelektion As String = "") As Boolean
+                                       Optional ByVal zusatzSelektion As String = "",
+                                       Optional ByVal inklNoReplication As Boolean = False) As Boolean
         Dim ergebnis As Boolean
         Dim aktDef As ClassObjektDefinition
         Dim reStreamer As ClassObjektRecordStreamerDb
@@ -291,9 +293,9 @@ Public Module ModulAbgleich
             End If
 
             Dim nachAktDef As ClassObjektDefinition = nachApplikation.getObjektDefinition(IDObjekt, True)
-            ' An object the target does not know, or excludes from replication, counts as
-            ' successfully done.
-            If (nachAktDef Is Nothing) OrElse (nachAktDef.actNoReplication = True) Then
+            ' An object the target does not know, or excludes from replication (unless
+            ' inklNoReplication), counts as successfully done.
+            If (nachAktDef Is Nothing) OrElse (nachAktDef.actNoReplication = True And Not inklNoReplication) Then
                 ergebnis = True
                 Exit Try
             End If
