@@ -50,7 +50,7 @@ Public Module ModulZertifikat
                     End If
                 End If
 
-                p12Datei = cutExtension(certDatei) & ".p12"
+                p12Datei = System.IO.Path.Combine(getTempOrdnerSystem(), newGUID() & ".p12")
 
                 'Zufällges Kennwort für Zertifikatsdatei erstellen...
                 password = zufallPK12Kennwort()
