@@ -339,10 +339,31 @@ Public Class dalteVioTests
             Assert.True(ModulUpDownload.uploadFileSync(DirectCast(server.GetTransparentProxy(), IServerInterfaceWebEx), "S1", lokal, "D:\Daten\a.txt"))
             Assert.Equal("S1", server.actUpload.actIDSitzung)
             Assert.Equal("D:\Daten\a.txt", server.actUpload.actNachDatei)
+
+            ' Over 2 GB with a progress display (a sparse file)
+            Using datei As New IO.FileStream(lokal, IO.FileMode.Create)
+                datei.SetLength(Integer.MaxValue + 1L)
+            End Using
+            Dim fortschritt As New FortschrittAttrappe
+            Assert.True(New ClassUploadSync().uploadFileSync(DirectCast(server.GetTransparentProxy(), IServerInterfaceWebEx), "S1", lokal, "D:\Daten\b.txt", fortschritt))
+            Assert.Equal(Integer.MaxValue + 1.0, fortschritt.actAnzahl)
         Finally
             IO.File.Delete(lokal)
         End Try
     End Sub
+
+    Private Class FortschrittAttrappe
+        Inherits ClassFortschritt
+        Public Overrides Property actOffset As Double
+        Public Overrides Sub updateBasis(nr As Double, info As String, ByRef abbruch As Boolean)
+        End Sub
+        Public Overrides Sub updateCount()
+        End Sub
+        Public Overrides Sub ende()
+        End Sub
+        Public Overrides Sub reset()
+        End Sub
+    End Class
 
     ' --- Day password
 

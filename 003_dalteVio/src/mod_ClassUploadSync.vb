@@ -29,9 +29,8 @@ Public Class ClassUploadSync
             actUploadStreamWithProgress = New ClassStreamWithProgress(fi.actFileByteStream)
             fi.actFileByteStream = actUploadStreamWithProgress
 
-            ' The progress total is the file length in bytes. CInt throws OverflowException above
-            ' 2,147,483,647 bytes, which lands in the Catch and makes the function return False.
-            If Not (fortschritt Is Nothing) Then fortschritt.setCount(CInt(fi.actLength))
+            ' The progress total is the file length in bytes.
+            If Not (fortschritt Is Nothing) Then fortschritt.setCount(fi.actLength)
 
             ' The function returns True only when uploadFileEx returns without throwing.
             serverInterface.uploadFileEx(fi)
