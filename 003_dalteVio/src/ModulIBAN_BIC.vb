@@ -369,7 +369,7 @@ Public Module ModulIBAN_BIC
                     ' Rules 0005, 0008 and 0020 append "_" and the check-digit method, for example
                     ' "0020_63".
                     verfahren = ibanRegel
-                    kto = getRichtigeKontonummerDE(programmDb, tableName, bic, blz, kto, ibanRegel, ländercode, verfahren)
+                    kto = getRichtigeKontonummerDE(programmDb, tableName, bic, blz, IDApplikation, kto, ibanRegel, ländercode, verfahren)
 
                     If kto = "" Then Exit Function
 
@@ -827,7 +827,7 @@ Public Module ModulIBAN_BIC
     End Function
 
     'Deutsche IBAN
-    Private Function getRichtigeKontonummerDE(ByVal programmDb As ClassDatenbank, ByVal tabelle As String, ByVal bic As String, ByVal blz As String, ByVal kto As String, ByVal ibanRegel As String, ByVal ländercode As IBANLändercode, Optional ByRef verfahren As String = "") As String
+    Private Function getRichtigeKontonummerDE(ByVal programmDb As ClassDatenbank, ByVal tabelle As String, ByVal bic As String, ByVal blz As String, ByVal IDApplikation As String, ByVal kto As String, ByVal ibanRegel As String, ByVal ländercode As IBANLändercode, Optional ByRef verfahren As String = "") As String
 
         Dim varBerechnungsverfahren As Object = Nothing
         Dim where As String = ""
@@ -940,7 +940,7 @@ Public Module ModulIBAN_BIC
                     ' The prefix is padded right, "123" to "1230000000", to match KontonummerVon
                     ' of the exchange rows.
                     ktoPad = ktoPad.PadRight(10, "0"c)
-                    where = "NOT abwBLZ='' AND KontonummerVon='" & sqlText(ktoPad) & "'"
+                    where = "(BLZ='" & sqlText(blz) & "' OR ';' & abwBLZ & ';' LIKE'%;" & sqlText(blz) & ";%') AND IDApplikation='" & sqlText(IDApplikation) & "' AND NOT abwBLZ='' AND KontonummerVon='" & sqlText(ktoPad) & "'"
 
                     If Not programmDb.dLookupSel("Bank_Code_Ausschluss", "neueBLZ", where, varBerechnungsverfahren, Nothing, "") Then Exit Function
                     ktoPad = methode95(blz, kto)
@@ -961,7 +961,7 @@ Public Module ModulIBAN_BIC
                     End If
                     ktoPad = Left(kto, 3)
                     ktoPad = ktoPad.PadRight(10, "0"c)
-                    where = "NOT abwBLZ='' AND KontonummerVon='" & sqlText(ktoPad) & "'"
+                    where = "(BLZ='" & sqlText(blz) & "' OR ';' & abwBLZ & ';' LIKE'%;" & sqlText(blz) & ";%') AND IDApplikation='" & sqlText(IDApplikation) & "' AND NOT abwBLZ='' AND KontonummerVon='" & sqlText(ktoPad) & "'"
                     If Not programmDb.dLookupSel("Bank_Code_Ausschluss", "neueBLZ", where, varBerechnungsverfahren, Nothing, "") Then Exit Function
                     ktoPad = methode99(blz, kto)
 
