@@ -487,6 +487,10 @@ OK:
 
         Catch ex As Exception
             showError(ex, 0, "")
+
+        Finally
+            endProc(sitzung)
+
         End Try
     End Function
 
@@ -502,6 +506,10 @@ OK:
 
         Catch ex As Exception
             showError(ex, 0, "")
+
+        Finally
+            endProc(sitzung)
+
         End Try
     End Function
 
@@ -521,6 +529,10 @@ OK:
 
         Catch ex As Exception
             showError(ex, 0, "")
+
+        Finally
+            endProc(sitzung)
+
         End Try
     End Function
 
