@@ -27,6 +27,7 @@ Public Class ClassImportSchema
     Public Sub New(ByVal datei As String, ByVal tabelle As String, ByVal excelÜberschrift As Boolean)
         Try
             actDatei = datei
+            actDatenbank = datei
             actTabelle = tabelle
             actExcelÜberschrift = excelÜberschrift
             actDb = New ClassOleDbDatenbank(getTimeoutSec, actDatei, "", "", "", "", oleTyp.oleExcel, actExcelÜberschrift,
@@ -473,6 +474,7 @@ Public Class ClassImportSchema
             If Not actPara.setPara(sektion, "Benutzer", dbFeldTyp.typText, actBenutzer) Then Exit Function
             If Not actPara.setPara(sektion, "Kennwort", dbFeldTyp.typText, actKennwort) Then Exit Function
             If Not actPara.setPara(sektion, "Server", dbFeldTyp.typText, actSQLServerName) Then Exit Function
+            If Not actPara.setPara(sektion, "Authentifizierung", dbFeldTyp.typLong, actAuthentifizierung) Then Exit Function
 
             Return applikationUI.actApplikation.saveTextServer(actZuordnungsDatei, konvertString(actPara.getParaString), False)
 
